@@ -1,0 +1,18 @@
+Imports System.Collections
+
+
+Public Class CacheEntryComparer
+    Implements IComparer
+
+    ''' <summary>
+    ''' x must be a CacheUpdate and y a bare level, so BinarySearch can look up an entry by level
+    ''' alone.
+    ''' </summary>
+    Public Overridable Function Compare(ByVal x As Object, ByVal y As Object) As Integer _
+        Implements IComparer.Compare
+        Dim entry1 As CacheUpdate = x
+        Dim entry2 As Int32 = Convert.ToInt32(y)
+        ' Only the sign of the result is used.
+        Compare = entry1.CacheLevel - entry2
+    End Function
+End Class

@@ -1,0 +1,18 @@
+Imports ZalvaRen.Cimera.Common
+
+''' <summary>
+''' Copies an object's current metadata into MTX before it is changed or removed.
+''' </summary>
+Public Class DBRequest_ARCHIVE_MTD
+	Inherits DBRequest
+
+	Public Sub New(ByVal rzDbInfo As DbInfo, ByVal rstrMTDObjID As String)
+		MyBase.New(rzDbInfo)
+
+		' The timestamp is fixed when the request is built, not when it runs. The parameter
+		' reference appears twice, but only one value is added.
+		Me.Sql = "INSERT INTO " & rzDbInfo.GetTableRef("MTX") & " (MTXTimeStamp,MTXObjID,MTXData) " & " SELECT '" & (New CimeraDateTime(Now)).ToString() & "'," & rzDbInfo.GetParmRef("MTDObjID") & ",MTDData FROM " & rzDbInfo.GetTableRef("MTD") & " WHERE MTDObjID=" & rzDbInfo.GetParmRef("MTDObjID")
+
+		Me.AddParm("MTDObjID", DbType.AnsiString, rstrMTDObjID)
+	End Sub
+End Class

@@ -1,0 +1,46 @@
+Imports System.IO
+Imports System.ServiceModel
+Imports ZalvaRen.Cimera.Common
+
+<ServiceBehavior(InstanceContextMode:=InstanceContextMode.PerCall)>
+Public Class FileUploadServer
+  Implements IUploadFiles
+
+
+  Public Sub UploadFile(ByVal rzRemoteFile As NewRemoteFile) Implements IUploadFiles.UploadFile
+    Try
+      Dim strDirectory As String = Path.GetDirectoryName(rzRemoteFile.Filepath)
+      If Directory.Exists(strDirectory) Then
+        If File.Exists(rzRemoteFile.Filepath) Then
+          'ultimately may need to overwrite, but not necessary at this time
+          Throw New FileAlreadyExistsException(rzRemoteFile.Filepath)
+        End If
+      Else
+        Directory.CreateDirectory(strDirectory)
+      End If
+
+      Dim intBufferSize As Integer = 4096 '4KB
+      Dim abyteBlock(0 To intBufferSize - 1) As Byte
+
+      Using fileStream As FileStream = New FileStream(rzRemoteFile.Filepath, FileMode.CreateNew, FileAccess.Write)
+        While (True)
+          Dim intBytesRead As Integer = rzRemoteFile.FileByteStream.Read(abyteBlock, 0, intBufferSize)
+
+          If intBytesRead = 0 Then Exit While
+
+          fileStream.Write(abyteBlock, 0, intBytesRead)
+        End While
+        fileStream.Close()
+      End Using
+
+      File.SetLastWriteTimeUtc(rzRemoteFile.Filepath, rzRemoteFile.LastUpdatedTimeUTC)
+
+    Catch ex As Exception
+      If File.Exists(rzRemoteFile.Filepath) Then File.Delete(rzRemoteFile.Filepath)
+
+      Throw
+    End Try
+
+  End Sub
+
+End Class

@@ -1,0 +1,5 @@
+Public Enum ReportingQueueAction
+  Add
+  Update
+  Delete
+End Enum

@@ -1,0 +1,166 @@
+Imports System.ServiceModel
+Imports ZalvaRen.Cimera.Common
+Imports ZalvaRen.Cimera.ServerInterface
+
+''' <summary>
+''' A single service instance serves every call, so the status and the manager collection are shared
+''' by all clients.
+''' </summary>
+<ServiceBehavior(InstanceContextMode:=InstanceContextMode.Single)> _
+Public Class ReportingServer
+    Implements IReportingServer
+
+    Private mzLocalUpdateServer As IUpdateServer
+    Private mblnUseWindowsAuthentication As Boolean
+    Private mzReportingServerConfig As ReportingServerConfiguration
+
+    Private mzReportingManagers As CimeraReportingManagerCollection
+    Private meStatus As CimeraServiceStatus
+
+
+    Public Sub New(ByVal rblnUseWindowsAuthentication As Boolean)
+        mblnUseWindowsAuthentication = rblnUseWindowsAuthentication
+        meStatus = CimeraServiceStatus.ECSS_Stopped
+    End Sub
+
+    ''' <summary>
+    ''' Chains to the other constructor with Windows authentication off, so the status still starts
+    ''' as stopped.
+    ''' </summary>
+    Public Sub New(ByVal rzLocalUpdateServer As IUpdateServer)
+        MyClass.New(False)
+        mzLocalUpdateServer = rzLocalUpdateServer
+    End Sub
+
+    Private Function Test() As String Implements IReportingServer.Test
+        Return "TEST OK"
+    End Function
+
+
+    ''' <summary>
+    ''' Each manager adds its errors to the same rzErr. The status becomes stopped only after every
+    ''' manager has been stopped; an exception from any manager leaves it unchanged and is returned
+    ''' as CIS001.
+    ''' </summary>
+    Public Function [Stop](ByRef rzErr As ZalvaRen.Cimera.Common.ErrorInfo) As Integer
+        Try
+
+            For Each zMgr As CimeraReportingManager In mzReportingManagers
+                zMgr.Stop(rzErr)
+            Next
+
+            meStatus = CimeraServiceStatus.ECSS_Stopped
+            Return rzErr.AddError(CimeraServerError.CIS033())
+        Catch ex As Exception
+            Return rzErr.AddError(CimeraServerError.CIS001(ex))
+        End Try
+    End Function
+
+    Private Function GetStatus() As CimeraServiceStatus Implements IReportingServer.GetStatus
+        Return meStatus
+    End Function
+
+    ''' <summary>
+    ''' While the server is not started, every database reports stopped and its manager is not
+    ''' consulted. An exception from the lookup is returned as CIS001 and leaves reStatus unchanged.
+    ''' </summary>
+    Private Function GetReportingManagerStatus(ByVal rstrDBID As String, ByRef reStatus As CimeraServiceStatus, ByRef rzErr As ZalvaRen.Cimera.Common.ErrorInfo) As Integer Implements IReportingServer.GetReportingManagerStatus
+        Try
+            If MyClass.GetStatus <> CimeraServiceStatus.ECSS_Started Then
+                reStatus = CimeraServiceStatus.ECSS_Stopped
+            Else
+                reStatus = mzReportingManagers.Item(rstrDBID).Status
+            End If
+
+            Return 0
+        Catch ex As Exception
+            Return rzErr.AddError(CimeraServerError.CIS001(ex))
+        End Try
+    End Function
+
+    Private ReadOnly Property ReportingServerConfig As ReportingServerConfiguration
+        Get
+            Return mzReportingServerConfig
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Exceptions here are not caught, so they reach the caller instead of being recorded in rzErr.
+    ''' </summary>
+    Private Function GetSystemInfo(ByVal rstrDBID As String, ByRef rzSystemInfo As CimeraSystemInfo, ByRef rzErr As ZalvaRen.Cimera.Common.ErrorInfo) As Integer Implements IReportingServer.GetSystemInfo
+        Dim rzMgr As CimeraReportingManager
+
+        rzMgr = mzReportingManagers.Item(rstrDBID)
+
+        rzSystemInfo.ReportingManagerConfig = rzMgr.ReportingManagerConfig
+        rzSystemInfo.ReportingManagerStatus = rzMgr.Status
+
+        ' A missing log gives a readable placeholder, so the diagnostics are still returned.
+        If rzMgr.Log Is Nothing Then
+            rzSystemInfo.ReportingManagerLogRecentHistory = "There is no Reporting Manager Log"
+        Else
+            ' The cast requires the log to be a Common.Log; any other type throws
+            ' InvalidCastException here.
+            rzSystemInfo.ReportingManagerLogRecentHistory = CType(rzMgr.Log, ZalvaRen.Cimera.Common.Log).GetRecentHistory
+        End If
+
+        If rzMgr.EmailLog Is Nothing Then
+            rzSystemInfo.ReportingManagerEmailLogRecentHistory = "There is no Reporting Manager Email Log"
+        Else
+            rzSystemInfo.ReportingManagerEmailLogRecentHistory = CType(rzMgr.EmailLog, ZalvaRen.Cimera.Common.Log).GetRecentHistory
+        End If
+
+        rzSystemInfo.ReportingServerConfig = ReportingServerConfig
+        rzSystemInfo.ReportingServerStatus = Me.GetStatus
+
+        Return 0
+    End Function
+
+End Class
+
+
+Public Class ReportingQueueEntry
+    Private mintQueueId As Integer
+    Private meAction As ReportingQueueAction
+    Private mzObject As CimeraObject
+
+    Public Sub New(ByVal rintQueueId As Integer, ByVal reAction As ReportingQueueAction, ByVal rzObject As CimeraObject)
+        mintQueueId = rintQueueId
+        meAction = reAction
+        mzObject = rzObject
+    End Sub
+
+    ''' <summary>
+    ''' Used when the entry has no queue ID yet; QueueId then stays 0.
+    ''' </summary>
+    Public Sub New(ByVal reAction As ReportingQueueAction, ByVal rzObject As CimeraObject)
+        meAction = reAction
+        mzObject = rzObject
+    End Sub
+
+    Public ReadOnly Property QueueId As Integer
+        Get
+            Return mintQueueId
+        End Get
+    End Property
+
+    Public ReadOnly Property Action As ReportingQueueAction
+        Get
+            Return meAction
+        End Get
+    End Property
+
+    Public ReadOnly Property [Object] As CimeraObject
+        Get
+            Return mzObject
+        End Get
+    End Property
+End Class
+
+Public Class RAMIntegrityException
+    Inherits Exception
+
+    Public Sub New()
+
+    End Sub
+End Class

@@ -1,0 +1,7 @@
+Public Enum SchedulerTaskStatus
+  Preparing
+  Running
+  Finished
+  NotificationsSent
+  Complete
+End Enum
