@@ -1,0 +1,1 @@
+' Stand-in for the maker's ZalvaRen.Utilities library, which no registry serves.
