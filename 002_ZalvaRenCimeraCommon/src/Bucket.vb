@@ -19,7 +19,7 @@ Public Class BucketCollection
 		MyBase.New(info, context)
 	End Sub
 
-	Protected Overrides Sub NewMember(ByVal rzSO As Cimera.SerializedObject)
+	Protected Overrides Sub NewMember(ByVal rzSO As SerializedObject)
 		Me.Add(New Bucket(rzSO))
 	End Sub
 
@@ -145,7 +145,7 @@ Public Class Bucket
 		mzValidItemTypes = New KeyList(rzSO.GetSO(4))
 	End Sub
 
-	Public Overrides Function SerializeObject() As Cimera.SerializedObject
+	Public Overrides Function SerializeObject() As SerializedObject
 		' Keep this order in step with the SerializedObject constructor, which reads the values
 		' back by index.
 		Return New SerializedObject(Me.GetType.Name, Nothing, New Object() {mstrObjID, Me.CacheUpdateLevel, mstrName, mstrDesc, mzValidItemTypes})

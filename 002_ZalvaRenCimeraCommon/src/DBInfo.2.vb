@@ -9,9 +9,14 @@ Imports System.IO
 ''' A Database Object containing connection and descriptive information.
 ''' </summary>
 ''' -----------------------------------------------------------------------------
+' The class is declared in DbInfo.vb; this file adds the members only it has. Members that
+' DbInfo.vb also declares are built from there and left out here by #If False.
+#If False Then
 <Serializable()> _
 Public Class DBInfo
     Implements ISerializable, ICimeraSerializable
+#End If
+Partial Public Class DBInfo
 
 
     ''' <summary>
@@ -20,17 +25,32 @@ Public Class DBInfo
     ''' </summary>
     Private Const mstrDBSchemaLevel As String = "5.2"
 
+#If False Then
     Private mstrDBID As String
     Private meDBType As DBSystemType
     Private meConnectionType As DBConnectionType
     Private mblnUnicode As Boolean
     Private mstrConnectionString As String
     Private mstrOwner As String
+#End If
+    ''' <summary>
+    ''' The id this file reads and writes is the name DbInfo.vb keeps.
+    ''' </summary>
+    Private Property mstrDBID As String
+        Get
+            Return mstrName
+        End Get
+        Set(value As String)
+            mstrName = value
+        End Set
+    End Property
     Private mstrPluginsMasterDir As String
+#If False Then
     Private mstrDBUpdateUser As String
     Private mstrDBUpdatePswd As String
     Private mstrDBQueryUser As String
     Private mstrDBQueryPswd As String
+#End If
     Private mstrItemLibrary As String
     Private mstrSchedulerUserID As String
     Private mblnEnabled As Boolean
@@ -269,13 +289,16 @@ Public Class DBInfo
         Return zDBElem
     End Function
 
+#If False Then
     ''' <summary>
     ''' The whole entry is stored as one string under "BASE", produced by SerializeObject.
     ''' </summary>
     Public Overridable Sub GetObjectData(ByVal info As System.Runtime.Serialization.SerializationInfo, ByVal context As System.Runtime.Serialization.StreamingContext) Implements System.Runtime.Serialization.ISerializable.GetObjectData
         info.AddValue("BASE", SerializeObject().ToString, GetType(String))
     End Sub
+#End If
 
+#If False Then
     ' This constructor is used for deserialization.
     Public Sub New(ByRef rzSerializedObject As SerializedObject)
         mstrDBID = rzSerializedObject.Values(0)
@@ -301,7 +324,9 @@ Public Class DBInfo
         ' SerializedObject.
         mzWorkingCalendar = New WorkingCalendar(New SerializedObject(rzSerializedObject.Values(15)))
     End Sub
+#End If
 
+#If False Then
     ''' <summary>
     ''' Values are positional in 16 slots. A new field needs a new index here and the same index
     ''' in the SerializedObject constructor. Reordering slots changes how values sent by the
@@ -338,6 +363,7 @@ Public Class DBInfo
         ' ConnectionType=OLEDB, ConnectionString=...)".
         Return mstrDBID & " (DBType=" & CStr(CInt(DBType)) & ", ConnectionType=" & ConnectionType.ToString & ", ConnectionString=" & ConnectionString & ")"
     End Function
+#End If
     Public Overrides Function ToString() As String
         Return mstrDBID
     End Function
@@ -345,6 +371,7 @@ Public Class DBInfo
     '********************************************
     'Public Properties
     '********************************************
+#If False Then
     Public Enum DBSystemType
         ''' <summary>
         ''' SerializeObject sends these numbers and the XML file stores the names. Changing a
@@ -365,12 +392,14 @@ Public Class DBInfo
         SQLSERVER = 2
         ORACLE = 3
     End Enum
+#End If
 
     Public ReadOnly Property DBID() As String
         Get
             Return mstrDBID
         End Get
     End Property
+#If False Then
     Public ReadOnly Property DBType() As DBSystemType
         Get
             Return meDBType
@@ -396,6 +425,7 @@ Public Class DBInfo
             Return mstrOwner
         End Get
     End Property
+#End If
     Public ReadOnly Property PluginsMasterDir() As String
         Get
             Return mstrPluginsMasterDir
@@ -412,6 +442,7 @@ Public Class DBInfo
         End If
         Return strPluginsMasterDir
     End Function
+#If False Then
     Public ReadOnly Property DBUpdateUserid() As String
         Get
             Return mstrDBUpdateUser
@@ -432,6 +463,7 @@ Public Class DBInfo
             Return mstrDBQueryPswd
         End Get
     End Property
+#End If
     Public ReadOnly Property ItemLibrary() As String
         Get
             Return mstrItemLibrary
@@ -506,6 +538,7 @@ Public Class DBInfo
         Return System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData) & "\ZalvaRen\Cimera\Server\" & mstrDBID
     End Function
 
+#If False Then
     ''' <summary>
     ''' Owner "dbo" with table "Items" gives "dbo.Items". An empty owner leaves the name bare.
     ''' </summary>
@@ -543,6 +576,7 @@ Public Class DBInfo
         End If
         Return ""
     End Function
+#End If
 
 End Class
 

@@ -104,7 +104,7 @@ Public Class DBInfoCollection
     ''' <summary>
     ''' Rebuilds one entry from its serialized form and adds it under its DBID.
     ''' </summary>
-    Protected Overrides Sub NewMember(ByRef rzSerializedObject As ZalvaRen.Cimera.Common.SerializedObject)
+    Protected Overrides Sub NewMember(ByVal rzSerializedObject As ZalvaRen.Cimera.Common.SerializedObject)
         Me.Add(New DBInfo(rzSerializedObject))
     End Sub
 

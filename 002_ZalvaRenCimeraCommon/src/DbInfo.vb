@@ -4,7 +4,7 @@
 ''' instance has no CimeraDb until SetCimeraDb is called.
 ''' </summary>
 <Serializable>
-Public Class DbInfo
+Partial Public Class DbInfo
 	Implements System.Runtime.Serialization.ISerializable
 	Implements ICimeraSerializable
 	Implements IEquatable(Of DbInfo)
@@ -16,12 +16,23 @@ Public Class DbInfo
 		OLEDB
 		SQLSERVER
 		ORACLE
+		' Kinds no configuration sets up: they stand for no usable connection.
+		None
+		File
+		Unconnected
+		' Other names for the kinds above
+		JET4_0 = OLEDB
+		SqlClient = SQLSERVER
 	End Enum
 
 	Public Enum DBSystemType
 		JET
 		SQLSERVER
 		ORACLE
+		' The SQLite stand-in for the others, reached through ODBC
+		SQLITE
+		' Microsoft Access is the JET engine
+		Access = JET
 	End Enum
 
 #End Region

@@ -57,6 +57,25 @@ Public Class ErrorInfo : Implements ISerializable, ICimeraSerializable
     End Get
   End Property
 
+  ''' <summary>
+  ''' Severity of an error, given as its return code: the same levels as ZalvaRen.Utilities
+  ''' ErrorHandling (4 warning, 8 error, 12 severe, 16 critical).
+  ''' </summary>
+  Public Enum Categories
+    seInfo = 0
+    seWarning = 4
+    seError = 8
+    seSevere = 12
+    seCrit = 16
+  End Enum
+
+  ''' <summary>
+  ''' Reason codes an error may carry; 0 means no particular reason.
+  ''' </summary>
+  Public Enum Reasons
+    None = 0
+  End Enum
+
   Public Overrides Function ToString() As String
     Return Me.ToString(True,False)
   End Function
