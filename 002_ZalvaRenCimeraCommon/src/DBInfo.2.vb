@@ -16,7 +16,7 @@ Imports System.IO
 Public Class DBInfo
     Implements ISerializable, ICimeraSerializable
 #End If
-Partial Public Class DBInfo
+Partial Public Class DbInfo
 
 
     ''' <summary>

@@ -364,7 +364,7 @@ Public MustInherit Class KeyedCollectionBase
 
 #Region "Properties"
   ' Get Function access to list
-  Default Protected ReadOnly Property GetItem(ByVal rintIndex As Integer) As Object
+  Protected ReadOnly Property GetItem(ByVal rintIndex As Integer) As Object
     Get
       Dim lstrKey As String
       lstrKey = mzKeys(rintIndex - 1)
@@ -372,7 +372,7 @@ Public MustInherit Class KeyedCollectionBase
     End Get
   End Property
 
-  Default Protected ReadOnly Property GetItem(ByVal rstrKey As String) As Object
+  Protected ReadOnly Property GetItem(ByVal rstrKey As String) As Object
     Get
       Dim lstrKey As String
       lstrKey = rstrKey.ToUpperIfNotNull()
@@ -381,6 +381,21 @@ Public MustInherit Class KeyedCollectionBase
       Else
         Return mzValues(lstrKey)
       End If
+    End Get
+  End Property
+
+  ''' <summary>
+  ''' The default property: the same items as GetItem, by 1-based index or by key.
+  ''' </summary>
+  Default Public ReadOnly Property Item(ByVal rintIndex As Integer) As Object
+    Get
+      Return GetItem(rintIndex)
+    End Get
+  End Property
+
+  Default Public ReadOnly Property Item(ByVal rstrKey As String) As Object
+    Get
+      Return GetItem(rstrKey)
     End Get
   End Property
 
