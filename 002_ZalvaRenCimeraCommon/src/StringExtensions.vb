@@ -42,6 +42,17 @@ Public Module StringExtensions
 
         Return this
     End Function
+
+    ''' <summary>
+    ''' The three-argument form is Visual Basic's Replace, which files in this namespace call
+    ''' unqualified; without it the overload above would hide it.
+    ''' </summary>
+    <Extension()>
+    Function Replace(ByVal this As String,
+                     ByVal oldValue As String,
+                     ByVal newValue As String) As String
+        Return Microsoft.VisualBasic.Strings.Replace(this, oldValue, newValue)
+    End Function
 #End Region
 
     <Extension()>
