@@ -180,6 +180,23 @@ Public Class CILink
     Return New CILink(SerializeObject)
   End Function
 
+  ''' <summary>
+  ''' True when a field value of the link has a pending change.
+  ''' </summary>
+  Public Function IsChanged() As Boolean
+    Return mzFields.IsChanged
+  End Function
+
+  ''' <summary>
+  ''' Another link of the same valid link, direction and target is a duplicate. Where links to the
+  ''' same target are allowed, it is a duplicate only if its link data is the same as well.
+  ''' </summary>
+  Public Function IsDuplicate(ByVal rzOtherLink As CILink, ByVal rblnSameTargetAllowed As Boolean) As Boolean
+    If ValidLinkKey.ToString <> rzOtherLink.ValidLinkKey.ToString OrElse TargetObjectID <> rzOtherLink.TargetObjectID Then Return False
+    If Not rblnSameTargetAllowed Then Return True
+    Return mzFields.SerializeUserFields = rzOtherLink.Fields.SerializeUserFields
+  End Function
+
 #End Region
 
 #End Region

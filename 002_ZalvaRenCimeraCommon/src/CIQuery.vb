@@ -32,6 +32,13 @@ Public Class CIQuery
         mblnIgnoreRecordLimit = rblnIgnoreRecordLimit
     End Sub
 
+    ''' <summary>
+    ''' A query whose Criteria the caller sets afterwards.
+    ''' </summary>
+    Public Sub New(ByVal reCIObjType As CIObject.CIObjectType, ByVal reCIDetail As ge_CIDetail, ByVal reCIVersionDetail As ge_CIDetail, ByVal reCIVersionStemDetail As ge_CIDetail)
+        Me.New(reCIObjType, reCIDetail, reCIVersionDetail, reCIVersionStemDetail, Nothing)
+    End Sub
+
     Public Sub New(ByVal info As System.Runtime.Serialization.SerializationInfo, ByVal context As System.Runtime.Serialization.StreamingContext)
         Me.New(New SerializedObject(info.GetString("BASE")))
     End Sub

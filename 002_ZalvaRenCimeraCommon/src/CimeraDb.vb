@@ -647,6 +647,15 @@ Public Class CimeraObjects
 	End Function
 
 	''' <summary>
+	''' The collection seen through the base class, whose Item the typed Items below wrap.
+	''' </summary>
+	Private ReadOnly Property InnerCollection As KeyedCollectionBase
+		Get
+			Return Me
+		End Get
+	End Property
+
+	''' <summary>
 	''' Lookup by ObjectID; the Integer overload below looks up by position.
 	''' </summary>
 	Default Public Overloads ReadOnly Property Item(ByVal rstrObjID As String) As CimeraObject

@@ -31,8 +31,9 @@ Public Enum ge_CIDetail
     CIName = Summary
     AllAttributes = Summary
 
-    ' Plus the user fields
+    ' Plus the user fields (the most a version query may ask of its stem)
     Fields = 3
+    Full = Fields
     AllFields = Fields
     CUSTOM_FIELDS = Fields
     CUSTOM_FIELDS_AND_ELEMENTS = Fields
@@ -56,7 +57,6 @@ Public Enum ge_CIDetail
     Complete = 6
     Completed = Complete
     CompleteWithLinks = Complete
-    Full = Complete
     eFullDetail = Complete
     Everything = Complete
 End Enum

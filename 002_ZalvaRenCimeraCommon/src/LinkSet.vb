@@ -415,6 +415,20 @@ Public Class LinkSet
         Return lzTargetObjectIDs
     End Function
 
+    ''' <summary>
+    ''' Once the changes are saved: deleted links go, the others become unchanged with their new
+    ''' field values applied.
+    ''' </summary>
+    Friend Sub ApplyChanges()
+        For Each lzCILinkData As CILinkData In mzCILinkDataCollection.GetChangedLinks(CILinkData.LinkChange.Deleted)
+            mzCILinkDataCollection.Remove(lzCILinkData.ObjectID)
+        Next
+        For Each lzCILinkData As CILinkData In mzCILinkDataCollection
+            lzCILinkData.MarkAsUnDeleted()
+            lzCILinkData.CILink.Fields.ApplyChanges()
+        Next
+    End Sub
+
 #End Region
 
 #Region " Member Functions "

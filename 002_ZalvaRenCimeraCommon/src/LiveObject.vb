@@ -91,6 +91,30 @@ Partial Public MustInherit Class LiveObject
     Return GetValue(rzCache, rzObjectBucket, rstrFieldID, reValueFormatting, rstrFormatOverride, rintTruncateValueAtLength, rblnTruncateValueAtCRLF)
   End Function
 
+  ''' <summary>
+  ''' For a valid link key, the items linked through that link set; otherwise the field's value.
+  ''' An item's field is formatted by its display item on the item type's form (the version form
+  ''' for a version); DoNotFormatValue, or a field with no display item, gives the stored value.
+  ''' </summary>
+  Private Overloads Function GetValue(ByVal rzCache As CacheBase, ByVal rzObjectBucket As ObjectSpecs, ByVal rstrFieldID As String, ByVal reValueFormatting As LiveObject.Format, ByVal rstrFormatOverride As String, ByVal rintTruncateValueAtLength As Integer, ByVal rblnTruncateValueAtCRLF As Boolean) As ValueAndLinkTargets
+    If LinkSets.Exists(rstrFieldID) Then Return LinkSets(rstrFieldID).GetLinkedItemsList(rzCache, rzObjectBucket, rintTruncateValueAtLength)
+
+    Dim lstrValue As String = ""
+    If Fields.Exists(rstrFieldID) Then lstrValue = Fields(rstrFieldID).Value
+
+    If reValueFormatting <> Format.DoNotFormatValue AndAlso TypeOf Me Is CIObject Then
+      Dim lzCI As CIObject = CType(Me, CIObject)
+      Dim lzItemType As ItemType = rzCache.CITypes(lzCI.CIType)
+      Dim lzFieldDefs As FieldDefCollection = If(lzCI.ObjType = CIObject.CIObjectType.CIVersion, lzItemType.CIVFields, lzItemType.CIFields)
+      Dim lzDisplayItems As FormDisplayItemCollection = If(lzCI.ObjType = CIObject.CIObjectType.CIVersion, lzItemType.CIVDisplayItems, lzItemType.CIDisplayItems)
+      If lzFieldDefs.Exists(rstrFieldID) AndAlso lzDisplayItems.Exists(rstrFieldID) Then
+        lstrValue = lzDisplayItems(rstrFieldID).GetFormattedString(lzFieldDefs(rstrFieldID).Type, lstrValue, rstrFormatOverride, rzCache, rintTruncateValueAtLength, rblnTruncateValueAtCRLF)
+      End If
+    End If
+
+    Return New ValueAndLinkTargets With {.Value = lstrValue}
+  End Function
+
 
 #End Region
 

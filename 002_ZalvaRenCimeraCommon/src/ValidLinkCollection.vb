@@ -253,4 +253,13 @@ End Class
 Public Class ValidLinkAndDirection
     Public ValidLink As ValidLink
     Public Direction As ValidLink.Direction
+
+    ''' <summary>
+    ''' The directions under the names the data-load code compares Direction with.
+    ''' </summary>
+    Public Enum ValidLinkDirection
+        eForward = ValidLink.Direction.F
+        eReverse = ValidLink.Direction.R
+        eNonDirectional = ValidLink.Direction.N
+    End Enum
 End Class
