@@ -154,13 +154,13 @@ Partial Public Class LiveObjects
 
   Public ReadOnly Property GetUser(ByVal rstrObjID As String) As User
     Get
-      Return Me(rstrObjID)
+      Return CObj(Me(rstrObjID))
     End Get
   End Property
 
   Public ReadOnly Property GetUser(ByVal rintIndex As Integer) As User
     Get
-      Return Me(rintIndex)
+      Return CObj(Me(rintIndex))
     End Get
   End Property
 
@@ -290,6 +290,77 @@ Partial Public Class LiveObjects
 #Region " Private Functions "
 
 #Region " DataTable Functions "
+
+  ''' <summary>
+  ''' One row per member. The columns follow the form of rstrItemTypeId (the version form when
+  ''' reItemObjectType is CIVersion); with no type given, the nearest common type of the members
+  ''' and their own object type are used. Members of mixed object types, or with no common type,
+  ''' get the fixed item/status/assignee columns. Numeric and date columns hold typed values, the
+  ''' others display text. For a chart, empty columns are dropped.
+  ''' </summary>
+  Private Function ToDataTable(ByVal rzCache As CacheBase, ByVal rzObjectSpecs As ObjectSpecs, ByVal rstrItemTypeId As String, ByVal reItemObjectType As CIObject.CIObjectType, ByVal rblnIgnoreHiddenItems As Boolean, ByVal rblnForChart As Boolean) As DataTable
+    Dim lzDataTable As New DataTable
+    Dim lzAncestors As KeyList = Nothing
+    Dim leObjectTypes As CIObject.CIObjectType
+
+    GetCommonAncestorsOfItems(rzCache, lzAncestors, leObjectTypes)
+    If rstrItemTypeId = "" AndAlso lzAncestors.Count > 0 Then rstrItemTypeId = lzAncestors(0)
+    If reItemObjectType = CIObject.CIObjectType.Undefined Then reItemObjectType = leObjectTypes
+
+    If rstrItemTypeId = "" OrElse (reItemObjectType <> CIObject.CIObjectType.CIVersion AndAlso (reItemObjectType And CIObject.CIObjectType.CIVersion) = CIObject.CIObjectType.CIVersion) Then
+      CreateDataTableColumnsForMixedItems(lzDataTable, rblnForChart)
+    Else
+      Dim lzItemType As ItemType = rzCache.CITypes(rstrItemTypeId)
+      If reItemObjectType = CIObject.CIObjectType.CIVersion Then
+        CreateDataTableColumns(lzDataTable, rzCache, lzItemType.CIVSections, lzItemType.CIVDisplayItems, lzItemType.CIVFields, rblnIgnoreHiddenItems, rblnForChart)
+      Else
+        CreateDataTableColumns(lzDataTable, rzCache, lzItemType.CISections, lzItemType.CIDisplayItems, lzItemType.CIFields, rblnIgnoreHiddenItems, rblnForChart)
+      End If
+    End If
+
+    For Each lzLiveObject As LiveObject In Me
+      Dim lzRow As DataRow = lzDataTable.NewRow
+      For Each lzColumn As DataColumn In lzDataTable.Columns
+        Dim lstrValue As String
+        If lzColumn.ColumnName = "ObjectSpec" Then
+          If rzObjectSpecs IsNot Nothing AndAlso rzObjectSpecs.Exists(lzLiveObject.ObjectID) Then
+            lstrValue = rzCache.ResolveObjectReferences(rzObjectSpecs(lzLiveObject.ObjectID).ToString)
+          Else
+            lstrValue = rzCache.ResolveObjectReferences(lzLiveObject.ToString)
+          End If
+        ElseIf Not lzLiveObject.Fields.Exists(lzColumn.ColumnName) AndAlso lzLiveObject.Fields.Exists(lzColumn.ColumnName.Substring(0, lzColumn.ColumnName.Length - 1)) Then
+          ' The separate group (…G) and user (…U) columns of a "group/user" value
+          Dim lstrParts() As String = lzLiveObject.Fields(lzColumn.ColumnName.Substring(0, lzColumn.ColumnName.Length - 1)).Value.Split("/"c)
+          Dim lintPart As Integer = If(lzColumn.ColumnName.EndsWith("G"), 0, 1)
+          lstrValue = If(lstrParts.Length > lintPart AndAlso lstrParts(lintPart) <> "", rzCache.ToString(lstrParts(lintPart)), "")
+        ElseIf lzColumn.DataType Is GetType(System.String) Then
+          lstrValue = lzLiveObject.GetValue(LiveObject.Format.FormatValueForDisplay, rzCache, rzObjectSpecs, lzColumn.ColumnName)
+        Else
+          lstrValue = lzLiveObject.GetValue(LiveObject.Format.DoNotFormatValue, rzCache, rzObjectSpecs, lzColumn.ColumnName)
+        End If
+
+        If lstrValue = "" Then
+          lzRow(lzColumn) = DBNull.Value
+        ElseIf lzColumn.DataType Is GetType(System.Double) Then
+          lzRow(lzColumn) = CDbl(lstrValue)
+        ElseIf lzColumn.DataType Is GetType(System.Int64) Then
+          lzRow(lzColumn) = Convert.ToInt64(lstrValue)
+        ElseIf lzColumn.DataType Is GetType(System.DateTime) Then
+          If CType(lzColumn.ExtendedProperties(GetType(FieldDef.FieldType).Name), FieldDef.FieldType) = FieldDef.FieldType.Date Then
+            lzRow(lzColumn) = (New CimeraDate(lstrValue)).ToDate
+          Else
+            lzRow(lzColumn) = (New CimeraDateTime(lstrValue)).ToDateAndTime(CimeraDateTime.TimeZoneMode.eLocal)
+          End If
+        Else
+          lzRow(lzColumn) = lstrValue
+        End If
+      Next
+      lzDataTable.Rows.Add(lzRow)
+    Next
+
+    If rblnForChart Then RemoveEmptyColumns(lzDataTable)
+    Return lzDataTable
+  End Function
 
   ''' <summary>
   ''' Both results are ByRef outputs. Ancestors are looked up only when there is at least one item
