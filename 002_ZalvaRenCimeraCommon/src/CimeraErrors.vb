@@ -581,6 +581,12 @@ Public Class CimeraError
 	End Function
 
 
+	Public Shared Function CIM270(ByVal rstrPlugInMasterPath As String) As CimeraError
+		Return New CimeraError("CIM270" & CimeraError.GetErrorLetterCode(ErrorHandling.RC_Warning),
+						"Plug-in folder '" & rstrPlugInMasterPath & "' not found", "",
+						ErrorHandling.RC_Warning, 0)
+	End Function
+
 	' 4.4.0 
 	Public Shared Function CIM273(ByVal rstrDBID As String, ByVal rintTimesFailed As Integer, ByVal rintSleepBeforeRetryMilliSecs As Integer, ByVal rstrDetailsOfError As String) As CimeraError
         Return New CimeraError("CIM273W", _

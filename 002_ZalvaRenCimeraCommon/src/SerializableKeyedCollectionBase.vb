@@ -202,4 +202,13 @@ Public MustInherit Class SerializableKeyedCollectionBase
     End Function
 #End Region
 
+    ''' <summary>
+    ''' Positional access under the name older collection classes use; 1-based like Item.
+    ''' </summary>
+    Protected ReadOnly Property List(ByVal rintIndex As Integer) As Object
+        Get
+            Return GetItem(rintIndex)
+        End Get
+    End Property
+
 End Class

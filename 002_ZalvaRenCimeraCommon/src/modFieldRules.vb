@@ -140,6 +140,21 @@ Public Class FieldRuleCollection : Inherits XMLSerializableKeyedCollectionBase
 
   'Indexers'
 
+  ''' <summary>
+  ''' The members as the base collection holds them, by 1-based index or by field id.
+  ''' </summary>
+  Private ReadOnly Property Members(rintIndex As Int32) As Object
+    Get
+      Return MyBase.Item(rintIndex)
+    End Get
+  End Property
+
+  Private ReadOnly Property Members(rstrFieldID As String) As Object
+    Get
+      Return MyBase.Item(rstrFieldID)
+    End Get
+  End Property
+
   Default Public Overloads ReadOnly Property Item(rintIndex As Int32) As FieldRule
     Get
       ' CType throws InvalidCastException if a member is not a FieldRule.
