@@ -30,6 +30,19 @@ Public Class CacheObjects
       End Get
    End Property
 
+   Public ReadOnly Property Count As Integer
+      Get
+         Return List.Count
+      End Get
+   End Property
+
+   ''' <summary>
+   ''' Counts from 1 to Count, unlike Item, which counts from 0.
+   ''' </summary>
+   Public Function GetCacheObject(rintIndex As Integer) As CacheObject
+      Return List.Item(rintIndex - 1)
+   End Function
+
    Public Sub Add(rCacheObject As CacheObject)
       List.Add(rCacheObject)
    End Sub
