@@ -95,6 +95,21 @@ Public MustInherit Class CIObject
 #End Region
 
     ''' <summary>
+    ''' True when a field has a pending new value or a link was added, updated or deleted.
+    ''' </summary>
+    Public Function IsChanged() As Boolean
+        Return mzFields.IsChanged OrElse (mzLinkSetCollection IsNot Nothing AndAlso mzLinkSetCollection.IsChanged)
+    End Function
+
+    ''' <summary>
+    ''' Once the changes are saved, the new field values and link changes become the current ones.
+    ''' </summary>
+    Public Sub ApplyChanges()
+        mzFields.ApplyChanges()
+        If mzLinkSetCollection IsNot Nothing Then mzLinkSetCollection.ApplyChanges()
+    End Sub
+
+    ''' <summary>
     ''' Prefix tests are case-sensitive, and a null identifier throws.
     ''' </summary>
     Public Shared Function IsCI(ByVal rstrObjID As String) As Boolean

@@ -259,6 +259,14 @@ Public Class CIStem
         Me.mstrCIObjSpec = rstrCIObjSpec
     End Sub
     ''' <summary>
+    ''' True when the type, name, variant or serial, the parts the uniqueness check compares, has
+    ''' a pending change.
+    ''' </summary>
+    Public Function HaveCISpecComponentsBeenUpdated() As Boolean
+        Return mzFields("FLD:O$CITYPE").IsChanged OrElse mzFields("FLD:A$CINAME").IsChanged OrElse
+               mzFields("FLD:A$CIVARIANT").IsChanged OrElse mzFields("FLD:A$CISERIAL").IsChanged
+    End Function
+    ''' <summary>
     ''' Returns the object spec string, not the object ID.
     ''' </summary>
     Public Overrides Function ToString() As String

@@ -674,6 +674,10 @@ End Class
     Return ToString("", rstrDelimiter)
   End Function
 
+  Function ToStringDelim(ByVal rstrDelimiter As String) As String
+    Return ToString(rstrDelimiter)
+  End Function
+
   ''' <summary>
   ''' Every item is wrapped on both sides and followed by the delimiter, and the final delimiter is
   ''' then cut off. For example, {"A","B"} with "'" and "," gives 'A','B'. The early return for an
