@@ -181,6 +181,13 @@ Imports System.Runtime.Serialization
 	End Sub
 
 	''' <summary>
+	''' An activity with no reason given.
+	''' </summary>
+	Public Sub New(ByVal rstrSessionID As String, ByVal rstrUserObjID As String, ByVal reType As ActivityType)
+		Me.New(rstrSessionID, rstrUserObjID, reType, Nothing)
+	End Sub
+
+	''' <summary>
 	''' Rebuilds an activity from stored values. The user and primary object IDs are upper-cased, so
 	''' a Nothing value for either raises NullReferenceException. The action list always starts
 	''' empty.

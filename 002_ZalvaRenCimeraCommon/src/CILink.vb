@@ -66,6 +66,16 @@ Public Class CILink
 
   End Sub
   ''' <summary>
+  ''' A new link (with a new ID) of the same valid link, direction, target and link data as
+  ''' rzLinkToCopy, from rstrSourceObjID.
+  ''' </summary>
+  Public Sub New(ByVal rzLinkToCopy As CILink, ByVal rstrSourceObjID As String)
+    Me.New(rzLinkToCopy.SerializeObject)
+    mzFields("FLD:A$LKOBJID").SetOriginalValue(Guid.NewGuid.ToString.ToUpper)
+    mzFields("FLD:A$LKSOURCEOBJID").SetOriginalValue(rstrSourceObjID.ToUpper)
+  End Sub
+
+  ''' <summary>
   ''' Reads the serialized form from the "BASE" entry and rebuilds the link through the
   ''' SerializedObject constructor.
   ''' </summary>
