@@ -171,6 +171,10 @@ Public Class FormSectionCollection
         End If
     End Function
 
+    Public Function GetFormSectionHostingField(ByVal rzDisplayItems As FormDisplayItemCollection, ByVal rstrFieldID As String) As FormSection
+        Return GetFormSectionHostingField(Me, rzDisplayItems, rstrFieldID)
+    End Function
+
     ''' <summary>
     ''' Find Section hosting the FormItem
     ''' </summary>

@@ -634,6 +634,10 @@ Public Class ItemTypes
 
     End Function
 
+    Public Function GetItemTypesFromItemTypeIDs(ByVal rzItemTypeIDs As KeyList) As ItemTypeCollection
+        Return GetItemTypesFromItemTypeIDs(rzItemTypeIDs, eRawOrBuilt.Built)
+    End Function
+
     Public Function GetFieldDefsFromItemTypeIDs(ByVal rzItemTypeIDs As KeyList, ByVal reRawOrBuilt As eRawOrBuilt) As ItemAndVersionFieldDefs
         Dim lzResults As New ItemAndVersionFieldDefs
 

@@ -654,6 +654,14 @@ End Class
   End Function
 
   ''' <summary>
+  ''' The next batch in rzBatch; False once the list is used up.
+  ''' </summary>
+  Public Function Batch_GetNext(ByVal rintBatchSize As Integer, ByRef rzBatch As Strings) As Boolean
+    rzBatch = Batch_GetNext(rintBatchSize)
+    Return rzBatch.Count > 0
+  End Function
+
+  ''' <summary>
   ''' Returns the number of strings already retrieved from the list by Batch_GetNext 
   ''' </summary>
   ReadOnly Property BatchPointer As Integer
