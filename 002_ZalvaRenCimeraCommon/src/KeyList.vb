@@ -420,7 +420,7 @@ End Class
   End Function
 
   Public Function SerializeObject() As SerializedObject Implements ICimeraSerializable.SerializeObject
-    Dim lzSO As New SerializedObject(Me.GetType.Name)
+    Dim lzSO As New SerializedObject(Me.GetType.Name, Nothing)
     For Each lstrString As String In Me
       lzSO.Add(lstrString)
     Next

@@ -105,7 +105,7 @@ Public MustInherit Class SerializableKeyedCollectionBase
     ''' </summary>
     Public Function SerializeObject() As SerializedObject Implements ICimeraSerializable.SerializeObject
         ' The label is the short type name, without namespace.
-        Dim _rzSO As New SerializedObject(Me.GetType.Name)
+        Dim _rzSO As New SerializedObject(Me.GetType.Name, Nothing)
 
         'DEV NOTE: The key and value are retreived through this method to ensure that the correct key/value pair
         'is being placed in the serialized object.

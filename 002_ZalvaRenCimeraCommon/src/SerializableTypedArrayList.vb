@@ -66,7 +66,7 @@ Public MustInherit Class SerializableTypedArrayList
     ''' Serializes the object for saving.
     ''' </summary>
     Function SerializeObject() As SerializedObject Implements ICimeraSerializable.SerializeObject
-        Dim _rzSO As New SerializedObject(Me.GetType.Name)
+        Dim _rzSO As New SerializedObject(Me.GetType.Name, Nothing)
 
         ' For Each casts every element to ICimeraSerializable. An element that does not implement
         ' it throws InvalidCastException.
