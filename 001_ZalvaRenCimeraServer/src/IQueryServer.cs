@@ -1,0 +1,22 @@
+using System.ServiceModel;
+
+using ZalvaRen.Cimera.Common;
+
+
+namespace ZalvaRen.Cimera.Server
+{
+
+/// <summary>
+/// WCF contract of the query server; the results travel back inside the requests.
+/// </summary>
+[ServiceContract(Namespace = "http://zalvaren.com")]
+public interface IQueryServer
+{
+
+	[OperationContract]
+	string Test ();
+
+	[OperationContract]
+	int ProcessRequests (SecurityToken rzSecurityToken, CimeraDb rzCimeraDb, ref ServerRequests rzServerRequests, ReadPermittedBucketsAndItemTypes rzReadPermittedBucketsAndItemTypes, ref LiveObjects rzObjectBucket, ref CimeraStatus rzStatus, ref ErrorInfo rzErr);
+}
+}
