@@ -34,6 +34,33 @@ Public Class IndexingServer
 #End Region
 #Region "Public Methods"
     ''' <summary>
+    ''' Starts an Indexing Manager for each indexed database that the Update Server runs, and keeps
+    ''' it for Stop. The managers' errors go into rzErr; if one fails, the Indexing Server fails.
+    ''' </summary>
+    Public Function Start(ByRef rzErr As ErrorInfo) As Integer
+        Dim lzStartErr As New ErrorInfo
+        Try
+            mzIndexingManagers = New CimeraIndexingManagerCollection
+            Dim lzCimeraDbs As CimeraDbCollection = Nothing
+            mzLocalUpdateServer.GetDBList(lzCimeraDbs, "", lzStartErr)
+            For Each lzCimeraDb As CimeraDb In lzCimeraDbs
+                If lzCimeraDb.IsIndexed Then
+                    Dim lzIndexingManager As New CimeraIndexingManager(lzCimeraDb)
+                    mzIndexingManagers.Add(lzIndexingManager)
+                    lzIndexingManager.Start(lzStartErr)
+                End If
+            Next
+            If lzStartErr.RC > 4 Then Return lzStartErr.AddError(CimeraServerError.CIS192())
+            meStatus = CimeraServiceStatus.Started
+            Return lzStartErr.AddError(CimeraServerError.CIS191())
+        Catch lzEx As Exception
+            lzStartErr.AddError(CimeraServerError.CIS001(lzEx))
+            Return lzStartErr.AddError(CimeraServerError.CIS192())
+        Finally
+            rzErr.AddError(lzStartErr)
+        End Try
+    End Function
+    ''' <summary>
     ''' All managers add their errors to the same rzErr. If one throws, the loop ends there, later
     ''' managers are not stopped and meStatus keeps its value.
     ''' </summary>

@@ -38,6 +38,35 @@ Public Class ReportingServer
 
 
     ''' <summary>
+    ''' Starts a Reporting Manager for each database with a reporting database that the Update
+    ''' Server runs, and keeps it for Stop. The managers' errors go into rzErr; if one fails, the
+    ''' Reporting Server fails.
+    ''' </summary>
+    Public Function Start(ByRef rzErr As ZalvaRen.Cimera.Common.ErrorInfo) As Integer
+        Dim zStartErr As New ZalvaRen.Cimera.Common.ErrorInfo
+        Try
+            mzReportingManagers = New CimeraReportingManagerCollection
+            Dim zCimeraDbs As CimeraDbCollection = Nothing
+            mzLocalUpdateServer.GetDBList(zCimeraDbs, "", zStartErr)
+            For Each zCimeraDb As CimeraDb In zCimeraDbs
+                If zCimeraDb.IsReportingDbEnabled Then
+                    Dim zMgr As New CimeraReportingManager(zCimeraDb)
+                    mzReportingManagers.Add(zMgr)
+                    zMgr.Start(zStartErr)
+                End If
+            Next
+            If zStartErr.RC > 4 Then Return zStartErr.AddError(CimeraServerError.CIS032())
+            meStatus = CimeraServiceStatus.ECSS_Started
+            Return zStartErr.AddError(CimeraServerError.CIS031())
+        Catch ex As Exception
+            zStartErr.AddError(CimeraServerError.CIS001(ex))
+            Return zStartErr.AddError(CimeraServerError.CIS032())
+        Finally
+            rzErr.AddError(zStartErr)
+        End Try
+    End Function
+
+    ''' <summary>
     ''' Each manager adds its errors to the same rzErr. The status becomes stopped only after every
     ''' manager has been stopped; an exception from any manager leaves it unchanged and is returned
     ''' as CIS001.

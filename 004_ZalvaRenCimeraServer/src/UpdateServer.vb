@@ -94,7 +94,7 @@ Partial Public Class UpdateServer
   Public Function [Stop](ByRef rzErr As ErrorInfo) As Integer
     Try
       For Each zCimeraDBManager As CimeraDatabaseManager In mzCimeraDBManagers
-        If zCimeraDBManager.Status = CimeraStatus.DBStatus.Running Then StopCimeraDatabaseManager(zCimeraDBManager.CimeraDb.DBID, rzErr)
+        If zCimeraDBManager.Status = CimeraStatus.DBStatus.Running Then StopCimeraDBManager(zCimeraDBManager.CimeraDb.DBID, rzErr)
       Next zCimeraDBManager
 
       mzMsgMgr.Stop()                  ' stop the messaging manager
