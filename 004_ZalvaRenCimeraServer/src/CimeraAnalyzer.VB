@@ -1,16 +1,21 @@
 Imports System.IO
 Imports Lucene.Net.Analysis
 Imports Lucene.Net.Analysis.Standard
+Imports Lucene.Net.Analysis.Core
+Imports Lucene.Net.Analysis.Util
 
 Public Class CimeraAnalyzer
-    Inherits StandardAnalyzer
+    Inherits Analyzer
 
-    Public Shared Function CreateAnalyzer(ByVal rzVersion As Global.Lucene.Net.Util.Version, ByVal rstrStopWordList As String) As CimeraAnalyzer
+    Private mzVersion As Global.Lucene.Net.Util.LuceneVersion
+    Private mzStopWords As CharArraySet
+
+    Public Shared Function CreateAnalyzer(ByVal rzVersion As Global.Lucene.Net.Util.LuceneVersion, ByVal rstrStopWordList As String) As CimeraAnalyzer
         Dim zStopWords As Generic.ISet(Of String) = Nothing
 
         If Not rstrStopWordList Is Nothing AndAlso rstrStopWordList.Trim() <> "" Then
             Try
-                zStopWords = StopFilter.MakeStopSet(rstrStopWordList)
+                zStopWords = StopFilter.MakeStopSet(rzVersion, rstrStopWordList)
             Catch ex As Exception
                 zStopWords = Nothing
             End Try
@@ -23,17 +28,24 @@ Public Class CimeraAnalyzer
         End If
     End Function
 
-    Public Sub New(ByVal rzVersion As Global.Lucene.Net.Util.Version)
-        MyBase.New(rzVersion)
+    Public Sub New(ByVal rzVersion As Global.Lucene.Net.Util.LuceneVersion)
+        Me.New(rzVersion, StopAnalyzer.ENGLISH_STOP_WORDS_SET)
     End Sub
 
-    Public Sub New(ByVal rzVersion As Global.Lucene.Net.Util.Version, ByVal rzStopWords As Generic.ISet(Of String))
-        MyBase.New(rzVersion, rzStopWords)
+    Public Sub New(ByVal rzVersion As Global.Lucene.Net.Util.LuceneVersion, ByVal rzStopWords As Generic.ISet(Of String))
+        ' Per field, because the tokenizer chain depends on the field name.
+        MyBase.New(PER_FIELD_REUSE_STRATEGY)
+        mzVersion = rzVersion
+        mzStopWords = CharArraySet.Copy(rzVersion, rzStopWords)
     End Sub
 
-    Public Overrides Function TokenStream(fieldName As String, reader As TextReader) As TokenStream
+    Public Function TokenStream(fieldName As String, reader As TextReader) As TokenStream
+        Return GetTokenStream(fieldName, reader)
+    End Function
 
-        Dim zTok As TokenStream = Nothing
+    Protected Overrides Function CreateComponents(fieldName As String, reader As TextReader) As TokenStreamComponents
+
+        Dim zTok As Tokenizer = Nothing
 
         Select Case fieldName.ToUpper.Substring(0, 1)
             Case "B"
@@ -47,11 +59,13 @@ Public Class CimeraAnalyzer
             Case "_"
                 zTok = New KeywordTokenizer(reader)
             Case Else
-                zTok = MyBase.TokenStream(fieldName, reader)
+                ' The chain StandardAnalyzer builds.
+                zTok = New StandardTokenizer(mzVersion, reader)
+                Return New TokenStreamComponents(zTok, New StopFilter(mzVersion, New LowerCaseFilter(mzVersion, New StandardFilter(mzVersion, zTok)), mzStopWords))
 
         End Select
 
-        Return zTok
+        Return New TokenStreamComponents(zTok)
 
 
     End Function

@@ -14,6 +14,7 @@ Imports Lucene.Net.QueryParsers
 Imports Lucene.Net.Search
 Imports Lucene.Net.Util
 Imports Lucene.Net.Store
+Imports ThreadInterruptedException = System.Threading.ThreadInterruptedException
 Imports System.Configuration.ConfigurationManager
 
 ''' <summary>
@@ -368,8 +369,8 @@ Public Class CimeraIndexingManager
 
             ' The text folder is created only together with a new index. If the index exists and
             ' the folder is missing, nothing here creates it.
-            If Not Index.IndexReader.IndexExists(mzIndexFsDirectory) Then
-                Dim lzFirstWriter As New IndexWriter(mzIndexFsDirectory, New CimeraAnalyzer(Version.LUCENE_30), True, IndexWriter.MaxFieldLength.UNLIMITED)
+            If Not Index.DirectoryReader.IndexExists(mzIndexFsDirectory) Then
+                Dim lzFirstWriter As New IndexWriter(mzIndexFsDirectory, New IndexWriterConfig(LuceneVersion.LUCENE_48, New CimeraAnalyzer(LuceneVersion.LUCENE_30)) With {.OpenMode = OpenMode.CREATE})
                 lzFirstWriter.Dispose()
                 mzLog.Write("New Index Built: " & mstrIndexPath)
                 If Not System.IO.Directory.Exists(mstrTextFilesPath) Then
@@ -505,8 +506,8 @@ Public Class CimeraIndexingManager
 
                     'If it is time to optimize the index, do so
                     If DateTime.UtcNow.Subtract(mzLastOptimized.ToDateAndTime(CimeraDateTime.TimeZoneMode.UTC)).TotalMinutes > mzIndexingManagerConfig.OptimizePeriodMins Then
-                        Dim lzOptimizer As New IndexWriter(mzIndexFsDirectory, CimeraAnalyzer.CreateAnalyzer(Version.LUCENE_30, mzIndexingManagerConfig.StopWordList), False, IndexWriter.MaxFieldLength.UNLIMITED)
-                        lzOptimizer.Optimize()
+                        Dim lzOptimizer As New IndexWriter(mzIndexFsDirectory, New IndexWriterConfig(LuceneVersion.LUCENE_48, CimeraAnalyzer.CreateAnalyzer(LuceneVersion.LUCENE_30, mzIndexingManagerConfig.StopWordList)) With {.OpenMode = OpenMode.APPEND})
+                        lzOptimizer.ForceMerge(1)
                         lzOptimizer.Dispose()
                         mzLog.Write("Index Optimized")
                         mzLastOptimized = New CimeraDateTime(DateTime.UtcNow, CimeraDateTime.TimeZoneMode.UTC)
@@ -575,9 +576,9 @@ Public Class CimeraIndexingManager
             If rc > 4 Then Return rc
 
             If lzDeletedCIs.Count > 0 Then
-                ' IndexReader.DeleteDocuments takes the index write lock, so this reader has to be
+                ' This writer holds the index write lock, so it has to be
                 ' disposed before any IndexWriter opens. Disposing it commits the deletions.
-                Dim lzDeleteWriter As IndexReader = IndexReader.Open(mzIndexFsDirectory, False)
+                Dim lzDeleteWriter As New IndexWriter(mzIndexFsDirectory, New IndexWriterConfig(LuceneVersion.LUCENE_48, Nothing) With {.OpenMode = OpenMode.APPEND})
                 For Each lstrCIObjID As String In lzDeletedCIs
                     'If the item has been updated we will delete all the old records for it and re-add it.
                     'This saves complexity working out what changed, especially with links and CIs moving in/out of sub trees because of CI Fields updated
@@ -695,8 +696,8 @@ Public Class CimeraIndexingManager
         Try
             Dim rc As Integer
 
-            'Open an index reader on the Object ID key field and delete any that are existing CI
-            Dim lzDeletionWriter As IndexReader = IndexReader.Open(mzIndexFsDirectory, False)
+            'Open an index writer on the Object ID key field and delete any that are existing CI
+            Dim lzDeletionWriter As New IndexWriter(mzIndexFsDirectory, New IndexWriterConfig(LuceneVersion.LUCENE_48, Nothing) With {.OpenMode = OpenMode.APPEND})
             If mblnVerboseLogging Then
                 mzLog.Write("Process CI Batch - the list...")
                 For Each lzCI As CIObject In rzCIBatch
@@ -721,7 +722,7 @@ Public Class CimeraIndexingManager
             lzDeletionWriter = Nothing
 
 
-            Dim lzIndexWriter As New IndexWriter(mzIndexFsDirectory, CimeraAnalyzer.CreateAnalyzer(Version.LUCENE_30, mzIndexingManagerConfig.StopWordList), False, IndexWriter.MaxFieldLength.UNLIMITED)
+            Dim lzIndexWriter As New IndexWriter(mzIndexFsDirectory, New IndexWriterConfig(LuceneVersion.LUCENE_48, CimeraAnalyzer.CreateAnalyzer(LuceneVersion.LUCENE_30, mzIndexingManagerConfig.StopWordList)) With {.OpenMode = OpenMode.APPEND})
             For Each lzCI As CIObject In rzCIBatch
                 If meStatus <> CimeraServiceStatus.Started Then
                     Return rzErr.AddError(CimeraServerError.CIS205)
@@ -810,14 +811,14 @@ Public Class CimeraIndexingManager
         Try
             Dim rc As Integer
 
-            'Open an index reader on the Object ID key field and delete any that are existing CI
+            'Open an index writer on the Object ID key field and delete any that are existing CI
             If mblnVerboseLogging Then
                 mzLog.Write("CILinkBatch")
                 For Each lzLink As CILink In rzCILinkBatch
                     mzLog.Write("Link: " & lzLink.ObjectID)
                 Next
             End If
-            Dim lzDeletionWriter As IndexReader = IndexReader.Open(mzIndexFsDirectory, False)
+            Dim lzDeletionWriter As New IndexWriter(mzIndexFsDirectory, New IndexWriterConfig(LuceneVersion.LUCENE_48, Nothing) With {.OpenMode = OpenMode.APPEND})
             For Each lzLink As CILink In rzCILinkBatch
                 If meStatus <> CimeraServiceStatus.Started Then
                     Return rzErr.AddError(CimeraServerError.CIS205)
@@ -833,7 +834,7 @@ Public Class CimeraIndexingManager
             lzDeletionWriter = Nothing
 
 
-            Dim lzIndexWriter As New IndexWriter(mzIndexFsDirectory, CimeraAnalyzer.CreateAnalyzer(Version.LUCENE_30, mzIndexingManagerConfig.StopWordList), False, IndexWriter.MaxFieldLength.UNLIMITED)
+            Dim lzIndexWriter As New IndexWriter(mzIndexFsDirectory, New IndexWriterConfig(LuceneVersion.LUCENE_48, CimeraAnalyzer.CreateAnalyzer(LuceneVersion.LUCENE_30, mzIndexingManagerConfig.StopWordList)) With {.OpenMode = OpenMode.APPEND})
             For Each lzLink As CILink In rzCILinkBatch
                 If meStatus <> CimeraServiceStatus.Started Then
                     Return rzErr.AddError(CimeraServerError.CIS205)

@@ -1,4 +1,5 @@
 Imports Lucene.Net.Analysis.Tokenattributes
+Imports ITermAttribute = Lucene.Net.Analysis.TokenAttributes.ICharTermAttribute
 
 ''' <summary>
 ''' Splits a path into one lowercased term per slash-separated segment, with offsets into the
@@ -22,7 +23,14 @@ Public Class CimeraObjectTokenizer
         Me.mzOffsetAttr = (Me.AddAttribute(Of IOffsetAttribute)())
     End Sub
 
-    Public Overrides Function IncrementToken() As Boolean
+    Public Overrides Sub Reset()
+        MyBase.Reset()
+        Me.ClearAttributes()
+        Me.mintTokenStart = 0
+        Me.mblnDone = False
+    End Sub
+
+    Public NotOverridable Overrides Function IncrementToken() As Boolean
         Dim intItem As Integer
         Dim chrItem As Char
         Dim strItem As String
@@ -32,13 +40,13 @@ Public Class CimeraObjectTokenizer
         End If
 
         Dim strToken As String = ""
-        intItem = Me.input.Read
+        intItem = Me.m_input.Read
 
         While intItem > 0
             chrItem = ChrW(intItem)
 
             If chrItem = "/" Then
-                Me.mzTermAttr.SetTermBuffer(strToken.ToLower)
+                Me.mzTermAttr.SetEmpty().Append(strToken.ToLower)
                 Me.mzOffsetAttr.SetOffset(Me.mintTokenStart, Me.mintTokenStart + strToken.Length)
 
                 ' Skip past the slash so the next segment's offsets start after it; "ab/cd" gives
@@ -51,14 +59,14 @@ Public Class CimeraObjectTokenizer
             End If
 
             strToken &= strItem
-            intItem = Me.input.Read
+            intItem = Me.m_input.Read
         End While
 
         ' Set before the final segment is returned, so every later call returns False at once.
         Me.mblnDone = True
 
         If strToken <> "" Then
-            Me.mzTermAttr.SetTermBuffer(strToken.ToLower)
+            Me.mzTermAttr.SetEmpty().Append(strToken.ToLower)
             Me.mzOffsetAttr.SetOffset(Me.mintTokenStart, Me.mintTokenStart + strToken.Length)
             Return True
         Else

@@ -1,21 +1,23 @@
-Imports Lucene.Net.QueryParsers
+Imports Lucene.Net.QueryParsers.Classic
 
 Public Class CimeraQueryParser
     Inherits QueryParser
 
-    Public Sub New(ByVal rzVersion As Lucene.Net.Util.Version, ByVal f As String, ByVal a As Lucene.Net.Analysis.Analyzer)
+    Public Sub New(ByVal rzVersion As Lucene.Net.Util.LuceneVersion, ByVal f As String, ByVal a As Lucene.Net.Analysis.Analyzer)
         MyBase.New(rzVersion, f, a)
+        ' "term~" without a number meant similarity 0.5 in Lucene 3.0; 4.8 would take 2 edits.
+        FuzzyMinSim = 0.5F
     End Sub
 
-    Public Sub New(ByVal stream As Lucene.Net.QueryParsers.ICharStream)
+    Public Sub New(ByVal stream As Lucene.Net.QueryParsers.Classic.ICharStream)
         MyBase.New(stream)
     End Sub
 
-    Public Sub New(ByVal tm As Lucene.Net.QueryParsers.QueryParserTokenManager)
+    Public Sub New(ByVal tm As Lucene.Net.QueryParsers.Classic.QueryParserTokenManager)
         MyBase.New(tm)
     End Sub
 
-    Protected Overrides Function GetFieldQuery(ByVal field As String, ByVal CQL As String) As Lucene.Net.Search.Query
+    Protected Overrides Function GetFieldQuery(ByVal field As String, ByVal CQL As String, ByVal quoted As Boolean) As Lucene.Net.Search.Query
         Select Case field.ToUpper.Substring(0, 1)
             Case "B"
                 ' Values go through IndexFormatFunctions rather than the analyzer, so a bad value
@@ -29,18 +31,18 @@ Public Class CimeraQueryParser
                 ' The whole value becomes one lowercased term; it is not split at slashes.
                 Return New Lucene.Net.Search.TermQuery(New Lucene.Net.Index.Term(field, CQL.ToLower))
             Case Else
-                Return MyBase.GetFieldQuery(field, CQL)
+                Return MyBase.GetFieldQuery(field, CQL, quoted)
         End Select
 
     End Function
 
-    Protected Overrides Function GetRangeQuery(ByVal field As String, ByVal part1 As String, ByVal part2 As String, ByVal inclusive As Boolean) As Lucene.Net.Search.Query
+    Protected Overrides Function GetRangeQuery(ByVal field As String, ByVal part1 As String, ByVal part2 As String, ByVal startInclusive As Boolean, ByVal endInclusive As Boolean) As Lucene.Net.Search.Query
         Dim strFrom As String
         Dim strTo As String
 
         Select Case field.ToUpper.Substring(0, 1)
             Case "B"
-                Throw New Lucene.Net.QueryParsers.ParseException("Cannot perform range query on a boolean field")
+                Throw New Lucene.Net.QueryParsers.Classic.ParseException("Cannot perform range query on a boolean field")
             Case "F"
                 strFrom = IndexFormatFunctions.FormatDouble(part1)
                 strTo = IndexFormatFunctions.FormatDouble(part2)
@@ -55,26 +57,26 @@ Public Class CimeraQueryParser
         ' Bounds given in descending order are swapped, so [10 TO 1] searches the same span as [1
         ' TO 10]. Formatted numbers sort in numeric order, so comparing the strings is enough.
         If strTo > strFrom Then
-            Return New Lucene.Net.Search.TermRangeQuery(field, strFrom, strTo, inclusive, inclusive)
+            Return Lucene.Net.Search.TermRangeQuery.NewStringRange(field, strFrom, strTo, startInclusive, endInclusive)
         Else
-            Return New Lucene.Net.Search.TermRangeQuery(field, strTo, strFrom, inclusive, inclusive)
+            Return Lucene.Net.Search.TermRangeQuery.NewStringRange(field, strTo, strFrom, endInclusive, startInclusive)
         End If
     End Function
 
     Protected Overrides Function GetFuzzyQuery(ByVal field As String, ByVal termStr As String, ByVal minSimilarity As Single) As Lucene.Net.Search.Query
         Select Case field.ToUpper.Substring(0, 1)
             Case "B"
-                Throw New Lucene.Net.QueryParsers.ParseException("Cannot perform fuzzy query on a boolean field")
+                Throw New Lucene.Net.QueryParsers.Classic.ParseException("Cannot perform fuzzy query on a boolean field")
             Case "F"
-                Throw New Lucene.Net.QueryParsers.ParseException("Cannot perform fuzzy query on a float field")
+                Throw New Lucene.Net.QueryParsers.Classic.ParseException("Cannot perform fuzzy query on a float field")
             Case "I"
-                Throw New Lucene.Net.QueryParsers.ParseException("Cannot perform fuzzy query on an integer field")
+                Throw New Lucene.Net.QueryParsers.Classic.ParseException("Cannot perform fuzzy query on an integer field")
             Case "O"
-                Throw New Lucene.Net.QueryParsers.ParseException("Cannot perform fuzzy query on a Cimera object field")
+                Throw New Lucene.Net.QueryParsers.Classic.ParseException("Cannot perform fuzzy query on a Cimera object field")
             Case "_"
                 ' Only "_" fields accept fuzzy, prefix and wildcard terms. The term is passed as
                 ' given, without the lowercasing the field query applies.
-                Return New Lucene.Net.Search.FuzzyQuery(New Lucene.Net.Index.Term(field, termStr), minSimilarity)
+                Return New Lucene.Net.Sandbox.Queries.SlowFuzzyQuery(New Lucene.Net.Index.Term(field, termStr), minSimilarity)
             Case Else
                 Return MyBase.GetFuzzyQuery(field, termStr, minSimilarity)
         End Select
@@ -83,13 +85,13 @@ Public Class CimeraQueryParser
     Protected Overrides Function GetPrefixQuery(ByVal field As String, ByVal termStr As String) As Lucene.Net.Search.Query
         Select Case field.ToUpper.Substring(0, 1)
             Case "B"
-                Throw New Lucene.Net.QueryParsers.ParseException("Cannot perform prefix query on a boolean field")
+                Throw New Lucene.Net.QueryParsers.Classic.ParseException("Cannot perform prefix query on a boolean field")
             Case "F"
-                Throw New Lucene.Net.QueryParsers.ParseException("Cannot perform prefix query on a float field")
+                Throw New Lucene.Net.QueryParsers.Classic.ParseException("Cannot perform prefix query on a float field")
             Case "I"
-                Throw New Lucene.Net.QueryParsers.ParseException("Cannot perform prefix query on an integer field")
+                Throw New Lucene.Net.QueryParsers.Classic.ParseException("Cannot perform prefix query on an integer field")
             Case "O"
-                Throw New Lucene.Net.QueryParsers.ParseException("Cannot perform prefix query on an Cimera object field")
+                Throw New Lucene.Net.QueryParsers.Classic.ParseException("Cannot perform prefix query on an Cimera object field")
             Case "_"
                 Return New Lucene.Net.Search.PrefixQuery(New Lucene.Net.Index.Term(field, termStr))
             Case Else
@@ -100,13 +102,13 @@ Public Class CimeraQueryParser
     Protected Overrides Function GetWildcardQuery(ByVal field As String, ByVal termStr As String) As Lucene.Net.Search.Query
         Select Case field.ToUpper.Substring(0, 1)
             Case "B"
-                Throw New Lucene.Net.QueryParsers.ParseException("Cannot perform wildcard query on a boolean field")
+                Throw New Lucene.Net.QueryParsers.Classic.ParseException("Cannot perform wildcard query on a boolean field")
             Case "F"
-                Throw New Lucene.Net.QueryParsers.ParseException("Cannot perform wildcard query on a float field")
+                Throw New Lucene.Net.QueryParsers.Classic.ParseException("Cannot perform wildcard query on a float field")
             Case "I"
-                Throw New Lucene.Net.QueryParsers.ParseException("Cannot perform wildcard query on an integer field")
+                Throw New Lucene.Net.QueryParsers.Classic.ParseException("Cannot perform wildcard query on an integer field")
             Case "O"
-                Throw New Lucene.Net.QueryParsers.ParseException("Cannot perform wildcard query on an Cimera object field")
+                Throw New Lucene.Net.QueryParsers.Classic.ParseException("Cannot perform wildcard query on an Cimera object field")
             Case "_"
                 Return New Lucene.Net.Search.WildcardQuery(New Lucene.Net.Index.Term(field, termStr))
             Case Else

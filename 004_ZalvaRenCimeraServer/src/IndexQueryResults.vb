@@ -9,6 +9,7 @@ Imports Lucene.Net.Search
 Imports Lucene.Net.Search.Highlight
 Imports Lucene.Net.Store
 Imports Lucene.Net.Analysis
+Imports Query = Lucene.Net.Search.Query
 
 Public Class IndexQueryResults
     Inherits FullTextSearchResultsRef
@@ -17,7 +18,7 @@ Public Class IndexQueryResults
     Private mzAnalyzer As CimeraAnalyzer
     Private mzIndexSearcher As IndexSearcher
     Private mzParsedQuery As Query
-    Private mzHits As Hits
+    Private mzHits As TopDocs
     Private mzAllTextHighlighter As Highlighter
     Private mzFragmentHighlighter As Highlighter
     Private mintResultsPerPage As Integer
@@ -27,32 +28,33 @@ Public Class IndexQueryResults
     Public Sub New(ByVal rzAnalyzer As CimeraAnalyzer, _
                           ByVal rzIndexSearcher As IndexSearcher, _
                           ByVal rzParsedQuery As Query, _
-                          ByVal rzHits As Hits, ByVal rintResultsPerPage As Integer, _
+                          ByVal rzHits As TopDocs, ByVal rintResultsPerPage As Integer, _
                           ByVal rstrTextFilesPath As String)
         mzAnalyzer = rzAnalyzer
         mzIndexSearcher = rzIndexSearcher
         mzParsedQuery = rzParsedQuery
+        ' Like Hits, rzHits is to hold every hit: search with n = the reader's MaxDoc.
         mzHits = rzHits
         mintResultsPerPage = rintResultsPerPage
-        mintPageCount = Fix((rzHits.Length - 0.1) / rintResultsPerPage) + 1
+        mintPageCount = Fix((rzHits.ScoreDocs.Length - 0.1) / rintResultsPerPage) + 1
         mstrTextFilesPath = rstrTextFilesPath
 
         ' this causes a performance hit in the GetHighlitAttachment method, but it is the only way 
         ' to get it to highlight words like "oil" to "spilled".
-        Dim lzQuery = rzParsedQuery.Rewrite(rzIndexSearcher.reader)
+        Dim lzQuery = rzParsedQuery.Rewrite(rzIndexSearcher.IndexReader)
 
         Dim lzFormatter = New SimpleHTMLFormatter("<span class='highlight'>", "</span>")
         Dim lzScorer = New QueryScorer(lzQuery)
 
         mzAllTextHighlighter = New Highlighter(lzFormatter, lzScorer)
         ' max fragment size for highlighting the text file
-        mzAllTextHighlighter.SetMaxDocBytesToAnalyze(Integer.MaxValue)
-        mzAllTextHighlighter.SetTextFragmenter(New SimpleFragmenter(Integer.MaxValue))
+        mzAllTextHighlighter.MaxDocCharsToAnalyze = Integer.MaxValue
+        mzAllTextHighlighter.TextFragmenter = New SimpleFragmenter(Integer.MaxValue)
 
         mzFragmentHighlighter = New Highlighter(lzFormatter, lzScorer)
-        mzFragmentHighlighter.SetMaxDocBytesToAnalyze(Integer.MaxValue)
+        mzFragmentHighlighter.MaxDocCharsToAnalyze = Integer.MaxValue
         ' set small fragment limit (70 characters)
-        mzFragmentHighlighter.SetTextFragmenter(New SimpleFragmenter(70))
+        mzFragmentHighlighter.TextFragmenter = New SimpleFragmenter(70)
 
     End Sub
 
@@ -72,13 +74,13 @@ Public Class IndexQueryResults
         '   (4) build up the results with the fields, with attachment info in some cases.
         Dim lzPage As New IndexQueryPage()
         Dim lintStart As Integer = CInt(((rintPage - 1) * mintResultsPerPage))
-        Dim lintEnd As Integer = Math.Min(mzHits.Length, lintStart + mintResultsPerPage) - 1
+        Dim lintEnd As Integer = Math.Min(mzHits.ScoreDocs.Length, lintStart + mintResultsPerPage) - 1
 
         Dim lstrBucketID As String
         Dim lstrItemID As String
 
         For lintCount As Integer = lintStart To lintEnd
-            Dim lzDoc As Lucene.Net.Documents.Document = mzHits.Doc(lintCount)
+            Dim lzDoc As Lucene.Net.Documents.Document = mzIndexSearcher.Doc(mzHits.ScoreDocs(lintCount).Doc)
 
             Dim lstrID As String = lzDoc.Get("_ID")
 
@@ -303,13 +305,13 @@ Public Class IndexQueryResults
         mzFragmentHighlighter = Nothing
 
 
-        mzIndexSearcher.Close()
+        mzIndexSearcher.IndexReader.Dispose()
         mzIndexSearcher = Nothing
     End Sub
 
 #Region " IDisposable Members "
     Public Overloads Sub Dispose() Implements IDisposable.Dispose
-        If mzIndexSearcher IsNot Nothing Then mzIndexSearcher.Close()
+        If mzIndexSearcher IsNot Nothing Then mzIndexSearcher.IndexReader.Dispose()
         mzIndexSearcher = Nothing
         mzHits = Nothing
         mzAllTextHighlighter = Nothing

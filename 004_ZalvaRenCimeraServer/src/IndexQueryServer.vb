@@ -6,7 +6,8 @@ Imports Lucene.Net.Documents
 Imports Lucene.Net.Search
 Imports Lucene.Net.Search.Highlight
 Imports Lucene.Net.Util
-Imports Lucene.Net.QueryParsers
+Imports Lucene.Net.QueryParsers.Classic
+Imports Query = Lucene.Net.Search.Query
 
 <ServiceBehavior(ConcurrencyMode:=ConcurrencyMode.Multiple, InstanceContextMode:=InstanceContextMode.PerCall)>
 Public Class IndexQueryServer
@@ -136,7 +137,7 @@ Public Class IndexQueryServer
 
             '	Create index reader and search for query string
             Try
-                rzIndexSearcher = New IndexSearcher(rzDir)
+                rzIndexSearcher = New IndexSearcher(Lucene.Net.Index.DirectoryReader.Open(rzDir))
             Catch ex As System.IO.IOException
                 Return rzErr.AddError _
                     (CimeraServerError.CIS202(ex))
@@ -157,9 +158,9 @@ Public Class IndexQueryServer
             End If
 
             '	Create the query parser and parse the query string into a query object
-            Dim analyzer As CimeraAnalyzer = CimeraAnalyzer.CreateAnalyzer(Lucene.Net.Util.Version.LUCENE_30, indexingStopWords)
-            Dim parser As New CimeraQueryParser(Lucene.Net.Util.Version.LUCENE_30, "CONTENTS", analyzer)
-            parser.DefaultOperator = Lucene.Net.QueryParsers.QueryParser.Operator.AND
+            Dim analyzer As CimeraAnalyzer = CimeraAnalyzer.CreateAnalyzer(Lucene.Net.Util.LuceneVersion.LUCENE_30, indexingStopWords)
+            Dim parser As New CimeraQueryParser(Lucene.Net.Util.LuceneVersion.LUCENE_30, "CONTENTS", analyzer)
+            parser.DefaultOperator = Lucene.Net.QueryParsers.Classic.Operator.AND
             Dim query As Query = Nothing
             rc = GetIndexQuery(parser, rzRequest.QueryString, query, rzErr)
             If rc > ReturnCode.Warning Then
@@ -179,7 +180,7 @@ Public Class IndexQueryServer
             Dim rzTopDocs As TopDocs
             Try
                 rzTopDocs = rzIndexSearcher.Search(query, rzRequest.ResultStartPoint + rzRequest.ResultsRequired + 1)  ' hits
-            Catch ex As BooleanQuery.TooManyClauses
+            Catch ex As BooleanQuery.TooManyClausesException
                 Return rzErr.AddError _
                     (CimeraServerError.CIS208())
             Catch ex As Exception
@@ -453,7 +454,7 @@ Public Class IndexQueryServer
                 (CimeraServerError.CIS001(ex))
         Finally
             If Not rzIndexSearcher Is Nothing Then
-                rzIndexSearcher.Dispose()
+                rzIndexSearcher.IndexReader.Dispose()
             End If
         End Try
 
@@ -500,7 +501,7 @@ Public Class IndexQueryServer
 
             '	Create index reader and search for query string
             Try
-                rzIndexSearcher = New IndexSearcher(rzDir)
+                rzIndexSearcher = New IndexSearcher(Lucene.Net.Index.DirectoryReader.Open(rzDir))
             Catch ex As System.IO.IOException
                 Return rzErr.AddError _
                     (CimeraServerError.CIS202(ex))
@@ -514,9 +515,9 @@ Public Class IndexQueryServer
             End If
 
             '	CREATE THE QUERY PARSER AND PARSE THE QUERY STRING INTO A QUERY OBJECT
-            Dim analyzer As CimeraAnalyzer = CimeraAnalyzer.CreateAnalyzer(Lucene.Net.Util.Version.LUCENE_30, indexingStopWords)
-            Dim parser As New CimeraQueryParser(Lucene.Net.Util.Version.LUCENE_30, "CONTENTS", analyzer)
-            parser.DefaultOperator = Lucene.Net.QueryParsers.QueryParser.Operator.AND
+            Dim analyzer As CimeraAnalyzer = CimeraAnalyzer.CreateAnalyzer(Lucene.Net.Util.LuceneVersion.LUCENE_30, indexingStopWords)
+            Dim parser As New CimeraQueryParser(Lucene.Net.Util.LuceneVersion.LUCENE_30, "CONTENTS", analyzer)
+            parser.DefaultOperator = Lucene.Net.QueryParsers.Classic.Operator.AND
             Dim rzIndexQuery As Query = Nothing
             rc = GetIndexQuery(parser, rzRequest.Query, rzIndexQuery, rzErr)
             If rc > ReturnCode.Warning Then
@@ -530,7 +531,7 @@ Public Class IndexQueryServer
             highlighter.MaxDocCharsToAnalyze = Integer.MaxValue
             highlighter.TextFragmenter = New SimpleFragmenter(Integer.MaxValue)
 
-            Dim toks As TokenStream = New Lucene.Net.Analysis.SimpleAnalyzer().TokenStream("CONTENTS", New System.IO.StringReader(strText))
+            Dim toks As TokenStream = New Lucene.Net.Analysis.Core.SimpleAnalyzer(Lucene.Net.Util.LuceneVersion.LUCENE_30).GetTokenStream("CONTENTS", New System.IO.StringReader(strText))
             rzRequest.HighlitText = highlighter.GetBestFragments(toks, strText, 1, "")
 
             ' IF NOTHING FROM HIGHLIGHTER JUST RETURN THE ATTACHMENT TEXT SO THERE IS SOMETHING TO SEE
@@ -545,7 +546,7 @@ Public Class IndexQueryServer
                 (CimeraServerError.CIS001(ex))
         Finally
             If Not rzIndexSearcher Is Nothing Then
-                rzIndexSearcher.Dispose()
+                rzIndexSearcher.IndexReader.Dispose()
             End If
         End Try
 

@@ -1,6 +1,7 @@
 Imports System.IO
 Imports Lucene.Net.Analysis
 Imports Lucene.Net.Analysis.Tokenattributes
+Imports ITermAttribute = Lucene.Net.Analysis.TokenAttributes.ICharTermAttribute
 Imports Lucene.Net.Util
 
 ''' <summary>
@@ -26,17 +27,23 @@ Public Class BooleanTokenizer
         mzOffsetAttr = AddAttribute(Of IOffsetAttribute)()
 
     End Sub
-    Public Overrides Function IncrementToken() As Boolean
+
+    Public Overrides Sub Reset()
+        MyBase.Reset()
+        ClearAttributes()
+        mblnDone = False
+    End Sub
+    Public NotOverridable Overrides Function IncrementToken() As Boolean
         If Not mblnDone Then
             mblnDone = True
 
             ' Empty input still yields one token, holding whatever the formatter returns for an
             ' empty string.
-            Dim strInput As String = input.ReadToEnd()
+            Dim strInput As String = m_input.ReadToEnd()
 
             Dim strOutput As String = IndexFormatFunctions.FormatBoolean(strInput)
 
-            mzTermAttr.SetTermBuffer(strOutput)
+            mzTermAttr.SetEmpty().Append(strOutput)
             ' Offsets span the raw input rather than the formatted term, since the two lengths can
             ' differ.
             mzOffsetAttr.SetOffset(0, strInput.Length)
@@ -64,15 +71,21 @@ Public Class IntegerTokenizer
         mzOffsetAttr = AddAttribute(Of IOffsetAttribute)()
 
     End Sub
-    Public Overrides Function IncrementToken() As Boolean
+
+    Public Overrides Sub Reset()
+        MyBase.Reset()
+        ClearAttributes()
+        mblnDone = False
+    End Sub
+    Public NotOverridable Overrides Function IncrementToken() As Boolean
         If Not mblnDone Then
             mblnDone = True
 
-            Dim strInput As String = input.ReadToEnd()
+            Dim strInput As String = m_input.ReadToEnd()
 
             Dim strOutput As String = IndexFormatFunctions.FormatLong(strInput)
 
-            mzTermAttr.SetTermBuffer(strOutput)
+            mzTermAttr.SetEmpty().Append(strOutput)
             mzOffsetAttr.SetOffset(0, strInput.Length)
 
             Return True
@@ -99,15 +112,21 @@ Public Class FloatTokenizer
 
     End Sub
 
-    Public Overrides Function IncrementToken() As Boolean
+    Public Overrides Sub Reset()
+        MyBase.Reset()
+        ClearAttributes()
+        mblnDone = False
+    End Sub
+
+    Public NotOverridable Overrides Function IncrementToken() As Boolean
         If Not mblnDone Then
             mblnDone = True
 
-            Dim strInput As String = input.ReadToEnd()
+            Dim strInput As String = m_input.ReadToEnd()
 
             Dim strOutput As String = IndexFormatFunctions.FormatDouble(strInput)
 
-            mzTermAttr.SetTermBuffer(strOutput)
+            mzTermAttr.SetEmpty().Append(strOutput)
             mzOffsetAttr.SetOffset(0, strInput.Length)
 
             Return True
@@ -133,16 +152,24 @@ Public Class KeywordTokenizer
         mzOffsetAttr = AddAttribute(Of IOffsetAttribute)()
 
     End Sub
-    Public Overrides Function IncrementToken() As Boolean
+
+    Public Overrides Sub Reset()
+        MyBase.Reset()
+        ClearAttributes()
+        mblnDone = False
+    End Sub
+    Public NotOverridable Overrides Function IncrementToken() As Boolean
         If Not mblnDone Then
             mblnDone = True
 
             ' The whole value is lowered and kept as one term, so matches ignore case but must
             ' equal the full text.
-            Dim strInput As String = input.ReadToEnd().ToLower
+            Dim strInput As String = m_input.ReadToEnd().ToLower
             Dim strOutput As String = strInput
+            ' Lucene 3.0 skipped a term too long for the index; 4.8 would refuse the whole document.
+            If System.Text.Encoding.UTF8.GetByteCount(strOutput) > Global.Lucene.Net.Index.IndexWriter.MAX_TERM_LENGTH Then Return False
 
-            mzTermAttr.SetTermBuffer(strOutput)
+            mzTermAttr.SetEmpty().Append(strOutput)
             mzOffsetAttr.SetOffset(0, strInput.Length)
 
             Return True
