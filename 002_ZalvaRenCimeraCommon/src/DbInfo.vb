@@ -22,6 +22,7 @@ Public Class DbInfo
 		JET
 		SQLSERVER
 		ORACLE
+		SQLITE = 3
 	End Enum
 
 #End Region
@@ -218,7 +219,7 @@ Public Class DbInfo
 	Public Function GetParmRef(ByVal rstrParmName As String) As String
 		Select Case meConnectionType
 			Case DBConnectionType.ODBC
-				GetParmRef = "@" & rstrParmName
+				GetParmRef = "?"
 			Case DBConnectionType.OLEDB
 				GetParmRef = "@" & rstrParmName
 			Case DBConnectionType.ORACLE

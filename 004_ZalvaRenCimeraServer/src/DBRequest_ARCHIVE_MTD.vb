@@ -10,9 +10,10 @@ Public Class DBRequest_ARCHIVE_MTD
 		MyBase.New(rzDbInfo)
 
 		' The timestamp is fixed when the request is built, not when it runs. The parameter
-		' reference appears twice, but only one value is added.
+		' reference appears twice; ODBC binds by position, so it gets the value once per reference.
 		Me.Sql = "INSERT INTO " & rzDbInfo.GetTableRef("MTX") & " (MTXTimeStamp,MTXObjID,MTXData) " & " SELECT '" & (New CimeraDateTime(Now)).ToString() & "'," & rzDbInfo.GetParmRef("MTDObjID") & ",MTDData FROM " & rzDbInfo.GetTableRef("MTD") & " WHERE MTDObjID=" & rzDbInfo.GetParmRef("MTDObjID")
 
 		Me.AddParm("MTDObjID", DbType.AnsiString, rstrMTDObjID)
+		If rzDbInfo.ConnectionType = DbInfo.DBConnectionType.ODBC Then Me.AddParm("MTDObjID", DbType.AnsiString, rstrMTDObjID)
 	End Sub
 End Class
