@@ -83,6 +83,8 @@ Imports System.Runtime.Serialization
 		Dim lstrReportingDBUpdatePassword As String = ""
 		Dim lstrReportingDBQueryUserid As String = ""
 		Dim lstrReportingDBQueryPassword As String = ""
+		Dim lzReportingDBType As DbInfo.DBSystemType = DbInfo.DBSystemType.SQLSERVER
+		Dim lzReportingConnectionType As DbInfo.DBConnectionType = DbInfo.DBConnectionType.SQLSERVER
 		Try
 			' lstrAttrID must be set before each attribute is read, because the Catch block
 			' reports it as the attribute that failed.
@@ -172,6 +174,10 @@ Imports System.Runtime.Serialization
 					lstrReportingDBQueryUserid = rzCimeraDbNode.Attributes(lstrAttrID).Value
 					lstrAttrID = "ReportingDBQueryPassword"
 					lstrReportingDBQueryPassword = rzCimeraDbNode.Attributes(lstrAttrID).Value
+					lstrAttrID = "ReportingDbDBType"
+					If rzCimeraDbNode.Attributes(lstrAttrID) IsNot Nothing Then lzReportingDBType = CType([Enum].Parse(GetType(DbInfo.DBSystemType), rzCimeraDbNode.Attributes(lstrAttrID).Value), DbInfo.DBSystemType)
+					lstrAttrID = "ReportingDbConnectionType"
+					If rzCimeraDbNode.Attributes(lstrAttrID) IsNot Nothing Then lzReportingConnectionType = CType([Enum].Parse(GetType(DbInfo.DBConnectionType), rzCimeraDbNode.Attributes(lstrAttrID).Value), DbInfo.DBConnectionType)
 				End If
 			End If
 			lstrAttrID = "WebUrl"
@@ -189,10 +195,11 @@ Imports System.Runtime.Serialization
 			lstrOwner, lstrDbUpdateUserid, lstrDbUpdatePassword, "CimeraDB.Config - [UpdateUserid] or [Userid]", lstrQueryUserid, lstrQueryPassword, "CimeraDB.Config - [QueryUserid]")
 		mzMainDbInfo.SetCimeraDb(Me)
 		' A reporting DbInfo exists only when a non-empty connection string was read. This
-		' holds even if ReportingDbEnabled is True. It is always SQL Server and its ID gets a
+		' holds even if ReportingDbEnabled is True. It is SQL Server unless ReportingDbDBType and
+		' ReportingDbConnectionType say otherwise. Its ID gets a
 		' suffix, e.g. "PROD" becomes "PROD (reporting)".
 		If lstrReportingDbConnectionString <> "" Then
-			mzReportingDbInfo = New DbInfo(mstrDBID & " (reporting)", DbInfo.DBSystemType.SQLSERVER, DbInfo.DBConnectionType.SQLSERVER, lblnReportingUnicode, lstrReportingDbConnectionString,
+			mzReportingDbInfo = New DbInfo(mstrDBID & " (reporting)", lzReportingDBType, lzReportingConnectionType, lblnReportingUnicode, lstrReportingDbConnectionString,
 				lstrReportingDbOwner, lstrReportingDBUpdateUserid, lstrReportingDBUpdatePassword, "CimeraDB.Config - [ReportingDBUpdateUserid]", lstrReportingDBQueryUserid, lstrReportingDBQueryPassword, "CimeraDB.Config - [ReportingDBQueryUserid]")
 			mzReportingDbInfo.SetCimeraDb(Me)
 		End If
@@ -337,6 +344,14 @@ Imports System.Runtime.Serialization
 
 			lzAttr = rzXMLDoc.CreateAttribute("ReportingDBQueryPassword")	' v9.1
 			lzAttr.Value = mzReportingDbInfo.DBQueryPassword
+			lzCimeraDbNode.Attributes.Append(lzAttr)
+
+			lzAttr = rzXMLDoc.CreateAttribute("ReportingDbDBType")
+			lzAttr.Value = mzReportingDbInfo.DBType.ToString
+			lzCimeraDbNode.Attributes.Append(lzAttr)
+
+			lzAttr = rzXMLDoc.CreateAttribute("ReportingDbConnectionType")
+			lzAttr.Value = mzReportingDbInfo.ConnectionType.ToString
 			lzCimeraDbNode.Attributes.Append(lzAttr)
 		End If
 
