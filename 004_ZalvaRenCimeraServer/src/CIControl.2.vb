@@ -585,6 +585,12 @@ Partial Public Class CIControl
         Dim lstrCmdText As String
 
         ' Populate the parent CI Object ID in the database for the child item. Not stored in the CI class.
+        If rzDBAccessor.DbInfo.DBType = DbInfo.DBSystemType.SQLITE Then
+            Dim lzRequest As New DBRequest_GENERAL(rzDBAccessor.DbInfo)
+            lzRequest.Sql = "UPDATE " & rzDBAccessor.GetTableRef("CI") & " SET CIPARENT=OLK.OLKOBJ1ID FROM " & rzDBAccessor.GetTableRef("OLK") & " OLK WHERE CI.CIID=OLK.OLKOBJ2ID AND OLKVLKID=" & rzDBAccessor.GetParmRef("OLKVLKID") & " AND OLKDIR='F'"
+            lzRequest.AddParm("OLKVLKID", DbType.AnsiString, rstrValidLinkId)
+            Return rzDBAccessor.ExecuteRequest(lzRequest, False, "CIControl::SetParentItems", rzErr)
+        End If
 
         lstrCmdText = "UPDATE " + rzDBAccessor.GetTableRef("CI") + " " + _
                       "SET CI.CIPARENT=OLK.OLKOBJ1ID " + _

@@ -225,6 +225,8 @@ Partial Public Class CIControl
     ' A limit of 0 means no TOP clause, which gives an unbounded result.
     If rintLimit = 0 Then
       BuildQuerySql = "SELECT " & lstrSQL & lstrFrom & lstrWhere & lstrOrderBy
+    ElseIf rzDBAccessor.DbInfo.DBType = DbInfo.DBSystemType.SQLITE Then
+      BuildQuerySql = "SELECT " & lstrSQL & lstrFrom & lstrWhere & lstrOrderBy & " LIMIT " & CStr(rintLimit)
     Else
       BuildQuerySql = "SELECT TOP " & CStr(rintLimit) & " " & lstrSQL & lstrFrom & lstrWhere & lstrOrderBy
     End If

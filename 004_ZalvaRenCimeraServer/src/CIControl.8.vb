@@ -542,7 +542,23 @@ Partial Public Class CIControl
 
             ' End WI09569       
 
-            Dim lintRetVal As Integer = rzDBAccessor.ExecuteQuery(lstrSQL, lzIDatareader, False, "CIControl::GetItemPaths", rzErr)
+            Dim lintRetVal As Integer
+            If rzDBAccessor.DbInfo.DBType = DbInfo.DBSystemType.SQLITE Then
+                Dim lzRequest As New DBRequest_GENERAL(rzDBAccessor.DbInfo)
+                Dim lzParmRefs As New Strings
+                For Each lstrId As String In rzChildIds
+                    lzParmRefs.Add(rzDBAccessor.GetParmRef("CIObjID"))
+                    lzRequest.AddParm("CIObjID", DbType.AnsiString, lstrId)
+                Next
+                lzRequest.Sql = "WITH RECURSIVE ctePath(ciparent,childid,pathinfo) AS " &
+                  "(SELECT ciparent,ciobjid,COALESCE(ciname,'')||'|'||ciobjid FROM " & rzDBAccessor.GetTableRef("CISVIEW") &
+                  " WHERE ciobjid IN (" & lzParmRefs.ToString(",") & ") AND ciparent IS NOT NULL " &
+                  "UNION ALL SELECT ci.ciparent,childid,COALESCE(ci.ciname,'')||'|'||ciid||'||'||ctePath.pathinfo FROM " & rzDBAccessor.GetTableRef("CI") &
+                  " INNER JOIN ctePath ON ci.ciid = ctePath.ciparent) SELECT childid,pathinfo FROM ctePath WHERE ciparent IS NULL"
+                lintRetVal = rzDBAccessor.ExecuteQueryRequest(lzRequest, lzIDatareader, False, "CIControl::GetItemPaths", rzErr)
+            Else
+                lintRetVal = rzDBAccessor.ExecuteQuery(lstrSQL, lzIDatareader, False, "CIControl::GetItemPaths", rzErr)
+            End If
             If lintRetVal > LogEventType.Warning_ Then Return lintRetVal
             rzPaths = New StringCollection
             While lzIDatareader.Read

@@ -107,6 +107,7 @@ Public Class CILinkControl
                 ' A link is dropped only when its target is in a final state and the source type,
                 ' valid link and direction match one of the given keys. The keys must be built
                 ' exactly like the CONCAT here.
+                If rzDBAccessor.DbInfo.DBType = DbInfo.DBSystemType.SQLITE Then lstrSQL &= " AND NOT (STAFinal=1 AND (COALESCE(OBJCI1.OBJCIType,'')||'|'||OLKVLKID||':'||OLKDir) IN (" & lzVlkLiterals.ToString(",") & "))" Else _
                 lstrSQL &= " AND NOT (STAFinal=1 AND CONCAT(OBJCI1.OBJCIType,'|',OLKVLKID,':',OLKDir) IN (" & lzVlkLiterals.ToString(",") & "))"
             End If
             ' Ordering by valid link and direction keeps the rows of each link set together.

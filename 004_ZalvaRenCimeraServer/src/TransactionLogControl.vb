@@ -271,6 +271,7 @@ Public Class TransactionLogControl
         Dim zORDERBY As String = "ACVDateTime,ACVID"
 
         If rzQuery.IsGetActions Then
+            If rzDBAccessor.DbInfo.DBType = DbInfo.DBSystemType.SQLITE Then zSELECT += ",ACTDateTime,ACTType,ACTFieldActions,ACTPrimaryObjID,ACTPrimaryObjSpec,COALESCE(PrimaryOBJ.OBJCIObjSpec,'')||'-'||COALESCE(PrimaryOBJ.OBJCIVObjSpec,'') AS OBJPrimaryObjSpec,ACTSecondaryObjID1,ACTSecondaryObjSpec1,COALESCE(SecondaryOBJ1.OBJCIObjSpec,'')||'-'||COALESCE(SecondaryOBJ1.OBJCIVObjSpec,'') AS OBJSecondaryObjSpec1,ACTSecondaryObjID2,ACTSecondaryObjSpec2,COALESCE(SecondaryOBJ2.OBJCIObjSpec,'')||'-'||COALESCE(SecondaryOBJ2.OBJCIVObjSpec,'') AS OBJSecondaryObjSpec2" Else _
             zSELECT += ",ACTDateTime,ACTType,ACTFieldActions,ACTPrimaryObjID,ACTPrimaryObjSpec,concat(PrimaryOBJ.OBJCIObjSpec,'-',PrimaryOBJ.OBJCIVObjSpec) AS OBJPrimaryObjSpec,ACTSecondaryObjID1,ACTSecondaryObjSpec1,concat(SecondaryOBJ1.OBJCIObjSpec,'-',SecondaryOBJ1.OBJCIVObjSpec) AS OBJSecondaryObjSpec1,ACTSecondaryObjID2,ACTSecondaryObjSpec2,concat(SecondaryOBJ2.OBJCIObjSpec,'-',SecondaryOBJ2.OBJCIVObjSpec) AS OBJSecondaryObjSpec2"
             zORDERBY += ",ACTSeqNo"
         End If
