@@ -229,7 +229,7 @@ Partial Public Class DbInfo
 	Public Function GetParmRef(ByVal rstrParmName As String) As String
 		Select Case meConnectionType
 			Case DBConnectionType.ODBC
-				GetParmRef = "@" & rstrParmName
+				GetParmRef = "?"
 			Case DBConnectionType.OLEDB
 				GetParmRef = "@" & rstrParmName
 			Case DBConnectionType.ORACLE
