@@ -104,6 +104,23 @@ Public Class DBColumn
     ''' </summary>
     Public Function GetDDLDataTypeText(rzDbInfo As DbInfo) As String
 
+        ' SQLite takes the SQL Server names, but TEXT for long text (MEMO would get numeric
+        ' affinity), INTEGER for Int64 (Mono's ODBC cannot read BIGINT) and its own auto-number.
+        If rzDbInfo.DBType = DbInfo.DBSystemType.SQLITE Then
+            Select Case DataType
+                Case DBDataType.char : Return "CHAR(" & TextLength & ")"
+                Case DBDataType.varchar : Return "VARCHAR(" & TextLength & ")"
+                Case DBDataType.nvarchar : Return "NVARCHAR(" & TextLength & ")"
+                Case DBDataType.LongText : Return "TEXT"
+                Case DBDataType.Int8 : Return "TINYINT"
+                Case DBDataType.Int16 : Return "SMALLINT"
+                Case DBDataType.Int32, DBDataType.Int64 : Return "INTEGER"
+                Case DBDataType.Auto : Return "INTEGER PRIMARY KEY AUTOINCREMENT"
+                Case DBDataType.Float : Return "FLOAT"
+                Case DBDataType.Date, DBDataType.DateTime : Return "DATETIME"
+            End Select
+        End If
+
         Select Case DataType
             ' Text ............................................................
             Case DBDataType.char

@@ -89,7 +89,7 @@ Public Class DBAdministrator
         Next
 
         ' Grant query and update permissions
-        If Not DBAccessor.DbInfo.DBType = DbInfo.DBSystemType.Access Then
+        If Not DBAccessor.DbInfo.DBType = DbInfo.DBSystemType.Access AndAlso Not DBAccessor.DbInfo.DBType = DbInfo.DBSystemType.SQLITE Then
             ' Grant query permissions to the QUERY_USERID
             If DBAccessor.DbInfo.DBQueryUserid <> "" Then
                 ' Access gets no grants. An empty user id skips that grant. SELECT goes to the
@@ -474,6 +474,9 @@ Public Class DBAdministrator
         ' Trim drops the comma after the last key column. For A ascending and B descending,
         ' the list reads A, B DESC.
         strSql = strSql.Trim(","c) & ")"
+        ' SQLite has no ADD CONSTRAINT and names indexes per database: a primary key becomes a
+        ' unique index, and every index name is prefixed by its table's name. The column list stays.
+        If DBAccessor.DbInfo.DBType = DbInfo.DBSystemType.SQLITE Then strSql = "CREATE " & If(rzIndex.IsPrimary OrElse rzIndex.IsUnique, "UNIQUE ", "") & "INDEX " & (rstrTableName & "_" & rzIndex.Name).ToValidSqlObjectBracketedName() & " ON " & DBAccessor.GetTableRef(rstrTableName) & strSql.Substring(strSql.IndexOf(" ("))
 
         Dim nRC As Integer = DBAccessor.ExecuteCommand(strSql, False, "DBAdministrator::CreateIndex", rzErr)
         If nRC > 4 Then Return nRC
@@ -506,6 +509,7 @@ Public Class DBAdministrator
                     strSql = "DROP INDEX " & DBAccessor.GetTableRef(rstrTableName) & "." & rzIndex.Name.ToValidSqlObjectBracketedName()
             End Select
         End If
+        If DBAccessor.DbInfo.DBType = DbInfo.DBSystemType.SQLITE Then strSql = "DROP INDEX " & (rstrTableName & "_" & rzIndex.Name).ToValidSqlObjectBracketedName()
 
         Dim nRC As Integer = DBAccessor.ExecuteCommand(strSql, False, "DBAdministrator::DropIndex", rzErr)
         If nRC > 4 Then Return nRC
