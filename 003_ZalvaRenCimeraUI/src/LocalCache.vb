@@ -3,7 +3,7 @@ Imports ZalvaRen.Utilities
 Imports System.IO
 ''' <summary>
 ''' Holds the reference objects of one database, keyed by DBID, both in memory and in a local
-''' Access file. Rows in LCA carry the DBID, object ID and serialized object text. LCC carries
+''' database file. Rows in LCA carry the DBID, object ID and serialized object text. LCC carries
 ''' one cache level per DBID. Several DBIDs can share one file, so every statement filters on
 ''' DBID.
 ''' </summary>
@@ -15,6 +15,7 @@ Public Class LocalCache
     Private mzSession As Session
     Private mstrLocalCacheDir As String
     Private Const mcstrLocalCache As String = "LocalCache.mdb"
+    Private Const mcstrLocalCacheSchema As String = "LocalCache.sql"
 
     Public Event CacheObjectUpdate(ByVal reAction As ObjectAction, ByVal rstrObjID As String, ByVal rzCacheObject As CacheObject)
 
@@ -94,9 +95,7 @@ Public Class LocalCache
 
             End If
 
-            lzDbInfo = New DbInfo("Cache", DbInfo.DBSystemType.Access, DbInfo.DBConnectionType.JET4_0, False, _
-                            "provider=microsoft.jet.oledb.4.0;data source=" & mstrLocalCacheDir & "\" & mcstrLocalCache & ";", _
-                            "", "", "", "", "")
+            lzDbInfo = NewLocalCacheDbInfo(mstrLocalCacheDir)
             mzCacheDBAccessor = New DBAccessor(lzDbInfo, DBAccessor.ConnectionMode.Full)
             lintRC = mzCacheDBAccessor.Connect(rzErr)
             If lintRC > 4 Then
@@ -149,8 +148,8 @@ Public Class LocalCache
     End Function
 
     ''' <summary>
-    ''' Deletes first because File.Copy without overwrite throws when the target exists. The
-    ''' blank database is taken from the process's current directory, not from the application
+    ''' Deletes first so the blank database is made afresh. Its schema is taken from the
+    ''' process's current directory, not from the application
     ''' folder. DirectoryInfo.Create does nothing when the folder already exists.
     ''' </summary>
     Private Function RecopyBlankLocalCache(ByRef rzErr As ErrorInfo) As Integer
@@ -166,16 +165,65 @@ Public Class LocalCache
             Dim lzDir As DirectoryInfo = New DirectoryInfo(mstrLocalCacheDir)
             lzDir.Create()
 
-            File.Copy(System.Environment.CurrentDirectory() & "\" & mcstrLocalCache, mstrLocalCacheDir & "\" & mcstrLocalCache)
+            lintRC = CreateBlankLocalCache(mstrLocalCacheDir, rzErr)
+            If lintRC > 4 Then
+                Return lintRC
+
+            End If
             ' WITH VISTA, CANNOT PASS IN A DIRECTORY PATH FOR A MSACCESS DATABASE WITH THE READ ONLY ATTRIBUTE
             FileOperations.TurnOffReadOnly(mstrLocalCacheDir & "\" & mcstrLocalCache)
 
             Return 0
 
         Catch loError As Exception
-            Return rzErr.AddError(CimeraUiError.CIU251(loError, System.Environment.CurrentDirectory() & "\" & mcstrLocalCache, mstrLocalCacheDir & "\" & mcstrLocalCache))
+            Return rzErr.AddError(CimeraUiError.CIU251(loError, System.Environment.CurrentDirectory() & "\" & mcstrLocalCacheSchema, mstrLocalCacheDir & "\" & mcstrLocalCache))
 
         End Try
+
+    End Function
+
+    ''' <summary>
+    ''' The local cache is an SQLite file reached through ODBC, the stand-in for the Access file.
+    ''' The driver takes a plain path, so the name is joined with Path.Combine. Connect wants a
+    ''' user id for every database but SQL Server, so a dummy one is given; SQLite ignores it.
+    ''' </summary>
+    Private Shared Function NewLocalCacheDbInfo(ByVal rstrLocalCacheDir As String) As DbInfo
+        Return New DbInfo("Cache", DbInfo.DBSystemType.SQLITE, DbInfo.DBConnectionType.ODBC, False, _
+                          "Driver=SQLite3;Database=" & Path.Combine(rstrLocalCacheDir, mcstrLocalCache) & ";", _
+                          "", "Cache", "", "", "Cache", "", "")
+
+    End Function
+
+    ''' <summary>
+    ''' Makes the blank database from the schema shipped with the UI, taken from the current
+    ''' directory as the blank copy was. SQLite creates the file on connect. The driver runs one
+    ''' statement at a time, so the script is split at each semicolon.
+    ''' </summary>
+    Private Shared Function CreateBlankLocalCache(ByVal rstrLocalCacheDir As String, ByRef rzErr As ErrorInfo) As Integer
+        Dim lzDBAccessor As DBAccessor
+        Dim lintRC As Integer
+
+        lzDBAccessor = New DBAccessor(NewLocalCacheDbInfo(rstrLocalCacheDir), DBAccessor.ConnectionMode.Full)
+        lintRC = lzDBAccessor.Connect(rzErr)
+        If lintRC > 4 Then
+            Return lintRC
+
+        End If
+
+        For Each lstrSQL As String In File.ReadAllText(System.Environment.CurrentDirectory() & "\" & mcstrLocalCacheSchema).Split(";"c)
+            If lstrSQL.Trim <> "" Then
+                lintRC = lzDBAccessor.ExecuteCommand(lstrSQL, False, "LocalCache::CreateBlankLocalCache", rzErr)
+                If lintRC > 4 Then
+                    Return lintRC
+
+                End If
+
+            End If
+        Next
+
+        lzDBAccessor.Disconnect(New ErrorInfo)
+
+        Return 0
 
     End Function
 
@@ -215,9 +263,7 @@ Public Class LocalCache
 
             End If
 
-            lzDbInfo = New DbInfo("Cache", DbInfo.DBSystemType.Access, DbInfo.DBConnectionType.JET4_0, False, _
-                            "provider=microsoft.jet.oledb.4.0;data source=" & rstrLocalCacheDir & "\" & LocalCache.mcstrLocalCache & ";", _
-                            "", "", "", "", "")
+            lzDbInfo = NewLocalCacheDbInfo(rstrLocalCacheDir)
             lzDBAccessor = New DBAccessor(lzDbInfo, DBAccessor.ConnectionMode.Full)
             lintRC = lzDBAccessor.Connect(rzErr)
             If lintRC > 4 Then
