@@ -61,6 +61,13 @@ Public MustInherit Class CIObject
         <Description("Item Stem")> VersionableCIStem = 2
         <Description("Non-Versionable Item OR Stem")> CI = NonVersionableCI + VersionableCIStem
         <Description("Item Version")> CIVersion = 4
+        ' Other names the code uses for the kinds above
+        <Description("Undefined")> eNull = Undefined
+        <Description("Non-versionable Item")> CIIId = NonVersionableCI
+        <Description("Non-versionable Item")> CIItem = NonVersionableCI
+        <Description("Item Stem")> CIIVersion = VersionableCIStem
+        <Description("Item Stem")> CISharedItemSet = VersionableCIStem
+        <Description("Non-Versionable Item OR Stem")> VersionableCIHistorical = CI
 
         ' Versions are different from standard CIs 
         ' Overlap with other OBC type not possible: use flag attributes.

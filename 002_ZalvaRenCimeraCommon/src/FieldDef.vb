@@ -24,6 +24,11 @@ Public Class FieldDef : Implements ICimeraSerializable, ICimeraSerializableXML
 		Text = Asc("T")
 		Attachments = Asc("X")
 		CimeraObject = Asc("O")
+		' Other names the code uses for the object-reference format
+		UserOpt = CimeraObject
+		[Option] = CimeraObject
+		Group_Option = CimeraObject
+		User = CimeraObject
 	End Enum
 
 	''' <summary>
@@ -59,6 +64,15 @@ Public Class FieldDef : Implements ICimeraSerializable, ICimeraSerializableXML
 		' interspersed. In the FieldType Enum the object reference field types are:
 		'   Group, User, Group_User, Group_OptUser, CIType, CIBucket, CIStatus
 		' DO NOT INTERSPERSE ANY NEW FIELD TYPES HERE IN BETWEEN THOSE FIELD TYPES
+		' Other names the code uses for the types above (the parent/child lookups hold an item
+		' reference)
+		<System.ComponentModel.Description("Selection List (restricted)")> SelectionList = SelectionListRestricted
+		<System.ComponentModel.Description("Selection List (unrestricted)")> SelectionListExtensible = SelectionListUnrestricted
+		<System.ComponentModel.Description("Bucket")> Bucket = CIBucket
+		<System.ComponentModel.Description("Status")> Status = CIStatus
+		<System.ComponentModel.Description("Item Type")> ItemType = CIType
+		<System.ComponentModel.Description("Item reference")> ParentChild = CIObject
+		<System.ComponentModel.Description("Item reference")> ParentChildX = CIObject
 	End Enum
 
 
