@@ -36,6 +36,8 @@ Public Class DBAccessor 'DO NOT MAKE INHERITABLE
     Public Enum ConnectionMode
         [Query] = 0
         [Update] = 1
+        ' The UI's name for a read-write connection
+        Full = [Update]
     End Enum
 
     Public Sub New(rzDbInfo As DbInfo, reMode As ConnectionMode)
