@@ -420,7 +420,7 @@ End Class
   End Function
 
   Public Function SerializeObject() As SerializedObject Implements ICimeraSerializable.SerializeObject
-    Dim lzSO As New SerializedObject(Me.GetType.Name)
+    Dim lzSO As New SerializedObject(Me.GetType.Name, Nothing)
     For Each lstrString As String In Me
       lzSO.Add(lstrString)
     Next
@@ -654,6 +654,14 @@ End Class
   End Function
 
   ''' <summary>
+  ''' The next batch in rzBatch; False once the list is used up.
+  ''' </summary>
+  Public Function Batch_GetNext(ByVal rintBatchSize As Integer, ByRef rzBatch As Strings) As Boolean
+    rzBatch = Batch_GetNext(rintBatchSize)
+    Return rzBatch.Count > 0
+  End Function
+
+  ''' <summary>
   ''' Returns the number of strings already retrieved from the list by Batch_GetNext 
   ''' </summary>
   ReadOnly Property BatchPointer As Integer
@@ -672,6 +680,10 @@ End Class
   ''' <param name="rstrDelimiter">The string to use as the delimiter.</param>
   Overloads Function ToString(ByVal rstrDelimiter As String) As String
     Return ToString("", rstrDelimiter)
+  End Function
+
+  Function ToStringDelim(ByVal rstrDelimiter As String) As String
+    Return ToString(rstrDelimiter)
   End Function
 
   ''' <summary>
