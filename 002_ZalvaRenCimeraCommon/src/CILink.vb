@@ -66,6 +66,16 @@ Public Class CILink
 
   End Sub
   ''' <summary>
+  ''' A new link (with a new ID) of the same valid link, direction, target and link data as
+  ''' rzLinkToCopy, from rstrSourceObjID.
+  ''' </summary>
+  Public Sub New(ByVal rzLinkToCopy As CILink, ByVal rstrSourceObjID As String)
+    Me.New(rzLinkToCopy.SerializeObject)
+    mzFields("FLD:A$LKOBJID").SetOriginalValue(Guid.NewGuid.ToString.ToUpper)
+    mzFields("FLD:A$LKSOURCEOBJID").SetOriginalValue(rstrSourceObjID.ToUpper)
+  End Sub
+
+  ''' <summary>
   ''' Reads the serialized form from the "BASE" entry and rebuilds the link through the
   ''' SerializedObject constructor.
   ''' </summary>
@@ -178,6 +188,23 @@ Public Class CILink
   Public Function Clone() As CILink
     ' Builds a new instance from the serialized form rather than copying fields one by one.
     Return New CILink(SerializeObject)
+  End Function
+
+  ''' <summary>
+  ''' True when a field value of the link has a pending change.
+  ''' </summary>
+  Public Function IsChanged() As Boolean
+    Return mzFields.IsChanged
+  End Function
+
+  ''' <summary>
+  ''' Another link of the same valid link, direction and target is a duplicate. Where links to the
+  ''' same target are allowed, it is a duplicate only if its link data is the same as well.
+  ''' </summary>
+  Public Function IsDuplicate(ByVal rzOtherLink As CILink, ByVal rblnSameTargetAllowed As Boolean) As Boolean
+    If ValidLinkKey.ToString <> rzOtherLink.ValidLinkKey.ToString OrElse TargetObjectID <> rzOtherLink.TargetObjectID Then Return False
+    If Not rblnSameTargetAllowed Then Return True
+    Return mzFields.SerializeUserFields = rzOtherLink.Fields.SerializeUserFields
   End Function
 
 #End Region

@@ -105,7 +105,7 @@ Public MustInherit Class SerializableKeyedCollectionBase
     ''' </summary>
     Public Function SerializeObject() As SerializedObject Implements ICimeraSerializable.SerializeObject
         ' The label is the short type name, without namespace.
-        Dim _rzSO As New SerializedObject(Me.GetType.Name)
+        Dim _rzSO As New SerializedObject(Me.GetType.Name, Nothing)
 
         'DEV NOTE: The key and value are retreived through this method to ensure that the correct key/value pair
         'is being placed in the serialized object.
@@ -201,5 +201,14 @@ Public MustInherit Class SerializableKeyedCollectionBase
 
     End Function
 #End Region
+
+    ''' <summary>
+    ''' Positional access under the name older collection classes use; 1-based like Item.
+    ''' </summary>
+    Protected ReadOnly Property List(ByVal rintIndex As Integer) As Object
+        Get
+            Return GetItem(rintIndex)
+        End Get
+    End Property
 
 End Class
