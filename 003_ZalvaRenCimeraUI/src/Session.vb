@@ -170,7 +170,7 @@ Public Class Session
         Dim lintRC As Integer
 
         Try
-            lzServerRequests.Add(New ServerRequest_Query(rzQuery))
+            lzServerRequests.Add(New ServerRequest_Query(rzQuery, Nothing))
             lintRC = mzQueryServer.ProcessRequests(New SecurityToken(mstrSessionID, mstrSessionKey), mzCimeraDb, lzServerRequests, mzReadPermittedBucketsAndItemTypes, rzObjectBucket, New CimeraStatus, lzErr)
             rzErr.AddError(lzErr)
             If lintRC > 4 Then
