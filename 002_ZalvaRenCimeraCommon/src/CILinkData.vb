@@ -17,6 +17,7 @@ Public Class CILinkData
         Added
         Updated
         Deleted
+        Reverse
     End Enum
 #End Region
 
