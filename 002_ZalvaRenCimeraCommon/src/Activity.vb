@@ -95,6 +95,30 @@ Imports System.Runtime.Serialization
 		''' Only a Create entry exists for this group, and GetActivityType never produces it.
 		''' </summary>
 		eActivity_CreateExtractDatabase=&HDD
+		CICreate = eActivity_CreateCI
+		CIUpdate = eActivity_UpdateCI
+		CIDelete = eActivity_DeleteCI
+		CIStatusChange = eActivity_PromoteCI
+		Logon = eActivity_Connect
+		UserQueryCreate = eActivity_CreateUserQuery
+		UserQueryUpdate = eActivity_UpdateUserQuery
+		UserQueryDelete = eActivity_DeleteUserQuery
+		DashboardCreate = eActivity_CreateDashboard
+		DashboardUpdate = eActivity_UpdateDashboard
+		DashboardDelete = eActivity_DeleteDashboard
+		eEnableUser = eActivity_EnableUser
+		eDisableUser = eActivity_DisableUser
+		eSetOtherUserPassword = eActivity_SetPassword
+		Undefined_CreateExternalDataSource = eActivity_CreateExternalDataSource
+		Undefined_UpdateExternalDataSource = eActivity_UpdateExternalDataSource
+		Undefined_DeleteExternalDataSource = eActivity_DeleteExternalDataSource
+		Undefined_CreateScheduledJob = eActivity_CreateScheduledJob
+		Undefined_UpdateScheduledJob = eActivity_UpdateScheduledJob
+		Undefined_DeleteScheduledJob = eActivity_DeleteScheduledJob
+		eAddProfile = eActivity_CreateSecProfile
+		eUpdateProfile = eActivity_UpdateSecProfile
+		eDeleteProfile = eActivity_DeleteSecProfile
+		Maintenance_ExtractDB_Create = eActivity_CreateExtractDatabase
 	End Enum
 
 #Disable Warning BC42105 ' Function doesn't return a value on all code paths
@@ -165,6 +189,9 @@ Imports System.Runtime.Serialization
 		eCreate = 1
 		eUpdate
 		eDelete
+		Create = eCreate
+		Update = eUpdate
+		Delete = eDelete
 	End Enum
 
 	''' <exclude/>

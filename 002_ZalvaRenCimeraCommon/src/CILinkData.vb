@@ -17,6 +17,13 @@ Public Class CILinkData
         Added
         Updated
         Deleted
+        Unchanged = NoChange
+        Add = Added
+        LinkCreated = Added
+        LinkUpdate = Updated
+        Delete = Deleted
+        LinkDelete = Deleted
+        Reverse = 4
     End Enum
 #End Region
 

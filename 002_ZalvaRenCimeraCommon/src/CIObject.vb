@@ -61,9 +61,32 @@ Public MustInherit Class CIObject
         <Description("Item Stem")> VersionableCIStem = 2
         <Description("Non-Versionable Item OR Stem")> CI = NonVersionableCI + VersionableCIStem
         <Description("Item Version")> CIVersion = 4
+        ' Aliases are ordered so that ToString still returns the original member names under Mono.
+        VersionableCIHistorical = 8
+        CIS = VersionableCIStem
+        CIStem = VersionableCIStem
+        ciVersionable = VersionableCIStem
+        CIIVersion = VersionableCIStem
+        CISharedItemSet = VersionableCIStem
+        NonVersionStem = VersionableCIStem
 
         ' Versions are different from standard CIs 
         ' Overlap with other OBC type not possible: use flag attributes.
+        eNull = Undefined
+        CIV = CIVersion
+        Version = CIVersion
+        CIUniqueID = CI
+        ass = CI
+        StemOrBase = CI
+        Stem = NonVersionableCI
+        CIItem = NonVersionableCI
+        ciNonVersionable = NonVersionableCI
+        NVCI = NonVersionableCI
+        CIIId = NonVersionableCI
+        AnyObject = NonVersionableCI Or VersionableCIStem Or CIVersion
+        eContentItem = AnyObject
+        CIView = AnyObject
+        Item = AnyObject
     End Enum
 
     ''' <summary>

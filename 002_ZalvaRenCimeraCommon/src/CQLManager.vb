@@ -31,6 +31,9 @@ Public Class RelatedQueryParameters
     NotInFinalState
     StatusInList
     StatusNotInList
+    NoRestrictions = AnyStatuses
+    DoNotIncludeItemsWithTheseStatuses = StatusNotInList
+    OnlyIncludeItemsInTheseBuckets = 5
   End Enum
 
   Private mzRestrictToStatusIDsList As KeyList

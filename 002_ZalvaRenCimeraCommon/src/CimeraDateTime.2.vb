@@ -8,6 +8,11 @@ Public Class CimeraDateTime
     Public Enum TimeZoneMode
         eUTC
         eLocal
+        UTC = eUTC
+        Universal = eUTC
+        Local = eLocal
+        localTime = eLocal
+        AppTimeZone = eLocal
     End Enum
 
 

@@ -88,6 +88,11 @@ Public Class CimeraError
     Implements ICimeraSerializable
     Implements System.Runtime.Serialization.ISerializable
 
+    Public Const RC_SUCCESS As Integer = 0
+    Public Const RC_HMSG As Integer = 4
+    Public Const ErrorLevel_Warning As Integer = 4
+    Public Const eACLError As Integer = 4
+
 #Region "Properties"
 
     Private mstrMsgID As String
@@ -606,6 +611,33 @@ Public Class CimeraError
         Return New CimeraError("CIM278" & CimeraError.GetErrorLetterCode(ErrorHandling.RC_Error), _
                             "Schema file not found for schema level '" & rstrSchemaLevel & "'", _
                             "Path: " & rstrSchemaPath, _
+                            ErrorHandling.RC_Error, 0)
+    End Function
+
+    Public Shared Function CIM270(ByVal rstrPlugInMasterPath As String) As CimeraError
+        Return New CimeraError("CIM270" & CimeraError.GetErrorLetterCode(ErrorHandling.RC_Error), _
+                            "Plug-in folder '" & rstrPlugInMasterPath & "' does not exist", "", _
+                            ErrorHandling.RC_Error, 0)
+    End Function
+
+    Public Shared Function CIM287(ByVal rstrTableName As String, ByVal rstrRowData As String) As CimeraError
+        Return New CimeraError("CIM287" & CimeraError.GetErrorLetterCode(ErrorHandling.RC_Error), _
+                            "Failed to write a row to extract table '" & rstrTableName & "'", _
+                            "Row: " & rstrRowData, _
+                            ErrorHandling.RC_Error, 0)
+    End Function
+
+    Public Shared Function CIM288(ByVal rstrDBID As String, ByVal rstrTableName As String) As CimeraError
+        Return New CimeraError("CIM288" & CimeraError.GetErrorLetterCode(ErrorHandling.RC_Error), _
+                            "No status row found in extract status table '" & rstrTableName & "'", _
+                            "Database ID: " & rstrDBID, _
+                            ErrorHandling.RC_Error, 0)
+    End Function
+
+    Public Shared Function CIM289(ByVal rstrTableName As String, ByVal rstrRowData As String) As CimeraError
+        Return New CimeraError("CIM289" & CimeraError.GetErrorLetterCode(ErrorHandling.RC_Error), _
+                            "Failed to write the status row to extract status table '" & rstrTableName & "'", _
+                            "Row: " & rstrRowData, _
                             ErrorHandling.RC_Error, 0)
     End Function
 

@@ -69,11 +69,16 @@ Public Class CimeraStatus
   ''' changes the meaning of stored values.
   ''' </summary>
   Public Enum DBStatus
+    ' Aliases are ordered so that ToString still returns the original member names under Mono.
+    Down = Empty
     Empty = 0
     Stopped = 1
     Started = 2
     Paused = 3
     Corrupted = 4
+    NotRunning = Stopped
+    Running = Started
+    Pausing = Paused
   End Enum
 
 #Region " Public Members"

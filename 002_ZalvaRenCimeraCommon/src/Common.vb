@@ -36,6 +36,9 @@ Public Class Action
 		eCreate = 1
 		eUpdate = 2
 		eDelete = 3
+		Create = eCreate
+		Update = eUpdate
+		Delete = eDelete
 	End Enum
 	Public Enum ActionType
 		eAction_CreateCI = 1
@@ -97,6 +100,34 @@ Public Class Action
 		eAction_PermitAccess = 214
 		eAction_RemoveAccess = 215
 
+		CreateCI = eAction_CreateCI
+		Update = eAction_UpdateCI
+		DeleteCI = eAction_DeleteCI
+		DeleteCIraw = eAction_DeleteCI
+		DeleteCIVraw = 4
+		LinkCreate = eAction_CreateCILink
+		LinkUpdate = eAction_UpdateCILink
+		LinkDelete = eAction_DeleteCILink
+		CREATE_QUERY = eAction_CreateUserQuery
+		UPDATE_QUERY = eAction_UpdateUserQuery
+		DELETE_QUERY = eAction_DeleteUserQuery
+		CREATE_DASHBOARD = eAction_CreateDashboard
+		UPDATE_DASHBOARD = eAction_UpdateDashboard
+		DELETE_DASHBOARD = eAction_DeleteDashboard
+		AddGroupMembership = eAction_CreateGroupMembership
+		DeleteGroupMembership = eAction_DeleteGroupMembership
+		SetPassword = eAction_SetPassword
+		CreateExternalDataSource = eAction_CreateExternalDataSource
+		UpdateExternalDataSource = eAction_UpdateExternalDataSource
+		DeleteExternalDataSource = eAction_DeleteExternalDataSource
+		SCHEDULED_JOB_CREATE = eAction_CreateScheduledJob
+		SCHEDULED_JOB_UPDATE = eAction_UpdateScheduledJob
+		SCHEDULED_JOB_DELETE = eAction_DeleteScheduledJob
+		CreateAccessProfile = eAction_CreateSecProfile
+		ChangeAccessProfile = eAction_UpdateSecProfile
+		DeleteAccessProfile = eAction_DeleteSecProfile
+		GrantAccessPermission = eAction_PermitAccess
+		DenyAccessPermission = eAction_RemoveAccess
 	End Enum
 	Public Shared Function GetActionType( _
 	 ByVal reMode As ActionMode, _
@@ -437,6 +468,12 @@ Public Class FieldActionsList
 		eDelete
 		eUpdate
 		eCreate
+		DeletedObjectInfo = eDelete
+		DontDetectDifferences = eDelete
+		Created = eUpdate
+		ActionLogForSingleItem = eUpdate
+		SetFields = eCreate
+		DetectDifferences = eCreate
 	End Enum
 	Public Sub New()
 	End Sub
@@ -617,6 +654,7 @@ Public Class FieldAction
 	Public Enum FieldChangeType
 		eNormal
 		eDelta
+		Created = eNormal
 	End Enum
 	Private meChangeType As FieldChangeType
 	Private mstrFieldname As String

@@ -36,6 +36,16 @@ Public Class DBAccessor 'DO NOT MAKE INHERITABLE
     Public Enum ConnectionMode
         [Query] = 0
         [Update] = 1
+        [ReadOnly] = [Query]
+        conReadOnly = [Query]
+        READUNCOMMITTED = [Query]
+        SqlServer = [Query]
+        ReadWrite = [Update]
+        conFullTransaction = [Update]
+        Full = [Update]
+        KeepOpen = [Update]
+        NonTransactional = [Update]
+        eMainConnection = [Update]
     End Enum
 
     Public Sub New(rzDbInfo As DbInfo, reMode As ConnectionMode)

@@ -16,12 +16,18 @@ Public Class DbInfo
 		OLEDB
 		SQLSERVER
 		ORACLE
+		JET4_0 = OLEDB
+		SqlClient = SQLSERVER
+		None = 4
+		File = 5
+		Unconnected = 6
 	End Enum
 
 	Public Enum DBSystemType
 		JET
 		SQLSERVER
 		ORACLE
+		Access = JET
 	End Enum
 
 #End Region

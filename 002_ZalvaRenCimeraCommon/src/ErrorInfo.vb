@@ -3,6 +3,19 @@ Imports System.Runtime.Serialization
 <Serializable()> _
 Public Class ErrorInfo : Implements ISerializable, ICimeraSerializable
 
+  Public Const cintNoError As Integer = 0
+  Public Const MaxTolerance As Integer = 4
+
+  ''' <summary>
+  ''' Codes from ConditionalError up end a data load; lower failures (such as access denied) skip
+  ''' one row.
+  ''' </summary>
+  Public Enum ReturnCodes
+    Good = 0
+    Good_with_Warning = 4
+    ConditionalError = 12
+  End Enum
+
   Private mzErrors As CimeraErrors
   Private mintHighestRC As Integer
 

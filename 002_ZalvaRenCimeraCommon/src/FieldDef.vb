@@ -24,6 +24,27 @@ Public Class FieldDef : Implements ICimeraSerializable, ICimeraSerializableXML
 		Text = Asc("T")
 		Attachments = Asc("X")
 		CimeraObject = Asc("O")
+		Option = Alphanumeric
+		Option_list_op1 = Alphanumeric
+		Date_time_da1 = Alphanumeric
+		BoolList = [Boolean]
+		Yes_no_yn1 = [Boolean]
+		Number = [Integer]
+		Number_nu1 = [Integer]
+		HTML = History
+		_History_over_time_fr2 = History
+		Text_box_tb1 = Text
+		Attachment = Attachments
+		FileAttachment = Attachments
+		_List_of_file_attachments_fr1 = Attachments
+		User = CimeraObject
+		UserOpt = CimeraObject
+		Group_Option = CimeraObject
+		[Object] = CimeraObject
+		ObjectReference = CimeraObject
+		BusinessFlowState_bf1 = CimeraObject
+		MultipleAttachment = 1
+		[Date] = 2
 	End Enum
 
 	''' <summary>
@@ -53,12 +74,44 @@ Public Class FieldDef : Implements ICimeraSerializable, ICimeraSerializableXML
 		<System.ComponentModel.Description("Item Type")> CIType = 23
 		<System.ComponentModel.Description("Bucket")> CIBucket = 24
 		<System.ComponentModel.Description("Status")> CIStatus = 25
+		' Aliases are ordered so that ToString still returns the original member names under Mono.
+		Financial = Float
+		ItemType = CIType
+		GROUP_TYPE = Group
+		WorkflowDestination = Group_User
+		GroupUser = Group_User
+		TITLED_USER_TYPE = Group_User
+		ParentChild = 26
+		ParentChildX = 27
+		Employee = 28
+		CodeSamples = 29
+		Colour = 30
+		ValidLink = 31
+		Hyperlink = 32
+		Cache = 33
+		Citext = 34
+		TimestampUTC = 35
+		FormLayout = 36
+		FileDropbox = 37
+		RichText = 38
+		Counter = [Integer]
 		' If new types are added, look for "Add New FieldType" to find places the code needs changing
 		' The part of the code that is responsible for resolving object references assumes that
 		' all of the object reference field types are grouped together with no other field types
 		' interspersed. In the FieldType Enum the object reference field types are:
 		'   Group, User, Group_User, Group_OptUser, CIType, CIBucket, CIStatus
 		' DO NOT INTERSPERSE ANY NEW FIELD TYPES HERE IN BETWEEN THOSE FIELD TYPES
+		Alpha = Alphanumeric
+		TITLED_GROUP_TYPE = Group_OptUser
+		WorkflowOrigin = Group_OptUser
+		Timestamp = DateTime
+		Bucket = CIBucket
+		Status = CIStatus
+		SelectionList = SelectionListUnrestricted
+		SelectionListExtensible = SelectionListUnrestricted
+		Logic = YesNo
+		Userid = User
+		USER_TYPE = User
 	End Enum
 
 

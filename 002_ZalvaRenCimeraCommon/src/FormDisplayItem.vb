@@ -950,6 +950,7 @@ Public Class FormDisplayItem
         AddItemsHideFinalState
         AddItemsDoNotHideFinalState
         ReverseOrder
+        IgnoreLinkedItems = 12
     End Enum
 
 #Region "ValidLink"

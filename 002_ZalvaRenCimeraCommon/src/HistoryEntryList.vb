@@ -268,6 +268,7 @@ Public Class HistoryEntry
         History
         Indexing
         Html
+        Normal = Export
     End Enum
 
     ''' <summary>

@@ -11,9 +11,15 @@ Partial Public Class ItemType
     ''' data without a Uniqueness element loads as Unique.
     ''' </summary>
     Public Enum UniquenessLevel As Integer
+        ' Aliases are ordered so that ToString still returns the original member names under Mono.
+        NotUnique = NonUnique
         NonUnique = 0
+        UniqueAmongstParentSiblings = UniqueWithinParent
         UniqueWithinParent = 1
         Unique = 2
+        PerType = UniqueWithinParent
+        UniqueAmongstAll = Unique
+        PerBucket = Unique
     End Enum
 
     ''' <summary>
@@ -24,6 +30,8 @@ Partial Public Class ItemType
         Creatable = 0
         Supplemental = 1
         Container = 2
+        Document = Creatable
+        Snapshot = Supplemental
     End Enum
 
     Public Const OBJECTID_PREFIX As String = "TYP"

@@ -33,6 +33,9 @@ Public Class ItemTypes
         All = AllRootBased Or Abstract
 
         OnlyIncludeThoseUsableAsChangeAgent = &H20
+        eNormal = AllNonVersionable
+        eVersioned = AllVersionable
+        eTask = &H40
     End Enum
 
     Public Class ItemAndVersionFieldDefs

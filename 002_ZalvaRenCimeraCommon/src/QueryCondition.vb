@@ -19,6 +19,22 @@ Public Class QueryCondition
     eISNOTNULL = 13
     eINLIKE = 14
     eNOTINLIKE = 15
+    EQ = eEQ
+    eqEqual = eEQ
+    Equal = eEQ
+    [Equals] = eEQ
+    EqualTo = eEQ
+    GreaterThanOrEquals = eGE
+    LaterOrEqualTo = eGE
+    LessThanOrEquals = eLE
+    EarlierOrEqualTo = eLE
+    NotEquals = eNE
+    [In] = eIN
+    _In = eIN
+    InList = eIN
+    IsInList = eIN
+    IsOneOfList = eIN
+    IN_Keaywords = eIN
   End Enum
 
   Private mstrEnum() As String = {"=", ">=", ">", "<=", "<", "<>", "IN", "NOT IN", "LIKE", "LIKE", "LIKE", "LIKE", "ISNULL", "ISNOTNULL", "IN", "NOT IN"}

@@ -56,6 +56,8 @@ Public Class ScheduledJob
     ''' Status is serialized as its integer value, so these numbers must not change.
     ''' </summary>
     Public Enum JobStatus
+        ' Aliases are ordered so that ToString still returns the original member names under Mono.
+        Active = Enabled
         Enabled = 0
         Disabled = 1
         DisabledAfterFailure = 2

@@ -185,8 +185,12 @@ Public Class SharedResourceRequest
   Private meAccess As ResourceAccess
 
   Public Enum ResourceAccess
+    ' Aliases are ordered so that ToString still returns the original member names under Mono.
+    [Shared] = eShared
+    DBManagerReadLock = eShared
     eShared = 1
     eExclusive = 2
+    Exclusive = eExclusive
   End Enum
 
   Public Sub New(ByVal rstrResourceName As String, ByVal rzThread As Thread, ByVal reAccess As ResourceAccess)

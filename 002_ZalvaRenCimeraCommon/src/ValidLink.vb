@@ -22,10 +22,19 @@ Public Class ValidLink
     ''' the member names.
     ''' </summary>
     Public Enum LinkType As Integer
+        ' Aliases are ordered so that ToString still returns the original member names under Mono.
+        Bidirectional = Standard
+        AnyToAny = Standard
         Standard = 0
         NonDirectional = 1
         InterType = 2
+        SetParent = Owner
         Owner = 3
+        OneToAny = NonDirectional
+        Class_Interface = InterType
+        OneToOne = 4
+        CopyRelatedItem = 5
+        Reference = 6
     End Enum
 
 
@@ -568,9 +577,16 @@ Public Class ValidLink
     ''' direction strings. The Description attributes are only display text.
     ''' </summary>
     Public Enum Direction As Integer
+        ' Aliases are ordered so that ToString still returns the original member names under Mono.
+        Forward = F
         <ComponentModel.Description("Forwards")> F = 0
+        Backward = R
+        Reverse = R
         <ComponentModel.Description("Backwards")> R = 1
         <ComponentModel.Description("NonDirectional")> N = 2
+        Out = R
+        Within = N
+        Delivery = 3
     End Enum
 
 

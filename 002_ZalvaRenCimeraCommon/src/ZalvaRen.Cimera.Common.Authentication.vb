@@ -22,6 +22,9 @@ Imports AppShared = ZalvaRen.Cimera.Common.Shared
 		NoLogon = 0
 		[ReadOnly] = 1
 		Standard = 2
+		External = NoLogon
+		LIMITED_ACCESS = [ReadOnly]
+		PSUser = 3
 	End Enum
 
 	Public Const OBJECTID_PREFIX As String = "USR"
