@@ -24,7 +24,7 @@ Public Class FieldDef : Implements ICimeraSerializable, ICimeraSerializableXML
 		Text = Asc("T")
 		Attachments = Asc("X")
 		CimeraObject = Asc("O")
-		Option = Alphanumeric
+		[Option] = Alphanumeric
 		Option_list_op1 = Alphanumeric
 		Date_time_da1 = Alphanumeric
 		BoolList = [Boolean]
