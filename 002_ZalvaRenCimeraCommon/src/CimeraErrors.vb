@@ -586,6 +586,12 @@ Public Class CimeraError
 	End Function
 
 
+	Public Shared Function CIM270(ByVal rstrPlugInMasterPath As String) As CimeraError
+		Return New CimeraError("CIM270" & CimeraError.GetErrorLetterCode(ErrorHandling.RC_Warning),
+						"Plug-in folder '" & rstrPlugInMasterPath & "' not found", "",
+						ErrorHandling.RC_Warning, 0)
+	End Function
+
 	' 4.4.0 
 	Public Shared Function CIM273(ByVal rstrDBID As String, ByVal rintTimesFailed As Integer, ByVal rintSleepBeforeRetryMilliSecs As Integer, ByVal rstrDetailsOfError As String) As CimeraError
         Return New CimeraError("CIM273W", _
@@ -611,12 +617,6 @@ Public Class CimeraError
         Return New CimeraError("CIM278" & CimeraError.GetErrorLetterCode(ErrorHandling.RC_Error), _
                             "Schema file not found for schema level '" & rstrSchemaLevel & "'", _
                             "Path: " & rstrSchemaPath, _
-                            ErrorHandling.RC_Error, 0)
-    End Function
-
-    Public Shared Function CIM270(ByVal rstrPlugInMasterPath As String) As CimeraError
-        Return New CimeraError("CIM270" & CimeraError.GetErrorLetterCode(ErrorHandling.RC_Error), _
-                            "Plug-in folder '" & rstrPlugInMasterPath & "' does not exist", "", _
                             ErrorHandling.RC_Error, 0)
     End Function
 
