@@ -17,7 +17,13 @@ Public Class CILinkData
         Added
         Updated
         Deleted
-        Reverse
+        Unchanged = NoChange
+        Add = Added
+        LinkCreated = Added
+        LinkUpdate = Updated
+        Delete = Deleted
+        LinkDelete = Deleted
+        Reverse = 4
     End Enum
 #End Region
 

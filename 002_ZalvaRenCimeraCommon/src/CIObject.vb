@@ -61,16 +61,31 @@ Public MustInherit Class CIObject
         <Description("Item Stem")> VersionableCIStem = 2
         <Description("Non-Versionable Item OR Stem")> CI = NonVersionableCI + VersionableCIStem
         <Description("Item Version")> CIVersion = 4
-        ' Other names the code uses for the kinds above
-        <Description("Undefined")> eNull = Undefined
-        <Description("Non-versionable Item")> CIIId = NonVersionableCI
-        <Description("Non-versionable Item")> CIItem = NonVersionableCI
-        <Description("Item Stem")> CIIVersion = VersionableCIStem
-        <Description("Item Stem")> CISharedItemSet = VersionableCIStem
-        <Description("Non-Versionable Item OR Stem")> VersionableCIHistorical = CI
 
         ' Versions are different from standard CIs 
         ' Overlap with other OBC type not possible: use flag attributes.
+        eNull = Undefined
+        NVCI = NonVersionableCI
+        ciNonVersionable = NonVersionableCI
+        CIItem = NonVersionableCI
+        CIIId = NonVersionableCI
+        Stem = NonVersionableCI
+        CIS = VersionableCIStem
+        CIStem = VersionableCIStem
+        ciVersionable = VersionableCIStem
+        NonVersionStem = VersionableCIStem
+        CISharedItemSet = VersionableCIStem
+        CIIVersion = VersionableCIStem
+        CIV = CIVersion
+        Version = CIVersion
+        StemOrBase = CI
+        CIUniqueID = CI
+        ass = CI
+        AnyObject = NonVersionableCI Or VersionableCIStem Or CIVersion
+        CIView = AnyObject
+        Item = AnyObject
+        eContentItem = AnyObject
+        VersionableCIHistorical = CI
     End Enum
 
     ''' <summary>

@@ -24,11 +24,27 @@ Public Class FieldDef : Implements ICimeraSerializable, ICimeraSerializableXML
 		Text = Asc("T")
 		Attachments = Asc("X")
 		CimeraObject = Asc("O")
-		' Other names the code uses for the object-reference format
-		UserOpt = CimeraObject
 		[Option] = CimeraObject
-		Group_Option = CimeraObject
+		Option_list_op1 = Alphanumeric
+		Date_time_da1 = Alphanumeric
+		BoolList = [Boolean]
+		Yes_no_yn1 = [Boolean]
+		Number = [Integer]
+		Number_nu1 = [Integer]
+		HTML = History
+		_History_over_time_fr2 = History
+		Text_box_tb1 = Text
+		Attachment = Attachments
+		FileAttachment = Attachments
+		_List_of_file_attachments_fr1 = Attachments
 		User = CimeraObject
+		UserOpt = CimeraObject
+		Group_Option = CimeraObject
+		[Object] = CimeraObject
+		ObjectReference = CimeraObject
+		BusinessFlowState_bf1 = CimeraObject
+		MultipleAttachment = 1
+		[Date] = 2
 	End Enum
 
 	''' <summary>
@@ -64,15 +80,38 @@ Public Class FieldDef : Implements ICimeraSerializable, ICimeraSerializableXML
 		' interspersed. In the FieldType Enum the object reference field types are:
 		'   Group, User, Group_User, Group_OptUser, CIType, CIBucket, CIStatus
 		' DO NOT INTERSPERSE ANY NEW FIELD TYPES HERE IN BETWEEN THOSE FIELD TYPES
-		' Other names the code uses for the types above (the parent/child lookups hold an item
-		' reference)
-		<System.ComponentModel.Description("Selection List (restricted)")> SelectionList = SelectionListRestricted
-		<System.ComponentModel.Description("Selection List (unrestricted)")> SelectionListExtensible = SelectionListUnrestricted
-		<System.ComponentModel.Description("Bucket")> Bucket = CIBucket
-		<System.ComponentModel.Description("Status")> Status = CIStatus
-		<System.ComponentModel.Description("Item Type")> ItemType = CIType
-		<System.ComponentModel.Description("Item reference")> ParentChild = CIObject
-		<System.ComponentModel.Description("Item reference")> ParentChildX = CIObject
+		' Aliases are ordered so that ToString still returns the original member names under Mono.
+		Financial = Float
+		ItemType = CIType
+		GROUP_TYPE = Group
+		WorkflowDestination = Group_User
+		GroupUser = Group_User
+		TITLED_USER_TYPE = Group_User
+		ParentChild = 26
+		ParentChildX = 27
+		Employee = 28
+		CodeSamples = 29
+		Colour = 30
+		ValidLink = 31
+		Hyperlink = 32
+		Cache = 33
+		Citext = 34
+		TimestampUTC = 35
+		FormLayout = 36
+		FileDropbox = 37
+		RichText = 38
+		Counter = [Integer]
+		Alpha = Alphanumeric
+		TITLED_GROUP_TYPE = Group_OptUser
+		WorkflowOrigin = Group_OptUser
+		Timestamp = DateTime
+		Bucket = CIBucket
+		Status = CIStatus
+		SelectionList = SelectionListUnrestricted
+		SelectionListExtensible = SelectionListUnrestricted
+		Logic = YesNo
+		Userid = User
+		USER_TYPE = User
 	End Enum
 
 
