@@ -9,6 +9,8 @@ Imports System.Security.Cryptography
 ''' reached through WCF channels under one base address: UpdateServer, QueryServer,
 ''' FileDownloadServer and FileUploadServer (BasicHttpBinding, the file services streamed).
 ''' Every call hands the server a new ErrorInfo and adds what comes back to the caller's rzErr.
+''' Status arguments go as Nothing: the server makes its own, and a blank CimeraStatus (no schema
+''' level) cannot be deserialized.
 ''' </summary>
 Public Class Session
 
@@ -70,7 +72,7 @@ Public Class Session
             mstrSessionKey = lstrUserObjIDAndSessionKey.Substring(lstrUserObjID.Length + 1)
 
             lzErr = New ErrorInfo
-            lintRC = mzUpdateServer.Security_AuthenticateLogon(rstrDBID, mstrSessionID, SecurityServices.Encrypt(lstrUserObjID, mstrSessionKey), mzCimeraDb, lzUser, lzMemberPrivileges, mzReadPermittedBucketsAndItemTypes, New CimeraStatus, lzErr)
+            lintRC = mzUpdateServer.Security_AuthenticateLogon(rstrDBID, mstrSessionID, SecurityServices.Encrypt(lstrUserObjID, mstrSessionKey), mzCimeraDb, lzUser, lzMemberPrivileges, mzReadPermittedBucketsAndItemTypes, Nothing, lzErr)
             rzErr.AddError(lzErr)
             ' A key the server does not accept comes back as 12 with no message.
             If lintRC > 4 AndAlso lzErr.RC <= 4 Then
@@ -171,7 +173,7 @@ Public Class Session
 
         Try
             lzServerRequests.Add(New ServerRequest_Query(rzQuery, Nothing))
-            lintRC = mzQueryServer.ProcessRequests(New SecurityToken(mstrSessionID, mstrSessionKey), mzCimeraDb, lzServerRequests, mzReadPermittedBucketsAndItemTypes, rzObjectBucket, New CimeraStatus, lzErr)
+            lintRC = mzQueryServer.ProcessRequests(New SecurityToken(mstrSessionID, mstrSessionKey), mzCimeraDb, lzServerRequests, mzReadPermittedBucketsAndItemTypes, rzObjectBucket, Nothing, lzErr)
             rzErr.AddError(lzErr)
             If lintRC > 4 Then
                 Return lintRC
