@@ -46,14 +46,14 @@ Public Class ResourceAccessProfileCollection
 	'  Return a Profile by index or objid
 	'  NOTE:  In .NET, default indexed properties are the best way to expose
 	'  dictionary-like objects that look up a value based on a key.
-	Public ReadOnly Property Item(ByVal rintIndex As Integer) As ResourceAccessProfile
+	Default Public ReadOnly Property Item(ByVal rintIndex As Integer) As ResourceAccessProfile
 		Get
 			' Positional access through the underlying list, unlike the key lookup below.
 			Return CType(List(rintIndex), ResourceAccessProfile)
 		End Get
 	End Property
 
-	Public ReadOnly Property Item(ByVal rstrObjID As String) As ResourceAccessProfile
+	Default Public ReadOnly Property Item(ByVal rstrObjID As String) As ResourceAccessProfile
 		Get
 			Return CType(MyBase.Item(rstrObjID), ResourceAccessProfile)
 		End Get

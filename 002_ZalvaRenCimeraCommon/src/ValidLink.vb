@@ -575,4 +575,39 @@ Public Class ValidLink
 
 
 #End Region
+
+    ''' <summary>
+    ''' Checks the target item against the target part of the valid link in the given direction:
+    ''' for an InterType link the target must have the link's object type and the source's item
+    ''' type (CIM258); otherwise one of the part's type criteria must cover the target's object
+    ''' type and item type or an ancestor of it (CIM260), and, where that criterion lists statuses,
+    ''' a target that has a status must be in one of them (CIM051).
+    ''' </summary>
+    Public Shared Function ValidateTargetCI_ValidTypeCriteria(ByVal rzCache As CacheBase, ByVal rzSourceCI As CIObject, ByVal rzTargetCI As CIObject, ByVal rzValidLink As ValidLink, ByVal reDirection As Direction, ByVal rzErr As ErrorInfo) As Integer
+        If rzValidLink.Type = LinkType.InterType Then
+            If rzTargetCI.ObjType <> rzValidLink.InterTypeObjType OrElse rzTargetCI.CIType <> rzSourceCI.CIType Then
+                Return rzErr.AddError(CimeraError.CIM258(rzCache.CITypes(rzTargetCI.CIType).Name, rzValidLink.ToString))
+            End If
+            Return 0
+        End If
+
+        Dim lzValidTypeCriteria As ValidTypeCriteria = rzValidLink.TargetPart(reDirection).ValidLinkTypes.GetTypeCriteria(rzTargetCI.ObjType, rzCache.CITypes.GetAncestors(rzTargetCI.CIType))
+        If lzValidTypeCriteria Is Nothing Then
+            Return rzErr.AddError(CimeraError.CIM260(rzCache.CITypes(rzTargetCI.CIType).Name, rzTargetCI.ObjType, rzValidLink.ToString))
+        End If
+
+        If rzTargetCI.HasStatus AndAlso lzValidTypeCriteria.ValidStatusList.Count > 0 Then
+            Dim lstrStatusID As String
+            If TypeOf rzTargetCI Is CIVersion Then
+                lstrStatusID = CType(rzTargetCI, CIVersion).CIStatus
+            Else
+                lstrStatusID = CType(rzTargetCI, NonVersionableCI).CIStatus
+            End If
+            If Not lzValidTypeCriteria.ValidStatusList.Contains(lstrStatusID) Then
+                Return rzErr.AddError(CimeraError.CIM051(rzCache.ResolveObjectReferences(rzTargetCI.ToString), rzCache.ToString(lstrStatusID), rzValidLink.ToString, reDirection.ToString, rzCache.ToString(lzValidTypeCriteria.ValidStatusList).ToString(", ")))
+            End If
+        End If
+
+        Return 0
+    End Function
 End Class

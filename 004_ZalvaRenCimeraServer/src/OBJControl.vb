@@ -35,8 +35,9 @@ Public Class OBJControl
             If Not rdrObject.Read Then
                 Return rzErr.AddError(CimeraServerError.CIS003(rstrObjID, rzDBAccessor.DbInfo))
             End If
-            ' A null in either column makes GetString throw, which ends up as CIS001.
-            rzObjectSpec = New ObjectSpec(rdrObject.GetString(0), rdrObject.GetString(1))
+            ' Columns as DBRequest_SELECT_OBJ lists them: id, item type, bucket, status, CI spec,
+            ' CIV spec. Status and CIV spec may be NULL; a NULL elsewhere ends up as CIS001.
+            rzObjectSpec = New ObjectSpec(rdrObject.GetString(0), rdrObject.GetString(4), If(rdrObject.IsDBNull(5), "", rdrObject.GetString(5)), rdrObject.GetString(1), rdrObject.GetString(2), If(rdrObject.IsDBNull(3), "", rdrObject.GetString(3)))
             Return 0
         Catch ex As Exception
             Return rzErr.AddError(CimeraServerError.CIS001(ex))

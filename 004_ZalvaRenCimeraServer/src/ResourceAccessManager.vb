@@ -1448,6 +1448,210 @@ Check_Next_ACL:
 
 #End Region
 
+#Region "Create and Update Security Cache Objects"
+
+    ''' <summary>
+    ''' Creates a user, group or role with the memberships sent for a new user or group, and for a
+    ''' user the initial password, which travels encrypted with the caller's session key. All
+    ''' database steps run first; the in-memory state changes only through the pending RAM updates
+    ''' queued at the end.
+    ''' </summary>
+    Public Function CreateSecurityCacheObject(rzUserCreds As UserCredentials, rstrSessionID As String, rzDataManager As CimeraDataManager, ByRef rzRequest As ServerRequest_CreateSecurityCacheObject, ByRef rzErr As ErrorInfo) As Integer
+        Dim rzCacheObject As CacheObject
+        Dim rzUser As User
+        Dim rstrInitialPassword As String = ""
+        Dim rzPassword As Password = Nothing
+        Dim rzActivity As Activity
+        Dim rintRC As Integer
+
+        Try
+            rzUser = GetUser(rzUserCreds.UserObjectID)
+            If rzUser.IsAdministrator = False Then
+                Return rzErr.AddError(CimeraServerError.CIS091(rzUserCreds.Userid))
+            End If
+
+            rzCacheObject = rzRequest.NewCacheObject
+            rzCacheObject.CacheValidation(mzCache, rzUser, rzErr)
+            If rzErr.RC > RC_NON_CRITICAL_ERROR Then
+                Return rzErr.RC
+            End If
+
+            If TypeOf rzCacheObject Is User Then
+                Try
+                    rstrInitialPassword = rzRequest.GetDecryptedInitialPassword(mzUserSessions(rstrSessionID).SessionKey)
+                Catch ex As Exception
+                    Return rzErr.AddError(CimeraServerError.CIS081(ex))
+                End Try
+                rintRC = ValidateUserCreate(DirectCast(rzCacheObject, User), rstrInitialPassword, rzErr)
+            ElseIf TypeOf rzCacheObject Is Group Then
+                rintRC = ValidateGroupCreate(DirectCast(rzCacheObject, Group), rzDataManager, rzErr)
+            ElseIf TypeOf rzCacheObject Is Role Then
+                rintRC = ValidateRoleCreate(DirectCast(rzCacheObject, Role), rzDataManager, rzErr)
+            End If
+            If rintRC > RC_NON_CRITICAL_ERROR Then
+                Return rintRC
+            End If
+
+            rzActivity = New Activity(rstrSessionID, rzUserCreds.UserObjectID, Activity.GetActivityType(Activity.ActivityMode.eCreate, rzCacheObject), New ReasonInfo)
+
+            ' The object ID is given here, so the password and memberships are written after it.
+            rintRC = rzDataManager.CreateCacheObject(rzCacheObject, rzUser, rzActivity, rzErr)
+            If rintRC > RC_NON_CRITICAL_ERROR Then
+                Return rintRC
+            End If
+            rzActivity.SetPrimaryObject(rzCacheObject.ObjectID, rzCacheObject.ToString)
+
+            If TypeOf rzCacheObject Is User Then
+                rzPassword = New Password(rzCacheObject.ObjectID, SecurityServices.GetKeyFromPassword(rstrInitialPassword))
+                rintRC = PasswordControl.SetUserPassword(rzDataManager.DBAccessor, rzPassword, True, Nothing, rzErr)
+                If rintRC > RC_NON_CRITICAL_ERROR Then
+                    Return rintRC
+                End If
+            End If
+
+            ' Only users and groups are members of groups.
+            If rzRequest.NewMemberPrivileges Is Nothing = False AndAlso TypeOf rzCacheObject Is Role = False Then
+                rintRC = GroupMembershipControl.CreateGroupMemberships(rzDataManager.DBAccessor, mzCache, rzActivity, rzRequest.NewMemberPrivileges.GroupMemberships, rzCacheObject, rzErr)
+                If rintRC > RC_NON_CRITICAL_ERROR Then
+                    Return rintRC
+                End If
+            End If
+
+            rintRC = TransactionLogControl.WriteActivity(rzDataManager.DBAccessor, rzActivity, rzErr)
+            If rintRC > RC_NON_CRITICAL_ERROR Then
+                Return rintRC
+            End If
+
+            If TypeOf rzCacheObject Is User Then
+                rzDataManager.AddRAMAction(New PendingRamUpdate_AddUserToIndex(rzCacheObject.ObjectID, DirectCast(rzCacheObject, User).Userid))
+                rzDataManager.AddRAMAction(New PendingRamUpdate_SetPassword(rzPassword))
+            End If
+            If rzRequest.NewMemberPrivileges Is Nothing = False AndAlso TypeOf rzCacheObject Is Role = False Then
+                rzDataManager.AddRAMAction(New PendingRamUpdate_AddGroupMemberships(rzCacheObject.ObjectID, rzRequest.NewMemberPrivileges.GroupMemberships))
+            End If
+
+            Return RC_SUCCESS
+
+        Catch ex As RAMIntegrityException
+            Throw
+        Catch ex As CacheIntegrityException
+            Throw
+        Catch ex As Exception
+            Return rzErr.AddError(CimeraServerError.CIS001(ex))
+        End Try
+
+    End Function
+
+    ''' <summary>
+    ''' Updates a user, group or role, and the memberships sent with a user or group update. An
+    ''' administrator may change anything; other users only their own user, and only in what
+    ''' User.IsAdministrativelyChanged leaves out. The in-memory memberships and userid index change
+    ''' only through the pending RAM updates queued at the end.
+    ''' </summary>
+    Public Function UpdateSecurityCacheObject(rzUserCreds As UserCredentials, rstrSessionID As String, rzDataManager As CimeraDataManager, ByRef rzRequest As ServerRequest_UpdateSecurityCacheObject, ByRef rzErr As ErrorInfo) As Integer
+        Dim rzUpdatedCacheObject As CacheObject
+        Dim rzOriginalCacheObject As CacheObject
+        Dim rzOriginalMemberPrivileges As MemberPrivileges
+        Dim rzUpdatedMemberPrivileges As MemberPrivileges = Nothing
+        Dim rblnObjectChanged As Boolean
+        Dim rzActivity As Activity
+        Dim rintRC As Integer
+
+        Try
+            rzUpdatedCacheObject = rzRequest.UpdatedCacheObject
+            If mzCache.Exists(rzUpdatedCacheObject.ObjectID) = False Then
+                Return rzErr.AddError(CimeraServerError.CIS003(rzUpdatedCacheObject.ObjectID, rzDataManager.DBAccessor.DbInfo))
+            End If
+            rzOriginalCacheObject = mzCache.GetCachedObject(rzUpdatedCacheObject.ObjectID)
+
+            ' A role update carries no memberships; they then stay as they are.
+            If TypeOf rzRequest Is ServerRequest_UpdateUser Then
+                rzUpdatedMemberPrivileges = DirectCast(rzRequest, ServerRequest_UpdateUser).UpdatedUserPrivs
+            ElseIf TypeOf rzRequest Is ServerRequest_UpdateGroup Then
+                rzUpdatedMemberPrivileges = DirectCast(rzRequest, ServerRequest_UpdateGroup).UpdatedGroupPrivs
+            End If
+            If mzGroupMembershipsUmbrella.GroupMembers.Exists(rzUpdatedCacheObject.ObjectID) Then
+                rzOriginalMemberPrivileges = New MemberPrivileges(mzGroupMembershipsUmbrella.GroupMembers(rzUpdatedCacheObject.ObjectID).GroupMemberships)
+            Else
+                rzOriginalMemberPrivileges = New MemberPrivileges()
+            End If
+            If rzUpdatedMemberPrivileges Is Nothing Then rzUpdatedMemberPrivileges = rzOriginalMemberPrivileges
+
+            If GetUser(rzUserCreds.UserObjectID).IsAdministrator = False Then
+                If rzUpdatedCacheObject.ObjectID <> rzUserCreds.UserObjectID OrElse TypeOf rzUpdatedCacheObject Is User = False _
+                    OrElse DirectCast(rzUpdatedCacheObject, User).IsAdministrativelyChanged(DirectCast(rzOriginalCacheObject, User), rzOriginalMemberPrivileges, rzUpdatedMemberPrivileges) Then
+                    Return rzErr.AddError(CimeraServerError.CIS091(rzUserCreds.Userid))
+                End If
+            End If
+
+            ' A copy read before a later update is refused, and so is a request that changes nothing.
+            If rzOriginalCacheObject.CacheUpdateLevel <> rzUpdatedCacheObject.CacheUpdateLevel Then
+                Return rzErr.AddError(CimeraServerError.CIS100(rzOriginalCacheObject.ObjectID))
+            End If
+            rblnObjectChanged = rzUpdatedCacheObject.IsChanged(rzOriginalCacheObject)
+            If rblnObjectChanged = False AndAlso rzOriginalMemberPrivileges.IsChanged(rzUpdatedMemberPrivileges) = False Then
+                Return rzErr.AddError(CimeraServerError.CIS129(rzOriginalCacheObject.CacheType, rzOriginalCacheObject.CacheObjectName))
+            End If
+
+            rzUpdatedCacheObject.CacheValidation(mzCache, GetUser(rzUserCreds.UserObjectID), rzErr)
+            If rzErr.RC > RC_NON_CRITICAL_ERROR Then
+                Return rzErr.RC
+            End If
+            If TypeOf rzUpdatedCacheObject Is User Then
+                rintRC = Math.Max(ValidateUserUpdate(DirectCast(rzUpdatedCacheObject, User), DirectCast(rzOriginalCacheObject, User), rzDataManager, rzErr),
+                                  ValidateMemberPrivilegesUpdate(DirectCast(rzUpdatedCacheObject, User), rzOriginalMemberPrivileges, rzUpdatedMemberPrivileges, rzErr))
+            ElseIf TypeOf rzUpdatedCacheObject Is Group Then
+                rintRC = ValidateGroupUpdate(DirectCast(rzUpdatedCacheObject, Group), DirectCast(rzOriginalCacheObject, Group), rzDataManager, rzErr)
+            ElseIf TypeOf rzUpdatedCacheObject Is Role Then
+                rintRC = ValidateRoleUpdate(DirectCast(rzUpdatedCacheObject, Role), DirectCast(rzOriginalCacheObject, Role), rzDataManager, rzErr)
+            End If
+            If rintRC > RC_NON_CRITICAL_ERROR Then
+                Return rintRC
+            End If
+
+            rzActivity = New Activity(rstrSessionID, rzUserCreds.UserObjectID, Activity.GetActivityType(Activity.ActivityMode.eUpdate, rzUpdatedCacheObject), New ReasonInfo)
+            rzActivity.SetPrimaryObject(rzUpdatedCacheObject.ObjectID, rzOriginalCacheObject.ToString)
+
+            If rblnObjectChanged Then
+                rintRC = rzDataManager.UpdateCacheObject(rzUpdatedCacheObject, rzActivity, rzErr)
+                If rintRC > RC_NON_CRITICAL_ERROR Then
+                    Return rintRC
+                End If
+            End If
+
+            rintRC = GroupMembershipControl.UpdateGroupMemberships(rzDataManager.DBAccessor, mzCache, rzActivity, rzOriginalMemberPrivileges.GroupMemberships, rzUpdatedMemberPrivileges.GroupMemberships, rzUpdatedCacheObject, rzErr)
+            If rintRC > RC_NON_CRITICAL_ERROR Then
+                Return rintRC
+            End If
+
+            rintRC = TransactionLogControl.WriteActivity(rzDataManager.DBAccessor, rzActivity, rzErr)
+            If rintRC > RC_NON_CRITICAL_ERROR Then
+                Return rintRC
+            End If
+
+            ' A changed userid moves the index entry, which is removed by the old upper-cased userid.
+            If TypeOf rzUpdatedCacheObject Is User AndAlso DirectCast(rzUpdatedCacheObject, User).Userid <> DirectCast(rzOriginalCacheObject, User).Userid Then
+                rzDataManager.AddRAMAction(New PendingRamUpdate_RemoveUserFromIndex(DirectCast(rzOriginalCacheObject, User).Userid.ToUpper))
+                rzDataManager.AddRAMAction(New PendingRamUpdate_AddUserToIndex(rzUpdatedCacheObject.ObjectID, DirectCast(rzUpdatedCacheObject, User).Userid))
+            End If
+            If rzOriginalMemberPrivileges.IsChanged(rzUpdatedMemberPrivileges) Then
+                rzDataManager.AddRAMAction(New PendingRamUpdate_UpdateGroupMemberships(rzUpdatedCacheObject.ObjectID, rzUpdatedMemberPrivileges.GroupMemberships))
+            End If
+
+            Return RC_SUCCESS
+
+        Catch ex As RAMIntegrityException
+            Throw
+        Catch ex As CacheIntegrityException
+            Throw
+        Catch ex As Exception
+            Return rzErr.AddError(CimeraServerError.CIS001(ex))
+        End Try
+
+    End Function
+
+#End Region
+
 #Region "Delete Security Cache Object"
 
     Public Function DeleteSecurityCacheObject(rzUserCreds As UserCredentials, rstrSessionID As String, rzDataManager As CimeraDataManager, ByRef rzRequest As ServerRequest_DeleteSecurityCacheObject, ByRef rzErr As ErrorInfo) As Integer

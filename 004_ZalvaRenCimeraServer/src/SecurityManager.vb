@@ -281,6 +281,26 @@ Public Class Password
             Return mstrPassword
         End Get
     End Property
+
+    ''' <summary>
+    ''' The stored key, as SecurityServices.GetKeyFromPassword made it from the password: the key
+    ''' a logon's session key is encrypted with, and what a given current password is checked
+    ''' against.
+    ''' </summary>
+    Public ReadOnly Property g() As String
+        Get
+            Return mstrPassword
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The form written to PSWPassword: the stored key itself, never the clear password.
+    ''' </summary>
+    Public ReadOnly Property SecurelyEncoded() As String
+        Get
+            Return mstrPassword
+        End Get
+    End Property
 End Class
 
 Public Class UserSessionCollection
