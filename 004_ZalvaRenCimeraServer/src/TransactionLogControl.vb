@@ -360,4 +360,11 @@ Public Class TransactionLogControl
 
     End Function
 
+    ''' <summary>
+    ''' Action types as they are read back from ACT, with the values Action.ActionType gives them.
+    ''' </summary>
+    Public Enum ActionType
+        AddLink = Action.ActionType.eAction_CreateCILink
+    End Enum
+
 End Class
