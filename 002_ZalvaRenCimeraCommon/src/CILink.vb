@@ -207,6 +207,13 @@ Public Class CILink
     Return mzFields.SerializeUserFields = rzOtherLink.Fields.SerializeUserFields
   End Function
 
+  ''' <summary>
+  ''' A new link not yet stored: its created and updated times are set when it is written.
+  ''' </summary>
+  Public Sub New(ByVal rstrObjID As String, ByVal reLinkDetail As ge_CILinkDetail, ByVal rzValidLinkKey As ValidLinkKey, ByVal rstrSourceObjID As String, ByVal rstrTargetObjID As String)
+    Me.New(rstrObjID, reLinkDetail, rzValidLinkKey, rstrSourceObjID, rstrTargetObjID, "", "")
+  End Sub
+
 #End Region
 
 #End Region

@@ -221,10 +221,11 @@ Public Enum DBDataType
     nvarchar = 3
     [String] = nvarchar
     UnicodeString255 = nvarchar
+    ' The schema read from a database gives MemoVariable for a wide text column with a length
+    MemoVariable = nvarchar
 
     LongText = 4
     Text = LongText
-    MemoVariable = LongText
     MemoFixed = LongText
 
     Int8 = 5

@@ -1130,6 +1130,30 @@ Public Class FieldDef : Implements ICimeraSerializable, ICimeraSerializableXML
 		Return ""
 	End Function
 
+	''' <summary>
+	''' The format override that renders a value of this type as text the database takes for its
+	''' column (see ItemTypes.GetDBSchemaForExtractedDB): plain numbers, ISO dates and times, and
+	''' 1/0 for Yes/No. Other types keep their usual formatting ("").
+	''' </summary>
+	Public Shared Sub GetDBStringFormatFromFieldType(ByVal reFieldType As FieldType, ByVal reDBType As DbInfo.DBSystemType, ByRef rstrFormat As String)
+		Select Case reFieldType
+			Case FieldType.Integer, FieldType.Hexadecimal
+				rstrFormat = "0"
+			Case FieldType.Float
+				rstrFormat = "R"
+			Case FieldType.Date
+				rstrFormat = "yyyy-MM-dd"
+			Case FieldType.DateTime
+				rstrFormat = "yyyy-MM-dd HH:mm:ss"
+			Case FieldType.Time
+				rstrFormat = "HH:mm:ss"
+			Case FieldType.YesNo
+				rstrFormat = "1,0"
+			Case Else
+				rstrFormat = ""
+		End Select
+	End Sub
+
 #End Region
 
 End Class

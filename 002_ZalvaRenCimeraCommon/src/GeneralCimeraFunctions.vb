@@ -101,4 +101,21 @@ Public Module GeneralCimeraFunctions
 
     End Class
 
+    ''' <summary>
+    ''' The value of a field of rzLiveObject (or the items linked through a link set) formatted for
+    ''' export, with rstrFormatOverride in place of the display format; the link targets come back
+    ''' in rzLinkTargetList.
+    ''' </summary>
+    Public Function GetValueFormattedFromLiveObject_(ByVal rzLiveObject As LiveObject, ByVal rzCache As CacheBase, ByVal rzObjectBucket As LiveObjects, ByVal rstrFieldID As String, ByVal rstrFormatOverride As String, ByVal rintTruncateValueAtLength As Integer, ByVal rblnTruncateValueAtCRLF As Boolean, ByRef rzLinkTargetList As KeyList) As String
+        Dim lzObjectSpecs As New ObjectSpecs
+        If rzObjectBucket IsNot Nothing Then
+            For Each lzObject As LiveObject In rzObjectBucket
+                If TypeOf lzObject Is CIObject Then lzObjectSpecs.AddIfNotPresent(CType(lzObject, CIObject).ToObjectSpec)
+            Next
+        End If
+        Dim lzValue As ValueAndLinkTargets = rzLiveObject.GetValueAndLinkTargets(LiveObject.Format.FormatValueForExport, rzCache, lzObjectSpecs, rstrFieldID, rstrFormatOverride, rintTruncateValueAtLength, rblnTruncateValueAtCRLF)
+        rzLinkTargetList = lzValue.LinkTargetList
+        Return lzValue.Value
+    End Function
+
 End Module

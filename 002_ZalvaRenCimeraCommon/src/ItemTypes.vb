@@ -1021,5 +1021,60 @@ Public Class ItemTypes
 
     End Sub
 
+    ''' <summary>
+    ''' The item tables of an extract database: one per creatable item type and kind of item, keyed
+    ''' by the type's ObjectID, "_" and the prefix of its items' ObjectIDs ("CI" for a
+    ''' non-versionable type, "CIS" and "CIV" for a versionable one) and named from rstrTablePrefix,
+    ''' the type's ObjectID and that prefix. Each field has a column keyed by its ID and named from
+    ''' it without "FLD:" and the system marker, so FLD:A$CIOBJID gives CIOBJID. Version tables also
+    ''' get the stem's ID, name, bucket and item type.
+    ''' </summary>
+    Public Function GetDBSchemaForExtractedDB(ByVal rzDBInfo As DbInfo, ByVal rstrTablePrefix As String) As DBSchema
+        Dim lzDBSchema As New DBSchema(New SchemaLevel("0.0.0"))
+        For Each lzType As ItemType In Me.mzBuiltTypes
+            If lzType.IsCreatable Then
+                If lzType.IsVersionable Then
+                    lzDBSchema.Tables.Add(GetDBTableForExtractedDB(lzType, "CIS", lzType.CIFields, rstrTablePrefix), lzType.ObjectID & "_CIS")
+                    Dim lzTable As DBTable = GetDBTableForExtractedDB(lzType, "CIV", lzType.CIVFields, rstrTablePrefix)
+                    For Each lstrColumn As String In New String() {"FLD:A$CIVCIID", "Stem_Name", "Stem_Bucket", "Stem_ItemType"}
+                        If Not lzTable.Columns.Exists(lstrColumn) Then lzTable.Columns.Add(New DBColumn(lstrColumn.Replace("FLD:A$", ""), DBDataType.String, True, 255), lstrColumn)
+                    Next
+                    lzDBSchema.Tables.Add(lzTable, lzType.ObjectID & "_CIV")
+                Else
+                    lzDBSchema.Tables.Add(GetDBTableForExtractedDB(lzType, "CI", lzType.CIFields, rstrTablePrefix), lzType.ObjectID & "_CI")
+                End If
+            End If
+        Next
+        Return lzDBSchema
+    End Function
+
+    Private Shared Function GetDBTableForExtractedDB(ByVal rzItemType As ItemType, ByVal rstrItemPrefix As String, ByVal rzFieldDefs As FieldDefCollection, ByVal rstrTablePrefix As String) As DBTable
+        Dim lzTable As New DBTable((rstrTablePrefix & rzItemType.ObjectID & "_" & rstrItemPrefix).ToValidSqlObjectName)
+        lzTable.Key = rzItemType.ObjectID & "_" & rstrItemPrefix
+        For Each lzFieldDef As FieldDef In rzFieldDefs
+            Dim lzColumn As New DBColumn(lzFieldDef.ID.Substring(Math.Max(4, lzFieldDef.ID.IndexOf("$"c) + 1)).ToValidSqlObjectName, DBDataType.String, lzFieldDef.ID <> "FLD:A$CIOBJID", 255)
+            ' Values are written as FieldDef.GetDBStringFormatFromFieldType renders them.
+            Select Case lzFieldDef.Type
+                Case FieldDef.FieldType.Alphanumeric, FieldDef.FieldType.SelectionListRestricted, FieldDef.FieldType.SelectionListUnrestricted
+                    If lzFieldDef.TextLength > 0 Then lzColumn.TextLength = lzFieldDef.TextLength
+                Case FieldDef.FieldType.Text, FieldDef.FieldType.History, FieldDef.FieldType.Attachments
+                    lzColumn.DataType = DBDataType.Text
+                Case FieldDef.FieldType.Integer, FieldDef.FieldType.Hexadecimal
+                    lzColumn.DataType = DBDataType.Integer64
+                Case FieldDef.FieldType.Float
+                    lzColumn.DataType = DBDataType.Float
+                Case FieldDef.FieldType.Date
+                    lzColumn.DataType = DBDataType.Date
+                Case FieldDef.FieldType.DateTime
+                    lzColumn.DataType = DBDataType.DateTime
+                Case FieldDef.FieldType.YesNo
+                    lzColumn.DataType = DBDataType.Logical
+            End Select
+            lzTable.Columns.Add(lzColumn, lzFieldDef.ID)
+        Next
+        lzTable.AddIndexForColumn("FLD:A$CIOBJID", True, False, False, False)
+        Return lzTable
+    End Function
+
 
 End Class

@@ -826,4 +826,15 @@ End Class
 
 #End Region
 
+  ''' <summary>
+  ''' Compare with the results handed back one list each: items only in rzCompareWithStrings, items
+  ''' only in this list, and the shared items.
+  ''' </summary>
+  Public Sub Compare(ByVal rzCompareWithStrings As Strings, ByRef rzAdditions As Strings, ByRef rzDeletions As Strings, ByRef rzMatches As Strings)
+    Dim lzResults As StringsListComparisonResults = Compare(rzCompareWithStrings)
+    rzAdditions = lzResults.Additions
+    rzDeletions = lzResults.Deletions
+    rzMatches = lzResults.Matches
+  End Sub
+
 End Class

@@ -586,4 +586,18 @@ Partial Public Class CIControl
 		End Try
 	End Function
 
+	''' <summary>
+	''' With no delay: every stem changed since rzLastDateTime.
+	''' </summary>
+	Public Shared Function GetUpdatedCIsReader(ByVal rzDBAccessor As DBAccessor, ByVal rzLastDateTime As CimeraDateTime, ByRef rzUpdatedCIsReader As CIReader, ByVal rzErr As ErrorInfo) As Integer
+		Return GetUpdatedCIsReader(rzDBAccessor, rzLastDateTime, 0, rzUpdatedCIsReader, rzErr)
+	End Function
+
+	''' <summary>
+	''' With no delay: every version changed since rzLastDateTime.
+	''' </summary>
+	Public Shared Function GetUpdatedCIVsReader(ByVal rzDBAccessor As DBAccessor, ByVal rzLastDateTime As CimeraDateTime, ByRef rzUpdatedCIVsReader As CIReader, ByVal rzErr As ErrorInfo) As Integer
+		Return GetUpdatedCIVsReader(rzDBAccessor, rzLastDateTime, 0, rzUpdatedCIVsReader, rzErr)
+	End Function
+
 End Class

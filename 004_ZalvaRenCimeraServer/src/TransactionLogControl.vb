@@ -360,4 +360,11 @@ Public Class TransactionLogControl
 
     End Function
 
+    ''' <summary>
+    ''' Action types as their callers name them, with the values written to ACTType.
+    ''' </summary>
+    Public Enum ActionType
+        AddLink = Action.ActionType.eAction_CreateCILink
+    End Enum
+
 End Class
