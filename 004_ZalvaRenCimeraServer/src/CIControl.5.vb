@@ -406,7 +406,7 @@ Partial Public Class CIControl
                     'Log activity: Action for changes.
                     Dim lFieldActions As New FieldActionsList
                     lFieldActions.Add(rzCache, lFieldDefs, lDisplayItems, rzOriginalCI.Fields, FieldActionsList.eActionMode.Created)
-                    Dim lAction As New Action(rzActivity.ID, lCheckOutDate.ToString, Action.ActionType.Update, rzOriginalCI.ObjectID, rzOriginalCI.ToString, , , , , lFieldActions)
+                    Dim lAction As New Action(rzActivity.ID, lCheckOutDate.ToString, Action.ActionType.Update, rzOriginalCI.ObjectID, rzOriginalCI.ToString, "", "", "", "", lFieldActions)
 
                     rzActivity.Actions.Add(lAction)
 
