@@ -361,7 +361,7 @@ Public Class TransactionLogControl
     End Function
 
     ''' <summary>
-    ''' Action types as they are read back from ACT, with the values Action.ActionType gives them.
+    ''' Action types as their callers name them, with the values written to ACTType.
     ''' </summary>
     Public Enum ActionType
         AddLink = Action.ActionType.eAction_CreateCILink
