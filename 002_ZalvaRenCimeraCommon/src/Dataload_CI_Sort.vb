@@ -8,6 +8,56 @@ Public Class DataloadRow
     Public Sub New(rCols As List(Of DataloadCol))
         _Cols = rCols
     End Sub
+
+    ''' <summary>
+    ''' Sets the row's field values and links on the item as pending changes, so IsChanged tells
+    ''' whether the row differs from it. A field the item does not hold yet is added. Links of a
+    ''' column are synchronised (other targets deleted) unless the column says not to.
+    ''' </summary>
+    Public Sub LoadDataIntoItem(rzItem As CIObject)
+        For i As Integer = 0 To Me.Count - 1
+            If TypeOf Me(i) Is DataloadRowValueField Then
+                SetFieldValue(rzItem.Fields, DirectCast(Me(i), DataloadRowValueField))
+            ElseIf TypeOf Me(i) Is DataloadRowValueLinks Then
+                Dim zCol As DataloadColLink = DirectCast(Cols(i), DataloadColLink)
+                Dim zTargets As New KeyList
+                For Each zLink As DataloadRowValueLink In DirectCast(Me(i), DataloadRowValueLinks).Links
+                    zTargets.Add(zLink.TargetId)
+                    Dim zLinkData As CILinkData = rzItem.LinkSets.FindLink(zCol.Id, zLink.TargetId)
+                    Dim zCILink As CILink
+                    If zLinkData Is Nothing Then
+                        zCILink = rzItem.LinkSets.CreateLink(zCol.Id, zLink.TargetId)
+                    Else
+                        ' Creating it again undeletes a link marked Deleted.
+                        If zLinkData.ChangeType = CILinkData.LinkChange.Deleted Then rzItem.LinkSets.CreateLink(zCol.Id, zLink.TargetId)
+                        zCILink = zLinkData.CILink
+                    End If
+                    For Each zField As DataloadRowValueField In zLink.LinkFields
+                        SetFieldValue(zCILink.Fields, zField)
+                    Next
+                Next
+                If Not zCol.DontSync AndAlso rzItem.LinkSets.Exists(zCol.Id) Then
+                    Dim zCILinks As CILinkDataCollection = rzItem.LinkSets(zCol.Id).CILinks
+                    Dim zToDelete As New KeyList
+                    For Each zLinkData As CILinkData In zCILinks
+                        If zLinkData.ChangeType <> CILinkData.LinkChange.Deleted AndAlso Not zTargets.Contains(zLinkData.CILink.TargetObjectID) Then
+                            zToDelete.Add(zLinkData.ObjectID)
+                        End If
+                    Next
+                    For Each zstrLinkObjID As String In zToDelete
+                        zCILinks.Delete(zstrLinkObjID)
+                    Next
+                End If
+            End If
+        Next
+    End Sub
+
+    Private Shared Sub SetFieldValue(rzFields As FieldDataCollection, rzValue As DataloadRowValueField)
+        If Not rzFields.Exists(rzValue.Id) Then
+            rzFields.Add(New FieldData(rzValue.Id, ""))
+        End If
+        rzFields(rzValue.Id).Value = rzValue.Value
+    End Sub
 End Class
 
 ''' <summary>

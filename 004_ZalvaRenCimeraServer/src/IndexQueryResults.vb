@@ -72,7 +72,7 @@ Public Class IndexQueryResults
         '   (2) for each item returned, find those fields matching
         '   (3) for each field returned, map which of those are attachments, and info respective to those attachments
         '   (4) build up the results with the fields, with attachment info in some cases.
-        Dim lzPage As New IndexQueryPage()
+        Dim lzPage As New IndexQueryPage(mzHits.TotalHits)
         Dim lintStart As Integer = CInt(((rintPage - 1) * mintResultsPerPage))
         Dim lintEnd As Integer = Math.Min(mzHits.ScoreDocs.Length, lintStart + mintResultsPerPage) - 1
 
