@@ -333,4 +333,11 @@ Public Class ScheduleControl
     End Try
   End Function
 
+  ''' <summary>
+  ''' The name SchedulerNEW uses for SetRunDates.
+  ''' </summary>
+  Public Shared Function ReScheduleJob(ByVal rzDBAccessor As DBAccessor, ByVal rstrJobID As String, ByVal rzLastRun As CimeraDateTime, ByVal rzNextRun As CimeraDateTime, ByRef rzErr As ErrorInfo) As Integer
+    Return SetRunDates(rzDBAccessor, rstrJobID, rzLastRun, rzNextRun, rzErr)
+  End Function
+
 End Class

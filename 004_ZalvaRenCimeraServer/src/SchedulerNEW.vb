@@ -377,7 +377,7 @@ Public Class SchedulerNEW
 
 		If mzConfig.EmailAddressNotifyOnError = "" Then Return
 
-		mzCimeraDBManager.SendNotification(New EmailNotificationSchedulerStoppedDueToError(mzCimeraDBManager.CimeraDb.DBID, mzConfig.EmailAddressNotifyOnError, "Job Scheduler", rstrErrorMsg))
+		mzCimeraDBManager.SendNotification(New EmailNotificationSchedulerStoppedDueToError(mzCimeraDBManager.CimeraDb, mzConfig.EmailAddressNotifyOnError, "Job Scheduler", rstrErrorMsg))
 	End Sub
 
 	Private Function GetPendingJobs() As ScheduledJobCollection
@@ -420,7 +420,7 @@ Public Class SchedulerNEW
 		End If
 		If lstrNotifyees.Count > 0 Then
 			For Each Notifyee As String In lstrNotifyees
-				lintRC = mzCimeraDBManager.SendNotification(New EmailNotificationScheduledJob(mzCimeraDBManager.CimeraDb.DBID, Notifyee, "Job Scheduler", rTask.Job.ObjectID, rTask.Job.Name, rTask.TaskRc, rTask.Msgs.ToString()))
+				lintRC = mzCimeraDBManager.SendNotification(New EmailNotificationScheduledJob(mzCimeraDBManager.CimeraDb, Notifyee, "Job Scheduler", rTask.Job.ObjectID, rTask.Job.Name, rTask.TaskRc, rTask.Msgs.ToString()))
 				If lintRC > 4 Then
 					mzLog.Write("Unable to queue email notifications for job " & rTask.Job.Name & " (" & rTask.Job.ObjectID & ")")
 				End If

@@ -102,4 +102,13 @@ Public MustInherit Class SchedulerTask
         Return mTextLog.ToString
     End Function
 
+    ''' <summary>
+    ''' The log text written so far (SchedulerNEW's name for it).
+    ''' </summary>
+    Public ReadOnly Property Msgs As Text.StringBuilder
+        Get
+            Return mTextLog
+        End Get
+    End Property
+
 End Class
