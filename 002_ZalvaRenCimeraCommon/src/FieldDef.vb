@@ -24,7 +24,7 @@ Public Class FieldDef : Implements ICimeraSerializable, ICimeraSerializableXML
 		Text = Asc("T")
 		Attachments = Asc("X")
 		CimeraObject = Asc("O")
-		[Option] = Alphanumeric
+		[Option] = CimeraObject
 		Option_list_op1 = Alphanumeric
 		Date_time_da1 = Alphanumeric
 		BoolList = [Boolean]
@@ -74,6 +74,12 @@ Public Class FieldDef : Implements ICimeraSerializable, ICimeraSerializableXML
 		<System.ComponentModel.Description("Item Type")> CIType = 23
 		<System.ComponentModel.Description("Bucket")> CIBucket = 24
 		<System.ComponentModel.Description("Status")> CIStatus = 25
+		' If new types are added, look for "Add New FieldType" to find places the code needs changing
+		' The part of the code that is responsible for resolving object references assumes that
+		' all of the object reference field types are grouped together with no other field types
+		' interspersed. In the FieldType Enum the object reference field types are:
+		'   Group, User, Group_User, Group_OptUser, CIType, CIBucket, CIStatus
+		' DO NOT INTERSPERSE ANY NEW FIELD TYPES HERE IN BETWEEN THOSE FIELD TYPES
 		' Aliases are ordered so that ToString still returns the original member names under Mono.
 		Financial = Float
 		ItemType = CIType
@@ -95,12 +101,6 @@ Public Class FieldDef : Implements ICimeraSerializable, ICimeraSerializableXML
 		FileDropbox = 37
 		RichText = 38
 		Counter = [Integer]
-		' If new types are added, look for "Add New FieldType" to find places the code needs changing
-		' The part of the code that is responsible for resolving object references assumes that
-		' all of the object reference field types are grouped together with no other field types
-		' interspersed. In the FieldType Enum the object reference field types are:
-		'   Group, User, Group_User, Group_OptUser, CIType, CIBucket, CIStatus
-		' DO NOT INTERSPERSE ANY NEW FIELD TYPES HERE IN BETWEEN THOSE FIELD TYPES
 		Alpha = Alphanumeric
 		TITLED_GROUP_TYPE = Group_OptUser
 		WorkflowOrigin = Group_OptUser
