@@ -25,8 +25,8 @@ Public MustInherit Class Log
     Dim strLogFileDir As String
 
     LogEnabled = True
-    strLogFileDir = GetLogFileRootDirectory() & "\"
-    If rstrSubDir <> "" Then strLogFileDir &= rstrSubDir & "\"
+    strLogFileDir = GetLogFileRootDirectory() & System.IO.Path.DirectorySeparatorChar
+    If rstrSubDir <> "" Then strLogFileDir &= rstrSubDir.Replace("\"c, System.IO.Path.DirectorySeparatorChar) & System.IO.Path.DirectorySeparatorChar
     _FilePath = strLogFileDir & rstrLogFileName & ".txt"
 
     'If Log Directory doesn't exist, create it
