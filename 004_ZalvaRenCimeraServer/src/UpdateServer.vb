@@ -52,6 +52,7 @@ Partial Public Class UpdateServer
       ' load tags from RepositoryDrivers
       ' BEG ******************************
       Dim intWorstRC As Integer = 0
+      Dim intStarted As Integer = 0
       mzCimeraDBManagers = New CimeraDatabaseManagerCollection
       For Each zCimeraDb As CimeraDb In mzCimeraDbs
 
@@ -60,8 +61,14 @@ Partial Public Class UpdateServer
           mzCimeraDBManagers.Add(zCimeraDBManager)
           intRC = zCimeraDBManager.Start(rzErr)
           If intRC > intWorstRC Then intWorstRC = intRC
+          If intRC <= 4 Then intStarted += 1
         End If
       Next
+      ' Every database failed: the server has not started (CIS017 is added below)
+      If intStarted = 0 AndAlso intWorstRC > 4 Then
+        mzMsgMgr.Stop()
+        Return intWorstRC
+      End If
       meStatus = CimeraStatus.DBStatus.Running
 
       If intWorstRC > 4 Then Return rzErr.AddError(CimeraServerError.CIS122())
