@@ -310,8 +310,9 @@ Partial Public Class UpdateServer
       Dim intRC As Integer
       Dim zCimeraDBManager As CimeraDatabaseManager = Nothing
 
-      intRC = GetCimeraDatabaseManager(rstrDBID, zCimeraDBManager, rzErr)
-      If intRC > 4 Then Return intRC
+      ' Not GetCimeraDatabaseManager: that finds only running managers, and this starts a stopped one
+      If Not mzCimeraDBManagers.Exists(rstrDBID) Then Return rzErr.AddError(CimeraServerError.CIS092(rstrDBID))
+      zCimeraDBManager = mzCimeraDBManagers(rstrDBID)
 
       intRC = zCimeraDBManager.Start(rzErr)
       Return intRC
