@@ -111,7 +111,6 @@ Public Class CimeraDatabaseManager
 
         ' Stop the Scheduler
         mzScheduler.Stop(True, Nothing, rzErr)
-        mzScheduler = Nothing
         meSystemStatus = CimeraStatus.DBStatus.Stopped
 
         zResourceLock.Release()
