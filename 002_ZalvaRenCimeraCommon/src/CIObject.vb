@@ -64,28 +64,28 @@ Public MustInherit Class CIObject
 
         ' Versions are different from standard CIs 
         ' Overlap with other OBC type not possible: use flag attributes.
-        eNull = Undefined
-        NVCI = NonVersionableCI
-        ciNonVersionable = NonVersionableCI
-        CIItem = NonVersionableCI
-        CIIId = NonVersionableCI
-        Stem = NonVersionableCI
-        CIS = VersionableCIStem
-        CIStem = VersionableCIStem
-        ciVersionable = VersionableCIStem
-        NonVersionStem = VersionableCIStem
-        CISharedItemSet = VersionableCIStem
-        CIIVersion = VersionableCIStem
-        CIV = CIVersion
-        Version = CIVersion
-        StemOrBase = CI
-        CIUniqueID = CI
-        ass = CI
+        <Description("Undefined")> eNull = Undefined
+        <Description("Non-versionable Item")> NVCI = NonVersionableCI
+        <Description("Non-versionable Item")> ciNonVersionable = NonVersionableCI
+        <Description("Non-versionable Item")> CIItem = NonVersionableCI
+        <Description("Non-versionable Item")> CIIId = NonVersionableCI
+        <Description("Non-versionable Item")> Stem = NonVersionableCI
+        <Description("Item Stem")> CIS = VersionableCIStem
+        <Description("Item Stem")> CIStem = VersionableCIStem
+        <Description("Item Stem")> ciVersionable = VersionableCIStem
+        <Description("Item Stem")> NonVersionStem = VersionableCIStem
+        <Description("Item Stem")> CISharedItemSet = VersionableCIStem
+        <Description("Item Stem")> CIIVersion = VersionableCIStem
+        <Description("Item Version")> CIV = CIVersion
+        <Description("Item Version")> Version = CIVersion
+        <Description("Non-Versionable Item OR Stem")> StemOrBase = CI
+        <Description("Non-Versionable Item OR Stem")> CIUniqueID = CI
+        <Description("Non-Versionable Item OR Stem")> ass = CI
         AnyObject = NonVersionableCI Or VersionableCIStem Or CIVersion
         CIView = AnyObject
         Item = AnyObject
         eContentItem = AnyObject
-        VersionableCIHistorical = CI
+        <Description("Non-Versionable Item OR Stem")> VersionableCIHistorical = CI
     End Enum
 
     ''' <summary>
