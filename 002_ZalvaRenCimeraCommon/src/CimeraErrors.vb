@@ -543,6 +543,13 @@ Public Class CimeraError
                                ErrorHandling.RC_Warning, 0)
     End Function
 
+    Public Shared Function CIM221(ByVal rzEx As System.IO.IOException) As CimeraError
+        Return New CimeraError("CIM221" & CimeraError.GetErrorLetterCode(ErrorHandling.RC_Error), _
+                               "Extracted text of an attachment could not be read", _
+                               "Exception: " & rzEx.ToString, _
+                               ErrorHandling.RC_Error, 0)
+    End Function
+
     '3.4.0
     Public Shared Function CIM223(ByVal rstrFilepath As String, ByVal rzEx As Exception) As CimeraError
         ' Only the file name appears in the message; the full path goes into the diagnostics.
@@ -552,6 +559,25 @@ Public Class CimeraError
                                "Full path: " & rstrFilepath & vbCrLf & _
                                "Exception: " & rzEx.ToString, _
                                ErrorHandling.RC_Severe, 0)
+    End Function
+
+    Public Shared Function CIM224() As CimeraError
+        Return New CimeraError("CIM224" & CimeraError.GetErrorLetterCode(ErrorHandling.RC_Error), _
+                               "The index query results have been closed", "", _
+                               ErrorHandling.RC_Error, 0)
+    End Function
+
+    Public Shared Function CIM225(ByVal rintPage As Integer, ByVal rintPageCount As Integer) As CimeraError
+        Return New CimeraError("CIM225" & CimeraError.GetErrorLetterCode(ErrorHandling.RC_Error), _
+                               "Page " & rintPage & " requested but the index query results have " & rintPageCount & " pages", "", _
+                               ErrorHandling.RC_Error, 0)
+    End Function
+
+    Public Shared Function CIM226(ByVal rstrFilepath As String) As CimeraError
+        Return New CimeraError("CIM226" & CimeraError.GetErrorLetterCode(ErrorHandling.RC_Error), _
+                               "Extracted text file '" & System.IO.Path.GetFileName(rstrFilepath) & "' not found", _
+                               "Full path: " & rstrFilepath, _
+                               ErrorHandling.RC_Error, 0)
     End Function
 
     ' 4.4.0
