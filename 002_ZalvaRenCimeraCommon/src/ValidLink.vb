@@ -32,9 +32,9 @@ Public Class ValidLink
         Owner = 3
         OneToAny = NonDirectional
         Class_Interface = InterType
-        OneToOne = 4
-        CopyRelatedItem = 5
-        Reference = 6
+        OneToOne = Owner
+        CopyRelatedItem = 4
+        Reference = 5
     End Enum
 
 
