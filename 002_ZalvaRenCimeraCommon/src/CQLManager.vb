@@ -33,7 +33,7 @@ Public Class RelatedQueryParameters
     StatusNotInList
     NoRestrictions = AnyStatuses
     DoNotIncludeItemsWithTheseStatuses = StatusNotInList
-    OnlyIncludeItemsInTheseBuckets = 5
+    OnlyIncludeItemsInTheseBuckets = NotInFinalState
   End Enum
 
   Private mzRestrictToStatusIDsList As KeyList
