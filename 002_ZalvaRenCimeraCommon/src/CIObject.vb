@@ -61,32 +61,31 @@ Public MustInherit Class CIObject
         <Description("Item Stem")> VersionableCIStem = 2
         <Description("Non-Versionable Item OR Stem")> CI = NonVersionableCI + VersionableCIStem
         <Description("Item Version")> CIVersion = 4
-        ' Aliases are ordered so that ToString still returns the original member names under Mono.
-        VersionableCIHistorical = 8
-        CIS = VersionableCIStem
-        CIStem = VersionableCIStem
-        ciVersionable = VersionableCIStem
-        CIIVersion = VersionableCIStem
-        CISharedItemSet = VersionableCIStem
-        NonVersionStem = VersionableCIStem
 
         ' Versions are different from standard CIs 
         ' Overlap with other OBC type not possible: use flag attributes.
-        eNull = Undefined
-        CIV = CIVersion
-        Version = CIVersion
-        CIUniqueID = CI
-        ass = CI
-        StemOrBase = CI
-        Stem = NonVersionableCI
-        CIItem = NonVersionableCI
-        ciNonVersionable = NonVersionableCI
-        NVCI = NonVersionableCI
-        CIIId = NonVersionableCI
+        <Description("Undefined")> eNull = Undefined
+        <Description("Non-versionable Item")> NVCI = NonVersionableCI
+        <Description("Non-versionable Item")> ciNonVersionable = NonVersionableCI
+        <Description("Non-versionable Item")> CIItem = NonVersionableCI
+        <Description("Non-versionable Item")> CIIId = NonVersionableCI
+        <Description("Non-versionable Item")> Stem = NonVersionableCI
+        <Description("Item Stem")> CIS = VersionableCIStem
+        <Description("Item Stem")> CIStem = VersionableCIStem
+        <Description("Item Stem")> ciVersionable = VersionableCIStem
+        <Description("Item Stem")> NonVersionStem = VersionableCIStem
+        <Description("Item Stem")> CISharedItemSet = VersionableCIStem
+        <Description("Item Stem")> CIIVersion = VersionableCIStem
+        <Description("Item Version")> CIV = CIVersion
+        <Description("Item Version")> Version = CIVersion
+        <Description("Non-Versionable Item OR Stem")> StemOrBase = CI
+        <Description("Non-Versionable Item OR Stem")> CIUniqueID = CI
+        <Description("Non-Versionable Item OR Stem")> ass = CI
         AnyObject = NonVersionableCI Or VersionableCIStem Or CIVersion
-        eContentItem = AnyObject
         CIView = AnyObject
         Item = AnyObject
+        eContentItem = AnyObject
+        <Description("Non-Versionable Item OR Stem")> VersionableCIHistorical = CI
     End Enum
 
     ''' <summary>
