@@ -61,13 +61,6 @@ Public Class CacheValidationMessages
    End Function
 
    ''' <summary>
-   ''' Adds an error whose details follow the message.
-   ''' </summary>
-   Public Function AddError(rstrMessage As String, rstrDetails As String) As CacheValidationMessage
-      Return AddError(rstrMessage & " " & rstrDetails)
-   End Function
-
-   ''' <summary>
    ''' Adds a warning to the cache.
    ''' </summary>
    ''' <param name="rstrMessage">The message.</param>
