@@ -646,32 +646,6 @@ Public Class CimeraError
                             ErrorHandling.RC_Error, 0)
     End Function
 
-    Public Shared Function CIM221(ByVal rzEx As System.IO.IOException) As CimeraError
-        Return New CimeraError("CIM221" & CimeraError.GetErrorLetterCode(ErrorHandling.RC_Severe), _
-                               "Exception occurred whilst reading the extracted text of an attachment", _
-                               "Exception: " & rzEx.ToString, _
-                               ErrorHandling.RC_Severe, 0)
-    End Function
-
-    Public Shared Function CIM224() As CimeraError
-        Return New CimeraError("CIM224" & CimeraError.GetErrorLetterCode(ErrorHandling.RC_Error), _
-                               "The full text search results have been closed", "", _
-                               ErrorHandling.RC_Error, 0)
-    End Function
-
-    Public Shared Function CIM225(ByVal rintPage As Integer, ByVal rintPageCount As Integer) As CimeraError
-        Return New CimeraError("CIM225" & CimeraError.GetErrorLetterCode(ErrorHandling.RC_Error), _
-                               "Page " & rintPage & " requested, but the full text search results have only " & rintPageCount & " pages", "", _
-                               ErrorHandling.RC_Error, 0)
-    End Function
-
-    Public Shared Function CIM226(ByVal rstrFilepath As String) As CimeraError
-        Return New CimeraError("CIM226" & CimeraError.GetErrorLetterCode(ErrorHandling.RC_Error), _
-                               "Extracted text of attachment '" & System.IO.Path.GetFileName(rstrFilepath) & "' not found", _
-                               "Full path: " & rstrFilepath, _
-                               ErrorHandling.RC_Error, 0)
-    End Function
-
     Public Shared Function CIM287(ByVal rstrTableName As String, ByVal rstrRowData As String) As CimeraError
         Return New CimeraError("CIM287" & CimeraError.GetErrorLetterCode(ErrorHandling.RC_Error), _
                             "Failed to write a row to extract table '" & rstrTableName & "'", _
