@@ -110,11 +110,4 @@ Public Class ReportingCacheObjectControl
 
     End Function
 
-    ''' <summary>
-    ''' The server's unhandled-exception error, which this class reports unqualified.
-    ''' </summary>
-    Private Shared Function CIS001(ByVal rzEx As System.Exception) As CimeraError
-        Return CimeraServerError.CIS001(rzEx)
-    End Function
-
 End Class
