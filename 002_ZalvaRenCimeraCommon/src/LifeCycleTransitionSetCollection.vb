@@ -45,7 +45,7 @@ Public Class LifeCycleTransitionSetCollection
    ''' must hold at least one transition.
    ''' </summary>
    Private Overloads Sub Add(rzTransitionSet As LifeCycleTransitionCollection)
-      AddItem(rzTransitionSet, rzTransitionSet(1).FromStatusObjectID)
+      AddItem(rzTransitionSet, rzTransitionSet.Item(1).FromStatusObjectID)
    End Sub
 
    Public Overloads Sub Add(rstrFromStatusObjId As String, rzTransitionSet As LifeCycleTransitionCollection)
