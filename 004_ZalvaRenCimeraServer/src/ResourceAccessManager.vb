@@ -1130,8 +1130,8 @@ Check_Next_ACL:
         Dim rzQCondAssignee As QueryCondition
         Dim rzCIQuery As CIQuery
 
-        rzQCondOwner = New QueryCondition("FLD:O$CIOWNER", QueryCondition.QueryOperator.eStartsWith)
-        rzQCondAssignee = New QueryCondition("FLD:O$CIASSIGNEE", QueryCondition.QueryOperator.eStartsWith)
+        rzQCondOwner = New QueryCondition("FLD:O$CIOWNER", QueryCondition.QueryOperator.eINLIKE)
+        rzQCondAssignee = New QueryCondition("FLD:O$CIASSIGNEE", QueryCondition.QueryOperator.eINLIKE)
 
         ' Both values are the group ID followed by "/", so a field holding the bare group ID with
         ' no "/" is not among these values.
@@ -1172,7 +1172,7 @@ Check_Next_ACL:
         Dim rzQCondAssignee As QueryCondition
         Dim rzCIQuery As CIQuery
 
-        rzQCondAssignee = New QueryCondition("FLD:O$CIASSIGNEE", QueryCondition.QueryOperator.eStartsWith)
+        rzQCondAssignee = New QueryCondition("FLD:O$CIASSIGNEE", QueryCondition.QueryOperator.eINLIKE)
 
         For Each rzUserGroup As MemberGroupPair In rzUserGroups
             ' Only user members contribute values. Group members are skipped.
@@ -1395,8 +1395,8 @@ Check_Next_ACL:
         Dim rzQCondOwner As QueryCondition
         Dim rzQCondAssignee As QueryCondition
 
-        rzQCondOwner = New QueryCondition("FLD:O$CIOWNER", QueryCondition.QueryOperator.eContains)
-        rzQCondAssignee = New QueryCondition("FLD:O$CIASSIGNEE", QueryCondition.QueryOperator.eContains)
+        rzQCondOwner = New QueryCondition("FLD:O$CIOWNER", QueryCondition.QueryOperator.eINLIKE)
+        rzQCondAssignee = New QueryCondition("FLD:O$CIASSIGNEE", QueryCondition.QueryOperator.eINLIKE)
         ' Each condition value is "group/user". For example, groups GRP:A and GRP:B with user
         ' USR:U give "GRP:A/USR:U" and "GRP:B/USR:U" for both owner and assignee.
         For Each rstrGroupObjID As String In rzGroupList
