@@ -135,7 +135,10 @@ Public Class GroupMembershipsUmbrella
 
     ' Updating all group memberships for a member.
     Public Sub UpdateGroupMemberships(ByVal rstrMemberObjID As String, rzGroupMemberships As GroupMembershipCollection)
-        ' RemoveAdd
+        ' RemoveAdd: the member also leaves the member lists of the groups it held roles on
+        For Each zGM As GroupMembership In mzGroupMembers.Item(rstrMemberObjID).GroupMemberships
+            mzGroupMemberLists.Item(zGM.GroupObjectID).MemberIDs.Remove(rstrMemberObjID)
+        Next
         mzGroupMembers.RemoveIfPresent(rstrMemberObjID)
         ' Delegate
         Me.Add(New GroupMember(rstrMemberObjID, rzGroupMemberships))
