@@ -154,7 +154,7 @@ Public Class ResourceAccessProfile
 			zProfileNameResolved = New Strings
 
 			zItemType = Nothing
-			If Me.Class = ProfileClass.ITEMS Then
+			If mstrClass = ITEMS Then
 				' Nothing when the item type segment is "*" or "**" or not in the cache. Every
 				' segment then takes the plain reference resolution branch.
 				zItemType = Me.ITEMSResourceMask.ItemType(rzCache)
