@@ -666,12 +666,12 @@ Public Class ItemTypes
             lzItemType = Me.Item(I)
             For Each lzFieldDef In lzItemType.CIFields
                 If lzFieldDef.Type = reFieldType Then
-                    lzResults.ItemFieldDefs.Add(lzFieldDef)
+                    lzResults.ItemFieldDefs.AddReplace(lzFieldDef)
                 End If
             Next
             For Each lzFieldDef In lzItemType.CIVFields
                 If lzFieldDef.Type = reFieldType Then
-                    lzResults.VersionFieldDefs.Add(lzFieldDef)
+                    lzResults.VersionFieldDefs.AddReplace(lzFieldDef)
                 End If
             Next
         Next
