@@ -129,6 +129,13 @@ Public Class CacheValidationMessages
 
    End Function
 
+   ''' <summary>
+   ''' Adds an error whose detail (such as a list of names) follows the message.
+   ''' </summary>
+   Public Function AddError(rstrMessage As String, rstrDetail As String) As CacheValidationMessage
+      Return AddError(rstrMessage & rstrDetail)
+   End Function
+
 End Class
 
 Public Class CacheValidationMessage
