@@ -98,6 +98,7 @@ Public Class ServerFixture
             If mzProcess.HasExited OrElse (Date.Now - mzProcess.StartTime).TotalSeconds > 120 Then
                 If Not mzProcess.HasExited Then mzProcess.Kill()
                 mzProcess.WaitForExit()
+                Dispose()
                 Throw New InvalidOperationException("The server did not get ready:" & vbLf & Output)
             End If
         End While
