@@ -14,6 +14,13 @@ Public Class CimeraDbCollection
         MyBase.New()
 
     End Sub
+    ''' <summary>
+    ''' An empty collection that remembers the configuration file its members are read from.
+    ''' </summary>
+    Public Sub New(ByVal rstrConfigFilePath As String)
+        MyBase.New()
+        mstrConfigFilePath = rstrConfigFilePath
+    End Sub
 
 #Region " Required ISerializable Region "
     Public Sub New(ByVal info As SerializationInfo, ByVal context As StreamingContext)

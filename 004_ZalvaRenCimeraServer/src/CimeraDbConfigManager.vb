@@ -68,7 +68,7 @@ Public Class CimeraDbConfigManager
 
 		' Read each database address:
 		loXDBs = loDocument.DocumentElement.SelectNodes("/Databases/Database")
-		lzDBs = New Common.CimeraDbCollection()
+		lzDBs = New Common.CimeraDbCollection(mstrConfigFilePath)
 
 		For Each lXDB In loXDBs
 			Try
