@@ -41,6 +41,25 @@ Public Class DiagnosticsAndLogonTests
         Assert.True(zErr.RC <= 4, zErr.ToString())
     End Sub
 
+    Private Class IndexedServer
+        Inherits ServerFixture
+        Public Sub New()
+            MyBase.New(New Dictionary(Of String, String) From {{"Indexed", "True"}}, Nothing)
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub IndexingServerReportsTheManagerOfAnIndexedDatabase()
+        Using zServer As New IndexedServer
+            Dim zErr As New ErrorInfo
+            Dim zInfo As New CimeraSystemInfo
+            Assert.Equal(0, zServer.Channel(Of IIndexingServer)("IndexingServer").GetSystemInfo(zServer.DBID, zInfo, zErr))
+            Assert.Equal(CimeraServiceStatus.Started, zInfo.IndexingServerStatus)
+            Assert.Equal(CimeraServiceStatus.Started, zInfo.IndexingManagerStatus)
+            Assert.Contains("Indexing Manager started", zInfo.IndexingManagerLogRecentHistory)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub DiagnosticsOfAnUnknownDatabaseFail()
         Dim zErr As New ErrorInfo
