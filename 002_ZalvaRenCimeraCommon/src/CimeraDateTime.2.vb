@@ -37,6 +37,11 @@ Public Class CimeraDateTime
 
     End Sub
 
+    ''' <summary>A local date and time, e.g. Now.</summary>
+    Public Sub New(ByVal rdteDateTime As Date)
+        Me.New(rdteDateTime, TimeZoneMode.eLocal)
+    End Sub
+
 
     ''' <summary>
     ''' A Date is taken as local time (New CimeraDateTime(Now)), unless its Kind is UTC.
