@@ -82,10 +82,10 @@ Module ServerMain
         If zIndexingServer IsNot Nothing Then zIndexingServer.Stop(zErr)
         If zUpdateServer IsNot Nothing AndAlso zUpdateServer.GetStatus() = CimeraStatus.DBStatus.Running Then zUpdateServer.Stop(zErr)
 
-        If zErr.RC > 4 Then
-            Console.Error.WriteLine(zErr.ToString())
-            Return 1
-        End If
+        If zErr.RC > 4 Then Console.Error.WriteLine(zErr.ToString())
+        ' A database left paused is not stopped (UpdateServer.Stop stops the running ones), and the
+        ' foreground thread of its scheduler would keep the process alive: end it here.
+        Environment.Exit(If(zErr.RC > 4, 1, 0))
         Return 0
     End Function
 
