@@ -19,6 +19,14 @@ Public Class ServerStartTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ServerStopsWithADatabaseLeftPaused()
+        Using zServer As New ServerFixture
+            zServer.Channel(Of IUpdateServer)("UpdateServer").PauseCimeraDBManager(zServer.DBID, New ErrorInfo)
+            Assert.Equal(0, zServer.StopServer())
+        End Using
+    End Sub
+
     ''' <summary>A database that cannot open: the one enabled database fails, so the server must not report a start.</summary>
     Private Class UnreachableDatabaseServer
         Inherits ServerFixture
