@@ -43,14 +43,6 @@ Public Class CimeraDateTime
     End Sub
 
 
-    ''' <summary>
-    ''' A Date is taken as local time (New CimeraDateTime(Now)), unless its Kind is UTC.
-    ''' </summary>
-    Public Sub New(ByVal rdteDateTime As Date)
-        Me.New(rdteDateTime, TimeZoneMode.eLocal)
-    End Sub
-
-
     Public Sub New(ByVal rstrDateTimeyyyy_MM_dd_HH_mm_ss As String)
 
         ' Empty text gives a null value rather than an error.
