@@ -89,8 +89,8 @@ Public Class CimeraSettings
       Try
         ' A missing attribute gives Nothing and .Value then throws. If Name is the missing one,
         ' the error reports an empty name. Settings read before the bad node stay loaded.
-        lstrName = lxmlNode.Attributes.Item("Name").Value
-        lstrValue = lxmlNode.Attributes.Item("Value").Value
+        lstrName = lxmlNode.Attributes.ItemOf("Name").Value
+        lstrValue = lxmlNode.Attributes.ItemOf("Value").Value
       Catch ex As System.NullReferenceException
         ' Constraint Violation,
         ' ie. <Setting> node must have both a Name and Value attribute
@@ -243,15 +243,15 @@ Public Class CimeraSettings
   ReadOnly Property SettingsFileName_ReadFrom() As String
     '---------------------------------------------------------------------
     Get
-      Dim lstrPath As String = mstrFileDir + "\" + mstrFileName
+      Dim lstrPath As String = mstrFileDir + Path.DirectorySeparatorChar + mstrFileName
       ' Search order is the given folder, then per-user application data, then all-users
       ' application data. The last path is returned even if it is missing.
       If Not File.Exists(lstrPath) Then
         ' Backforwards compatibility.  Pre-2008, we used the wrong directory.
         ' It's OK though, the file will be migrated if the app saves it.
-        lstrPath = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + "\ZalvaRen\Cimera\" + mstrFileName
+        lstrPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "ZalvaRen", "Cimera", mstrFileName)
         If Not File.Exists(lstrPath) Then
-          lstrPath = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) + "\ZalvaRen\Cimera\" + mstrFileName
+          lstrPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "ZalvaRen", "Cimera", mstrFileName)
         End If
       End If
       Return lstrPath
@@ -265,7 +265,7 @@ Public Class CimeraSettings
     ' Helper Function.
     ' Only change SettingsFileName_WriteToFile and SettingsFileName_WriteToFolder
     Get
-      Return Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + "\ZalvaRen\Cimera"
+      Return Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "ZalvaRen", "Cimera")
     End Get
   End Property
 
@@ -273,7 +273,7 @@ Public Class CimeraSettings
   ReadOnly Property SettingsFileName_WriteToFile() As String
     '---------------------------------------------------------------------
     Get
-      Return SettingsFileName_WriteToFolder + "\" + mstrFileName
+      Return Path.Combine(SettingsFileName_WriteToFolder, mstrFileName)
     End Get
   End Property
 
