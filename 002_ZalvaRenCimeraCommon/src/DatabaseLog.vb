@@ -38,7 +38,7 @@ Public Class DatabaseLog
   Public Shared Function GetLogDir(ByVal rstrDBID As String) As String
     ' This is the same folder the three-argument constructor writes to. Logs created with a
     ' sub-directory sit one level below it.
-    Return GetLogFileRootDirectory() & "\" & rstrDBID
+    Return GetLogFileRootDirectory() & System.IO.Path.DirectorySeparatorChar & rstrDBID
   End Function
 
 End Class

@@ -465,7 +465,7 @@ Public Class Scheduler
     ''' <summary>
     ''' The colon in the job ID becomes a hyphen to form the folder name. IDs that resolve outside
     ''' the scheduler log folder, or a folder that does not exist, give an empty list. Splitting on
-    ''' backslash keeps only the file name.
+    ''' separator keeps only the file name.
     ''' </summary>
     Public Function GetJobLogsList(ByVal rstrJobID As String) As Common.Strings
         Dim lzReturn As New Common.Strings
@@ -476,7 +476,7 @@ Public Class Scheduler
             Dim lstrLogFiles = IO.Directory.GetFiles(lstrLogDir)
             For Each lstrLogFileName In lstrLogFiles
 
-                Dim lstrNameParts = lstrLogFileName.Split("\"c)
+                Dim lstrNameParts = lstrLogFileName.Split(IO.Path.DirectorySeparatorChar)
                 lzReturn.Add(lstrNameParts(lstrNameParts.Length - 1))
             Next
         End If
@@ -486,7 +486,7 @@ Public Class Scheduler
 
     Public Function GetJobLogData(ByVal rstrJobID As String, ByVal rstrLogFileName As String, ByRef rstrLogFileData As String, ByRef rzErr As Common.ErrorInfo) As Integer
         Dim lstrJobLogDir As String = GetJobLogDir(rstrJobID)
-        Dim lstrLogFilePath As String = lstrJobLogDir & "\" & rstrLogFileName
+        Dim lstrLogFilePath As String = lstrJobLogDir & IO.Path.DirectorySeparatorChar & rstrLogFileName
         Dim lzReader As IO.StreamReader
 
         ' Both checks are needed. The job ID can leave the scheduler folder, and the file name,
@@ -506,21 +506,21 @@ Public Class Scheduler
     End Function
 
     Private Function GetJobLogDir(ByVal rstrJobID As String) As String
-        Return GetSchedulerLogDir() & "\" & rstrJobID.Replace(":"c, "-"c)
+        Return GetSchedulerLogDir() & IO.Path.DirectorySeparatorChar & rstrJobID.Replace(":"c, "-"c)
     End Function
 
     Private Function GetSchedulerLogDir() As String
-        Return Common.DatabaseLog.GetLogDir(mzCimeraDBManager.CimeraDb.DBID) & "\Scheduler"
+        Return Common.DatabaseLog.GetLogDir(mzCimeraDBManager.CimeraDb.DBID) & IO.Path.DirectorySeparatorChar & "Scheduler"
     End Function
 
     ''' <summary>
-    ''' The trailing backslash stops a sibling folder from matching by prefix. For example,
+    ''' The trailing separator stops a sibling folder from matching by prefix. For example,
     ''' "C:\Logs\SchedulerX\a" does not start with "C:\Logs\Scheduler\". Paths that GetFullPath
     ''' rejects, such as ones with invalid characters, return False.
     ''' </summary>
     Private Function IsWithinDir(ByVal rstrPath As String, ByVal rstrDir As String) As Boolean
         Try
-            Dim lstrDir = IO.Path.GetFullPath(rstrDir).TrimEnd("\"c) & "\"
+            Dim lstrDir = IO.Path.GetFullPath(rstrDir).TrimEnd(IO.Path.DirectorySeparatorChar) & IO.Path.DirectorySeparatorChar
             Return IO.Path.GetFullPath(rstrPath).StartsWith(lstrDir, StringComparison.OrdinalIgnoreCase)
         Catch ex As Exception
             Return False
