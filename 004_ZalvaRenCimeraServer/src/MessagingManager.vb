@@ -270,21 +270,19 @@ Public Class MessagingManager
 
     ''' <summary>
     ''' Looks for "&lt;TypeName&gt;.txt" under the database's own Templates folder, then under
-    ''' the shared Templates folder. Returns "" when neither exists, so the message is sent with
-    ''' an empty body.
+    ''' the shared Templates folder, both in the server's folder: the one CimeraDB.Config is read
+    ''' from (UpdateServer.Start), the working folder or else
+    ''' CommonApplicationData\ZalvaRen\Cimera\Server. Returns "" when neither exists, so the
+    ''' message is sent with an empty body.
     ''' </summary>
     Private Function GetEmailTemplate(ByVal rzEmailNotification As EmailNotification) As String
-        Dim rstrTemplatePath = System.Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) &
-            "\ZalvaRen\Cimera\Server\" &
-            rzEmailNotification.CimeraDb.DBID & "\Templates\" &
-            rzEmailNotification.GetType().Name & ".txt"
+        Dim strServerDir As String = If(System.IO.File.Exists("CimeraDB.Config"), "", System.Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\ZalvaRen\Cimera\Server\")
+        Dim rstrTemplatePath = IO.Path.Combine(strServerDir, rzEmailNotification.CimeraDb.DBID, "Templates", rzEmailNotification.GetType().Name & ".txt")
 
         If System.IO.File.Exists(rstrTemplatePath) = True Then
             Return ReadTemplate(rstrTemplatePath)
         Else
-            rstrTemplatePath = System.Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) &
-           "\ZalvaRen\Cimera\Server\\Templates\" &
-           rzEmailNotification.GetType().Name & ".txt"
+            rstrTemplatePath = IO.Path.Combine(strServerDir, "Templates", rzEmailNotification.GetType().Name & ".txt")
             If System.IO.File.Exists(rstrTemplatePath) = True Then
                 Return ReadTemplate(rstrTemplatePath)
             End If
