@@ -26,7 +26,7 @@ Public Class ServerFixture
         Me.New(Nothing, Nothing)
     End Sub
 
-    Protected Sub New(ByVal rzDatabaseAttributes As IDictionary(Of String, String), ByVal rzAppSettings As IDictionary(Of String, String))
+    Protected Sub New(ByVal rzDatabaseAttributes As IDictionary(Of String, String), ByVal rzAppSettings As IDictionary(Of String, String), Optional ByVal rintSmtpPort As Integer = 0)
         ' The test assembly is in tests/bin/<Configuration>/net48; the server's output is in the same place under 004.
         Dim zTestDir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
         Dim strBuildDir As String = Path.Combine(zTestDir.Parent.Parent.Parent.Parent.FullName, "004_ZalvaRenCimeraServer", "src", "bin", zTestDir.Parent.Name, "net48")
@@ -72,6 +72,8 @@ Public Class ServerFixture
             End If
             zAdd.SetAttribute("value", zPair.Value)
         Next
+        ' The port of the SMTP server the program mails to (system.net/mailSettings), when given.
+        If rintSmtpPort > 0 Then CType(zExeConfig.SelectSingleNode("/configuration/system.net/mailSettings/smtp/network"), XmlElement).SetAttribute("port", rintSmtpPort.ToString())
         zExeConfig.Save(Path.Combine(Folder, "ZalvaRen.Cimera.Server.exe.config"))
 
         ' Start the program and wait for its ready line.
