@@ -1020,7 +1020,7 @@ Public Class ItemTypes
 
     Public Shared Sub CacheValidation(ByVal rzCache As CacheBase, ByVal rzItemTypes As ItemTypes, ByVal rstrItemTypeID As String, ByVal rzCacheMsgs As CacheValidationMessages)
 
-        rzItemTypes.Item(rstrItemTypeID).CacheValidation(rzCache, rzItemTypes, rzCacheMsgs)
+        rzItemTypes(rstrItemTypeID).CacheValidation(rzCache, rzItemTypes, rzCacheMsgs)
 
     End Sub
 
