@@ -1321,6 +1321,21 @@ Partial Public Class ItemType
         End If
     End Function
 
+    ''' <summary>
+    ''' The item's object spec: the type's item object spec template with its field references
+    ''' resolved from the item's values.
+    ''' </summary>
+    Public Function BuildObjectSpec(ByVal rzCIStem As CIStem) As String
+        Return ReferenceResolver.ResolveObjectSpecForStoring(CIObjectSpecFormat, CIFields, rzCIStem.Fields, CIDisplayItems)
+    End Function
+
+    ''' <summary>
+    ''' The version's object spec, from the type's version object spec template.
+    ''' </summary>
+    Public Function BuildObjectSpec(ByVal rzCIVersion As CIVersion) As String
+        Return ReferenceResolver.ResolveObjectSpecForStoring(CIVObjectSpecFormat, CIVFields, rzCIVersion.Fields, CIVDisplayItems)
+    End Function
+
     Public Function ResolveFieldsGetUserFriendlyText(ByVal rstrStringWithFieldRefs As String, rzCache As CacheBase) As String
         ' Item and version fields are combined, so references to either kind resolve.
         Dim lzAllFieldDefs As New FieldDefCollection(CIFields, CIVFields)
