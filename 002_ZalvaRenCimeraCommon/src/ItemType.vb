@@ -871,7 +871,7 @@ Partial Public Class ItemType
        ByVal rzCache As CacheBase,
        ByVal rzBuiltItemTypes As ItemTypes,
        ByVal rzCacheMsgs As CacheValidationMessages)
-        Dim lzBuiltItemType As ItemType = rzBuiltItemTypes.Item(ObjectID)
+        Dim lzBuiltItemType As ItemType = rzBuiltItemTypes(ObjectID)
         Dim lstrError As String = ""
         lstrError = ValidateObjectId(ObjectID)
         If lstrError <> "" Then rzCacheMsgs.AddError(lstrError)

@@ -273,18 +273,18 @@ Public Class ItemTypes
     End Function
 
     ''' <summary>
-    ''' The default property returns raw definitions, while Item returns built ones. The two
-    ''' differ for any type with parents.
+    ''' The default property, like Item, returns built types; RawItemTypes holds the raw
+    ''' definitions. The two differ for any type with parents.
     ''' </summary>
     Default Public ReadOnly Property GetTypeDef(ByVal rintIndex As Integer) As ItemType
         Get
-            Return mzRawTypes.Item(rintIndex)
+            Return mzBuiltTypes.Item(rintIndex)
         End Get
     End Property
 
     Default Public ReadOnly Property GetTypeDef(ByVal rstrObjID As String) As ItemType
         Get
-            Return mzRawTypes.Item(rstrObjID)
+            Return mzBuiltTypes.Item(rstrObjID)
         End Get
     End Property
 
@@ -1020,7 +1020,7 @@ Public Class ItemTypes
 
     Public Shared Sub CacheValidation(ByVal rzCache As CacheBase, ByVal rzItemTypes As ItemTypes, ByVal rstrItemTypeID As String, ByVal rzCacheMsgs As CacheValidationMessages)
 
-        rzItemTypes(rstrItemTypeID).CacheValidation(rzCache, rzItemTypes, rzCacheMsgs)
+        rzItemTypes.RawItemTypes(rstrItemTypeID).CacheValidation(rzCache, rzItemTypes, rzCacheMsgs)
 
     End Sub
 
