@@ -1008,7 +1008,7 @@ Public Class CimeraDatabaseManager
             ' Retrieve the current CI
             Dim zNewCI As CIObject = Nothing
             nRC = CIControl.GetCIForUpdate(rzUserCreds, mzCache, mzRAM, rzCimeraDataManager.DBAccessor, rzRequest.CIToUpdate.ObjectID, _
-                                           ge_CIDetail.Attributes, zNewCI, Nothing, False, True, Nothing, rzErr)
+                                           ge_CIDetail.LinkSets, zNewCI, Nothing, False, True, Nothing, rzErr)
             If nRC > RC.OKWarn Then Return nRC
 
             ' Determine the type of activity that will take place. Is it easy to determine according to the status change
