@@ -53,8 +53,8 @@ Public Enum ge_CIDetail
     LinkSets_ValidLinks = eFullLinks
     CIVersions = eFullLinks
 
-    ' Everything
-    Complete = 6
+    ' Everything: the item with all its link sets, which is what the link reader fills for Everything
+    Complete = eFullLinks
     Completed = Complete
     CompleteWithLinks = Complete
     eFullDetail = Complete
