@@ -386,7 +386,7 @@ Partial Public Class CIControl
 
         End Select
 
-      Case CIObject.CIObjectType.CI
+      Case CIObject.CIObjectType.CIStem
         'CI
         Select Case rzQuery.CIDetail
           Case ge_CIDetail.ID

@@ -65,7 +65,7 @@ Partial Public Class CIControl
             ' defaults, read-only rules and field security are applied below.
             For Each lzFieldDef In lzCIType.CIFields
                 If FieldDef.IsSystemField(lzFieldDef.ID) = False Then
-                    Dim lzFieldData As New FieldData(lzFieldDef.ID, "")
+                    Dim lzFieldData As New FieldData(lzFieldDef.ID, "", ge_AccessLevel.Update)
                     rzNewCI.Fields.Add(lzFieldData)
                 End If
             Next
@@ -289,7 +289,7 @@ Partial Public Class CIControl
             Dim lzFieldDef As FieldDef
             For Each lzFieldDef In lzCIType.CIVFields
                 If FieldDef.IsSystemField(lzFieldDef.ID) = False Then
-                    Dim lzFieldData As New FieldData(lzFieldDef.ID, "")
+                    Dim lzFieldData As New FieldData(lzFieldDef.ID, "", ge_AccessLevel.Update)
                     rzNewCIVersion.Fields.Add(lzFieldData)
                 End If
             Next
