@@ -1080,7 +1080,7 @@ Public Class CimeraDatabaseManager
                 Dim zStems As LiveObjects = Nothing
                 Dim zqc As New QueryCondition("FLD:A$CIOBJID", QueryCondition.QueryOperator.Equal, rzRequest.CIObjectID)
                 Dim zCIQuery As New CIQuery(CIObject.CIObjectType.CIVersion, ge_CIDetail.AllAttributes, _
-                                            ge_CIDetail.AllAttributes, ge_CIDetail.AllAttributes, _
+                                            ge_CIDetail.Complete, ge_CIDetail.AllAttributes, _
                                             zqc, False, False, Nothing, False)
                 nRC = CIControl.Query(rzDataManager.DBAccessor, zCIQuery, zVersions, zStems, Nothing, Nothing, rzErr)
                 If nRC > RC.OKWarn Then Return nRC
@@ -1094,7 +1094,7 @@ Public Class CimeraDatabaseManager
             Else
                 Dim zCIs As LiveObjects = Nothing
                 Dim zqc As New QueryCondition("FLD:A$CIOBJID", QueryCondition.QueryOperator.Equal, rzRequest.CIObjectID)
-                Dim zCIQuery As New CIQuery(CIObject.CIObjectType.CI, ge_CIDetail.Attributes, _
+                Dim zCIQuery As New CIQuery(CIObject.CIObjectType.CI, ge_CIDetail.Complete, _
                                             ge_CIDetail.NoDetail, ge_CIDetail.NoDetail, _
                                             zqc, False, False, Nothing, False)
                 nRC = CIControl.Query(rzDataManager.DBAccessor, zCIQuery, zCIs, Nothing, Nothing, Nothing, rzErr)
