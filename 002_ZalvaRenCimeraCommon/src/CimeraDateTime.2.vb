@@ -37,10 +37,7 @@ Public Class CimeraDateTime
 
     End Sub
 
-
-    ''' <summary>
-    ''' A local date and time, such as Now.
-    ''' </summary>
+    ''' <summary>A local date and time, e.g. Now.</summary>
     Public Sub New(ByVal rdteDateTime As Date)
         Me.New(rdteDateTime, TimeZoneMode.eLocal)
     End Sub
