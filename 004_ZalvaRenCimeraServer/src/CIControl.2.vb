@@ -72,7 +72,7 @@ Partial Public Class CIControl
             ' For version objects, we need the parent stem since we use the stem bucket as the resource instead where there is no child specific resource definition.
             lzCIStem = Nothing
             Select Case lzCI.ObjType
-                Case CIObject.CIObjectType.CI, CIObject.CIObjectType.CIS
+                Case CIObject.CIObjectType.NonVersionableCI, CIObject.CIObjectType.CIS
                     'For CI/CIS object - obtain all the Custom GROUP and USER type field values across the CI Bucket hierarchy
                     lintResult = GetAllGroupAndUserFieldsForItem(lzCI, Nothing, rzDBAccessor, rzCache, lzCIGroupAndUserFieldValues, rzErr)
                     ' A failure while walking the parent chain ends the check with that code.
@@ -81,7 +81,7 @@ Partial Public Class CIControl
                         CheckCIAccess = lintResult
                         Exit Try
                     End If
-                    If lzCI.ObjType = CIObject.CIObjectType.CI Then
+                    If lzCI.ObjType = CIObject.CIObjectType.NonVersionableCI Then
                         ' CI names include the status and CIS names do not. Type X gives "X.CI.Y"
                         ' for status Y, and "X.CIS" for a stem.
                         lstrCIResourceName = lzCIType.ObjectID & ".CI." & CType(lzCI, NonVersionableCI).CIStatus
@@ -147,15 +147,15 @@ Partial Public Class CIControl
         rstrCIStatus = ""
 
         Select Case rzCI.ObjType
-            Case CIObject.CIObjectType.CI
+            Case CIObject.CIObjectType.NonVersionableCI
                 rstrCIStatus = CType(rzCI, NonVersionableCI).CIStatus
             Case CIObject.CIObjectType.CIV
                 rstrCIStatus = CType(rzCI, CIVersion).CIStatus
         End Select
 
         Select Case rzCI.ObjType
-            Case CIObject.CIObjectType.CI, CIObject.CIObjectType.CIS
-                If rzCI.ObjType = CIObject.CIObjectType.CI Then
+            Case CIObject.CIObjectType.NonVersionableCI, CIObject.CIObjectType.CIS
+                If rzCI.ObjType = CIObject.CIObjectType.NonVersionableCI Then
                     strITEMResourceName = lzCIType.ObjectID & ".CI." & rstrCIStatus
                 Else
                     strITEMResourceName = lzCIType.ObjectID & ".CIS"
@@ -173,8 +173,8 @@ Partial Public Class CIControl
         ' For version objects, we need the parent stem since we use the stem bucket as the resource instead where there is no child specific resource definition.
 
         Select Case rzCI.ObjType
-            Case CIObject.CIObjectType.CI, CIObject.CIObjectType.CIS
-                If rzCI.ObjType = CIObject.CIObjectType.CI Then
+            Case CIObject.CIObjectType.NonVersionableCI, CIObject.CIObjectType.CIS
+                If rzCI.ObjType = CIObject.CIObjectType.NonVersionableCI Then
                     rstrBucketID = CType(rzCI, NonVersionableCI).CIBucket
                 Else
                     rstrBucketID = CType(rzCI, CIStem).CIBucket
@@ -361,7 +361,7 @@ Partial Public Class CIControl
             End If
 
             ' Second test ITEMS, following the proposed type
-            If reCIObjType = CIObject.CIObjectType.CI Then
+            If reCIObjType = CIObject.CIObjectType.NonVersionableCI Then
                 ' Creation names carry no status, e.g. "X.CI". Any object type other than CI,
                 ' including CIV, is checked as "X.CIS".
                 lstrCIResourceName = rstrTypeObjID & ".CI"
@@ -421,7 +421,7 @@ Partial Public Class CIControl
 
         ' Extract the field values from the child item (top of the hierarchy) then traverse to its parent.
         Select Case rzCI.ObjType
-            Case CIObject.CIObjectType.CI, CIObject.CIObjectType.CIS
+            Case CIObject.CIObjectType.NonVersionableCI, CIObject.CIObjectType.CIS
                 ' Obtain the GROUPS/USERS field values for the CI object (CI or CIS)
                 ExtractGroupUserFields(lzCIType.CIFields, rzCI.Fields, rzExtractedGroupUserFields, lstrTypeId)
                 ' The parent id of both CI and CIS objects is read through CIStem.
