@@ -52,15 +52,15 @@ Public Class ItemsFixture
         Return Update(New ServerRequest_CreateCacheObject(rzObject)).NewCacheObject.ObjectID
     End Function
 
-    ''' <summary>Sends the requests to the update server as the administrator; the requests come back with their results.</summary>
-    Public Function Send(ByRef rzErr As ErrorInfo, ByVal ParamArray rzRequests() As ServerRequest) As Integer
+    ''' <summary>Sends the requests to the update server as the session's user; the requests come back with their results.</summary>
+    Public Function Send(ByRef rzErr As ErrorInfo, ByVal rzAs As Session, ByVal ParamArray rzRequests() As ServerRequest) As Integer
         Dim zRequests As New ServerRequests
         For Each zRequest In rzRequests
             zRequests.Add(zRequest)
         Next
         Dim zBucket As LiveObjects = Nothing
         rzErr = New ErrorInfo
-        Dim intRC As Integer = Channel(Of IUpdateServer)("UpdateServer").ProcessRequests(Token(Admin), DBID, zRequests, New ReasonInfo, zBucket, Nothing, rzErr)
+        Dim intRC As Integer = Channel(Of IUpdateServer)("UpdateServer").ProcessRequests(Token(rzAs), DBID, zRequests, New ReasonInfo, zBucket, Nothing, rzErr)
         For intIndex As Integer = 0 To rzRequests.Length - 1
             rzRequests(intIndex) = zRequests.List(intIndex)
         Next
@@ -71,14 +71,14 @@ Public Class ItemsFixture
     Public Function Update(Of T As ServerRequest)(ByVal rzRequest As T) As T
         Dim zErr As ErrorInfo = Nothing
         Dim zRequests() As ServerRequest = {rzRequest}
-        Assert.True(Send(zErr, zRequests) <= 4, zErr.ToString())
+        Assert.True(Send(zErr, Admin, zRequests) <= 4, zErr.ToString())
         Return DirectCast(zRequests(0), T)
     End Function
 
-    ''' <summary>One request to the update server that must be refused; returns the errors' text.</summary>
-    Public Function Refused(ByVal rzRequest As ServerRequest) As String
+    ''' <summary>One request to the update server that must be refused (to the administrator unless another session is given); returns the errors' text.</summary>
+    Public Function Refused(ByVal rzRequest As ServerRequest, Optional ByVal rzAs As Session = Nothing) As String
         Dim zErr As ErrorInfo = Nothing
-        Assert.True(Send(zErr, rzRequest) > 4, "not refused")
+        Assert.True(Send(zErr, If(rzAs, Admin), rzRequest) > 4, "not refused")
         Return zErr.ToString()
     End Function
 
@@ -349,6 +349,18 @@ Public Class ItemJobsTests
         Dim strLocked As String = mzItems.Create(New Bucket("", "Locked", "", New KeyList(mzItems.ServerType), 0))
         mzItems.Update(New ServerRequest_CreateSecProfile(New ResourceAccessProfile("", ResourceAccessProfile.BUCKETS, strLocked, ge_AccessLevel.Read, New ResourceACL, 0)))
         Assert.Contains("CIS013", mzItems.Refused(New ServerRequest_GetNewCI(mzItems.ServerType, strLocked)))
+    End Sub
+
+    <Fact>
+    Public Sub ItemsProfileOfANonVersionableTypeRefusesUpdatesToUsersItDoesNotName()
+        Dim zACL As New ResourceACL
+        zACL.Add(New ResourceACLEntry("", "USR:$ADMIN", ge_AccessLevel.Administrator))
+        mzItems.Update(New ServerRequest_CreateSecProfile(New ResourceAccessProfile("", ResourceAccessProfile.ITEMS, mzItems.ServerType & ".CI.*", ge_AccessLevel.Read, zACL, 0)))
+        Dim strKey As String = CStr(GetType(Session).GetField("mstrSessionKey", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(mzItems.Admin))
+        mzItems.Update(New ServerRequest_CreateSecurityCacheObject(New User("", "viewer", "First", "Last", "", "", "", "", "", "", "", "", "", False, True, User.eAccessLevel.Standard, 0), Nothing, "pw", strKey))
+        Dim zItem As CIObject = mzItems.ForUpdate(mzItems.NewItem(mzItems.ServerType, "guarded").ObjectID)
+        Assert.Contains("CIS014", mzItems.Refused(New ServerRequest_UpdateCI(zItem), mzItems.Logon("viewer", "pw")))
+        mzItems.Update(New ServerRequest_UpdateCI(zItem))
     End Sub
 
 #End Region

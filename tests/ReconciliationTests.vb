@@ -12,7 +12,7 @@ Public Class ReconcileServerFixture
         Dim zAdmin = Logon()
         Dim strStatus = Update(Me, zAdmin, New ServerRequest_CreateCacheObject(New Status("", "Open", "", False, False, False, False, 0))).NewCacheObject.ObjectID
         Dim strLifeCycle = Update(Me, zAdmin, New ServerRequest_CreateCacheObject(New LifeCycle("", "Simple", strStatus, "", 0))).NewCacheObject.ObjectID
-        TypeID = Update(Me, zAdmin, New ServerRequest_CreateCacheObject(New ItemType("", "TYP:$VER", New KeyList, "Server", "", strLifeCycle, ItemType.CategoryType.Creatable, True, False, False, True, "", "", "", New ItemThresholds, "", "", ItemType.UniquenessLevel.Unique, 0))).NewCacheObject.ObjectID
+        TypeID = Update(Me, zAdmin, New ServerRequest_CreateCacheObject(New ItemType("", "TYP:$NONVER", New KeyList, "Server", "", strLifeCycle, ItemType.CategoryType.Creatable, False, False, False, True, "", "", "", New ItemThresholds, "", "", ItemType.UniquenessLevel.Unique, 0))).NewCacheObject.ObjectID
         BucketID = Update(Me, zAdmin, New ServerRequest_CreateCacheObject(New Bucket("", "Main", "", New KeyList(TypeID), 0))).NewCacheObject.ObjectID
         Update(Me, zAdmin, New ServerRequest_CreateSecProfile(New ResourceAccessProfile("", "BUCKETS", BucketID, ge_AccessLevel.Create, New ResourceACL, 0)))
         Update(Me, zAdmin, New ServerRequest_CreateSecProfile(New ResourceAccessProfile("", "ITEMS", TypeID & ".**", ge_AccessLevel.Create, New ResourceACL, 0)))
