@@ -106,8 +106,8 @@ Public Class DBSchema
 	''' <returns>file path as string</returns>
 	Public Shared Function GetSchemaFilePath(ByVal rstrSchemaPath As String, ByVal rzSchemaLevel As SchemaLevel) As String
 		' With path "Schemas" and a level whose ToString is "1.2.3", this gives "Schemas\Cimera
-		' Schema 1.2.3.xml". A path that ends in a backslash produces a doubled separator.
-		Return rstrSchemaPath & "\Cimera Schema " & rzSchemaLevel.ToString & ".xml"
+		' Schema 1.2.3.xml" on Windows. A path that ends in a separator produces a doubled one.
+		Return rstrSchemaPath & Path.DirectorySeparatorChar & "Cimera Schema " & rzSchemaLevel.ToString & ".xml"
 	End Function
 
 #End Region
