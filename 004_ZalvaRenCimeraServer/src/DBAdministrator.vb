@@ -194,6 +194,7 @@ Public Class DBAdministrator
 
         ' The shared overloads take the accessor as a parameter, so they need no
         ' DBAdministrator instance.
+        If rzDBAccessor.DbInfo.DBType = DbInfo.DBSystemType.SQLITE Then Return GetAllObjectNamesInSQLiteDatabase(rzDBAccessor, "table", rzTableNames, rzErr)
         Return GetAllObjectNamesInDatabase(rzDBAccessor, OleDbSchemaGuid.Tables, rzTableNames, rzErr)
 
     End Function
@@ -421,6 +422,7 @@ Public Class DBAdministrator
     ''****************************************************************************************
     Public Shared Function GetAllViewNamesInDatabase(ByVal rzDBAccessor As DBAccessor, ByRef rzViewNames As Strings, ByRef rzErr As ErrorInfo) As Integer
 
+        If rzDBAccessor.DbInfo.DBType = DbInfo.DBSystemType.SQLITE Then Return GetAllObjectNamesInSQLiteDatabase(rzDBAccessor, "view", rzViewNames, rzErr)
         Return GetAllObjectNamesInDatabase(rzDBAccessor, OleDbSchemaGuid.Views, rzViewNames, rzErr)
 
     End Function
@@ -966,6 +968,30 @@ Public Class DBAdministrator
             ' returned by the OLE DB rowset, such as system tables, are left out.
             If CStr(Dr.Item(3)) = strInfoType Then rzObjectNames.Add(CStr(Dr.Item(2)))
         Next Dr
+
+        Return 0
+
+    End Function
+
+    ''****************************************************************************************
+    ''' Gets the names of the tables or views (rstrType "table" or "view") of an SQLite database
+    ''' from its sqlite_master; SQLite's own tables, named sqlite_..., are left out.
+    ''' </summary>
+    ''****************************************************************************************
+    Private Shared Function GetAllObjectNamesInSQLiteDatabase(ByVal rzDBAccessor As DBAccessor, ByVal rstrType As String, ByRef rzObjectNames As Strings, ByRef rzErr As ErrorInfo) As Integer
+
+        rzObjectNames = New Strings
+        Dim zRequest As New DBRequest_GENERAL(rzDBAccessor.DbInfo)
+        zRequest.Sql = "SELECT name FROM sqlite_master WHERE type=" & rzDBAccessor.DbInfo.GetParmRef("type") & " AND name NOT LIKE " & rzDBAccessor.DbInfo.GetParmRef("name")
+        zRequest.AddParm("type", DbType.AnsiString, rstrType)
+        zRequest.AddParm("name", DbType.AnsiString, "sqlite_%")
+        Dim zReader As IDataReader = Nothing
+        Dim nRC As Integer = rzDBAccessor.ExecuteQueryRequest(zRequest, zReader, False, "DBAdministrator::GetAllObjectNamesInSQLiteDatabase", rzErr)
+        If nRC > 4 Then Return nRC
+        While zReader.Read
+            rzObjectNames.Add(zReader.GetString(0))
+        End While
+        zReader.Close()
 
         Return 0
 
