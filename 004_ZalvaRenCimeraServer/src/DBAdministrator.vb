@@ -614,6 +614,7 @@ Public Class DBAdministrator
     ''' ************************************************************************************************
     Public Shared Function GetSchemaFromDatabase(ByVal rzDBAccessor As DBAccessor, ByVal reTableSubset As DBAdministrator.TableSchemaSubset, ByVal rstrTableNamePrefix As String, ByRef rzSchemaLevel As SchemaLevel, ByRef rzSchema As DBSchema, ByRef rzErr As ErrorInfo) As Integer
 
+        If rzDBAccessor.DbInfo.DBType = DbInfo.DBSystemType.SQLITE Then Return GetSchemaFromSQLiteDatabase(rzDBAccessor, reTableSubset, rstrTableNamePrefix, rzSchemaLevel, rzSchema, rzErr)
         ' Unsupported Database Type
         If rzDBAccessor.DbInfo.ConnectionType <> DbInfo.DBConnectionType.OleDb Then Return rzErr.AddError(CimeraServerError.CIS285())
 
@@ -842,6 +843,107 @@ Public Class DBAdministrator
             End If
 
         End Try
+
+    End Function
+
+    ''****************************************************************************************
+    ''' <summary>
+    ''' GetSchemaFromDatabase for SQLite, which has no OLE DB schema rowsets: the tables come from
+    ''' sqlite_master, their columns and indexes from the table_info, index_list and index_xinfo
+    ''' pragmas. Column types are read back from the texts the SQLITE branch of
+    ''' DBColumn.GetDDLDataTypeText writes (so INTEGER reads as Int32 and DATETIME as DateTime),
+    ''' and index names lose the table-name prefix CreateIndex gives them on SQLite.
+    ''' </summary>
+    ''****************************************************************************************
+    Private Shared Function GetSchemaFromSQLiteDatabase(ByVal rzDBAccessor As DBAccessor, ByVal reTableSubset As DBAdministrator.TableSchemaSubset, ByVal rstrTableNamePrefix As String, ByRef rzSchemaLevel As SchemaLevel, ByRef rzSchema As DBSchema, ByRef rzErr As ErrorInfo) As Integer
+
+        Dim zSystemStatus As CimeraStatus = Nothing
+        Dim nRC As Integer = SystemStatusControl.GetSystemStatus(rzDBAccessor, zSystemStatus, rzErr)
+        If nRC > 4 Then Return nRC
+        rzSchemaLevel = zSystemStatus.DBSchemaLevel
+        Dim TableNames As Strings = Nothing
+        nRC = GetAllTableNamesInDatabase(rzDBAccessor, TableNames, rzErr)
+        If nRC > 0 Then Return rzErr.RC
+
+        rzSchema = New DBSchema(rzSchemaLevel)
+        For Each sTableName As String In TableNames
+            If (reTableSubset = TableSchemaSubset.AllTablesInDatabase) _
+              OrElse (reTableSubset = TableSchemaSubset.BaseCimera AndAlso sTableName.Length <= 3) _
+              OrElse (reTableSubset = TableSchemaSubset.WithPrefix AndAlso sTableName.StartsWith(rstrTableNamePrefix)) Then
+                Dim zTable As New DBTable(sTableName)
+
+                ' table_info: cid, name, type, notnull, dflt_value, pk
+                Dim zRows As List(Of String()) = Nothing
+                nRC = ReadSQLitePragma(rzDBAccessor, "pragma_table_info", sTableName, zRows, rzErr)
+                If nRC > 4 Then Return nRC
+                For Each zRow As String() In zRows
+                    Dim zType() As String = zRow(2).ToUpper.Split("("c, ")"c)
+                    Dim eDataType As DBDataType
+                    Select Case zType(0)
+                        Case "CHAR" : eDataType = DBDataType.char
+                        Case "VARCHAR" : eDataType = DBDataType.varchar
+                        Case "NVARCHAR" : eDataType = DBDataType.nvarchar
+                        Case "TEXT" : eDataType = DBDataType.LongText
+                        Case "TINYINT" : eDataType = DBDataType.Int8
+                        Case "SMALLINT" : eDataType = DBDataType.Int16
+                        Case "INTEGER" : eDataType = DBDataType.Int32
+                        Case "FLOAT" : eDataType = DBDataType.Float
+                        Case "DATETIME" : eDataType = DBDataType.DateTime
+                        Case Else
+                            Return rzErr.AddError(CimeraServerError.CIS286(zRow(2), sTableName, zRow(1)))
+                    End Select
+                    Dim zColumn As New DBColumn(zRow(1), eDataType, zRow(3) = "0")
+                    If zType.Length > 1 Then zColumn.TextLength = CInt(zType(1))
+                    zTable.Columns.Add(zColumn)
+                Next
+
+                ' index_list: seq, name, unique, origin, partial; index_xinfo: seqno, cid, name, desc, coll, key
+                nRC = ReadSQLitePragma(rzDBAccessor, "pragma_index_list", sTableName, zRows, rzErr)
+                If nRC > 4 Then Return nRC
+                For Each zRow As String() In zRows
+                    If zRow(3) = "c" Then
+                        Dim zIndex As New DBIndex(If(zRow(1).StartsWith(sTableName & "_"), zRow(1).Substring(sTableName.Length + 1), zRow(1)), False, zRow(2) = "1", False)
+                        Dim zIndexColumns As List(Of String()) = Nothing
+                        nRC = ReadSQLitePragma(rzDBAccessor, "pragma_index_xinfo", zRow(1), zIndexColumns, rzErr)
+                        If nRC > 4 Then Return nRC
+                        For Each zIndexColumn As String() In zIndexColumns
+                            If zIndexColumn(5) = "1" Then zIndex.Columns.Add(New DBIndexColumn(zIndexColumn(2), zIndexColumn(3) = "0"))
+                        Next
+                        zTable.Indexes.Add(zIndex)
+                    End If
+                Next
+
+                rzSchema.Tables.Add(zTable)
+            End If
+        Next
+
+        Return 0
+
+    End Function
+
+    ''' <summary>
+    ''' The rows of an SQLite pragma function (e.g. pragma_table_info) for one table or index, each
+    ''' row's values as text.
+    ''' </summary>
+    Private Shared Function ReadSQLitePragma(ByVal rzDBAccessor As DBAccessor, ByVal rstrPragma As String, ByVal rstrName As String, ByRef rzRows As List(Of String()), ByRef rzErr As ErrorInfo) As Integer
+
+        rzRows = New List(Of String())
+        Dim zRequest As New DBRequest_GENERAL(rzDBAccessor.DbInfo)
+        zRequest.Sql = "SELECT * FROM " & rstrPragma & "(" & rzDBAccessor.DbInfo.GetParmRef("name") & ")"
+        zRequest.AddParm("name", DbType.AnsiString, rstrName)
+        Dim zReader As IDataReader = Nothing
+        Dim nRC As Integer = rzDBAccessor.ExecuteQueryRequest(zRequest, zReader, False, "DBAdministrator::ReadSQLitePragma", rzErr)
+        If nRC > 4 Then Return nRC
+        While zReader.Read
+            Dim zRow(zReader.FieldCount - 1) As String
+            For intIndex As Integer = 0 To zReader.FieldCount - 1
+                zRow(intIndex) = zReader.GetValue(intIndex).ToString
+            Next
+            rzRows.Add(zRow)
+        End While
+        zReader.Close()
+
+        Return 0
 
     End Function
 
