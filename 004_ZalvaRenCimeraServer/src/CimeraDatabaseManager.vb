@@ -919,6 +919,10 @@ Public Class CimeraDatabaseManager
                     ' Deal with an Item Integrity Check request
                     nRC = CheckItemIntegrity(zUserCreds, rstrSessionID, zCimeraDataManager, CType(zRequest, ServerRequest_CheckItemIntegrity), rzErr)
 
+                Case TypeOf zRequest Is ServerRequest_ExtractDatabaseMaintenance
+                    ' Create, update, read or drop the extract (XTR_) tables
+                    nRC = ExtractDatabaseControl.ExtractDatabaseMaintenance(zUserCreds, rstrSessionID, zCimeraDataManager.DBAccessor, mzCache, CType(zRequest, ServerRequest_ExtractDatabaseMaintenance), rzErr)
+
                 Case Else
                     Return rzErr.AddError(CimeraServerError.CIS162(zRequest.GetType.Name))
 
