@@ -357,7 +357,9 @@ Public Class ExtractDatabaseControl
                                         strOLKWhere, rzLog, rzErr)
             If rzErr.RC > 0 Then Return rzErr.RC
             ' The activity is written to the source database. Return codes up to 4 are tolerated.
-            lngRC = TransactionLogControl.WriteActivity(rzDBAccessor_Source, lpActivity, rzErr)
+            ' SQLite locks the whole database for the request's transaction once it writes, so there
+            ' the activity goes through the target's connection, which writes the status row next.
+            lngRC = TransactionLogControl.WriteActivity(If(rzDBAccessor_Source.DBInfo.DBType = DBInfo.DBSystemType.SQLITE, rzDBAccessor_Target, rzDBAccessor_Source), lpActivity, rzErr)
             If lngRC > 4 Then Return lngRC
 
 
