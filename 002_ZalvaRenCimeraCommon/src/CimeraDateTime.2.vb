@@ -43,14 +43,6 @@ Public Class CimeraDateTime
     End Sub
 
 
-    ''' <summary>
-    ''' A local date and time, such as Now.
-    ''' </summary>
-    Public Sub New(ByVal rdteDateTime As Date)
-        Me.New(rdteDateTime, TimeZoneMode.eLocal)
-    End Sub
-
-
     Public Sub New(ByVal rstrDateTimeyyyy_MM_dd_HH_mm_ss As String)
 
         ' Empty text gives a null value rather than an error.
