@@ -273,28 +273,30 @@ Public Class ItemTypes
     End Function
 
     ''' <summary>
-    ''' The default property, like Item, returns built types; RawItemTypes holds the raw
-    ''' definitions. The two differ for any type with parents.
+    ''' GetTypeDef returns raw definitions, while Item, the default property, returns built ones
+    ''' (the callers of CITypes(id) read inherited fields; those of GetTypeDef, such as the
+    ''' reporting tables and the cache sent to clients, a type's own). The two differ for any
+    ''' type with parents.
     ''' </summary>
-    Default Public ReadOnly Property GetTypeDef(ByVal rintIndex As Integer) As ItemType
+    Public ReadOnly Property GetTypeDef(ByVal rintIndex As Integer) As ItemType
+        Get
+            Return mzRawTypes.Item(rintIndex)
+        End Get
+    End Property
+
+    Public ReadOnly Property GetTypeDef(ByVal rstrObjID As String) As ItemType
+        Get
+            Return mzRawTypes.Item(rstrObjID)
+        End Get
+    End Property
+
+    Default Public ReadOnly Property Item(ByVal rintIndex As Integer) As ItemType
         Get
             Return mzBuiltTypes.Item(rintIndex)
         End Get
     End Property
 
-    Default Public ReadOnly Property GetTypeDef(ByVal rstrObjID As String) As ItemType
-        Get
-            Return mzBuiltTypes.Item(rstrObjID)
-        End Get
-    End Property
-
-    Public ReadOnly Property Item(ByVal rintIndex As Integer) As ItemType
-        Get
-            Return mzBuiltTypes.Item(rintIndex)
-        End Get
-    End Property
-
-    Public ReadOnly Property Item(ByVal rstrObjID As String) As ItemType
+    Default Public ReadOnly Property Item(ByVal rstrObjID As String) As ItemType
         Get
             Return mzBuiltTypes.Item(rstrObjID)
         End Get
