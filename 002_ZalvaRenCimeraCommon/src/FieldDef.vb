@@ -92,7 +92,7 @@ Public Class FieldDef : Implements ICimeraSerializable, ICimeraSerializableXML
 		Employee = 28
 		CodeSamples = 29
 		Colour = 30
-		ValidLink = 31
+		ValidLink = CIObject
 		Hyperlink = 32
 		Cache = 33
 		Citext = 34
