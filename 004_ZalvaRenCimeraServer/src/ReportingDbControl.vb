@@ -627,7 +627,7 @@ Public Class ReportingDbControl
         Case FieldDef.FieldType.Userid
           rzView.Columns.Add(New DBViewColumn(GetUseridColumnName(rzFieldDef.ID), GetUseridColumnName(rzFieldDef.Name)))
           rzView.Columns.Add(New DBViewColumn(GetUserNameColumnName(rzFieldDef.ID), GetUserNameColumnName(rzFieldDef.Name)))
-        Case FieldDef.FieldType.Group, FieldDef.FieldType.GroupUser
+        Case FieldDef.FieldType.Group, FieldDef.FieldType.GroupUser, FieldDef.FieldType.Group_OptUser
           rzView.Columns.Add(New DBViewColumn(GetGroupColumnName(rzFieldDef.ID), GetGroupColumnName(rzFieldDef.Name)))
           rzView.Columns.Add(New DBViewColumn(GetUseridColumnName(rzFieldDef.ID), GetUseridColumnName(rzFieldDef.Name)))
           rzView.Columns.Add(New DBViewColumn(GetUserNameColumnName(rzFieldDef.ID), GetUserNameColumnName(rzFieldDef.Name)))
@@ -963,7 +963,7 @@ Public Class ReportingDbControl
     Select Case rzFieldDef.Type
       Case FieldDef.FieldType.Employee, FieldDef.FieldType.Bucket, FieldDef.FieldType.ItemType, FieldDef.FieldType.Status
         rzParms.Add(New DBRequestParm(lstrColumnName, DbType.String, rzCache.ToString(rzFieldData.Value).ToString))
-      Case FieldDef.FieldType.Group, FieldDef.FieldType.GroupUser
+      Case FieldDef.FieldType.Group, FieldDef.FieldType.GroupUser, FieldDef.FieldType.Group_OptUser
         ' The value is split on '/' into a group and an optional user. For example, "G/u" fills
         ' the group column from G and the user columns from user u, while "G" or "G/ " fills only
         ' the group column.
@@ -1041,7 +1041,7 @@ Public Class ReportingDbControl
       Case FieldDef.FieldType.ValidLink, FieldDef.FieldType.Employee, FieldDef.FieldType.Bucket, FieldDef.FieldType.ItemType, FieldDef.FieldType.Status
         rzTable.Columns.Add(New DBColumn(lstrColumnName, DBDataType.String, True, 255))
         rzTable.AddIndexForColumn(lstrColumnName, True, False, False, False)
-      Case FieldDef.FieldType.Group, FieldDef.FieldType.GroupUser
+      Case FieldDef.FieldType.Group, FieldDef.FieldType.GroupUser, FieldDef.FieldType.Group_OptUser
         rzTable.Columns.Add(New DBColumn(GetGroupColumnName(lstrColumnName), DBDataType.String, True, 255))
         rzTable.AddIndexForColumn(GetGroupColumnName(lstrColumnName), True, False, False, False)
         rzTable.Columns.Add(New DBColumn(GetUseridColumnName(lstrColumnName), DBDataType.String, True, 255))
@@ -1202,7 +1202,7 @@ Public Class ReportingDbControl
       '-------------------------
       For Each lzFieldDef As FieldDef In lzItemType.CIFields
 
-        If lzFieldDef.Type = FieldDef.FieldType.Employee OrElse lzFieldDef.Type = FieldDef.FieldType.GroupUser OrElse lzFieldDef.Type = FieldDef.FieldType.Group Then
+        If lzFieldDef.Type = FieldDef.FieldType.Employee OrElse lzFieldDef.Type = FieldDef.FieldType.GroupUser OrElse lzFieldDef.Type = FieldDef.FieldType.Group_OptUser OrElse lzFieldDef.Type = FieldDef.FieldType.Group Then
 
           'Build update request
           '--------------------
@@ -1224,7 +1224,7 @@ Public Class ReportingDbControl
       If lzItemType.IsVersionable Then
         For Each lzFieldDef As FieldDef In lzItemType.CIVFields
 
-          If lzFieldDef.Type = FieldDef.FieldType.Employee OrElse lzFieldDef.Type = FieldDef.FieldType.GroupUser OrElse lzFieldDef.Type = FieldDef.FieldType.Group Then
+          If lzFieldDef.Type = FieldDef.FieldType.Employee OrElse lzFieldDef.Type = FieldDef.FieldType.GroupUser OrElse lzFieldDef.Type = FieldDef.FieldType.Group_OptUser OrElse lzFieldDef.Type = FieldDef.FieldType.Group Then
 
             'Build update request
             '--------------------
@@ -1271,7 +1271,7 @@ Public Class ReportingDbControl
       '-------------------------
       For Each lzFieldDef As FieldDef In lzItemType.CIFields
 
-        If lzFieldDef.Type = FieldDef.FieldType.Userid OrElse lzFieldDef.Type = FieldDef.FieldType.GroupUser OrElse lzFieldDef.Type = FieldDef.FieldType.Group Then
+        If lzFieldDef.Type = FieldDef.FieldType.Userid OrElse lzFieldDef.Type = FieldDef.FieldType.GroupUser OrElse lzFieldDef.Type = FieldDef.FieldType.Group_OptUser OrElse lzFieldDef.Type = FieldDef.FieldType.Group Then
 
           'Build update request
           '--------------------
@@ -1295,7 +1295,7 @@ Public Class ReportingDbControl
       If lzItemType.IsVersionable Then
         For Each lzFieldDef As FieldDef In lzItemType.CIVFields
 
-          If lzFieldDef.Type = FieldDef.FieldType.Userid OrElse lzFieldDef.Type = FieldDef.FieldType.GroupUser OrElse lzFieldDef.Type = FieldDef.FieldType.Group Then
+          If lzFieldDef.Type = FieldDef.FieldType.Userid OrElse lzFieldDef.Type = FieldDef.FieldType.GroupUser OrElse lzFieldDef.Type = FieldDef.FieldType.Group_OptUser OrElse lzFieldDef.Type = FieldDef.FieldType.Group Then
 
             'Build update request
             '--------------------
