@@ -97,7 +97,8 @@ Partial Public MustInherit Class LiveObject
   ''' for a version); DoNotFormatValue, or a field with no display item, gives the stored value.
   ''' </summary>
   Private Overloads Function GetValue(ByVal rzCache As CacheBase, ByVal rzObjectBucket As ObjectSpecs, ByVal rstrFieldID As String, ByVal reValueFormatting As LiveObject.Format, ByVal rstrFormatOverride As String, ByVal rintTruncateValueAtLength As Integer, ByVal rblnTruncateValueAtCRLF As Boolean) As ValueAndLinkTargets
-    If LinkSets.Exists(rstrFieldID) Then Return LinkSets(rstrFieldID).GetLinkedItemsList(rzCache, rzObjectBucket, rintTruncateValueAtLength)
+    ' An item read without its links (below links detail) has no link sets.
+    If LinkSets IsNot Nothing AndAlso LinkSets.Exists(rstrFieldID) Then Return LinkSets(rstrFieldID).GetLinkedItemsList(rzCache, rzObjectBucket, rintTruncateValueAtLength)
 
     Dim lstrValue As String = ""
     If Fields.Exists(rstrFieldID) Then lstrValue = Fields(rstrFieldID).Value
