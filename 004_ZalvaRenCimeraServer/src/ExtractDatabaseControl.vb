@@ -1020,10 +1020,10 @@ Public Class ExtractDatabaseControl
                                         ByVal rzObjectBucket As LiveObjects, _
                                         ByVal rzErr As ErrorInfo) As Integer
 
-        ' Queries the CIV level with full detail for the IDs in one batch. Stems are returned in
+        ' Queries the CIV level (items, stems and versions, as the IDs are) with full detail for the IDs in one batch. Stems are returned in
         ' rzCIStems and related objects in rzObjectBucket.
         Dim lpCondition As New QueryCondition("FLD:A$CIOBJID", QueryCondition.QueryOperator._In, rzObjectIDs)
-        Dim lpCIQuery As New CIQuery(CIObject.CIObjectType.CIV, ge_CIDetail.Full, ge_CIDetail.Full, ge_CIDetail.Full, lpCondition)
+        Dim lpCIQuery As New CIQuery(CIObject.CIObjectType.CI Or CIObject.CIObjectType.CIVersion, ge_CIDetail.Full, ge_CIDetail.Full, ge_CIDetail.Full, lpCondition)
         Dim lngRC As Integer = CIControl.Query(rzDBAccessor, lpCIQuery, rzQueryResults, rzObjectBucket, rzCIStems, Nothing, rzErr)
         If lngRC > 4 Then Return lngRC
 
