@@ -65,7 +65,7 @@ Partial Public Class CIControl
             ' defaults, read-only rules and field security are applied below.
             For Each lzFieldDef In lzCIType.CIFields
                 If FieldDef.IsSystemField(lzFieldDef.ID) = False Then
-                    Dim lzFieldData As New FieldData(lzFieldDef.ID, "")
+                    Dim lzFieldData As New FieldData(lzFieldDef.ID, "", ge_AccessLevel.Update)
                     rzNewCI.Fields.Add(lzFieldData)
                 End If
             Next
@@ -231,7 +231,7 @@ Partial Public Class CIControl
             If CIObject.GetCIObjType(rstrFromCIObjID) = CIObject.CIObjectType.CIStem Then
                 lzCIQuery = New ZalvaRen.Cimera.Common.CIQuery(ZalvaRen.Cimera.Common.CIObject.CIObjectType.CIStem, ge_CIDetail.LinkSets, ge_CIDetail.Nothing, ge_CIDetail.Nothing, lzQueryCondition, False, False, Nothing, False)
             Else
-                lzCIQuery = New ZalvaRen.Cimera.Common.CIQuery(ZalvaRen.Cimera.Common.CIObject.CIObjectType.CIVersion, ge_CIDetail.Nothing, ge_CIDetail.CIVersions, ge_CIDetail.LinkSets, lzQueryCondition, False, False, Nothing, False)
+                lzCIQuery = New ZalvaRen.Cimera.Common.CIQuery(ZalvaRen.Cimera.Common.CIObject.CIObjectType.CIVersion, ge_CIDetail.Nothing, ge_CIDetail.CIVersions, ge_CIDetail.Fields, lzQueryCondition, False, False, Nothing, False)
             End If
 
             Dim lzLiveObjects As LiveObjects = Nothing
@@ -289,7 +289,7 @@ Partial Public Class CIControl
             Dim lzFieldDef As FieldDef
             For Each lzFieldDef In lzCIType.CIVFields
                 If FieldDef.IsSystemField(lzFieldDef.ID) = False Then
-                    Dim lzFieldData As New FieldData(lzFieldDef.ID, "")
+                    Dim lzFieldData As New FieldData(lzFieldDef.ID, "", ge_AccessLevel.Update)
                     rzNewCIVersion.Fields.Add(lzFieldData)
                 End If
             Next
