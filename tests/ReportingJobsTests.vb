@@ -18,6 +18,14 @@ Public Class ReportingServerFixture
                        {"ReportingDbOwner", ""}, {"ReportingDBUpdateUserid", "cimera"}, {"ReportingDBUpdatePassword", ""}, {"ReportingDBQueryUserid", "cimera"}, {"ReportingDBQueryPassword", ""}},
                    New Dictionary(Of String, String) From {{"ReportingSleepPeriodSeconds", "1"}, {"CimeraDbQueueUser", "cimera"}, {"ReportingDbUpdateUser", "cimera"}},
                    AddressOf BuildReportingDb)
+        ' The access profiles a new database lacks: the administrator may do anything with any item.
+        Dim zRequests As New ServerRequests
+        For Each strClass As String In {ResourceAccessProfile.BUCKETS, ResourceAccessProfile.ITEMS, ResourceAccessProfile.VALIDLINKS}
+            zRequests.Add(New ServerRequest_CreateSecProfile(New ResourceAccessProfile("", strClass, "**", ge_AccessLevel.Administrator, New ResourceACL, 0)))
+        Next
+        Dim zErr As New ErrorInfo
+        Channel(Of IUpdateServer)("UpdateServer").ProcessRequests(Token(Logon()), DBID, zRequests, New ReasonInfo, Nothing, Nothing, zErr)
+        Assert.True(zErr.RC <= 4, zErr.ToString())
     End Sub
 
     Private Shared Sub BuildReportingDb(ByVal rzFixture As ServerFixture)
@@ -66,10 +74,10 @@ Public Class ReportingJobsTests
 #Region "Jobs"
 
     <Fact>
-    Public Sub ReportingManagerReplicatesMetadataAndItems()
+    Public Sub ReportingManagerReplicatesMetadataItemsVersionsAndLinks()
         Dim zAdmin As Session = mzServer.Logon()
         Dim strType As String = Nothing
-        Dim strItem As String = NewItem(zAdmin, "Reported", "server01", strType)
+        Dim strIDs() As String = NewVersions(zAdmin, "Reported", "app01", strType)
 
         Dim zReportingServer As IReportingServer = mzServer.Channel(Of IReportingServer)("ReportingServer")
         Dim zErr As New ErrorInfo
@@ -80,9 +88,12 @@ Public Class ReportingJobsTests
         Assert.Equal(0, zReportingServer.GetSystemInfo(mzServer.DBID, zInfo, zErr))
         Assert.Contains("Reporting Manager started", zInfo.ReportingManagerLogRecentHistory)
 
-        ' The queue is read and emptied; the type got its table and view, the item a row at each level.
-        WaitFor(Function() mzServer.Query("Cimera.db", "SELECT COUNT(*) FROM RPQ") = "0" AndAlso mzServer.Query("Reporting.db", "SELECT COUNT(*) FROM Reported") = "1")
-        Assert.Equal(strItem & "|server01|Reported|Reported Bucket|Reported Open", mzServer.Query("Reporting.db", "SELECT ciobjid, ciname, citype, cibucket, cistatus FROM Reported"))
+        ' The queue is read and emptied; the type got its tables and views, the stem and the versions
+        ' a row at each level of their type, the history link between the versions a row.
+        WaitFor(Function() mzServer.Query("Cimera.db", "SELECT COUNT(*) FROM RPQ") = "0" AndAlso mzServer.Query("Reporting.db", "SELECT COUNT(*) FROM LK_History") = "1")
+        Assert.Equal(strIDs(0) & "|app01|Reported|Reported Bucket", mzServer.Query("Reporting.db", "SELECT ciobjid, ciname, citype, cibucket FROM Reported"))
+        Assert.Equal(strIDs(1) & "|1|app01 " & strIDs(2) & "|2|app01", mzServer.Query("Reporting.db", "SELECT ciobjid, civersionname, ciname FROM Reported_Version ORDER BY civersionname"))
+        Assert.Equal(strIDs(1) & "|" & strIDs(2), mzServer.Query("Reporting.db", "SELECT ParentId, ChildId FROM LK_History"))
         Assert.Equal("1", mzServer.Query("Reporting.db", "SELECT COUNT(*) FROM MTD WHERE MTDObjID='" & strType & "'"))
         Assert.NotEqual("0", mzServer.Query("Reporting.db", "SELECT SYSLastQueueId FROM SYS"))
     End Sub
@@ -91,14 +102,16 @@ Public Class ReportingJobsTests
     Public Sub RebuildMakesTheReportingDatabaseFromTheMainOne()
         Dim zAdmin As Session = mzServer.Logon()
         Dim strType As String = Nothing
-        Dim strItem As String = NewItem(zAdmin, "Rebuilt", "printer01", strType)
+        Dim strIDs() As String = NewVersions(zAdmin, "Rebuilt", "printer01", strType)
 
         ' The second rebuild drops what the first made.
         Dim zErr As New ErrorInfo
         For intRun As Integer = 1 To 2
-            Assert.True(ReportingServerFixture.Rebuild(mzServer, "Rebuilt.db", "Database", zErr) = 0, zErr.ToString())
+            Assert.True(ReportingServerFixture.Rebuild(mzServer, "Rebuilt.db", "Database", zErr) = 0, zErr.ToString(True, True))
         Next
-        Assert.Equal(strItem & "|printer01|Rebuilt Open", mzServer.Query("Rebuilt.db", "SELECT ciobjid, ciname, cistatus FROM Rebuilt"))
+        Assert.Equal(strIDs(0) & "|printer01", mzServer.Query("Rebuilt.db", "SELECT ciobjid, ciname FROM Rebuilt"))
+        Assert.Equal(strIDs(1) & "|1|Rebuilt Open " & strIDs(2) & "|2|Rebuilt Open", mzServer.Query("Rebuilt.db", "SELECT ciobjid, civersionname, cistatus FROM Rebuilt_Version ORDER BY civersionname"))
+        Assert.Contains(strIDs(1) & "|" & strIDs(2), mzServer.Query("Rebuilt.db", "SELECT ParentId, ChildId FROM LK_History"))
         Assert.Equal(mzServer.Query("Cimera.db", "SELECT COUNT(*) FROM MTD"), mzServer.Query("Rebuilt.db", "SELECT COUNT(*) FROM MTD"))
         Assert.Equal("0|9.1.0", mzServer.Query("Rebuilt.db", "SELECT SYSLastQueueId, SYSDBSchema FROM SYS"))
     End Sub
@@ -196,19 +209,27 @@ Public Class ReportingJobsTests
     End Function
 
     ''' <summary>
-    ''' An item named rstrName of a new non-versionable item type rstrType (one status) in a new
-    ''' bucket, with the access profiles a new database lacks; returns the item's id.
+    ''' An item (or stem) named rstrName of a new item type rstrType (one status) in a new
+    ''' bucket; returns the item's id.
     ''' </summary>
-    Private Function NewItem(ByVal rzSession As Session, ByVal rstrType As String, ByVal rstrName As String, ByRef rstrTypeID As String) As String
+    Private Function NewItem(ByVal rzSession As Session, ByVal rstrType As String, ByVal rstrName As String, ByRef rstrTypeID As String, Optional ByVal rblnVersionable As Boolean = False) As String
         Dim strStatus As String = Create(rzSession, New Status("", rstrType & " Open", "", False, False, False, False, 0))
         Dim strLifeCycle As String = Create(rzSession, New LifeCycle("", rstrType & " Cycle", strStatus, "", 0))
-        rstrTypeID = Create(rzSession, New ItemType("", "TYP:$NONVER", New KeyList, rstrType, "", strLifeCycle, ItemType.CategoryType.Creatable, False, False, False, True, "", "", "", New ItemThresholds, "", "", ItemType.UniquenessLevel.Unique, 0))
+        rstrTypeID = Create(rzSession, New ItemType("", If(rblnVersionable, "TYP:$VER", "TYP:$NONVER"), New KeyList, rstrType, "", strLifeCycle, ItemType.CategoryType.Creatable, rblnVersionable, False, False, True, "[FLD:A$CINAME]", If(rblnVersionable, "[FLD:A$CIVERSIONNAME]", ""), "", New ItemThresholds, "", "", ItemType.UniquenessLevel.Unique, 0))
         Dim strBucket As String = Create(rzSession, New Bucket("", rstrType & " Bucket", "", New KeyList(rstrTypeID), 0))
-        Send(rzSession, New ServerRequest_CreateSecProfile(New ResourceAccessProfile("", ResourceAccessProfile.BUCKETS, strBucket, ge_AccessLevel.FullControl, New ResourceACL, 0)),
-             New ServerRequest_CreateSecProfile(New ResourceAccessProfile("", ResourceAccessProfile.ITEMS, rstrTypeID & ".**", ge_AccessLevel.FullControl, New ResourceACL, 0)))
         Dim zItem As CIObject = CType(Send(rzSession, New ServerRequest_GetNewCI(rstrTypeID, strBucket))(0), ServerRequest_GetNewCI).NewCI
         zItem.Fields("FLD:A$CINAME").Value = rstrName
         Return CType(Send(rzSession, New ServerRequest_CreateCI(zItem))(0), ServerRequest_CreateCI).CICreated.ObjectID
+    End Function
+
+    ''' <summary>The stem named rstrName of a new versionable item type rstrType, its version 1 made from the stem and version 2 from version 1.</summary>
+    Private Function NewVersions(ByVal rzSession As Session, ByVal rstrType As String, ByVal rstrName As String, ByRef rstrTypeID As String) As String()
+        Dim zIDs As New List(Of String) From {NewItem(rzSession, rstrType, rstrName, rstrTypeID, True)}
+        For intVersion As Integer = 1 To 2
+            Dim zVersion As CIObject = CType(Send(rzSession, New ServerRequest_GetNewCIVersion(zIDs.Last, False))(0), ServerRequest_GetNewCIVersion).NewCIVersion
+            zIDs.Add(CType(Send(rzSession, New ServerRequest_CreateCI(zVersion))(0), ServerRequest_CreateCI).CICreated.ObjectID)
+        Next
+        Return zIDs.ToArray
     End Function
 
     Private Function Extract(ByVal rzSession As Session, ByVal reAction As ServerRequest_ExtractDatabaseMaintenance.eExtractDataBaseAction) As ServerRequest_ExtractDatabaseMaintenance
