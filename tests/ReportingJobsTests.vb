@@ -17,7 +17,7 @@ Public Class ReportingServerFixture
                        {"ReportingDbConnectionString", "Driver=SQLite3;Database=Reporting.db;Timeout=10000;JournalMode=WAL"}, {"ReportingDbUnicode", "False"},
                        {"ReportingDbOwner", ""}, {"ReportingDBUpdateUserid", "cimera"}, {"ReportingDBUpdatePassword", ""}, {"ReportingDBQueryUserid", "cimera"}, {"ReportingDBQueryPassword", ""}},
                    New Dictionary(Of String, String) From {{"ReportingSleepPeriodSeconds", "1"}, {"CimeraDbQueueUser", "cimera"}, {"ReportingDbUpdateUser", "cimera"}},
-                   AddressOf BuildReportingDb)
+                   rzBeforeStart:=AddressOf BuildReportingDb)
         ' The access profiles a new database lacks: the administrator may do anything with any item.
         Dim zRequests As New ServerRequests
         For Each strClass As String In {ResourceAccessProfile.BUCKETS, ResourceAccessProfile.ITEMS, ResourceAccessProfile.VALIDLINKS}

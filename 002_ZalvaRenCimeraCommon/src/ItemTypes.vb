@@ -273,10 +273,8 @@ Public Class ItemTypes
     End Function
 
     ''' <summary>
-    ''' GetTypeDef returns raw definitions, while Item, the default property, returns built ones
-    ''' (the callers of CITypes(id) read inherited fields; those of GetTypeDef, such as the
-    ''' reporting tables and the cache sent to clients, a type's own). The two differ for any
-    ''' type with parents.
+    ''' GetTypeDef returns raw definitions, while Item, the default property, returns built ones.
+    ''' The two differ for any type with parents.
     ''' </summary>
     Public ReadOnly Property GetTypeDef(ByVal rintIndex As Integer) As ItemType
         Get
