@@ -45,9 +45,12 @@ Public Class ReportingServerFixture
         Return zBuilder.BuildReportingDb(rzErr)
     End Function
 
-    ''' <summary>The rows of a query on a database file of the server's folder: columns joined by "|", rows by line ends.</summary>
+    ''' <summary>
+    ''' The rows of a query on a database file of the server's folder, waiting up to 10 s for a
+    ''' lock: columns joined by "|", rows by spaces.
+    ''' </summary>
     Public Function Query(ByVal rstrFile As String, ByVal rstrSql As String) As String
-        Using zProcess As Process = Process.Start(New ProcessStartInfo("sqlite3", rstrFile & " """ & rstrSql & """") With {
+        Using zProcess As Process = Process.Start(New ProcessStartInfo("sqlite3", "-cmd "".timeout 10000"" " & rstrFile & " """ & rstrSql & """") With {
                 .WorkingDirectory = Folder, .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
             Dim strOutput As String = zProcess.StandardOutput.ReadToEnd() & zProcess.StandardError.ReadToEnd()
             zProcess.WaitForExit()
