@@ -357,7 +357,9 @@ Public Class ExtractDatabaseControl
                                         strOLKWhere, rzLog, rzErr)
             If rzErr.RC > 0 Then Return rzErr.RC
             ' The activity is written to the source database. Return codes up to 4 are tolerated.
-            lngRC = TransactionLogControl.WriteActivity(rzDBAccessor_Source, lpActivity, rzErr)
+            ' SQLite locks the whole database for the request's transaction once it writes, so there
+            ' the activity goes through the target's connection, which writes the status row next.
+            lngRC = TransactionLogControl.WriteActivity(If(rzDBAccessor_Source.DBInfo.DBType = DBInfo.DBSystemType.SQLITE, rzDBAccessor_Target, rzDBAccessor_Source), lpActivity, rzErr)
             If lngRC > 4 Then Return lngRC
 
 
@@ -1018,10 +1020,10 @@ Public Class ExtractDatabaseControl
                                         ByVal rzObjectBucket As LiveObjects, _
                                         ByVal rzErr As ErrorInfo) As Integer
 
-        ' Queries the CIV level with full detail for the IDs in one batch. Stems are returned in
+        ' Queries the CIV level (items, stems and versions, as the IDs are) with full detail for the IDs in one batch. Stems are returned in
         ' rzCIStems and related objects in rzObjectBucket.
         Dim lpCondition As New QueryCondition("FLD:A$CIOBJID", QueryCondition.QueryOperator._In, rzObjectIDs)
-        Dim lpCIQuery As New CIQuery(CIObject.CIObjectType.CIV, ge_CIDetail.Full, ge_CIDetail.Full, ge_CIDetail.Full, lpCondition)
+        Dim lpCIQuery As New CIQuery(CIObject.CIObjectType.CI Or CIObject.CIObjectType.CIVersion, ge_CIDetail.Full, ge_CIDetail.Full, ge_CIDetail.Full, lpCondition)
         Dim lngRC As Integer = CIControl.Query(rzDBAccessor, lpCIQuery, rzQueryResults, rzObjectBucket, rzCIStems, Nothing, rzErr)
         If lngRC > 4 Then Return lngRC
 
