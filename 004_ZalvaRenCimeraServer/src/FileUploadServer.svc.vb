@@ -35,7 +35,7 @@ Public Class FileUploadServer
 
       File.SetLastWriteTimeUtc(rzRemoteFile.Filepath, rzRemoteFile.LastUpdatedTimeUTC)
 
-    Catch ex As Exception
+    Catch ex As Exception When Not TypeOf ex Is FileAlreadyExistsException
       If File.Exists(rzRemoteFile.Filepath) Then File.Delete(rzRemoteFile.Filepath)
 
       Throw
