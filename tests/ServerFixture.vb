@@ -11,7 +11,8 @@ Imports ZalvaRen.Cimera.UI
 ''' and a free port, and stops it by closing its standard input. Use it as IClassFixture(Of
 ''' ServerFixture) for a server of the test class's own, or through the collection "Server" for
 ''' the shared one. A fixture that needs other settings inherits this class and passes the
-''' CimeraDB.Config attributes and appSettings it changes to the protected constructor.
+''' CimeraDB.Config attributes and appSettings it changes to the protected constructor, and may
+''' work in the folder before the program starts.
 ''' </summary>
 Public Class ServerFixture
     Implements IDisposable
@@ -26,7 +27,7 @@ Public Class ServerFixture
         Me.New(Nothing, Nothing)
     End Sub
 
-    Protected Sub New(ByVal rzDatabaseAttributes As IDictionary(Of String, String), ByVal rzAppSettings As IDictionary(Of String, String))
+    Protected Sub New(ByVal rzDatabaseAttributes As IDictionary(Of String, String), ByVal rzAppSettings As IDictionary(Of String, String), Optional ByVal rzBeforeStart As Action(Of String) = Nothing)
         ' The test assembly is in tests/bin/<Configuration>/net48; the server's output is in the same place under 004.
         Dim zTestDir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
         Dim strBuildDir As String = Path.Combine(zTestDir.Parent.Parent.Parent.Parent.FullName, "004_ZalvaRenCimeraServer", "src", "bin", zTestDir.Parent.Name, "net48")
@@ -73,6 +74,7 @@ Public Class ServerFixture
             zAdd.SetAttribute("value", zPair.Value)
         Next
         zExeConfig.Save(Path.Combine(Folder, "ZalvaRen.Cimera.Server.exe.config"))
+        If rzBeforeStart IsNot Nothing Then rzBeforeStart(Folder)
 
         ' Start the program and wait for its ready line.
         Dim zReady As New Threading.ManualResetEvent(False)
