@@ -13,7 +13,7 @@ Public Class DbConfigFixture
     Inherits ServerFixture
 
     Public Sub New()
-        MyBase.New(Nothing, Nothing, AddressOf EditConfig)
+        MyBase.New(Nothing, Nothing, rzBeforeStart:=AddressOf EditConfig)
     End Sub
 
     Private Shared Sub EditConfig(ByVal rstrFolder As String)

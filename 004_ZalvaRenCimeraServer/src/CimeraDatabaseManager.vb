@@ -1007,7 +1007,7 @@ Public Class CimeraDatabaseManager
             ' Retrieve the current CI
             Dim zNewCI As CIObject = Nothing
             nRC = CIControl.GetCIForUpdate(rzUserCreds, mzCache, mzRAM, rzCimeraDataManager.DBAccessor, rzRequest.CIToUpdate.ObjectID, _
-                                           ge_CIDetail.Attributes, zNewCI, Nothing, False, True, Nothing, rzErr)
+                                           ge_CIDetail.LinkSets, zNewCI, Nothing, False, True, Nothing, rzErr)
             If nRC > RC.OKWarn Then Return nRC
 
             ' Determine the type of activity that will take place. Is it easy to determine according to the status change
@@ -1079,7 +1079,7 @@ Public Class CimeraDatabaseManager
                 Dim zStems As LiveObjects = Nothing
                 Dim zqc As New QueryCondition("FLD:A$CIOBJID", QueryCondition.QueryOperator.Equal, rzRequest.CIObjectID)
                 Dim zCIQuery As New CIQuery(CIObject.CIObjectType.CIVersion, ge_CIDetail.AllAttributes, _
-                                            ge_CIDetail.AllAttributes, ge_CIDetail.AllAttributes, _
+                                            ge_CIDetail.Complete, ge_CIDetail.AllAttributes, _
                                             zqc, False, False, Nothing, False)
                 nRC = CIControl.Query(rzDataManager.DBAccessor, zCIQuery, zVersions, zStems, Nothing, Nothing, rzErr)
                 If nRC > RC.OKWarn Then Return nRC
@@ -1093,7 +1093,7 @@ Public Class CimeraDatabaseManager
             Else
                 Dim zCIs As LiveObjects = Nothing
                 Dim zqc As New QueryCondition("FLD:A$CIOBJID", QueryCondition.QueryOperator.Equal, rzRequest.CIObjectID)
-                Dim zCIQuery As New CIQuery(CIObject.CIObjectType.CI, ge_CIDetail.Attributes, _
+                Dim zCIQuery As New CIQuery(CIObject.CIObjectType.CI, ge_CIDetail.Complete, _
                                             ge_CIDetail.NoDetail, ge_CIDetail.NoDetail, _
                                             zqc, False, False, Nothing, False)
                 nRC = CIControl.Query(rzDataManager.DBAccessor, zCIQuery, zCIs, Nothing, Nothing, Nothing, rzErr)
