@@ -49,13 +49,13 @@ Public Class FileTransferTests
     Public Sub PlugInListShowsThePlugInFolder()
         Dim zErr As ErrorInfo = Nothing
         Dim zAdmin = mzServer.Logon()
-        SendQuery(mzServer, zAdmin, zErr, New ServerRequest_GetPlugInFileList)
+        Query(mzServer, zAdmin, New ServerRequest_GetPlugInFileList, zErr)
         Assert.Contains("Plug-in Directory does not exist: PlugIns", zErr.ToString())
 
         Directory.CreateDirectory(Path.Combine(mzServer.Folder, "PlugIns", "Reports"))
         File.WriteAllText(Path.Combine(mzServer.Folder, "PlugIns", "Tool.dll"), "tool")
         File.WriteAllText(Path.Combine(mzServer.Folder, "PlugIns", "Reports", "Weekly.rpt"), "report")
-        Dim zFiles = CType(SendQuery(mzServer, zAdmin, zErr, New ServerRequest_GetPlugInFileList).List(0), ServerRequest_GetPlugInFileList).PlugInFiles
+        Dim zFiles = Query(mzServer, zAdmin, New ServerRequest_GetPlugInFileList, zErr).PlugInFiles
         Assert.Equal(0, zErr.RC)
         Dim zPaths As New List(Of String)
         For Each zFile As SerializableFileInfo In zFiles

@@ -13,10 +13,8 @@ Public Class PublishingFixture
     Public ReadOnly Admin, Member, Other As Session
 
     Public Sub New()
-        Dim zErr As ErrorInfo = Nothing
         Admin = Logon()
-        Dim zGroup = SendUpdate(Me, Admin, zErr, New ServerRequest_CreateSecurityCacheObject(New Group("", "Team", "", True, New Strings, 0), Nothing, "", SessionKey(Admin)))
-        GroupId = CType(zGroup.List(0), ServerRequest_CreateSecurityCacheObject).NewCacheObject.ObjectID
+        GroupId = Update(Me, Admin, New ServerRequest_CreateSecurityCacheObject(New Group("", "Team", "", True, New Strings, 0), Nothing, "", SessionKey())).NewCacheObject.ObjectID
         Dim zMemberships As New GroupMembershipCollection
         zMemberships.Add(GroupId, "ROL:$PUBLISHER")
         MemberId = NewUser("MEMBER", New MemberPrivileges(zMemberships))
@@ -26,11 +24,13 @@ Public Class PublishingFixture
     End Sub
 
     Private Function NewUser(ByVal rstrUserid As String, ByVal rzPrivileges As MemberPrivileges) As String
-        Dim zErr As ErrorInfo = Nothing
         Dim zUser As New User("", rstrUserid, rstrUserid, "Test", "", "", "", "", "", "", "", "", "", False, True, User.eAccessLevel.Standard, 0)
-        Dim zResult = SendUpdate(Me, Admin, zErr, New ServerRequest_CreateSecurityCacheObject(zUser, rzPrivileges, "secret1", SessionKey(Admin)))
-        If zErr.RC > 4 Then Throw New InvalidOperationException(zErr.ToString())
-        Return CType(zResult.List(0), ServerRequest_CreateSecurityCacheObject).NewCacheObject.ObjectID
+        Return Update(Me, Admin, New ServerRequest_CreateSecurityCacheObject(zUser, rzPrivileges, "secret1", SessionKey())).NewCacheObject.ObjectID
+    End Function
+
+    ''' <summary>The administrator's session key, which encrypts a new user's password.</summary>
+    Private Function SessionKey() As String
+        Return CStr(GetType(Session).GetField("mstrSessionKey", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(Admin))
     End Function
 
 End Class
@@ -52,22 +52,30 @@ Public Class PublishableItemTests
 
     ''' <summary>Creates the item as the session's user; returns its object ID ("" when refused).</summary>
     Private Function Create(ByVal rzSession As Session, ByVal rzItem As PublishableItem, ByRef rzErr As ErrorInfo) As String
-        Dim zResult = SendUpdate(mzServer, rzSession, rzErr, New ServerRequest_CreatePublishableItem(rzItem))
-        Return CType(zResult.List(0), ServerRequest_CreatePublishableItem).PublishableItem.ObjectID
+        Return Update(mzServer, rzSession, New ServerRequest_CreatePublishableItem(rzItem), rzErr).PublishableItem.ObjectID
     End Function
+
+    ''' <summary>Deletes the items one by one as the session's user; each delete must succeed.</summary>
+    Private Sub Delete(ByVal rzSession As Session, ByVal ParamArray rstrObjectIds() As String)
+        Dim zErr As ErrorInfo = Nothing
+        For Each strObjectId As String In rstrObjectIds
+            Update(mzServer, rzSession, New ServerRequest_DeletePublishableItem(strObjectId), zErr)
+            Assert.Equal(0, zErr.RC)
+        Next
+    End Sub
 
     Private Function Visible(ByVal rzSession As Session, ByVal rstrUserObjId As String, ByVal rzGroupIds As KeyList) As String
         Dim zErr As ErrorInfo = Nothing
-        Dim zResult = SendQuery(mzServer, rzSession, zErr, New ServerRequest_GetVisiblePublishableItems(BothTypes, rstrUserObjId, rzGroupIds))
+        Dim zResult = Query(mzServer, rzSession, New ServerRequest_GetVisiblePublishableItems(BothTypes, rstrUserObjId, rzGroupIds), zErr)
         Assert.Equal(0, zErr.RC)
-        Return Sorted(CType(zResult.List(0), ServerRequest_GetVisiblePublishableItems).PublishableItems)
+        Return Sorted(zResult.PublishableItems)
     End Function
 
     Private Function Owned(ByVal rstrOwnerId As String) As String
         Dim zErr As ErrorInfo = Nothing
-        Dim zResult = SendQuery(mzServer, mzServer.Admin, zErr, New ServerRequest_GetOwnedPublishableItems(BothTypes, New KeyList(rstrOwnerId)))
+        Dim zResult = Query(mzServer, mzServer.Admin, New ServerRequest_GetOwnedPublishableItems(BothTypes, New KeyList(rstrOwnerId)), zErr)
         Assert.Equal(0, zErr.RC)
-        Return Sorted(CType(zResult.List(0), ServerRequest_GetOwnedPublishableItems).PublishableItems)
+        Return Sorted(zResult.PublishableItems)
     End Function
 
     Private Shared Function Sorted(ByVal rzItems As PublishableItemCollection) As String
@@ -80,7 +88,7 @@ Public Class PublishableItemTests
     End Function
 
     Private Function GetItem(ByVal rstrObjectId As String, ByRef rzErr As ErrorInfo) As PublishableItem
-        Return CType(SendQuery(mzServer, mzServer.Other, rzErr, New ServerRequest_GetPublishableItem(rstrObjectId)).List(0), ServerRequest_GetPublishableItem).PublishableItem
+        Return Query(mzServer, mzServer.Other, New ServerRequest_GetPublishableItem(rstrObjectId), rzErr).PublishableItem
     End Function
 
     <Fact>
@@ -100,12 +108,11 @@ Public Class PublishableItemTests
 
         Dim zChanged = NewQuery("Open items", mzServer.GroupId, New KeyList(mzServer.GroupId), "SELECT ITEMS WHERE [MYNAME]")
         zChanged.SetObjectID(strQuery)
-        SendUpdate(mzServer, mzServer.Member, zErr, New ServerRequest_UpdatePublishableItem(zChanged))
+        Update(mzServer, mzServer.Member, New ServerRequest_UpdatePublishableItem(zChanged), zErr)
         Assert.Equal(0, zErr.RC)
         Assert.Equal("SELECT ITEMS WHERE [MYNAME]", CType(GetItem(strQuery, zErr), UserQuery).CQL)
 
-        SendUpdate(mzServer, mzServer.Member, zErr, New ServerRequest_DeletePublishableItem(strQuery), New ServerRequest_DeletePublishableItem(strDashboard))
-        Assert.Equal(0, zErr.RC)
+        Delete(mzServer.Member, strQuery, strDashboard)
         Assert.Null(GetItem(strQuery, zErr))
         Assert.Contains("CIS003E", zErr.ToString())
         Assert.Equal("", Owned(mzServer.MemberId))
@@ -125,12 +132,11 @@ Public Class PublishableItemTests
         ' Deleting a private item needs its owner, a group's item a publisher of the group.
         Dim strPrivate = Create(mzServer.Member, NewQuery("Private", mzServer.MemberId, Nothing), zErr)
         Dim strShared = Create(mzServer.Member, NewQuery("Shared", mzServer.GroupId, New KeyList(mzServer.GroupId)), zErr)
-        SendUpdate(mzServer, mzServer.Other, zErr, New ServerRequest_DeletePublishableItem(strPrivate))
+        Update(mzServer, mzServer.Other, New ServerRequest_DeletePublishableItem(strPrivate), zErr)
         Assert.Contains("CIS224E", zErr.ToString())
-        SendUpdate(mzServer, mzServer.Other, zErr, New ServerRequest_DeletePublishableItem(strShared))
+        Update(mzServer, mzServer.Other, New ServerRequest_DeletePublishableItem(strShared), zErr)
         Assert.Contains("CIS225E", zErr.ToString())
-        SendUpdate(mzServer, mzServer.Member, zErr, New ServerRequest_DeletePublishableItem(strPrivate), New ServerRequest_DeletePublishableItem(strShared))
-        Assert.Equal(0, zErr.RC)
+        Delete(mzServer.Member, strPrivate, strShared)
     End Sub
 
     <Fact>
@@ -139,7 +145,7 @@ Public Class PublishableItemTests
         Create(mzServer.Admin, NewQuery("Needs a value", "USR:$ADMIN", Nothing, "SELECT ITEMS WHERE [REGION]"), zErr)
         Assert.Contains("The following symbolics are referenced but not defined: REGION", zErr.ToString())
 
-        ' Public names are unique per category; an item's ID is taken only when it is stored.
+        ' Public names are unique per category.
         Dim strQuery = Create(mzServer.Admin, NewQuery("Everyone's", mzServer.GroupId, New KeyList), zErr)
         Assert.Equal(0, zErr.RC)
         Create(mzServer.Admin, NewQuery("Everyone's", mzServer.GroupId, New KeyList), zErr)
@@ -151,10 +157,9 @@ Public Class PublishableItemTests
         Dim zElements As New DashboardElementList
         zElements.Add(New DashboardElement(strQuery, "Shown", UserQuery.ViewType.Grid, 100, 100, False))
         Dim strDashboard = Create(mzServer.Admin, New Dashboard(New PublishingOptions("Board", "", "", "USR:$ADMIN", Nothing), zElements), zErr)
-        SendUpdate(mzServer, mzServer.Admin, zErr, New ServerRequest_DeletePublishableItem(strQuery))
+        Update(mzServer, mzServer.Admin, New ServerRequest_DeletePublishableItem(strQuery), zErr)
         Assert.Contains("CIS057E", zErr.ToString())
-        SendUpdate(mzServer, mzServer.Admin, zErr, New ServerRequest_DeletePublishableItem(strDashboard), New ServerRequest_DeletePublishableItem(strQuery))
-        Assert.Equal(0, zErr.RC)
+        Delete(mzServer.Admin, strDashboard, strQuery)
     End Sub
 
 End Class
