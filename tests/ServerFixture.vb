@@ -34,6 +34,8 @@ Public Class ServerFixture
         Folder = Path.Combine(Path.GetTempPath(), "cimera-" & Guid.NewGuid().ToString("N"))
         For Each strFile As String In Directory.GetFiles(strBuildDir, "*", SearchOption.AllDirectories)
             Dim strTarget As String = Folder & strFile.Substring(strBuildDir.Length)
+            ' A database or logs left by a server started by hand in the build folder stay there.
+            If strTarget.Substring(Folder.Length + 1).StartsWith("Cimera.db") OrElse strTarget.Substring(Folder.Length + 1).StartsWith("Logs") Then Continue For
             Directory.CreateDirectory(Path.GetDirectoryName(strTarget))
             File.Copy(strFile, strTarget)
         Next
