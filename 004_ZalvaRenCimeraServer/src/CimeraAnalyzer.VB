@@ -15,7 +15,7 @@ Public Class CimeraAnalyzer
 
         If Not rstrStopWordList Is Nothing AndAlso rstrStopWordList.Trim() <> "" Then
             Try
-                zStopWords = StopFilter.MakeStopSet(rzVersion, rstrStopWordList)
+                zStopWords = StopFilter.MakeStopSet(rzVersion, rstrStopWordList.Split(New Char() {","c, " "c, ControlChars.Tab, ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries))
             Catch ex As Exception
                 zStopWords = Nothing
             End Try
