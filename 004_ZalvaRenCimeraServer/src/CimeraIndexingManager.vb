@@ -70,7 +70,7 @@ Public Class CimeraIndexingManager
 
         ' The status file is kept in the index folder. Without it, the next start sets every
         ' cursor back to 2000-01-01.
-        mstrStatusFilepath = mstrIndexPath & "\#status.xml"
+        mstrStatusFilepath = Path.Combine(mstrIndexPath, "#status.xml")
 
         'Read the settings from the Config file, apply some defaults if they are not present
         mzIndexingManagerConfig = New IndexingManagerConfiguration
