@@ -1082,7 +1082,7 @@ Public Class CimeraIndexingManager
                 Try
                     Dim lzText As StringBuilder = Nothing
                     'Note that the write text file has already been checked for so do not need to double check
-                    Dim lstrExtension As String = Path.GetExtension(rstrItemLibraryID).ToUpper
+                    Dim lstrExtension As String = Path.GetExtension(rstrItemLibraryID).TrimStart("."c).ToUpper
                     rc = TextFilter.ExtractText(lstrFileAttachmentPath, mzIndexingManagerConfig.TextExtensions.Contains(lstrExtension), lzText, rzErr)
                     If rc > 4 Then Return rc
                     ' ExtractText returns Nothing when no filter handles the type. An empty text
