@@ -5,8 +5,9 @@ Imports System.Text
 Imports System.Xml
 
 ''' <summary>
-''' Extracts plain text from a file. .docx files are read directly as zipped XML, and every
-''' other type goes through the Windows IFilter that query.dll returns for the path.
+''' Extracts plain text from a file. .docx files are read directly as zipped XML, files to be
+''' treated as text as text, and every other type goes through the Windows IFilter that
+''' query.dll returns for the path (where query.dll is missing, as under Mono, no text).
 ''' </summary>
 Public Class TextFilter
 
@@ -247,9 +248,9 @@ Public Class TextFilter
             Dim lzIfilter As IFilter = Nothing
             Try
                 If rblnTreatAsTextFile Then
-                    ' The dummy .txt name selects the plain-text filter whatever the real
-                    ' extension is.
-                    lzIfilter = LoadIFilter("xxx.txt")
+                    ' A text file is read as text whatever its extension (a filter loaded for a
+                    ' dummy .txt name was never given the file).
+                    rzExtractedText = New StringBuilder(File.ReadAllText(rstrFilepath)) : Return 0
                 Else
                     lzIfilter = LoadIFilter(rstrFilepath)
                 End If
@@ -269,6 +270,10 @@ Public Class TextFilter
         Catch ex As OutOfMemoryException
 
             Throw
+
+        Catch ex As DllNotFoundException
+            ' No IFilter here (query.dll is Windows only): as for a type that has no filter.
+            Return 0
 
         Catch ex As Exception
             Return rzErr.AddError(CimeraError.CIM223(rstrFilepath, ex))
