@@ -871,7 +871,7 @@ Partial Public Class ItemType
        ByVal rzCache As CacheBase,
        ByVal rzBuiltItemTypes As ItemTypes,
        ByVal rzCacheMsgs As CacheValidationMessages)
-        Dim lzBuiltItemType As ItemType = rzBuiltItemTypes(ObjectID)
+        Dim lzBuiltItemType As ItemType = rzBuiltItemTypes.Item(ObjectID)
         Dim lstrError As String = ""
         lstrError = ValidateObjectId(ObjectID)
         If lstrError <> "" Then rzCacheMsgs.AddError(lstrError)
@@ -1319,6 +1319,21 @@ Partial Public Class ItemType
         Else
             Return BuildObjectSpec(CType(rzCiObject, CIStem))
         End If
+    End Function
+
+    ''' <summary>
+    ''' The item's object spec: the type's item object spec template with its field references
+    ''' resolved from the item's values.
+    ''' </summary>
+    Public Function BuildObjectSpec(ByVal rzCIStem As CIStem) As String
+        Return ReferenceResolver.ResolveObjectSpecForStoring(CIObjectSpecFormat, CIFields, rzCIStem.Fields, CIDisplayItems)
+    End Function
+
+    ''' <summary>
+    ''' The version's object spec, from the type's version object spec template.
+    ''' </summary>
+    Public Function BuildObjectSpec(ByVal rzCIVersion As CIVersion) As String
+        Return ReferenceResolver.ResolveObjectSpecForStoring(CIVObjectSpecFormat, CIVFields, rzCIVersion.Fields, CIVDisplayItems)
     End Function
 
     Public Function ResolveFieldsGetUserFriendlyText(ByVal rstrStringWithFieldRefs As String, rzCache As CacheBase) As String
