@@ -34,7 +34,7 @@ Public Class FieldDef : Implements ICimeraSerializable, ICimeraSerializableXML
 		HTML = History
 		_History_over_time_fr2 = History
 		Text_box_tb1 = Text
-		Attachment = Attachments
+		Attachment = History
 		FileAttachment = Attachments
 		_List_of_file_attachments_fr1 = Attachments
 		User = CimeraObject
@@ -43,7 +43,7 @@ Public Class FieldDef : Implements ICimeraSerializable, ICimeraSerializableXML
 		[Object] = CimeraObject
 		ObjectReference = CimeraObject
 		BusinessFlowState_bf1 = CimeraObject
-		MultipleAttachment = 1
+		MultipleAttachment = Attachments
 		[Date] = 2
 	End Enum
 
