@@ -20,6 +20,7 @@ Public Enum ge_CIDetail
     Attributes = 1
     eObjectSpec = Attributes
     SpecOnly = Attributes
+    dm_DefaultAttached = Attributes
 
     ' The item with its system fields
     Summary = 2
@@ -39,7 +40,6 @@ Public Enum ge_CIDetail
     CUSTOM_FIELDS_AND_ELEMENTS = Fields
     eUserData = Fields
     Details = Fields
-    dm_DefaultAttached = Fields
 
     ' Plus the list links
     ePartialLinks = 4
