@@ -708,15 +708,11 @@ Public Class CimeraIndexingManager
                 If meStatus <> CimeraServiceStatus.Started Then
                     Return rzErr.AddError(CimeraServerError.CIS205)
                 End If
-                If lzCI.Updated = lzCI.Created Then
-                    'Nothing present so nothing to delete
-                Else
-                    'If the item has been updated we will delete all the old records for it and re-add it.
-                    'This saves complexity working out changes to links and CI's whose fields changed 
-                    'moving them in/out of sub trees.
-                    lzDeletionWriter.DeleteDocuments(New Term("_ID", lzCI.ObjectID))
-                    If mblnVerboseLogging Then mzLog.Write("Process CI Batch Deleting (updated ones) : " & lzCI.ObjectID & "  " & lzCI.ToObjectSpec.ToString)
-                End If
+                'Delete all the old records for it and re-add it, a new item too: the cursor reads the items of its last second again.
+                'This saves complexity working out changes to links and CI's whose fields changed 
+                'moving them in/out of sub trees.
+                lzDeletionWriter.DeleteDocuments(New Term("_ID", lzCI.ObjectID))
+                If mblnVerboseLogging Then mzLog.Write("Process CI Batch Deleting (updated ones) : " & lzCI.ObjectID & "  " & lzCI.ToObjectSpec.ToString)
             Next
             lzDeletionWriter.Dispose()
             lzDeletionWriter = Nothing
@@ -823,12 +819,8 @@ Public Class CimeraIndexingManager
                 If meStatus <> CimeraServiceStatus.Started Then
                     Return rzErr.AddError(CimeraServerError.CIS205)
                 End If
-                If lzLink.Updated = lzLink.Created Then
-                    'Create rather than update - do not delete as it will not be present
-                Else
-                    'Purge the index of the existing document
-                    lzDeletionWriter.DeleteDocuments(New Term("_ID", lzLink.ObjectID))
-                End If
+                'Purge the index of the existing document (a new link too, read again with its last second)
+                lzDeletionWriter.DeleteDocuments(New Term("_ID", lzLink.ObjectID))
             Next
             lzDeletionWriter.Dispose()
             lzDeletionWriter = Nothing
