@@ -16,7 +16,11 @@ Public Class ItemsFixture
     Public ReadOnly ServerType, SoftwareType, CableType, Bucket, Uses As String
 
     Public Sub New()
-        MyBase.New(Nothing, New Dictionary(Of String, String) From {{"MaxQueryRows", "4"}})
+        Me.New(Nothing, New Dictionary(Of String, String) From {{"MaxQueryRows", "4"}})
+    End Sub
+
+    Protected Sub New(ByVal rzDatabaseAttributes As IDictionary(Of String, String), ByVal rzAppSettings As IDictionary(Of String, String))
+        MyBase.New(rzDatabaseAttributes, rzAppSettings)
         Admin = Logon()
         For Each strClass In {ResourceAccessProfile.BUCKETS, ResourceAccessProfile.ITEMS, ResourceAccessProfile.VALIDLINKS}
             Update(New ServerRequest_CreateSecProfile(New ResourceAccessProfile("", strClass, "**", ge_AccessLevel.Administrator, New ResourceACL, 0)))
