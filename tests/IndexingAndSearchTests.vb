@@ -34,6 +34,10 @@ Public Class IndexedItemsFixture
         Dim strCabled As String = Create(New ValidLink("", "Server cabled to Server", "", Create(zCable), ValidLink.LinkType.Standard, False, CIObject.CIObjectType.Undefined, "",
                                                        Part(ServerType, 0), Part(ServerType, 0), 0))
 
+        ' Obsolete comes a second before the rest: the indexer takes the items of its cursor's last
+        ' second again on each pass, and they are out of the index for a moment each time.
+        Obsolete = NewItem(ServerType, "obsolete", "8").ObjectID
+        Threading.Thread.Sleep(1100)
         Dim zRack As CIObject = Update(New ServerRequest_GetNewCI(strRack, Racks)).NewCI
         zRack.Fields("FLD:A$CINAME").Value = "RackOne"
         Rack = Update(New ServerRequest_CreateCI(zRack)).CICreated.ObjectID
@@ -70,7 +74,6 @@ Public Class IndexedItemsFixture
         Alpha = NewItem(ServerType, "alpha", "9").ObjectID
         Bravo = NewItem(ServerType, "bravo", "9").ObjectID
         NewItem(ServerType, "charlie", "9")
-        Obsolete = NewItem(ServerType, "obsolete", "8").ObjectID
         Dim zAlpha As CIObject = ForUpdate(Alpha)
         zAlpha.LinkSets.CreateLink(New ValidLinkKey(strCabled, ValidLink.Direction.Forward), Bravo).Fields.Add(New FieldData("FLD:ACABLE", "", ge_AccessLevel.Update, "fibreoptic"))
         Update(New ServerRequest_UpdateCI(zAlpha))
@@ -90,6 +93,17 @@ Public Class IndexedItemsFixture
         rzErr = New ErrorInfo
         Channel(Of IIndexQueryServer)("IndexQueryServer").ProcessRequests(Token(Admin), Admin.CimeraDb, zRequests, Nothing, rzErr)
         Return DirectCast(zRequests.List(0), ServerRequest_IndexQuery).Results
+    End Function
+
+    ''' <summary>Searches until the query has rintTotalHits hits, at most 60 seconds (an item the indexer takes again is out of the index for a moment); returns the last page.</summary>
+    Public Function Page(ByVal rstrQuery As String, ByVal rintTotalHits As Integer, Optional ByVal rintStart As Integer = 0, Optional ByVal rintCount As Integer = 10,
+                         Optional ByVal rzPermitted As ReadPermittedBucketsAndItemTypes = Nothing) As IndexQueryPage
+        Dim zPage As IndexQueryPage = Nothing
+        WaitFor(Function()
+                    zPage = Search(rstrQuery, rintStart, rintCount, rzPermitted)
+                    Return zPage IsNot Nothing AndAlso zPage.TotalHits = rintTotalHits
+                End Function, 60)
+        Return zPage
     End Function
 
     ''' <summary>The ids of the items and links the query finds, in the order of the hits.</summary>
@@ -116,7 +130,7 @@ Public Class IndexingAndSearchTests
         ' Items are taken 30 seconds after their last change.
         Assert.True(WaitFor(Function() mzItems.Found("xylophone AND quartz").SequenceEqual({mzItems.Manual}) AndAlso mzItems.Found("zebra").SequenceEqual({mzItems.Version}) AndAlso
                                        mzItems.Found("fibreoptic").Length = 1 AndAlso mzItems.Found("obsolete").Length = 1, 120), mzItems.Output)
-        Dim zLink = DirectCast(mzItems.Search("fibreoptic").Results(0), IndexQueryResult_Link)
+        Dim zLink = DirectCast(mzItems.Page("fibreoptic", 1).Results(0), IndexQueryResult_Link)
         Assert.Equal({mzItems.Alpha, mzItems.Bravo}, {zLink.SourceItemObjectID, zLink.TargetItemObjectID})
         Assert.Empty(mzItems.Found("quasar"))
 
@@ -144,22 +158,19 @@ Public Class IndexingAndSearchTests
     <Fact>
     Public Sub SearchFindsByFieldAndAttachmentPagesHidesAndPreviews()
         Assert.True(WaitFor(Function() mzItems.Found("walrus").Length = 1 AndAlso mzItems.Found("IRACK:9").Length = 3, 120), mzItems.Output)
-        Dim zHit = DirectCast(mzItems.Search("walrus").Results(0), IndexQueryResult_Item)
+        Dim zHit = DirectCast(mzItems.Page("walrus", 1).Results(0), IndexQueryResult_Item)
         Assert.Equal("Manual", zHit.ObjectSpec)
         Assert.Equal("RACKONE|" & mzItems.Rack & "||MANUAL|" & mzItems.Manual, zHit.Path)
-        zHit = DirectCast(mzItems.Search("xylophone").Results(0), IndexQueryResult_Item)
+        zHit = DirectCast(mzItems.Page("xylophone", 1).Results(0), IndexQueryResult_Item)
         Assert.Contains(zHit.FieldMatches.Cast(Of IndexQueryFieldMatch), Function(zMatch) zMatch.FieldID = "FLD:XFILES" AndAlso TypeOf zMatch Is IndexQueryFieldMatchAttachment)
 
         ' Pages of two: the first full, the second with the one left.
-        Dim zPages As IndexQueryPage() = {Nothing, Nothing}
-        Assert.True(WaitFor(Function()
-                                zPages = {mzItems.Search("IRACK:9", 0, 2), mzItems.Search("IRACK:9", 2, 2)}
-                                Return zPages(0).TotalHits = 3 AndAlso zPages(0).Results.Count = 2 AndAlso zPages(1).Results.Count = 1
-                            End Function, 30))
+        Dim zPages As IndexQueryPage() = {mzItems.Page("IRACK:9", 3, 0, 2), mzItems.Page("IRACK:9", 3, 2, 2)}
+        Assert.Equal({2, 1}, zPages.Select(Function(zOne) zOne.Results.Count).ToArray())
         Assert.Equal(3, zPages(0).Results.Cast(Of IndexQueryResult).Concat(zPages(1).Results.Cast(Of IndexQueryResult)).Select(Function(zResult) zResult.ObjectID).Distinct().Count())
 
         ' A reader of the Racks bucket only: the document is counted, not shown.
-        Dim zPage As IndexQueryPage = mzItems.Search("walrus OR rackone", 0, 10, New ReadPermittedBucketsAndItemTypes(New KeyList(mzItems.Racks), False, New KeyList, True))
+        Dim zPage As IndexQueryPage = mzItems.Page("walrus OR rackone", 2, 0, 10, New ReadPermittedBucketsAndItemTypes(New KeyList(mzItems.Racks), False, New KeyList, True))
         Assert.Equal({mzItems.Rack}, zPage.Results.Cast(Of IndexQueryResult).Select(Function(zResult) zResult.ObjectID).ToArray())
         Assert.Equal(1, zPage.HiddenResultsCount)
 
