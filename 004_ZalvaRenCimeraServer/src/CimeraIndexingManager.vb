@@ -70,7 +70,7 @@ Public Class CimeraIndexingManager
 
         ' The status file is kept in the index folder. Without it, the next start sets every
         ' cursor back to 2000-01-01.
-        mstrStatusFilepath = mstrIndexPath & "\#status.xml"
+        mstrStatusFilepath = Path.Combine(mstrIndexPath, "#status.xml")
 
         'Read the settings from the Config file, apply some defaults if they are not present
         mzIndexingManagerConfig = New IndexingManagerConfiguration
@@ -708,15 +708,11 @@ Public Class CimeraIndexingManager
                 If meStatus <> CimeraServiceStatus.Started Then
                     Return rzErr.AddError(CimeraServerError.CIS205)
                 End If
-                If lzCI.Updated = lzCI.Created Then
-                    'Nothing present so nothing to delete
-                Else
-                    'If the item has been updated we will delete all the old records for it and re-add it.
-                    'This saves complexity working out changes to links and CI's whose fields changed 
-                    'moving them in/out of sub trees.
-                    lzDeletionWriter.DeleteDocuments(New Term("_ID", lzCI.ObjectID))
-                    If mblnVerboseLogging Then mzLog.Write("Process CI Batch Deleting (updated ones) : " & lzCI.ObjectID & "  " & lzCI.ToObjectSpec.ToString)
-                End If
+                'Delete all the old records for it and re-add it, a new item too: the cursor reads the items of its last second again.
+                'This saves complexity working out changes to links and CI's whose fields changed 
+                'moving them in/out of sub trees.
+                lzDeletionWriter.DeleteDocuments(New Term("_ID", lzCI.ObjectID))
+                If mblnVerboseLogging Then mzLog.Write("Process CI Batch Deleting (updated ones) : " & lzCI.ObjectID & "  " & lzCI.ToObjectSpec.ToString)
             Next
             lzDeletionWriter.Dispose()
             lzDeletionWriter = Nothing
@@ -823,12 +819,8 @@ Public Class CimeraIndexingManager
                 If meStatus <> CimeraServiceStatus.Started Then
                     Return rzErr.AddError(CimeraServerError.CIS205)
                 End If
-                If lzLink.Updated = lzLink.Created Then
-                    'Create rather than update - do not delete as it will not be present
-                Else
-                    'Purge the index of the existing document
-                    lzDeletionWriter.DeleteDocuments(New Term("_ID", lzLink.ObjectID))
-                End If
+                'Purge the index of the existing document (a new link too, read again with its last second)
+                lzDeletionWriter.DeleteDocuments(New Term("_ID", lzLink.ObjectID))
             Next
             lzDeletionWriter.Dispose()
             lzDeletionWriter = Nothing
@@ -1082,7 +1074,7 @@ Public Class CimeraIndexingManager
                 Try
                     Dim lzText As StringBuilder = Nothing
                     'Note that the write text file has already been checked for so do not need to double check
-                    Dim lstrExtension As String = Path.GetExtension(rstrItemLibraryID).ToUpper
+                    Dim lstrExtension As String = Path.GetExtension(rstrItemLibraryID).TrimStart("."c).ToUpper
                     rc = TextFilter.ExtractText(lstrFileAttachmentPath, mzIndexingManagerConfig.TextExtensions.Contains(lstrExtension), lzText, rzErr)
                     If rc > 4 Then Return rc
                     ' ExtractText returns Nothing when no filter handles the type. An empty text
