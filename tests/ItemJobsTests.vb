@@ -261,6 +261,18 @@ Public Class ItemJobsTests
     End Sub
 
     <Fact>
+    Public Sub ObjectSpecsOfTheItemsOfATypeFollowItsNewFormat()
+        Dim strID As String = mzItems.NewItem(mzItems.SoftwareType, "spec").ObjectID
+        Dim zCache As CacheObjectCollection = Nothing
+        mzItems.Channel(Of IUpdateServer)("UpdateServer").GetEntireCache(mzItems.DBID, zCache, 0, New ErrorInfo)
+        Dim zType As ItemType = zCache.GetCIType(mzItems.SoftwareType)
+        zType.CIObjectSpecFormat = "Software [FLD:A$CINAME]"
+        mzItems.Update(New ServerRequest_UpdateCacheObject(zType))
+        mzItems.Update(New ServerRequest_UpdateObjectSpecForItemsOfItemType(mzItems.SoftwareType, True, False))
+        Assert.Equal("Software spec", mzItems.Read(New ServerRequest_GetObjectSpec(strID)).ObjectSpec.ToString())
+    End Sub
+
+    <Fact>
     Public Sub NextAvailableNumbersAreConsecutive()
         Dim intFirst As Integer = mzItems.Update(New ServerRequest_GetNextAvailableNumber("J3TEST")).NextAvailableNumber
         Assert.Equal(intFirst + 1, mzItems.Update(New ServerRequest_GetNextAvailableNumber("J3TEST")).NextAvailableNumber)

@@ -134,8 +134,6 @@ Public Class MetadataTests
         zType.Description = "Machines that serve"
         zType.CIObjectSpecFormat = "Server [FLD:A$CINAME]"
         Update(zType)
-        Dim zErr As ErrorInfo = Send(New ServerRequest_UpdateObjectSpecForItemsOfItemType(strType, True, False))
-        Assert.True(zErr.RC <= 4, Texts(zErr))
         Dim zCache = EntireCache()
         Assert.Equal("depends on", zCache.GetLink(zLink.ObjectID).ForwardText)
         Assert.Equal("Server depends on server", zCache.GetValidLink(zValidLink.ObjectID).Name)
