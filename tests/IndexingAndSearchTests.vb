@@ -138,7 +138,15 @@ Public Class IndexingAndSearchTests
         Assert.True(WaitFor(Function() mzItems.Found("obsolete").Length = 0, 60))
 
         Dim zStatus As New Xml.XmlDocument
-        zStatus.Load(Path.Combine(mzItems.Folder, "Index", "#status.xml"))
+        ' The indexer rewrites the file on each pass: read it when it is whole.
+        Assert.True(WaitFor(Function()
+                                Try
+                                    zStatus.Load(Path.Combine(mzItems.Folder, "Index", "#status.xml"))
+                                    Return True
+                                Catch ex As Exception When TypeOf ex Is Xml.XmlException OrElse TypeOf ex Is IOException
+                                    Return False
+                                End Try
+                            End Function, 10))
         For Each strCursor In {"LastItemDateTime", "LastVersionDateTime", "LastLinkDateTime", "LastActionDateTime"}
             Assert.StartsWith(Date.UtcNow.Year.ToString(), zStatus.DocumentElement.GetAttribute(strCursor))
         Next
