@@ -52,10 +52,7 @@ Public Class ServerFixture
             zDbConfig.Save(Path.Combine(Folder, "CimeraDB.Config"))
         End If
 
-        Dim zListener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        zListener.Start()
-        Dim intPort As Integer = CType(zListener.LocalEndpoint, Net.IPEndPoint).Port
-        zListener.Stop()
+        Dim intPort As Integer = SmtpReceiver.FreePort()
         BaseAddress = "http://127.0.0.1:" & intPort & "/"
         Dim zSettings As New Dictionary(Of String, String) From {{"ServerPort", intPort.ToString()}}
         If rzAppSettings IsNot Nothing Then
