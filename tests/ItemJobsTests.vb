@@ -372,7 +372,7 @@ Public Class ItemJobsTests
         Dim zACL As New ResourceACL
         zACL.Add(New ResourceACLEntry("", "USR:$ADMIN", ge_AccessLevel.Administrator))
         mzItems.Update(New ServerRequest_CreateSecProfile(New ResourceAccessProfile("", ResourceAccessProfile.ITEMS, mzItems.ServerType & ".CI.*", ge_AccessLevel.Read, zACL, 0)))
-        Dim strKey As String = CStr(GetType(Session).GetField("mstrSessionKey", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(mzItems.Admin))
+        Dim strKey As String = ServerFixture.SessionKey(mzItems.Admin)
         mzItems.Update(New ServerRequest_CreateSecurityCacheObject(New User("", "viewer", "First", "Last", "", "", "", "", "", "", "", "", "", False, True, User.eAccessLevel.Standard, 0), Nothing, "pw", strKey))
         Dim zItem As CIObject = mzItems.ForUpdate(mzItems.NewItem(mzItems.ServerType, "guarded").ObjectID)
         Assert.Contains("CIS014", mzItems.Refused(New ServerRequest_UpdateCI(zItem), mzItems.Logon("viewer", "pw")))

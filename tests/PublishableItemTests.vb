@@ -14,7 +14,7 @@ Public Class PublishingFixture
 
     Public Sub New()
         Admin = Logon()
-        GroupId = Update(Me, Admin, New ServerRequest_CreateSecurityCacheObject(New Group("", "Team", "", True, New Strings, 0), Nothing, "", SessionKey())).NewCacheObject.ObjectID
+        GroupId = Update(Me, Admin, New ServerRequest_CreateSecurityCacheObject(New Group("", "Team", "", True, New Strings, 0), Nothing, "", SessionKey(Admin))).NewCacheObject.ObjectID
         Dim zMemberships As New GroupMembershipCollection
         zMemberships.Add(GroupId, "ROL:$PUBLISHER")
         MemberId = NewUser("MEMBER", New MemberPrivileges(zMemberships))
@@ -25,12 +25,7 @@ Public Class PublishingFixture
 
     Private Function NewUser(ByVal rstrUserid As String, ByVal rzPrivileges As MemberPrivileges) As String
         Dim zUser As New User("", rstrUserid, rstrUserid, "Test", "", "", "", "", "", "", "", "", "", False, True, User.eAccessLevel.Standard, 0)
-        Return Update(Me, Admin, New ServerRequest_CreateSecurityCacheObject(zUser, rzPrivileges, "secret1", SessionKey())).NewCacheObject.ObjectID
-    End Function
-
-    ''' <summary>The administrator's session key, which encrypts a new user's password.</summary>
-    Private Function SessionKey() As String
-        Return CStr(GetType(Session).GetField("mstrSessionKey", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(Admin))
+        Return Update(Me, Admin, New ServerRequest_CreateSecurityCacheObject(zUser, rzPrivileges, "secret1", SessionKey(Admin))).NewCacheObject.ObjectID
     End Function
 
 End Class

@@ -108,7 +108,7 @@ Public Class SecurityJobsTests
         Dim strUser As String = Create(zAdmin, NewUser("pswd"), Nothing, "old1")
         Dim zUser As Session = mzServer.Logon("pswd", "old1")
 
-        Send(zUser, 4, New ServerRequest_SetPassword(strUser, "old1", "new1", SessionKey(zUser)))
+        Send(zUser, 4, New ServerRequest_SetPassword(strUser, "old1", "new1", ServerFixture.SessionKey(zUser)))
         mzServer.Logon("pswd", "new1")
         Assert.Contains("CIU041", Assert.Throws(Of InvalidOperationException)(Function() mzServer.Logon("pswd", "old1")).Message)
     End Sub
@@ -145,9 +145,9 @@ Public Class SecurityJobsTests
         Dim strOther As String = Create(zAdmin, NewUser("pwrule2"), Nothing, "pw")
         Dim zUser As Session = mzServer.Logon("pwrule1", "pw")
 
-        Assert.Contains("CIS084", Send(zUser, 8, New ServerRequest_SetPassword(strUser, "wrong", "new1", SessionKey(zUser))).ToString())
-        Assert.Contains("CIS082", Send(zUser, 8, New ServerRequest_SetPassword(strOther, "", "new1", SessionKey(zUser))).ToString())
-        Send(zAdmin, 4, New ServerRequest_SetPassword(strOther, "", "byadmin", SessionKey(zAdmin)))
+        Assert.Contains("CIS084", Send(zUser, 8, New ServerRequest_SetPassword(strUser, "wrong", "new1", ServerFixture.SessionKey(zUser))).ToString())
+        Assert.Contains("CIS082", Send(zUser, 8, New ServerRequest_SetPassword(strOther, "", "new1", ServerFixture.SessionKey(zUser))).ToString())
+        Send(zAdmin, 4, New ServerRequest_SetPassword(strOther, "", "byadmin", ServerFixture.SessionKey(zAdmin)))
         mzServer.Logon("pwrule2", "byadmin")
     End Sub
 
@@ -158,7 +158,7 @@ Public Class SecurityJobsTests
         Dim zUser As Session = mzServer.Logon("rules", "pw")
 
         ' Only an administrator manages users; a user may change his own contact details only.
-        Assert.Contains("CIS091", Send(zUser, 8, New ServerRequest_CreateSecurityCacheObject(NewUser("rules2"), Nothing, "pw", SessionKey(zUser))).ToString())
+        Assert.Contains("CIS091", Send(zUser, 8, New ServerRequest_CreateSecurityCacheObject(NewUser("rules2"), Nothing, "pw", ServerFixture.SessionKey(zUser))).ToString())
         Dim intLevel As Integer = Cached(strUser).CacheUpdateLevel
         Assert.Contains("CIS091", Send(zUser, 8, New ServerRequest_UpdateUser(NewUser("rules", strUser, intLevel, rblnAdministrator:=True), New MemberPrivileges)).ToString())
         Send(zUser, 4, New ServerRequest_UpdateUser(NewUser("rules", strUser, intLevel, "rules@example.com"), New MemberPrivileges))
@@ -202,7 +202,7 @@ Public Class SecurityJobsTests
     End Function
 
     Private Function Create(ByVal rzAdmin As Session, ByVal rzObject As CacheObject, Optional ByVal rzPrivileges As MemberPrivileges = Nothing, Optional ByVal rstrPassword As String = "") As String
-        Return Get1(rzAdmin, New ServerRequest_CreateSecurityCacheObject(rzObject, rzPrivileges, rstrPassword, SessionKey(rzAdmin))).NewCacheObject.ObjectID
+        Return Get1(rzAdmin, New ServerRequest_CreateSecurityCacheObject(rzObject, rzPrivileges, rstrPassword, ServerFixture.SessionKey(rzAdmin))).NewCacheObject.ObjectID
     End Function
 
     Private Function CreateProfile(ByVal rzAdmin As Session, ByVal rstrClass As String, ByVal rstrName As String, ByVal reUACC As ge_AccessLevel, ByVal rzACL As ResourceACL) As String
@@ -231,10 +231,6 @@ Public Class SecurityJobsTests
         Return zPrivileges
     End Function
 
-    ''' <summary>The session key, which passwords sent to the server are encrypted with.</summary>
-    Private Shared Function SessionKey(ByVal rzSession As Session) As String
-        Return CStr(GetType(Session).GetField("mstrSessionKey", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(rzSession))
-    End Function
 
 #End Region
 

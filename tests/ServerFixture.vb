@@ -126,8 +126,16 @@ Public Class ServerFixture
 
     ''' <summary>The security token a call on the session's behalf carries.</summary>
     Public Shared Function Token(ByVal rzSession As Session) As SecurityToken
-        Dim zFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
-        Return New SecurityToken(CStr(GetType(Session).GetField("mstrSessionID", zFlags).GetValue(rzSession)), CStr(GetType(Session).GetField("mstrSessionKey", zFlags).GetValue(rzSession)))
+        Return New SecurityToken(SessionField(rzSession, "mstrSessionID"), SessionKey(rzSession))
+    End Function
+
+    ''' <summary>The session key, which passwords sent to the server are encrypted with.</summary>
+    Public Shared Function SessionKey(ByVal rzSession As Session) As String
+        Return SessionField(rzSession, "mstrSessionKey")
+    End Function
+
+    Private Shared Function SessionField(ByVal rzSession As Session, ByVal rstrName As String) As String
+        Return CStr(GetType(Session).GetField(rstrName, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(rzSession))
     End Function
 
     ''' <summary>A WCF channel to one of the server's services, e.g. Channel(Of IUpdateServer)("UpdateServer").</summary>
