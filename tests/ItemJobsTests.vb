@@ -361,6 +361,14 @@ Public Class ItemJobsTests
     End Sub
 
     <Fact>
+    Public Sub BucketAndStatusThatItemsCarryAreNotDeleted()
+        Dim zItem As CIObject = mzItems.NewItem(mzItems.ServerType, "kept in main")
+        Assert.Contains("cannot be deleted as it has", mzItems.Refused(New ServerRequest_DeleteCacheObject(mzItems.Bucket)))
+        Assert.Contains("items with a status of 'Open'", mzItems.Refused(New ServerRequest_DeleteCacheObject(zItem.Fields("FLD:O$CISTATUS").Value)))
+        Assert.Equal(mzItems.Bucket, mzItems.ForUpdate(zItem.ObjectID).Fields("FLD:O$CIBUCKET").Value)
+    End Sub
+
+    <Fact>
     Public Sub BucketProfileWithoutAddAccessRefusesNewItems()
         Dim strLocked As String = mzItems.Create(New Bucket("", "Locked", "", New KeyList(mzItems.ServerType), 0))
         mzItems.Update(New ServerRequest_CreateSecProfile(New ResourceAccessProfile("", ResourceAccessProfile.BUCKETS, strLocked, ge_AccessLevel.Read, New ResourceACL, 0)))

@@ -7,7 +7,6 @@ Public Enum ge_CIDetail
     None = 0
     eNone = None
     NoData = None
-    NoDetail = None
     [Nothing] = None
     UNDEFINED = None
     dm_DefaultNone = None
@@ -16,11 +15,12 @@ Public Enum ge_CIDetail
     NumbersOnly = None
     eSequenceNumber = None
 
-    ' The object spec only
+    ' The object spec only: an object is made, so it is counted
     Attributes = 1
     eObjectSpec = Attributes
     SpecOnly = Attributes
     dm_DefaultAttached = Attributes
+    NoDetail = Attributes
 
     ' The item with its system fields
     Summary = 2
