@@ -20,7 +20,7 @@ Public Class ServerFixture
     Public ReadOnly Folder As String
     Public ReadOnly BaseAddress As String
     Public ReadOnly DBID As String
-    Private ReadOnly mzProcess As Process
+    Private mzProcess As Process
     Private ReadOnly mzOutput As New Text.StringBuilder
 
     Public Sub New()
@@ -76,8 +76,11 @@ Public Class ServerFixture
         If rintSmtpPort > 0 Then CType(zExeConfig.SelectSingleNode("/configuration/system.net/mailSettings/smtp/network"), XmlElement).SetAttribute("port", rintSmtpPort.ToString())
         zExeConfig.Save(Path.Combine(Folder, "ZalvaRen.Cimera.Server.exe.config"))
         If rzBeforeStart IsNot Nothing Then rzBeforeStart(Me)
+        Start()
+    End Sub
 
-        ' Start the program and wait for its ready line.
+    ''' <summary>Starts the program in the folder (again, after StopServer) and waits for its ready line.</summary>
+    Public Sub Start()
         Dim zReady As New Threading.ManualResetEvent(False)
         mzProcess = New Process
         mzProcess.StartInfo = NewStartInfo("mono", "ZalvaRen.Cimera.Server.exe")

@@ -20,10 +20,21 @@ Public Class ServerStartTests
     End Sub
 
     <Fact>
-    Public Sub ServerStopsWithADatabaseLeftPaused()
+    Public Sub DatabaseLeftPausedRunsAtTheNextStartUnlessPausedFromOutside()
         Using zServer As New ServerFixture
             zServer.Channel(Of IUpdateServer)("UpdateServer").PauseCimeraDBManager(zServer.DBID, New ErrorInfo)
             Assert.Equal(0, zServer.StopServer())
+            zServer.Start()
+            zServer.Logon()
+            Assert.Equal(0, zServer.StopServer())
+
+            Using zConnection As New OdbcConnection("Driver=SQLite3;Database=" & Path.Combine(zServer.Folder, "Cimera.db"))
+                zConnection.Open()
+                Dim zCommand As New OdbcCommand("UPDATE SYS SET SYSStatus = ?", zConnection)
+                zCommand.Parameters.AddWithValue("status", CInt(CimeraStatus.DBStatus.Paused))
+                zCommand.ExecuteNonQuery()
+            End Using
+            Assert.Contains("CIS187", Assert.Throws(Of InvalidOperationException)(Sub() zServer.Start()).Message)
         End Using
     End Sub
 

@@ -76,9 +76,10 @@ Public Class CimeraStatus
     Started = 2
     Paused = 3
     Corrupted = 4
+    ' This server's own pause; a row that says Paused was paused from outside.
+    Pausing = 5
     NotRunning = Stopped
     Running = Started
-    Pausing = Paused
   End Enum
 
 #Region " Public Members"
