@@ -86,9 +86,13 @@ Public Class MailTests
     Public Sub CustomMailReachesTheReceiver()
         Using zReceiver As New SmtpReceiver(mzServer.SmtpPort)
             Dim zErr As ErrorInfo = Nothing
+            ' A mail without Cc and Bcc goes out, and the manager goes on to the next.
+            Update(mzServer, mzServer.Logon(), New ServerRequest_EmailCustomRequest(New CimeraMailMessage With {.From = "sender@example.com", .To = "plain@example.com", .Subject = "Plain mail", .Body = "Plain"}), zErr)
+            Assert.True(zErr.RC = 0, zErr.ToString())
             Update(mzServer, mzServer.Logon(), New ServerRequest_EmailCustomRequest(NewMail("someone@example.com", "Custom mail")), zErr)
             Assert.True(zErr.RC = 0, zErr.ToString())
             Assert.True(WaitFor(Function() zReceiver.Output.Contains("SUBJECT: Custom mail"), 60), mzServer.MessagingLog())
+            Assert.Contains("TO: plain@example.com" & vbLf & "SUBJECT: Plain mail" & vbLf, zReceiver.Output)
             Assert.Contains("TO: someone@example.com, copy@example.com, blind@example.com" & vbLf & "SUBJECT: Custom mail" & vbLf & "Body of Custom mail" & vbLf, zReceiver.Output)
         End Using
     End Sub

@@ -296,12 +296,12 @@ Public Class MessagingManager
         ' Builds a new MailMessage from the request's fields. The body is always sent as
         ' UTF-8.
         Dim rzEmail As New MailMessage(rzEmailCustom.MailMessage.From, rzEmailCustom.MailMessage.To)
-        rzEmail.Bcc.Add(rzEmailCustom.MailMessage.Bcc)
+        If rzEmailCustom.MailMessage.Bcc <> "" Then rzEmail.Bcc.Add(rzEmailCustom.MailMessage.Bcc)
 
         rzEmail.Body = rzEmailCustom.MailMessage.Body
         rzEmail.BodyEncoding = Encoding.UTF8
         rzEmail.IsBodyHtml = rzEmailCustom.MailMessage.IsBodyHTML
-        rzEmail.CC.Add(rzEmailCustom.MailMessage.Cc)
+        If rzEmailCustom.MailMessage.Cc <> "" Then rzEmail.CC.Add(rzEmailCustom.MailMessage.Cc)
 
         ' Any priority other than Normal or High is sent as Low.
         Select Case rzEmailCustom.MailMessage.Priority
