@@ -94,7 +94,7 @@ Public Class ReportingJobsTests
         ' The queue is read and emptied; the type got its tables and views, the stem and the versions
         ' a row at each level of their type, the history link between the versions a row.
         WaitFor(Function() mzServer.Query("Cimera.db", "SELECT COUNT(*) FROM RPQ") = "0" AndAlso mzServer.Query("Reporting.db", "SELECT COUNT(*) FROM LK_History") = "1")
-        Assert.Equal(strIDs(0) & "|app01|Reported|Reported Bucket", mzServer.Query("Reporting.db", "SELECT ciobjid, ciname, citype, cibucket FROM Reported"))
+        Assert.Equal(strIDs(0) & "|app01|Reported|Reported Bucket|west wing|LX", mzServer.Query("Reporting.db", "SELECT ciobjid, ciname, citype, cibucket, location, model FROM Reported"))
         Assert.Equal(strIDs(1) & "|1|app01 " & strIDs(2) & "|2|app01", mzServer.Query("Reporting.db", "SELECT ciobjid, civersionname, ciname FROM Reported_Version ORDER BY civersionname"))
         Assert.Equal(strIDs(1) & "|" & strIDs(2), mzServer.Query("Reporting.db", "SELECT ParentId, ChildId FROM LK_History"))
         Assert.Equal("1", mzServer.Query("Reporting.db", "SELECT COUNT(*) FROM MTD WHERE MTDObjID='" & strType & "'"))
@@ -112,7 +112,7 @@ Public Class ReportingJobsTests
         For intRun As Integer = 1 To 2
             Assert.True(ReportingServerFixture.Rebuild(mzServer, "Rebuilt.db", "Database", zErr) = 0, zErr.ToString(True, True))
         Next
-        Assert.Equal(strIDs(0) & "|printer01", mzServer.Query("Rebuilt.db", "SELECT ciobjid, ciname FROM Rebuilt"))
+        Assert.Equal(strIDs(0) & "|printer01|west wing|LX", mzServer.Query("Rebuilt.db", "SELECT ciobjid, ciname, location, model FROM Rebuilt"))
         Assert.Equal(strIDs(1) & "|1|Rebuilt Open " & strIDs(2) & "|2|Rebuilt Open", mzServer.Query("Rebuilt.db", "SELECT ciobjid, civersionname, cistatus FROM Rebuilt_Version ORDER BY civersionname"))
         Assert.Contains(strIDs(1) & "|" & strIDs(2), mzServer.Query("Rebuilt.db", "SELECT ParentId, ChildId FROM LK_History"))
         Assert.Equal(mzServer.Query("Cimera.db", "SELECT COUNT(*) FROM MTD"), mzServer.Query("Rebuilt.db", "SELECT COUNT(*) FROM MTD"))
@@ -212,16 +212,23 @@ Public Class ReportingJobsTests
     End Function
 
     ''' <summary>
-    ''' An item (or stem) named rstrName of a new item type rstrType (one status) in a new
-    ''' bucket; returns the item's id.
+    ''' An item (or stem) named rstrName of a new item type rstrType (one status, a Long Text field
+    ''' location and a selection-list field model) in a new bucket; returns the item's id.
     ''' </summary>
     Private Function NewItem(ByVal rzSession As Session, ByVal rstrType As String, ByVal rstrName As String, ByRef rstrTypeID As String, Optional ByVal rblnVersionable As Boolean = False) As String
         Dim strStatus As String = Create(rzSession, New Status("", rstrType & " Open", "", False, False, False, False, 0))
         Dim strLifeCycle As String = Create(rzSession, New LifeCycle("", rstrType & " Cycle", strStatus, "", 0))
-        rstrTypeID = Create(rzSession, New ItemType("", If(rblnVersionable, "TYP:$VER", "TYP:$NONVER"), New KeyList, rstrType, "", strLifeCycle, ItemType.CategoryType.Creatable, rblnVersionable, False, False, True, "[FLD:A$CINAME]", If(rblnVersionable, "[FLD:A$CIVERSIONNAME]", ""), "", New ItemThresholds, "", "", ItemType.UniquenessLevel.Unique, 0))
+        ' Field ids are unique across the item types.
+        Dim strField As String = rstrType.Replace(" ", "").ToUpper()
+        Dim zType As New ItemType("", If(rblnVersionable, "TYP:$VER", "TYP:$NONVER"), New KeyList, rstrType, "", strLifeCycle, ItemType.CategoryType.Creatable, rblnVersionable, False, False, True, "[FLD:A$CINAME]", If(rblnVersionable, "[FLD:A$CIVERSIONNAME]", ""), "", New ItemThresholds, "", "", ItemType.UniquenessLevel.Unique, 0)
+        zType.CIFields.Add(New FieldDef("FLD:T" & strField, FieldDef.FieldType.Text, "location", "", True, False, True, "", "", 0, "", True))
+        zType.CIFields.Add(New FieldDef("FLD:A" & strField, FieldDef.FieldType.SelectionListUnrestricted, "model", "", True, False, True, "", "", 0, "", True))
+        rstrTypeID = Create(rzSession, zType)
         Dim strBucket As String = Create(rzSession, New Bucket("", rstrType & " Bucket", "", New KeyList(rstrTypeID), 0))
         Dim zItem As CIObject = CType(Send(rzSession, New ServerRequest_GetNewCI(rstrTypeID, strBucket))(0), ServerRequest_GetNewCI).NewCI
         zItem.Fields("FLD:A$CINAME").Value = rstrName
+        zItem.Fields("FLD:T" & strField).Value = "west wing"
+        zItem.Fields("FLD:A" & strField).Value = "LX"
         Return CType(Send(rzSession, New ServerRequest_CreateCI(zItem))(0), ServerRequest_CreateCI).CICreated.ObjectID
     End Function
 

@@ -994,19 +994,19 @@ Public Class ReportingDbControl
         Dim lzHistoryEntryList As New HistoryEntryList(rzFieldData.OriginalValue)
         lzHistoryEntryList.ApplyChanges(New HistoryEntryListChanges(New SerializedData(rzFieldData.NewValue)))
         rzParms.Add(lstrColumnName, DbType.String, lzHistoryEntryList.ToFormattedString(HistoryEntry.FormatStyle.Normal))
-      Case FieldDef.FieldType.ValidLink, FieldDef.FieldType.Hyperlink
+      Case FieldDef.FieldType.ValidLink, FieldDef.FieldType.Hyperlink, FieldDef.FieldType.Text, FieldDef.FieldType.SelectionListRestricted, FieldDef.FieldType.SelectionListUnrestricted
         rzParms.Add(lstrColumnName, DbType.String, rzFieldData.Value)
       Case FieldDef.FieldType.Logic
         ' CBool, CLng and CDbl throw on text they cannot convert, and nothing in this method or in
         ' StoreItem, StoreVersion or StoreLink catches the exception.
         rzParms.Add(lstrColumnName, DbType.Boolean, CBool(rzFieldData.Value))
-      Case FieldDef.FieldType.Cache, FieldDef.FieldType.Citext, FieldDef.FieldType.Counter
+      Case FieldDef.FieldType.Cache, FieldDef.FieldType.Citext, FieldDef.FieldType.Counter, FieldDef.FieldType.Hexadecimal, FieldDef.FieldType.Binary
         rzParms.Add(lstrColumnName, DbType.Int64, CLng(rzFieldData.Value))
       Case FieldDef.FieldType.Financial
         rzParms.Add(lstrColumnName, DbType.Double, CDbl(rzFieldData.Value))
       Case FieldDef.FieldType.Timestamp
         rzParms.Add(lstrColumnName, DbType.DateTime, New CimeraDateTime(rzFieldData.Value).ToDateAndTime(CimeraDateTime.TimeZoneMode.Local))
-      Case FieldDef.FieldType.TimestampUTC
+      Case FieldDef.FieldType.TimestampUTC, FieldDef.FieldType.Time
         'Added to allow creation of Timestamp UTC fields in data extract after auto feature
         rzParms.Add(lstrColumnName, DbType.String, rzFieldData.Value)
       Case FieldDef.FieldType.Date
@@ -1038,7 +1038,7 @@ Public Class ReportingDbControl
           rzTable.Columns.Add(New DBColumn(lstrColumnName, DBDataType.String, True, lintMaxLength))
           rzTable.AddIndexForColumn(lstrColumnName, True, False, False, False)
         End If
-      Case FieldDef.FieldType.ValidLink, FieldDef.FieldType.Employee, FieldDef.FieldType.Bucket, FieldDef.FieldType.ItemType, FieldDef.FieldType.Status
+      Case FieldDef.FieldType.ValidLink, FieldDef.FieldType.Employee, FieldDef.FieldType.Bucket, FieldDef.FieldType.ItemType, FieldDef.FieldType.Status, FieldDef.FieldType.SelectionListRestricted, FieldDef.FieldType.SelectionListUnrestricted
         rzTable.Columns.Add(New DBColumn(lstrColumnName, DBDataType.String, True, 255))
         rzTable.AddIndexForColumn(lstrColumnName, True, False, False, False)
       Case FieldDef.FieldType.Group, FieldDef.FieldType.GroupUser, FieldDef.FieldType.Group_OptUser
@@ -1054,11 +1054,11 @@ Public Class ReportingDbControl
         rzTable.Columns.Add(New DBColumn(GetUserNameColumnName(lstrColumnName), DBDataType.String, True, 255))
         rzTable.AddIndexForColumn(GetUserNameColumnName(lstrColumnName), True, False, False, False)
       ' Long text types get a Text column with no length and no index.
-      Case FieldDef.FieldType.Attachments, FieldDef.FieldType.History, FieldDef.FieldType.Hyperlink
+      Case FieldDef.FieldType.Attachments, FieldDef.FieldType.History, FieldDef.FieldType.Hyperlink, FieldDef.FieldType.Text
         rzTable.Columns.Add(New DBColumn(lstrColumnName, DBDataType.Text, True))
       Case FieldDef.FieldType.Logic
         rzTable.Columns.Add(New DBColumn(lstrColumnName, DBDataType.Boolean, True))
-      Case FieldDef.FieldType.Cache, FieldDef.FieldType.Citext, FieldDef.FieldType.Counter
+      Case FieldDef.FieldType.Cache, FieldDef.FieldType.Citext, FieldDef.FieldType.Counter, FieldDef.FieldType.Hexadecimal, FieldDef.FieldType.Binary
         rzTable.Columns.Add(New DBColumn(lstrColumnName, DBDataType.Int64, True))
         rzTable.AddIndexForColumn(lstrColumnName, True, False, False, False)
       Case FieldDef.FieldType.Financial
@@ -1069,7 +1069,7 @@ Public Class ReportingDbControl
         rzTable.AddIndexForColumn(lstrColumnName, True, False, False, False)
       Case FieldDef.FieldType.FormLayout, FieldDef.FieldType.FileDropbox, FieldDef.FieldType.RichText
         'Exclude the field - don't add a column - may change in future
-      Case FieldDef.FieldType.TimestampUTC
+      Case FieldDef.FieldType.TimestampUTC, FieldDef.FieldType.Time
         'Added to allow creation of Timestamp UTC fields in data extract after auto feature
         rzTable.Columns.Add(New DBColumn(lstrColumnName, DBDataType.String, True, 8))
         rzTable.AddIndexForColumn(lstrColumnName, True, False, False, False)
