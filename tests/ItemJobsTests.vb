@@ -56,33 +56,18 @@ Public Class ItemsFixture
         Return Update(New ServerRequest_CreateCacheObject(rzObject)).NewCacheObject.ObjectID
     End Function
 
-    ''' <summary>Sends the requests to the update server as the session's user; the requests come back with their results.</summary>
-    Public Function Send(ByRef rzErr As ErrorInfo, ByVal rzAs As Session, ByVal ParamArray rzRequests() As ServerRequest) As Integer
-        Dim zRequests As New ServerRequests
-        For Each zRequest In rzRequests
-            zRequests.Add(zRequest)
-        Next
-        Dim zBucket As LiveObjects = Nothing
-        rzErr = New ErrorInfo
-        Dim intRC As Integer = Channel(Of IUpdateServer)("UpdateServer").ProcessRequests(Token(rzAs), DBID, zRequests, New ReasonInfo, zBucket, Nothing, rzErr)
-        For intIndex As Integer = 0 To rzRequests.Length - 1
-            rzRequests(intIndex) = zRequests.List(intIndex)
-        Next
-        Return intRC
-    End Function
-
     ''' <summary>One request to the update server that must succeed; returns it as it came back.</summary>
     Public Function Update(Of T As ServerRequest)(ByVal rzRequest As T) As T
         Dim zErr As ErrorInfo = Nothing
         Dim zRequests() As ServerRequest = {rzRequest}
-        Assert.True(Send(zErr, Admin, zRequests) <= 4, zErr.ToString())
+        Assert.True(RequestSender.Send(Me, Admin, zErr, zRequests) <= 4, zErr.ToString())
         Return DirectCast(zRequests(0), T)
     End Function
 
     ''' <summary>One request to the update server that must be refused (to the administrator unless another session is given); returns the errors' text.</summary>
     Public Function Refused(ByVal rzRequest As ServerRequest, Optional ByVal rzAs As Session = Nothing) As String
         Dim zErr As ErrorInfo = Nothing
-        Assert.True(Send(zErr, If(rzAs, Admin), rzRequest) > 4, "not refused")
+        Assert.True(RequestSender.Send(Me, If(rzAs, Admin), zErr, rzRequest) > 4, "not refused")
         Return zErr.ToString()
     End Function
 

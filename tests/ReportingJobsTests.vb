@@ -19,12 +19,12 @@ Public Class ReportingServerFixture
                    New Dictionary(Of String, String) From {{"ReportingSleepPeriodSeconds", "1"}, {"CimeraDbQueueUser", "cimera"}, {"ReportingDbUpdateUser", "cimera"}},
                    rzBeforeStart:=AddressOf BuildReportingDb)
         ' The access profiles a new database lacks: the administrator may do anything with any item.
-        Dim zRequests As New ServerRequests
+        Dim zRequests As New List(Of ServerRequest)
         For Each strClass As String In {ResourceAccessProfile.BUCKETS, ResourceAccessProfile.ITEMS, ResourceAccessProfile.VALIDLINKS}
             zRequests.Add(New ServerRequest_CreateSecProfile(New ResourceAccessProfile("", strClass, "**", ge_AccessLevel.Administrator, New ResourceACL, 0)))
         Next
-        Dim zErr As New ErrorInfo
-        Channel(Of IUpdateServer)("UpdateServer").ProcessRequests(Token(Logon()), DBID, zRequests, New ReasonInfo, Nothing, Nothing, zErr)
+        Dim zErr As ErrorInfo = Nothing
+        RequestSender.Send(Me, Logon(), zErr, zRequests.ToArray())
         Assert.True(zErr.RC <= 4, zErr.ToString())
     End Sub
 
@@ -198,13 +198,8 @@ Public Class ReportingJobsTests
 
     ''' <summary>Sends the requests to the update server; the errors go into rzErr.</summary>
     Private Function Post(ByVal rzSession As Session, ByRef rzErr As ErrorInfo, ByVal ParamArray rzRequests() As ServerRequest) As List(Of ServerRequest)
-        Dim zRequests As New ServerRequests
-        For Each zRequest In rzRequests
-            zRequests.Add(zRequest)
-        Next
-        Dim zBucket As LiveObjects = Nothing
-        mzServer.Channel(Of IUpdateServer)("UpdateServer").ProcessRequests(ServerFixture.Token(rzSession), mzServer.DBID, zRequests, New ReasonInfo, zBucket, Nothing, rzErr)
-        Return zRequests.List
+        RequestSender.Send(mzServer, rzSession, rzErr, rzRequests)
+        Return rzRequests.ToList()
     End Function
 
     Private Function Create(ByVal rzSession As Session, ByVal rzObject As CacheObject) As String

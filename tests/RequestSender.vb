@@ -11,12 +11,24 @@ Imports ZalvaRen.Cimera.UI
 Public Module RequestSender
 
     Public Function Update(Of T As ServerRequest)(ByVal rzServer As ServerFixture, ByVal rzSession As Session, ByVal rzRequest As T, Optional ByRef rzErr As ErrorInfo = Nothing) As T
+        Dim zRequests() As ServerRequest = {rzRequest}
+        Send(rzServer, rzSession, rzErr, zRequests)
+        Return DirectCast(zRequests(0), T)
+    End Function
+
+    ''' <summary>Sends the requests in one batch to the update server as the session's user; the requests come back in place with their results. Returns the call's return code.</summary>
+    Public Function Send(ByVal rzServer As ServerFixture, ByVal rzAs As Session, ByRef rzErr As ErrorInfo, ByVal ParamArray rzRequests() As ServerRequest) As Integer
         Dim zRequests As New ServerRequests
+        For Each zRequest In rzRequests
+            zRequests.Add(zRequest)
+        Next
         Dim zBucket As LiveObjects = Nothing
-        zRequests.Add(rzRequest)
         rzErr = New ErrorInfo
-        rzServer.Channel(Of IUpdateServer)("UpdateServer").ProcessRequests(ServerFixture.Token(rzSession), rzServer.DBID, zRequests, New ReasonInfo, zBucket, Nothing, rzErr)
-        Return DirectCast(zRequests.List(0), T)
+        Dim intRC As Integer = rzServer.Channel(Of IUpdateServer)("UpdateServer").ProcessRequests(ServerFixture.Token(rzAs), rzServer.DBID, zRequests, New ReasonInfo, zBucket, Nothing, rzErr)
+        For intIndex As Integer = 0 To rzRequests.Length - 1
+            rzRequests(intIndex) = zRequests.List(intIndex)
+        Next
+        Return intRC
     End Function
 
     Public Function Query(Of T As ServerRequest)(ByVal rzServer As ServerFixture, ByVal rzSession As Session, ByVal rzRequest As T, Optional ByRef rzErr As ErrorInfo = Nothing) As T

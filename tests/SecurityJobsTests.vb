@@ -178,15 +178,10 @@ Public Class SecurityJobsTests
     ''' its messages.
     ''' </summary>
     Private Function Send(ByVal rzSession As Session, ByVal rintExpected As Integer, ByVal ParamArray rzRequests() As ServerRequest) As Answer
-        Dim zRequests As New ServerRequests
-        For Each zRequest In rzRequests
-            zRequests.Add(zRequest)
-        Next
-        Dim zBucket As LiveObjects = Nothing
-        Dim zErr As New ErrorInfo
-        Dim intRC As Integer = mzServer.Channel(Of IUpdateServer)("UpdateServer").ProcessRequests(ServerFixture.Token(rzSession), mzServer.DBID, zRequests, New ReasonInfo, zBucket, Nothing, zErr)
+        Dim zErr As ErrorInfo = Nothing
+        Dim intRC As Integer = RequestSender.Send(mzServer, rzSession, zErr, rzRequests)
         If rintExpected >= 0 Then Assert.True((intRC > 4) = (rintExpected > 4), "rc " & intRC & ": " & zErr.ToString())
-        Return New Answer With {.List = zRequests.List, .Err = zErr}
+        Return New Answer With {.List = rzRequests.ToList(), .Err = zErr}
     End Function
 
     Private Class Answer
