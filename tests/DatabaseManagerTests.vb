@@ -18,16 +18,16 @@ Public Class DatabaseManagerTests
     Public Sub DatabaseStopsPausesAndStartsAgain()
         Dim zErr As New ErrorInfo
         Assert.True(mzUpdateServer.PauseCimeraDBManager(mzServer.DBID, zErr) <= 4, zErr.ToString())
-        AssertNotServed()
+        AssertServed(False)
         Assert.True(mzUpdateServer.StartCimeraDBManager(mzServer.DBID, zErr) <= 4, zErr.ToString())
-        AssertServed()
+        AssertServed(True)
 
         Assert.True(mzUpdateServer.StopCimeraDBManager(mzServer.DBID, zErr) <= 4, zErr.ToString())
-        AssertNotServed()
+        AssertServed(False)
         Assert.True(mzUpdateServer.StopCimeraDBManager(mzServer.DBID, zErr) > 4)
         Assert.True(mzUpdateServer.PauseCimeraDBManager(mzServer.DBID, zErr) > 4)
         Assert.True(mzUpdateServer.StartCimeraDBManager(mzServer.DBID, zErr) <= 4, zErr.ToString())
-        AssertServed()
+        AssertServed(True)
         ' The restarted database has its scheduler running again.
         Dim zInfo As New CimeraSystemInfo
         Assert.Equal(0, mzUpdateServer.GetSystemInfo(mzServer.DBID, zInfo, zErr))
@@ -44,20 +44,17 @@ Public Class DatabaseManagerTests
         Assert.Contains("CIS092", zErr.ToString())
     End Sub
 
-    Private Sub AssertServed()
+    ''' <summary>The database is listed and takes a logon, or (rblnServed False) neither.</summary>
+    Private Sub AssertServed(ByVal rblnServed As Boolean)
         Dim zErr As New ErrorInfo
         Dim zDbs As CimeraDbCollection = Nothing
         mzUpdateServer.GetDBList(zDbs, "", zErr)
-        Assert.Equal(1, zDbs.Count)
-        Assert.NotNull(mzServer.Logon())
-    End Sub
-
-    Private Sub AssertNotServed()
-        Dim zErr As New ErrorInfo
-        Dim zDbs As CimeraDbCollection = Nothing
-        mzUpdateServer.GetDBList(zDbs, "", zErr)
-        Assert.Equal(0, zDbs.Count)
-        Assert.Throws(Of InvalidOperationException)(Function() mzServer.Logon())
+        Assert.Equal(If(rblnServed, 1, 0), zDbs.Count)
+        If rblnServed Then
+            Assert.NotNull(mzServer.Logon())
+        Else
+            Assert.Throws(Of InvalidOperationException)(Function() mzServer.Logon())
+        End If
     End Sub
 
 End Class

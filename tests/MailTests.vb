@@ -86,10 +86,11 @@ Public Class MailTests
     Public Sub CustomMailReachesTheReceiver()
         Using zReceiver As New SmtpReceiver(mzServer.SmtpPort)
             Dim zErr As ErrorInfo = Nothing
+            Dim zSession = mzServer.Logon()
             ' A mail without Cc and Bcc goes out, and the manager goes on to the next.
-            Update(mzServer, mzServer.Logon(), New ServerRequest_EmailCustomRequest(New CimeraMailMessage With {.From = "sender@example.com", .To = "plain@example.com", .Subject = "Plain mail", .Body = "Plain"}), zErr)
+            Update(mzServer, zSession, New ServerRequest_EmailCustomRequest(New CimeraMailMessage With {.From = "sender@example.com", .To = "plain@example.com", .Subject = "Plain mail", .Body = "Plain"}), zErr)
             Assert.True(zErr.RC = 0, zErr.ToString())
-            Update(mzServer, mzServer.Logon(), New ServerRequest_EmailCustomRequest(NewMail("someone@example.com", "Custom mail")), zErr)
+            Update(mzServer, zSession, New ServerRequest_EmailCustomRequest(NewMail("someone@example.com", "Custom mail")), zErr)
             Assert.True(zErr.RC = 0, zErr.ToString())
             Assert.True(WaitFor(Function() zReceiver.Output.Contains("SUBJECT: Custom mail"), 60), mzServer.MessagingLog())
             Assert.Contains("TO: plain@example.com" & vbLf & "SUBJECT: Plain mail" & vbLf, zReceiver.Output)
