@@ -159,6 +159,9 @@ Public Class SecurityJobsTests
 
         ' Only an administrator manages users; a user may change his own contact details only.
         Assert.Contains("CIS091", Send(zUser, 8, New ServerRequest_CreateSecurityCacheObject(NewUser("rules2"), Nothing, "pw", ServerFixture.SessionKey(zUser))).ToString())
+        ' Userids are unique without regard to case.
+        Assert.Contains("Userid must be unique. There is another user with the Userid 'RULES'",
+                        Send(zAdmin, 8, New ServerRequest_CreateSecurityCacheObject(NewUser("RULES"), Nothing, "pw", ServerFixture.SessionKey(zAdmin))).ToString())
         Dim intLevel As Integer = Cached(strUser).CacheUpdateLevel
         Assert.Contains("CIS091", Send(zUser, 8, New ServerRequest_UpdateUser(NewUser("rules", strUser, intLevel, rblnAdministrator:=True), New MemberPrivileges)).ToString())
         Send(zUser, 4, New ServerRequest_UpdateUser(NewUser("rules", strUser, intLevel, "rules@example.com"), New MemberPrivileges))

@@ -376,12 +376,12 @@ Imports AppShared = ZalvaRen.Cimera.Common.Shared
 	''' <summary>
 	''' Compares against every user in the cache except the one with this ObjectID, so
 	''' re-validating an edited user does not match itself. An empty cache gives True. Userids
-	''' are compared with =, unlike Role names, which ignore case.
+	''' are compared ignoring case, as Role names are.
 	''' </summary>
 	Public Function IsUseridUnique(ByVal rzCache As CacheBase) As Boolean
 
 		For Each zUser As User In rzCache.Users
-			If zUser.ObjectID <> Me.ObjectID AndAlso zUser.Userid = Userid Then Return False
+			If zUser.ObjectID <> Me.ObjectID AndAlso zUser.Userid.ToUpper = Userid.ToUpper Then Return False
 		Next
 
 		Return True
