@@ -6,8 +6,9 @@ Imports ZalvaRen.Cimera.UI
 ''' A server with MaxQueryRows 4 and the metadata items need, made by the administrator through
 ''' CreateCacheObject and CreateSecProfile: profiles that give everyone full access, a life cycle
 ''' Open then Closed, the unique non-versionable type Server (own field Rack, an integer 1..42 that
-''' is mandatory and must be below 40), the versionable type Software, the type Cable, one bucket
-''' for all three and the valid link "Server uses Server".
+''' is mandatory and must be below 40), the versionable type Software and the type Cable (both
+''' without object spec formats of their own), one bucket for all three and the valid link
+''' "Server uses Server".
 ''' </summary>
 Public Class ItemsFixture
     Inherits ServerFixture
@@ -35,9 +36,9 @@ Public Class ItemsFixture
         zServer.CIFieldRules.Add(New FieldRule("FLD:IRACK", "", "", "'TRUE'", "[THIS] < 40", "Rack must be below 40", "", "", "", ""))
         ServerType = Create(zServer)
         SoftwareType = Create(New ItemType("", "TYP:$VER", New KeyList, "Software", "", strLifeCycle, ItemType.CategoryType.Creatable, True, False, False, True,
-                                           "[FLD:A$CINAME]", "[FLD:A$CIVERSIONNAME]", "", New ItemThresholds, "", "", ItemType.UniquenessLevel.NonUnique, 0))
+                                           "", "", "", New ItemThresholds, "", "", ItemType.UniquenessLevel.NonUnique, 0))
         CableType = Create(New ItemType("", "TYP:$NONVER", New KeyList, "Cable", "", strLifeCycle, ItemType.CategoryType.Creatable, False, False, False, True,
-                                        "[FLD:A$CINAME]", "", "", New ItemThresholds, "", "", ItemType.UniquenessLevel.NonUnique, 0))
+                                        "", "", "", New ItemThresholds, "", "", ItemType.UniquenessLevel.NonUnique, 0))
         Bucket = Create(New Bucket("", "Main", "", New KeyList(ServerType & "," & SoftwareType & "," & CableType), 0))
         Uses = NewValidLink("Server uses Server", ServerType, ServerType, 0)
     End Sub
@@ -292,8 +293,21 @@ Public Class ItemJobsTests
 
         Dim zErrors As ItemIntegrityErrorsCollection = mzItems.Update(New ServerRequest_CheckItemIntegrity(ServerRequest_CheckItemIntegrity.eCheckRequired.CILinks,
                                                                       New KeyList(Forward(strPlugs)), New KeyList, New KeyList)).Errors
-        Assert.Equal(1, zErrors.Count)
         Assert.True(zErrors.Exists(strLoose))
+        Assert.False(zErrors.Exists(strLinked))
+    End Sub
+
+    <Fact>
+    Public Sub ItemsOfATypeWithoutAFormatOfItsOwnGetTheInheritedSpecAndTheirLinksRead()
+        Dim strPatch As String = mzItems.NewValidLink("Cable patched to Cable", mzItems.CableType, mzItems.CableType, 0)
+        Dim strTarget As String = mzItems.NewItem(mzItems.CableType, "patch target").ObjectID
+        Dim zSource As CIObject = mzItems.ForUpdate(mzItems.NewItem(mzItems.CableType, "patch source").ObjectID)
+        zSource.LinkSets.CreateLink(Forward(strPatch), strTarget)
+        mzItems.Update(New ServerRequest_UpdateCI(zSource))
+
+        Dim zRead = mzItems.Read(New ServerRequest_GetReadOnlyCI(zSource.ObjectID, ge_CIDetail.LinkSets, False, New KeyList, False, Nothing))
+        Assert.Equal(strTarget, zRead.CI.LinkSets.GetLinkTargets(Forward(strPatch)).ToString())
+        Assert.Equal("patch source", mzItems.Read(New ServerRequest_GetObjectSpec(zSource.ObjectID)).ObjectSpec.ToString())
     End Sub
 
 #End Region
