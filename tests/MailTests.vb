@@ -92,7 +92,7 @@ Public Class MailTests
             Assert.True(zErr.RC = 0, zErr.ToString())
             Update(mzServer, zSession, New ServerRequest_EmailCustomRequest(NewMail("someone@example.com", "Custom mail")), zErr)
             Assert.True(zErr.RC = 0, zErr.ToString())
-            Assert.True(WaitFor(Function() zReceiver.Output.Contains("SUBJECT: Custom mail"), 60), mzServer.MessagingLog())
+            Assert.True(WaitFor(Function() zReceiver.Output.Contains("Body of Custom mail" & vbLf), 60), mzServer.MessagingLog())
             Assert.Contains("TO: plain@example.com" & vbLf & "SUBJECT: Plain mail" & vbLf, zReceiver.Output)
             Assert.Contains("TO: someone@example.com, copy@example.com, blind@example.com" & vbLf & "SUBJECT: Custom mail" & vbLf & "Body of Custom mail" & vbLf, zReceiver.Output)
         End Using
@@ -109,9 +109,10 @@ Public Class MailTests
             Dim strJob = Update(mzServer, zSession, New ServerRequest_CreateScheduledJob(zJob)).ScheduledJob.ObjectID
 
             Update(mzServer, zSession, New ServerRequest_RunScheduledJob(strJob))
-            Assert.True(WaitFor(Function() zReceiver.Output.Contains("TO: ops@example.com"), 60), mzServer.MessagingLog())
-            Assert.Contains("TO: ops@example.com" & vbLf & "SUBJECT: Scheduled Job 'Mailing job' (" & strJob & ") completed RC=0" & vbLf &
-                            "The scheduled job Mailing job (" & strJob & ") has finished with return code 0.", zReceiver.Output)
+            Dim strMail As String = "TO: ops@example.com" & vbLf & "SUBJECT: Scheduled Job 'Mailing job' (" & strJob & ") completed RC=0" & vbLf &
+                                    "The scheduled job Mailing job (" & strJob & ") has finished with return code 0."
+            ' The receiver writes the mail line by line, so the wait is for all of it.
+            Assert.True(WaitFor(Function() zReceiver.Output.Contains(strMail), 60), zReceiver.Output & mzServer.MessagingLog())
         End Using
     End Sub
 
