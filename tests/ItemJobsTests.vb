@@ -202,18 +202,20 @@ Public Class ItemJobsTests
 
     <Fact>
     Public Sub ReadOnlyItemComesWithItsLinkedItemsAndLinks()
-        Dim strUsed As String = mzItems.NewItem(mzItems.ServerType, "read used").ObjectID
-        Dim zItem As CIObject = mzItems.ForUpdate(mzItems.NewItem(mzItems.ServerType, "read user").ObjectID)
-        zItem.LinkSets.CreateLink(Forward(mzItems.Uses), strUsed)
+        ' Cables have no object spec format of their own: their spec is the one the root type gives.
+        Dim strPatch As String = mzItems.NewValidLink("Cable patched to Cable", mzItems.CableType, mzItems.CableType, 0)
+        Dim strUsed As String = mzItems.NewItem(mzItems.CableType, "read used").ObjectID
+        Dim zItem As CIObject = mzItems.ForUpdate(mzItems.NewItem(mzItems.CableType, "read user").ObjectID)
+        zItem.LinkSets.CreateLink(Forward(strPatch), strUsed)
         mzItems.Update(New ServerRequest_UpdateCI(zItem))
 
-        Dim zRead = mzItems.Read(New ServerRequest_GetReadOnlyCI(zItem.ObjectID, ge_CIDetail.LinkSets, True, New KeyList(mzItems.ServerType & "|" & Forward(mzItems.Uses)), False, Nothing))
+        Dim zRead = mzItems.Read(New ServerRequest_GetReadOnlyCI(zItem.ObjectID, ge_CIDetail.LinkSets, True, New KeyList(mzItems.CableType & "|" & Forward(strPatch)), False, Nothing))
         Assert.True(zRead.LinkedItems.Exists(strUsed))
-        Dim zLink As CILink = zRead.CI.LinkSets.GetFirstLink(Forward(mzItems.Uses))
+        Dim zLink As CILink = zRead.CI.LinkSets.GetFirstLink(Forward(strPatch))
         Dim zGot As CILink = mzItems.Read(New ServerRequest_GetCILink(zLink.ObjectID)).CILink
         Assert.Equal(zItem.ObjectID, zGot.SourceObjectID)
         Assert.Equal(strUsed, zGot.TargetObjectID)
-        Assert.Equal(Forward(mzItems.Uses), mzItems.Read(New ServerRequest_GetCILinkValidLinkKeys(zItem.ObjectID)).ValidLinkKeys.ToString())
+        Assert.Equal(Forward(strPatch), mzItems.Read(New ServerRequest_GetCILinkValidLinkKeys(zItem.ObjectID)).ValidLinkKeys.ToString())
         Assert.Equal("read user", mzItems.Read(New ServerRequest_GetObjectSpec(zItem.ObjectID)).ObjectSpec.ToString())
     End Sub
 
@@ -295,19 +297,6 @@ Public Class ItemJobsTests
                                                                       New KeyList(Forward(strPlugs)), New KeyList, New KeyList)).Errors
         Assert.True(zErrors.Exists(strLoose))
         Assert.False(zErrors.Exists(strLinked))
-    End Sub
-
-    <Fact>
-    Public Sub ItemsOfATypeWithoutAFormatOfItsOwnGetTheInheritedSpecAndTheirLinksRead()
-        Dim strPatch As String = mzItems.NewValidLink("Cable patched to Cable", mzItems.CableType, mzItems.CableType, 0)
-        Dim strTarget As String = mzItems.NewItem(mzItems.CableType, "patch target").ObjectID
-        Dim zSource As CIObject = mzItems.ForUpdate(mzItems.NewItem(mzItems.CableType, "patch source").ObjectID)
-        zSource.LinkSets.CreateLink(Forward(strPatch), strTarget)
-        mzItems.Update(New ServerRequest_UpdateCI(zSource))
-
-        Dim zRead = mzItems.Read(New ServerRequest_GetReadOnlyCI(zSource.ObjectID, ge_CIDetail.LinkSets, False, New KeyList, False, Nothing))
-        Assert.Equal(strTarget, zRead.CI.LinkSets.GetLinkTargets(Forward(strPatch)).ToString())
-        Assert.Equal("patch source", mzItems.Read(New ServerRequest_GetObjectSpec(zSource.ObjectID)).ObjectSpec.ToString())
     End Sub
 
 #End Region
