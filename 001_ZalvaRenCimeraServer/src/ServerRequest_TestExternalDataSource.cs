@@ -91,7 +91,7 @@ public class ServerRequest_TestExternalDataSource : ServerRequest
 			StringBuilder sb = new StringBuilder();
 			using (StringWriter sw = new StringWriter(sb))
 			{
-				Results.WriteXml(sw);
+				Results.WriteXml(sw, XmlWriteMode.WriteSchema);
 				so.Add(sb.ToString());
 			}
 		}
