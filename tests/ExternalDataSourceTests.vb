@@ -66,7 +66,7 @@ Public Class ExternalDataSourceTests
         Assert.Contains("CIS164E", zErr.ToString())
     End Sub
 
-    ''' <summary>A test run hands back at most 500 rows, with a warning.</summary>
+    ''' <summary>A test run hands back at most 500 rows, with a warning, in columns of the source's types; a run with no rows hands back its empty table.</summary>
     <Fact>
     Public Sub TestRunIsCutAt500Rows()
         Dim strConn As String = MakeSource(mzServer, "Many", "CREATE TABLE N (I INTEGER)", "WITH RECURSIVE C(I) AS (SELECT 1 UNION ALL SELECT I + 1 FROM C WHERE I < 501) INSERT INTO N SELECT I FROM C")
@@ -74,6 +74,10 @@ Public Class ExternalDataSourceTests
         Dim zTest = Update(mzServer, mzServer.Logon(), New ServerRequest_TestExternalDataSource(ExternalDataSource.DataSourceType.ODBC, strConn, "SELECT I FROM N", New CimeraDateTime(""), UTC), zErr)
         Assert.Equal(500, zTest.Results.Tables(0).Rows.Count)
         Assert.Contains("CIS166W", zErr.ToString())
+        Assert.NotEqual(GetType(String), zTest.Results.Tables(0).Columns("I").DataType)
+
+        zTest = Update(mzServer, mzServer.Logon(), New ServerRequest_TestExternalDataSource(ExternalDataSource.DataSourceType.ODBC, strConn, "SELECT I FROM N WHERE I > 600", New CimeraDateTime(""), UTC), zErr)
+        Assert.Equal(0, zTest.Results.Tables(0).Rows.Count)
     End Sub
 
 End Class
