@@ -28,9 +28,9 @@ Public Class ServerFixture
     End Sub
 
     Protected Sub New(ByVal rzDatabaseAttributes As IDictionary(Of String, String), ByVal rzAppSettings As IDictionary(Of String, String), Optional ByVal rintSmtpPort As Integer = 0, Optional ByVal rzBeforeStart As Action(Of ServerFixture) = Nothing)
-        ' The test assembly is in tests/bin/<Configuration>/net48; the server's output is in the same place under 004.
+        ' The test assembly is in tests/bin/<Configuration>/net48; the server's output is in the same place under ZalvaRenCimeraServer/src.
         Dim zTestDir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        Dim strBuildDir As String = Path.Combine(zTestDir.Parent.Parent.Parent.Parent.FullName, "004_ZalvaRenCimeraServer", "src", "bin", zTestDir.Parent.Name, "net48")
+        Dim strBuildDir As String = Path.Combine(zTestDir.Parent.Parent.Parent.Parent.FullName, "ZalvaRenCimeraServer", "src", "bin", zTestDir.Parent.Name, "net48")
         Folder = Path.Combine(Path.GetTempPath(), "cimera-" & Guid.NewGuid().ToString("N"))
         For Each strFile As String In Directory.GetFiles(strBuildDir, "*", SearchOption.AllDirectories)
             Dim strTarget As String = Folder & strFile.Substring(strBuildDir.Length)
