@@ -2,7 +2,7 @@ Imports ZalvaRen.Cimera.Common
 Imports ZalvaRen.Cimera.Server
 Imports ZalvaRen.Cimera.UI
 
-''' <summary>Job 3: one database stopped, paused and started again, on a server of this class's own.</summary>
+''' <summary>One database stopped, paused and started again, on a server of this class's own.</summary>
 Public Class DatabaseManagerTests
     Implements IClassFixture(Of ServerFixture)
 

@@ -3,7 +3,7 @@ Imports ZalvaRen.Cimera.Common
 Imports ZalvaRen.Cimera.Server
 Imports ZalvaRen.Cimera.UI
 
-''' <summary>Jobs 2 and 4 on the shared server: health and diagnostics, the database list and the logon.</summary>
+''' <summary>On the shared server: health and diagnostics, the database list and the logon.</summary>
 <Collection("Server")>
 Public Class DiagnosticsAndLogonTests
 

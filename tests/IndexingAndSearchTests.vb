@@ -115,7 +115,7 @@ Public Class IndexedItemsFixture
 
 End Class
 
-''' <summary>Jobs 9 and 8: the indexer the program starts indexes what the item jobs make, and IndexQueryServer searches it.</summary>
+''' <summary>The indexer the program starts indexes what the item jobs make, and IndexQueryServer searches it.</summary>
 Public Class IndexingAndSearchTests
     Implements IClassFixture(Of IndexedItemsFixture)
 

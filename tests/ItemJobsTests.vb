@@ -262,8 +262,8 @@ Public Class ItemJobsTests
 
     <Fact>
     Public Sub NextAvailableNumbersAreConsecutive()
-        Dim intFirst As Integer = mzItems.Update(New ServerRequest_GetNextAvailableNumber("J3TEST")).NextAvailableNumber
-        Assert.Equal(intFirst + 1, mzItems.Update(New ServerRequest_GetNextAvailableNumber("J3TEST")).NextAvailableNumber)
+        Dim intFirst As Integer = mzItems.Update(New ServerRequest_GetNextAvailableNumber("NEXTNUMBERTEST")).NextAvailableNumber
+        Assert.Equal(intFirst + 1, mzItems.Update(New ServerRequest_GetNextAvailableNumber("NEXTNUMBERTEST")).NextAvailableNumber)
     End Sub
 
     <Fact>

@@ -61,7 +61,7 @@ Public Class ReportingServerFixture
 End Class
 
 ''' <summary>
-''' Jobs 25-27: the reporting database kept up to date by the reporting manager the program starts,
+''' The reporting database kept up to date by the reporting manager the program starts,
 ''' rebuilt by ReportingDbBuilder, and the extract (XTR_) tables maintained through the update
 ''' server. Each test makes the item types and items it looks for.
 ''' </summary>

@@ -3,7 +3,7 @@ Imports System.IO
 Imports ZalvaRen.Cimera.Common
 Imports ZalvaRen.Cimera.Server
 
-''' <summary>Job 1: the whole server's start and stop (UpdateServer.Start/Stop as the program runs them).</summary>
+''' <summary>The whole server's start and stop (UpdateServer.Start/Stop as the program runs them).</summary>
 Public Class ServerStartTests
 
     <Fact>
