@@ -17,10 +17,10 @@ Public Class DbConfigFixture
     End Sub
 
     Private Shared Sub EditConfig(ByVal rzFixture As ServerFixture)
-        Dim rstrFolder As String = rzFixture.Folder
+        Dim strFolder As String = rzFixture.Folder
         Dim zErr As New ErrorInfo
-        File.Copy(Path.Combine(rstrFolder, "Cimera.db"), Path.Combine(rstrFolder, "Second.db"))
-        Dim zConfig As New CimeraDbConfigManager(Path.Combine(rstrFolder, "CimeraDB.Config"))
+        File.Copy(Path.Combine(strFolder, "Cimera.db"), Path.Combine(strFolder, "Second.db"))
+        Dim zConfig As New CimeraDbConfigManager(Path.Combine(strFolder, "CimeraDB.Config"))
         zConfig.LoadDBConfig(zErr)
         Dim zDatabase As XmlNode = zConfig.CimeraDbs()("CIMERA").ToXML(New XmlDocument)
         zDatabase.Attributes("ID").Value = "SPARE"

@@ -47,13 +47,13 @@ Public Class CimeraClipboard
     ''' <param name="rzErr">Returns specific error information.</param>
     ''' <returns>Return code. 0 = Success, >0 is standard Cimera UI error</returns>
     ''' <remarks>Checks whether the CIObject is already in the collection.</remarks>
-    Public Function Add(ByRef rzObjectID As String, ByRef rzErr As Common.ErrorInfo) As Integer
+    Public Function Add(ByRef rstrObjectID As String, ByRef rzErr As Common.ErrorInfo) As Integer
         ' A single ID is wrapped in a KeyList so it goes through the same query and duplicate
         ' check as a list of IDs.
-        Dim lzCache As New Common.KeyList(rzObjectID)
+        Dim lzObjectIDs As New Common.KeyList(rstrObjectID)
 
         ' Add the CIObject to the clipboard
-        Return Add(lzCache, rzErr)
+        Return Add(lzObjectIDs, rzErr)
 
     End Function
 
