@@ -56,10 +56,10 @@ Public Class ScheduledJobTests
         Dim zLogs As Strings = Nothing
         Assert.True(WaitFor(Function()
                                 zLogs = Update(mzServer, zSession, New ServerRequest_GetScheduledJobLogsList(zJob.ObjectID)).LogFiles
-                                Return zLogs.Count = 1 AndAlso CStr(zLogs(0)).EndsWith("completed rc=0.txt")
+                                Return zLogs.Count = 1 AndAlso zLogs(0).EndsWith("completed rc=0.txt")
                             End Function, 60), zLogs.ToString())
         Assert.True(WaitFor(Function() GetJob(zSession, zJob.ObjectID).LastRun.IsNotNull, 30))
-        Dim strLog = Update(mzServer, zSession, New ServerRequest_GetScheduledJobLogData(zJob.ObjectID, CStr(zLogs(0)))).LogFileData
+        Dim strLog = Update(mzServer, zSession, New ServerRequest_GetScheduledJobLogData(zJob.ObjectID, zLogs(0))).LogFileData
         Assert.Contains("Reconcile complete", strLog)
 
         ' A stopped scheduler runs nothing until it is started again.

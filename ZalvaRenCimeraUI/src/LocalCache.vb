@@ -80,7 +80,6 @@ Public Class LocalCache
     ''' LoadLocalCacheException and is reported as CIU256.
     ''' </summary>
     Private Function StartLocalCache(ByRef rzErr As ErrorInfo) As Integer
-        Dim lzDbInfo As DbInfo
         Dim lintRC As Integer
 
         ' Cache
@@ -95,8 +94,7 @@ Public Class LocalCache
 
             End If
 
-            lzDbInfo = NewLocalCacheDbInfo(mstrLocalCacheDir)
-            mzCacheDBAccessor = New DBAccessor(lzDbInfo, DBAccessor.ConnectionMode.Full)
+            mzCacheDBAccessor = New DBAccessor(NewLocalCacheDbInfo(mstrLocalCacheDir), DBAccessor.ConnectionMode.Full)
             lintRC = mzCacheDBAccessor.Connect(rzErr)
             If lintRC > 4 Then
                 Return lintRC
@@ -252,7 +250,6 @@ Public Class LocalCache
     ''' the last code is above 4, otherwise CIU249.
     ''' </summary>
     Public Shared Function Empty(ByVal rstrDBID As String, ByVal rstrLocalCacheDir As String, ByRef rzErr As ErrorInfo) As Integer
-        Dim lzDbInfo As DbInfo
         Dim lzDBAccessor As DBAccessor
         Dim lstrSQL As String
         Dim lintRC As Integer
@@ -263,8 +260,7 @@ Public Class LocalCache
 
             End If
 
-            lzDbInfo = NewLocalCacheDbInfo(rstrLocalCacheDir)
-            lzDBAccessor = New DBAccessor(lzDbInfo, DBAccessor.ConnectionMode.Full)
+            lzDBAccessor = New DBAccessor(NewLocalCacheDbInfo(rstrLocalCacheDir), DBAccessor.ConnectionMode.Full)
             lintRC = lzDBAccessor.Connect(rzErr)
             If lintRC > 4 Then
                 Return lintRC
