@@ -47,7 +47,7 @@ Partial Public Class CIControl
         '* Date Created:  29 November 2011
         '*
         '* Change Log:
-        '*	2011.11.29.ASN0000119332    CI Conditional SERP
+        '*	2011.11.29    CI Conditional SERP
         '*                              Created method.
         '*  2012.07.18                  Add Context (User Plan)
         '*                              Changed method calls to CheckAccess()
@@ -224,16 +224,15 @@ Partial Public Class CIControl
         '* Date Created:  11 August 2011
         '*
         '* Change Log:
-        '*	2011.08.11.ASN0000101486    Resource-based Update Security
-        'T023181_Remove_Cache_Objects.docx
+        '*	2011.08.11    Resource-based Update Security
         'Replace a list of bucket user group field ids with a single combined set of custom GROUP
         'and USER fields from ALL buckets in the buckets hierarchy. Do not change any security
         'logic, an item’s security will still be determined by the one parameter bucket.
-        'aro100051588:  add CIGroupUserFields parameter to replace rlstrBucketUsers parameter
+        '  add CIGroupUserFields parameter to replace rlstrBucketUsers parameter
         '*  2012.07.18                 Add Context (User Plan)
         '*                             Changed method calls to CheckAccess()
         '*                             to include the appropriate CONTEXT parameters.
-        '*  2016.11.04  CIMRI-1342     Return new NO_ACCESS_TO_PLAN_RESOURCE error if access to resource defined by User Plan is denied:
+        '*  2016.11.04  Return new NO_ACCESS_TO_PLAN_RESOURCE error if access to resource defined by User Plan is denied:
         '                              NO_ACCESS_TO_BUCKET,NO_ACCESS_TO_ITEMTYPE,NO_ACCESS_TO_ITEM
         '**********************************************************************************************
 
@@ -322,16 +321,15 @@ Partial Public Class CIControl
         '* Date Created:  11 August 2011
         '*
         '* Change Log:
-        '*	2011.08.11.ASN0000101486    Resource-based Creation Security
+        '*	2011.08.11    Resource-based Creation Security
         '*                              Created method.
         '*
-        '* T022949_Cache_Improvements.docx
-        '*  2012.07.17.  T022949        Removed AR's cache field control
+        '*  2012.07.17   Removed AR's cache field control
         '*                              Removed cache field control object from ResourceAccessManager's calls (e.g. CheckAccess).
         '*  2012.07.18                  Add Context (User Plan)
         '*                              Changed method calls to CheckAccess()
         '*                              to include the appropriate CONTEXT parameters.
-        '*  2016.11.04  CIMRI-1342      Return new NO_ACCESS_TO_PLAN_RESOURCE error if access to resource defined by User Plan is denied:
+        '*  2016.11.04  Return new NO_ACCESS_TO_PLAN_RESOURCE error if access to resource defined by User Plan is denied:
         '                               NO_ACCESS_TO_BUCKET,NO_ACCESS_TO_ITEMTYPE,NO_ACCESS_TO_ITEM
         '**********************************************************************************************
 
@@ -574,7 +572,6 @@ Partial Public Class CIControl
 
     End Function
 
-    ' Start T023181_Remove_Cache_Objects
     Public Shared Function SetParentOnChildItems(ByVal rzCache As Cache, ByVal rzDBAccessor As DBAccessor, ByVal rstrValidLinkId As String, ByVal rzErr As ErrorInfo) As Integer
         ' Sets CIPARENT on every CI that is the second object of a forward ('F') link of the given
         ' valid link id, and uses the first object as the parent. The WHERE filters on OLK

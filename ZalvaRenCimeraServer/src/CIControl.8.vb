@@ -523,8 +523,6 @@ Partial Public Class CIControl
 
         Try
             Dim lstrSQL As String
-            ' Lucene Updates-WI09569 2017-02-14
-            ' Begin
             lstrSQL = "WITH ctePath(ciparent,childid,pathinfo) AS " &
                   "(SELECT ciparent,ciobjid AS childId, " &
                   "CAST(CONCAT(ciname,'|',ciobjid) AS VARCHAR(MAX)) AS pathinfo " &
@@ -540,7 +538,6 @@ Partial Public Class CIControl
                   "WHERE ciparent IS NULL"
 
 
-            ' End WI09569       
 
             Dim lintRetVal As Integer
             If rzDBAccessor.DbInfo.DBType = DbInfo.DBSystemType.SQLITE Then
