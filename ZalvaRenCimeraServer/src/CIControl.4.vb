@@ -206,8 +206,8 @@ Partial Public Class CIControl
 
         'check that user can use bucket
         Dim lzProfile As ResourceAccessProfile = Nothing
-        Dim lstrOwner As String = ""
-        ' A result above 4 counts as refused. CheckAccess fills lzProfile and lstrOwner, which are
+        Dim lstrAccessMsg As String = ""
+        ' A result above 4 counts as refused. CheckAccess fills lzProfile and lstrAccessMsg, which are
         ' then used in the message.
         If rzRAM.CheckAccess(rzUserCreds, _
                              Nothing, _
@@ -215,8 +215,8 @@ Partial Public Class CIControl
                              rstrBucketID, _
                              ge_AccessLevel.Read, _
                              ge_AccessLevel.Deny, _
-                             lzProfile, lstrOwner, rzErr) > 4 Then
-            Return rzErr.AddError(CimeraServerError.CIS012(rzUserCreds.Userid, lzBucket.ToString, rzCache.ResolveObjectReferences(lstrOwner), lzProfile.ToString(rzCache)))
+                             lzProfile, lstrAccessMsg, rzErr) > 4 Then
+            Return rzErr.AddError(CimeraServerError.CIS012(rzUserCreds.Userid, lzBucket.ToString, rzCache.ResolveObjectReferences(lstrAccessMsg), lzProfile.ToString(rzCache)))
         End If
 
         Return 0

@@ -290,18 +290,18 @@ Partial Public Class CIControl
                     '...................................................................
                     'Perform the update.
                     'Set the system updated date to the current date.
-                    Dim lCheckOutDate As CimeraDateTime
+                    Dim lUpdatedDateTime As CimeraDateTime
                     ' One timestamp is used for the updated field, the history fields, the
                     ' updated DB column and the logged action, so all of them match exactly.
-                    lCheckOutDate = New CimeraDateTime(Now, CimeraDateTime.TimeZoneMode.Local)
+                    lUpdatedDateTime = New CimeraDateTime(Now, CimeraDateTime.TimeZoneMode.Local)
 
                     ' A silent update leaves both the updated field and the updated DB column
                     ' untouched. The concurrency value compared above then stays the same.
                     If rblnSilentUpdate = False Then
                         If rzOriginalCI.ObjType = CIObjectType.Version Then
-                            rzOriginalCI.Fields.Item("FLD:A$CIVERSIONUPDATED").Value = lCheckOutDate.ToString
+                            rzOriginalCI.Fields.Item("FLD:A$CIVERSIONUPDATED").Value = lUpdatedDateTime.ToString
                         Else
-                            rzOriginalCI.Fields.Item("FLD:A$CIUPDATED").Value = lCheckOutDate.ToString
+                            rzOriginalCI.Fields.Item("FLD:A$CIUPDATED").Value = lUpdatedDateTime.ToString
                         End If
                     End If
 
@@ -311,7 +311,7 @@ Partial Public Class CIControl
 
                     ' History fields are stamped with the shared timestamp and the current
                     ' user before the item is written.
-                    rzOriginalCI.Fields.SetHistoryFieldsTimestampsAndUsers(lCheckOutDate, rzCache.Users.Item(rzUserCreds.UserObjectID))
+                    rzOriginalCI.Fields.SetHistoryFieldsTimestampsAndUsers(lUpdatedDateTime, rzCache.Users.Item(rzUserCreds.UserObjectID))
 
                     If TypeOf rzOriginalCI Is CIVersion Then
                         lVersion = CType(rzOriginalCI, CIVersion)
@@ -333,11 +333,11 @@ Partial Public Class CIControl
                         ' the following lines keeps the original case.
                         lDBRequestParms.Add("CIVersionName", DbType.String, lVersion.CIVersionName.ToUpper)
                         lDBRequestParms.Add("CIVersionDescription", DbType.String, lVersion.CIVersionDescription.ToUpper)
-                        Dim lUserData2 As New SerializedData(New String() {lVersion.CIVersionName, lVersion.CIVersionDescription})
-                        lDBRequestParms.Add("CIVersionData", DbType.String, lUserData2.ToString)
+                        Dim lVersionData As New SerializedData(New String() {lVersion.CIVersionName, lVersion.CIVersionDescription})
+                        lDBRequestParms.Add("CIVersionData", DbType.String, lVersionData.ToString)
                         lDBRequestParms.Add("CIVersionUserData", DbType.String, rzOriginalCI.Fields.SerializeUserFields)
                         If rblnSilentUpdate = False Then
-                            lDBRequestParms.Add("CIVersionUpdated", DbType.Int32, lCheckOutDate.ToTicksSince2000)
+                            lDBRequestParms.Add("CIVersionUpdated", DbType.Int32, lUpdatedDateTime.ToTicksSince2000)
                         End If
                         lDBRequestParms.Add("CIStatus", DbType.AnsiString, lVersion.CIStatus.ToUpper)
                         lDBRequestParms.Add("CIAssignee", DbType.AnsiString, lAssignedUserObjID.ToUpper)
@@ -366,11 +366,11 @@ Partial Public Class CIControl
                         lDBRequestParms.Add("CIVariant", DbType.String, lStem.CIVariant.ToUpper)
                         lDBRequestParms.Add("CIOwner", DbType.AnsiString, lStem.CIOwner.ToUpper)
                         lDBRequestParms.Add("CIObjSpec", DbType.String, lObjectSpec)
-                        Dim lUserData3 As New SerializedData(New String() {lStem.CIName, lStem.CIVariant, lStem.CISerial, lStem.CIUID, lStem.CIDescription})
-                        lDBRequestParms.Add("CIData", DbType.String, lUserData3.ToString)
+                        Dim lStemData As New SerializedData(New String() {lStem.CIName, lStem.CIVariant, lStem.CISerial, lStem.CIUID, lStem.CIDescription})
+                        lDBRequestParms.Add("CIData", DbType.String, lStemData.ToString)
                         lDBRequestParms.Add("CIUserData", DbType.String, lStem.Fields.SerializeUserFields)
                         If rblnSilentUpdate = False Then
-                            lDBRequestParms.Add("CIUpdated", DbType.Int32, lCheckOutDate.ToTicksSince2000)
+                            lDBRequestParms.Add("CIUpdated", DbType.Int32, lUpdatedDateTime.ToTicksSince2000)
                         End If
 
                         lRC = rzDBAccessor.ExecuteUPDATE("CI", lDBRequestParms, "CIID='" & Replace(lCIObjID, "'", "''") & "'", False, "CIControl::UpdateCI", rzErr)
@@ -406,7 +406,7 @@ Partial Public Class CIControl
                     'Log activity: Action for changes.
                     Dim lFieldActions As New FieldActionsList
                     lFieldActions.Add(rzCache, lFieldDefs, lDisplayItems, rzOriginalCI.Fields, FieldActionsList.eActionMode.Created)
-                    Dim lAction As New Action(rzActivity.ID, lCheckOutDate.ToString, Action.ActionType.Update, rzOriginalCI.ObjectID, rzOriginalCI.ToString, "", "", "", "", lFieldActions)
+                    Dim lAction As New Action(rzActivity.ID, lUpdatedDateTime.ToString, Action.ActionType.Update, rzOriginalCI.ObjectID, rzOriginalCI.ToString, "", "", "", "", lFieldActions)
 
                     rzActivity.Actions.Add(lAction)
 
@@ -416,9 +416,9 @@ Partial Public Class CIControl
 
             '-----------------------------------------------------------------------------
             'CILink Processing.
-            Dim lItemName As String = ""
-            Dim lItemObjectSpecOrResourceName As String = ""
-            GetResourceNameITEMFromItem(rzOriginalCI, rzCache, lItemObjectSpecOrResourceName, lItemName)
+            Dim lItemStatus As String = ""
+            Dim lItemResourceName As String = ""
+            GetResourceNameITEMFromItem(rzOriginalCI, rzCache, lItemResourceName, lItemStatus)
 
             ' Each link set is processed in order, and the first one that fails stops the
             ' update.

@@ -113,24 +113,24 @@ Partial Public Class CIControl
 			'Need to recurse
 
 			'We can go no deeper, but our children can
-			For Each rzItemType2 As ItemType In rzCache.CITypes.RawItemTypes
-				If rzItemType2.GetParentTypeObjectIds().Contains(rzItemType.ObjectID) = True Then
+			For Each lzChildItemType As ItemType In rzCache.CITypes.RawItemTypes
+				If lzChildItemType.GetParentTypeObjectIds().Contains(rzItemType.ObjectID) = True Then
 
 					' A child inherits a kind only when the caller asked for it and the child
 					' has no spec format of its own for that kind. If stems and versions are
 					' asked for and the child has its own stem format but no version format,
 					' only versions are passed down. That also holds for the child's
 					' descendants.
-					Dim reObjectType2 As CIObject.CIObjectType = 0
-					If (reObjectType And CIObject.CIObjectType.StemOrBase) = CIObject.CIObjectType.StemOrBase AndAlso rzItemType2.CIObjectSpecFormat = "" Then
-						reObjectType2 = CIObject.CIObjectType.StemOrBase
+					Dim leChildObjectType As CIObject.CIObjectType = 0
+					If (reObjectType And CIObject.CIObjectType.StemOrBase) = CIObject.CIObjectType.StemOrBase AndAlso lzChildItemType.CIObjectSpecFormat = "" Then
+						leChildObjectType = CIObject.CIObjectType.StemOrBase
 					End If
 
-					If (reObjectType And CIObject.CIObjectType.Version) = CIObject.CIObjectType.Version AndAlso rzItemType2.CIVObjectSpecFormat = "" Then
-						reObjectType2 = reObjectType2 Or CIObject.CIObjectType.Version
+					If (reObjectType And CIObject.CIObjectType.Version) = CIObject.CIObjectType.Version AndAlso lzChildItemType.CIVObjectSpecFormat = "" Then
+						leChildObjectType = leChildObjectType Or CIObject.CIObjectType.Version
 					End If
 
-					Dim intResult As Integer = UpdateObjectSpecsForItemType(rzCache, rzDBAccessor, rzItemType2, reObjectType2, rzErr)
+					Dim intResult As Integer = UpdateObjectSpecsForItemType(rzCache, rzDBAccessor, lzChildItemType, leChildObjectType, rzErr)
 
 					If intResult > 4 Then
 						Return intResult
@@ -205,10 +205,10 @@ Partial Public Class CIControl
 					Else
 						'It's a stem object
 
-						Dim rzVP As New DBRequestParmList
-						rzVP.Add("CIObjSpec", System.Data.DbType.String, strObjectSpec)
+						Dim rzSetParms As New DBRequestParmList
+						rzSetParms.Add("CIObjSpec", System.Data.DbType.String, strObjectSpec)
 
-						intResult = rzDBAccessor.ExecuteUPDATE("CI", rzVP, "CIID='" & Replace(rzObj.ObjectID, "'", "''") & "'", False, "CIControl::UpdateObjectSpecForItemsOfItemType-2", rzErr)
+						intResult = rzDBAccessor.ExecuteUPDATE("CI", rzSetParms, "CIID='" & Replace(rzObj.ObjectID, "'", "''") & "'", False, "CIControl::UpdateObjectSpecForItemsOfItemType-2", rzErr)
 						If intResult > 4 Then
 							Return intResult
 						End If
@@ -297,20 +297,20 @@ Partial Public Class CIControl
 				Return rzErr.AddError(CimeraServerError.CIS297(rzUser))
 			End If
 
-               Dim rzType As ResourceAccessProfile = Nothing
-               Dim strOverrideBucketName As String = ""
+               Dim rzMatchingProfile As ResourceAccessProfile = Nothing
+               Dim strAccessMsg As String = ""
 
                'Check for item type access
                intResult = rzRAM.CheckAccess(rzUserCreds,
-			  rzGroupList, ResourceAccessProfile.ITEMS, strScope, ge_AccessLevel.ReadWriteDelete, ge_AccessLevel.None, rzType, strOverrideBucketName, rzErr)
+			  rzGroupList, ResourceAccessProfile.ITEMS, strScope, ge_AccessLevel.ReadWriteDelete, ge_AccessLevel.None, rzMatchingProfile, strAccessMsg, rzErr)
                If intResult > 4 Then
-                   Return rzErr.AddError(CimeraServerError.CIS025(rzUserCreds.Userid, rzCache.ResolveObjectReferences(rzCIToDelete.ToString), rzCache.ResolveObjectReferences(strOverrideBucketName), rzType.ToString(rzCache)))
+                   Return rzErr.AddError(CimeraServerError.CIS025(rzUserCreds.Userid, rzCache.ResolveObjectReferences(rzCIToDelete.ToString), rzCache.ResolveObjectReferences(strAccessMsg), rzMatchingProfile.ToString(rzCache)))
                End If
 
                'Check for bucket access
-               intResult = rzRAM.CheckAccess(rzUserCreds, rzGroupList, ResourceAccessProfile.BUCKETS, strBucketName, ge_AccessLevel.ReadWriteDelete, ge_AccessLevel.None, rzType, strOverrideBucketName, rzErr)
+               intResult = rzRAM.CheckAccess(rzUserCreds, rzGroupList, ResourceAccessProfile.BUCKETS, strBucketName, ge_AccessLevel.ReadWriteDelete, ge_AccessLevel.None, rzMatchingProfile, strAccessMsg, rzErr)
                If intResult > 4 Then
-                   Return rzErr.AddError(CimeraServerError.CIS025(rzUserCreds.Userid, rzCache.ResolveObjectReferences(rzCIToDelete.ToString), rzCache.ResolveObjectReferences(strOverrideBucketName), rzType.ToString(rzCache)))
+                   Return rzErr.AddError(CimeraServerError.CIS025(rzUserCreds.Userid, rzCache.ResolveObjectReferences(rzCIToDelete.ToString), rzCache.ResolveObjectReferences(strAccessMsg), rzMatchingProfile.ToString(rzCache)))
                End If
 
 			' Only the first deleted object becomes the activity's primary object. Later calls

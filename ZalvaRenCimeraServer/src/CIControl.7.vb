@@ -97,9 +97,9 @@ Partial Public Class CIControl
             End If
             lzVLKList.Add(lstrVLKParts(1))
           Next
-          For Each lostrCIID As LiveObject In rzQueryResults
-            If TypeOf (lostrCIID) Is CIObject Then
-              Dim lzCIObject As CIObject = DirectCast(lostrCIID, CIObject)
+          For Each lzLiveObject As LiveObject In rzQueryResults
+            If TypeOf (lzLiveObject) Is CIObject Then
+              Dim lzCIObject As CIObject = DirectCast(lzLiveObject, CIObject)
               ' The key is built from the type plus whether the object is a version, so a type's
               ' items and its versions are filtered separately.
               Dim lstrCItemTypeKey As String = New ZalvaRen.Cimera.Common.ItemTypeKey(lzCIObject.CIType, TypeOf (lzCIObject) Is CIVersion).ToString
@@ -242,25 +242,25 @@ Partial Public Class CIControl
     Dim lintIndex As Integer
     Dim lstrOBJID As String = "" 'Object ID of retrieved CI
     Dim lintCIType As CIObject.CIObjectType
-    Dim lstrCIType As String = ""
+    Dim lstrCIUID As String = ""
     Dim lstrCIBucket As String = ""
-    Dim lstrIDAlias As String = ""
     Dim lstrCIName As String = ""
+    Dim lstrCIDescription As String = ""
     Dim lstrOwner As String = ""
     Dim lstrParent As String = ""
-    Dim lstrCISigma As String = ""
+    Dim lstrCISerial As String = ""
     Dim lstrCIVariant As String = ""
     Dim lstrCICreateDate As String = ""
     Dim lstrCIUpdateDate As String = ""
     Dim lstrCIVID As String = ""
-    Dim lstrCIVSigma As String = ""
     Dim lstrCIVersionName As String = ""
+    Dim lstrCIVersionDescription As String = ""
     Dim lstrCIFile As String = ""
     Dim lstrCIVCreateDate As String = ""
     Dim lstrCIVUpdateDate As String = ""
     Dim lstrCIUserData As String = ""
     Dim lstrVersionUserData As String = ""
-    Dim lstrCIStemSpec As String = ""
+    Dim lstrCIType As String = ""
     Dim lstrCIAssignee As String = ""
     Dim lstrCIStatus As String = ""
     Dim lstrObjSpec As String = ""
@@ -275,18 +275,18 @@ Partial Public Class CIControl
     lstrOBJID = rirdr.GetString(0)
     lintCIType = rirdr.GetValue(1)
     lstrCIBucket = rirdr.GetString(2)
-    ' CIData holds serialized values in fixed positions: 0 alias, 1 variant, 2 sigma, 3 type, 4
-    ' name.
+    ' CIData holds serialized values in fixed positions: 0 name, 1 variant, 2 serial, 3 UID, 4
+    ' description.
     Dim lsd As New SerializedData(rirdr.GetString(3))
-    lstrIDAlias = lsd.Values(0)
+    lstrCIName = lsd.Values(0)
     lstrCIVariant = lsd.Values(1)
-    lstrCISigma = lsd.Values(2)
-    lstrCIType = lsd.Values(3)
-    lstrCIName = lsd.Values(4)
+    lstrCISerial = lsd.Values(2)
+    lstrCIUID = lsd.Values(3)
+    lstrCIDescription = lsd.Values(4)
     ' Dates are stored as integers and converted through CimeraDateTime.
     lstrCICreateDate = (New CimeraDateTime(CInt(rirdr.GetValue(4)))).ToString()
     lstrCIUpdateDate = (New CimeraDateTime(CInt(rirdr.GetValue(5)))).ToString()
-    lstrCIStemSpec = rirdr.GetString(6)
+    lstrCIType = rirdr.GetString(6)
     If Not rirdr.IsDBNull(7) Then lstrOwner = rirdr.GetString(7)
     If Not rirdr.IsDBNull(8) Then lstrParent = rirdr.GetString(8)
     'CIStem's Parent Object
@@ -338,9 +338,9 @@ Partial Public Class CIControl
         'Parse Version-level fields
         lstrCIVID = rirdr.GetString(lintIndex)
         lintIndex += 1
-        Dim lzSerializedSigmaData As New SerializedData(rirdr.GetString(lintIndex))
-        lstrCIVSigma = lzSerializedSigmaData.Values(0)
-        lstrCIVersionName = lzSerializedSigmaData.Values(1)
+        Dim lzSerializedVersionData As New SerializedData(rirdr.GetString(lintIndex))
+        lstrCIVersionName = lzSerializedVersionData.Values(0)
+        lstrCIVersionDescription = lzSerializedVersionData.Values(1)
         lintIndex += 1
         lstrCIVCreateDate = (New CimeraDateTime(CInt(rirdr.GetValue(lintIndex)))).ToString()
         lintIndex += 1
@@ -372,12 +372,12 @@ Partial Public Class CIControl
             'Do not create an object
           Case ge_CIDetail.Attributes
             'Create empty CI with attributes
-            rzCI = New ObjectSpec(lstrOBJID, lintCIType, lstrObjSpec, lstrCIStemSpec, lstrCIBucket, lstrCIStatus)
+            rzCI = New ObjectSpec(lstrOBJID, lintCIType, lstrObjSpec, lstrCIType, lstrCIBucket, lstrCIStatus)
           Case Else
             'Max Data
-            Dim lNewNvc As New NonVersionableCI(lstrOBJID, rzQuery.CIDetail, lstrCIType, lstrCIBucket, lstrIDAlias, lstrCIName,
-                                            lstrCISigma, lstrCIVariant, lstrCICreateDate,
-                                            lstrCIUpdateDate, lstrCIFile, lstrCIStemSpec, lstrOwner, lstrParent,
+            Dim lNewNvc As New NonVersionableCI(lstrOBJID, rzQuery.CIDetail, lstrCIUID, lstrCIBucket, lstrCIName, lstrCIDescription,
+                                            lstrCISerial, lstrCIVariant, lstrCICreateDate,
+                                            lstrCIUpdateDate, lstrCIFile, lstrCIType, lstrOwner, lstrParent,
                                                 lstrObjSpec, lstrCIAssignee, lstrCIStatus)
             rzCI = lNewNvc
             If rzQuery.CIDetail >= ge_CIDetail.Fields AndAlso lstrCIUserData <> "" Then
@@ -393,11 +393,11 @@ Partial Public Class CIControl
             'Do not create an object
           Case ge_CIDetail.Attributes
             'Create empty CI with attributes
-            rzCI = New ObjectSpec(lstrOBJID, lintCIType, lstrObjSpec, lstrCIStemSpec, lstrCIBucket, "")
+            rzCI = New ObjectSpec(lstrOBJID, lintCIType, lstrObjSpec, lstrCIType, lstrCIBucket, "")
           Case Else
             'Max Ci data
-            Dim lNewCI As New CIStem(lstrOBJID, rzQuery.CIDetail, lstrCIType, lstrCIBucket, lstrIDAlias, lstrCIName, lstrCISigma,
-                                     lstrCIVariant, lstrCICreateDate, lstrCIUpdateDate, lstrCIStemSpec,
+            Dim lNewCI As New CIStem(lstrOBJID, rzQuery.CIDetail, lstrCIUID, lstrCIBucket, lstrCIName, lstrCIDescription, lstrCISerial,
+                                     lstrCIVariant, lstrCICreateDate, lstrCIUpdateDate, lstrCIType,
                                      lstrOwner, lstrParent, lstrObjSpec)
             rzCI = lNewCI
             If rzQuery.CIDetail >= ge_CIDetail.Fields AndAlso lstrCIUserData <> "" Then
@@ -414,16 +414,16 @@ Partial Public Class CIControl
           Case ge_CIDetail.ID, ge_CIDetail.Attributes
             ' This stem spec is always built because the version below needs it, but it is handed
             ' back to the caller only at Attributes detail.
-            lzCIStemSpec = New ObjectSpec(lstrCIVID, lintCIType, lstrObjSpec, lstrCIStemSpec, lstrCIBucket, "")
+            lzCIStemSpec = New ObjectSpec(lstrCIVID, lintCIType, lstrObjSpec, lstrCIType, lstrCIBucket, "")
             If rzQuery.CIVersionStemDetail = ge_CIDetail.Attributes Then
               rzCIStem = lzCIStemSpec
             End If
 
           Case Else
             'Max CI data
-            Dim lNewCISv As New CIStem(lstrCIVID, rzQuery.CIDetail, lstrCIType, lstrCIBucket, lstrIDAlias, lstrCIName,
-                                      lstrCISigma, lstrCIVariant, lstrCICreateDate, lstrCIUpdateDate,
-                                      lstrCIStemSpec, lstrOwner, lstrParent, lstrObjSpec)
+            Dim lNewCISv As New CIStem(lstrCIVID, rzQuery.CIDetail, lstrCIUID, lstrCIBucket, lstrCIName, lstrCIDescription,
+                                      lstrCISerial, lstrCIVariant, lstrCICreateDate, lstrCIUpdateDate,
+                                      lstrCIType, lstrOwner, lstrParent, lstrObjSpec)
             rzCIStem = lNewCISv
             If rzQuery.CIVersionStemDetail >= ge_CIDetail.Fields AndAlso lstrCIUserData <> "" Then
               lNewCISv.Fields.DeSerializeUserFields(lstrCIUserData, ge_AccessLevel.Administrator)
@@ -437,11 +437,11 @@ Partial Public Class CIControl
             'Do not create an object
           Case ge_CIDetail.Attributes
             'Create empty Version with attributes
-            rzCI = New ObjectSpec(lstrOBJID, lintCIType, lzCIStemSpec.ToString(), lstrCIVObjSpec, lstrCIStemSpec, lstrCIBucket, lstrCIStatus)
+            rzCI = New ObjectSpec(lstrOBJID, lintCIType, lzCIStemSpec.ToString(), lstrCIVObjSpec, lstrCIType, lstrCIBucket, lstrCIStatus)
           Case Else
             'Max Version data
             Dim lNewCIV As New CIVersion(lstrOBJID, rzQuery.CIVersionDetail, lstrCIFile, lzCIStemSpec, lstrCIVObjSpec,
-                                      lstrCIStemSpec, lstrCIBucket, lstrCIVSigma, lstrCIVersionName,
+                                      lstrCIType, lstrCIBucket, lstrCIVersionName, lstrCIVersionDescription,
                                       lstrCIVCreateDate, lstrCIVUpdateDate, lstrCIAssignee, lstrCIStatus)
             rzCI = lNewCIV
             ' Version user data is non-empty only when CIVersionDetail is at least Fields, because
@@ -496,8 +496,8 @@ Partial Public Class CIControl
 
     Dim lstrCIUID As String = rzCIStem.CIUID
     ' A CIUID that parses as a stem, version or CI object identifier is rejected.
-    Dim lzCItemType As CIObject.CIObjectType = CIObject.GetCIObjType(lstrCIUID)
-    Select Case lzCItemType 'Case of CIs and versions specified with Version or CI UID 
+    Dim leCIObjType As CIObject.CIObjectType = CIObject.GetCIObjType(lstrCIUID)
+    Select Case leCIObjType 'Case of CIs and versions specified with Version or CI UID 
       Case CIObject.CIObjectType.Stem, CIObject.CIObjectType.Version, CIObject.CIObjectType.CI
         'This is not allowed
         Return rzErr.AddError(CimeraServerError.CIS168(lstrCIUID))

@@ -18,7 +18,7 @@ Partial Public Class CIControl
             Dim lzCIType As ZalvaRen.Cimera.Common.ItemType = rzCache.CITypes(rstrTypeObjID)
             Dim lenumCIType As CIObject.CIObjectType
             Dim lrstrPartResourcePath As String
-            Dim lzSCTitles As StringCollection
+            Dim lzCIGroupUserFields As StringCollection
 
             If lzCIType.IsVersionable = True Then
                 lenumCIType = CIObject.CIObjectType.CIStem
@@ -85,8 +85,8 @@ Partial Public Class CIControl
             rzNewCI.Fields.SetUnconditionalReadOnlyFields(lzCIType.CIFields, lzCIType.CIFieldRules)
 
             ' set field level security access level values based on rules and user
-            lzSCTitles = New StringCollection
-            lintRetVal = CIControl.SetFieldLevelSecurity(rzUserCreds, rzRAM, rzNewCI.Fields, lzCIType.CIFields, lzCIType.CIFieldRules, lrstrResourcePath, lzSCTitles, rzCache.CimeraDb.WorkingCalendar, rzErr)
+            lzCIGroupUserFields = New StringCollection
+            lintRetVal = CIControl.SetFieldLevelSecurity(rzUserCreds, rzRAM, rzNewCI.Fields, lzCIType.CIFields, lzCIType.CIFieldRules, lrstrResourcePath, lzCIGroupUserFields, rzCache.CimeraDb.WorkingCalendar, rzErr)
             If lintRetVal > LogEventType.Warning_ Then Return lintRetVal
 
             ' set LinkSet security access level values based on rules
@@ -235,9 +235,9 @@ Partial Public Class CIControl
             End If
 
             Dim lzLiveObjects As LiveObjects = Nothing
-            Dim lint As Integer = CIControl.Query(rzDBAccessor, lzCIQuery, lzLiveObjects, lzLiveObjects, lzLiveObjects, rzUserCreds.ReadPermittedBucketsAndItemTypes.AdditionalCIQueryCriteria, rzErr)
-            If lint > LogEventType.Warning_ Then
-                Return lint
+            Dim lintRetVal As Integer = CIControl.Query(rzDBAccessor, lzCIQuery, lzLiveObjects, lzLiveObjects, lzLiveObjects, rzUserCreds.ReadPermittedBucketsAndItemTypes.AdditionalCIQueryCriteria, rzErr)
+            If lintRetVal > LogEventType.Warning_ Then
+                Return lintRetVal
             End If
             Dim lzCIVersion As CIVersion = Nothing
             Dim lzCIStem As CIStem = Nothing
@@ -250,10 +250,10 @@ Partial Public Class CIControl
 
             Dim lzCIType As ItemType = rzCache.CITypes(lzCIStem.CIType)
 
-            Dim lzSCTitles As New StringCollection
+            Dim lzCIGroupUserFields As New StringCollection
 
-            lint = GetAllGroupAndUserFieldsForItem(lzCIStem, Nothing, rzDBAccessor, rzCache, lzSCTitles, rzErr)
-            If lint > LogEventType.Warning_ Then Return lint
+            lintRetVal = GetAllGroupAndUserFieldsForItem(lzCIStem, Nothing, rzDBAccessor, rzCache, lzCIGroupUserFields, rzErr)
+            If lintRetVal > LogEventType.Warning_ Then Return lintRetVal
 
             ' Read-only users are refused before the resource access check is made.
             If rzCache.Users.Item(rzUserCreds.UserObjectID).AccessLevel = User.eAccessLevel.ReadOnly Then
@@ -263,15 +263,15 @@ Partial Public Class CIControl
             Dim lstrPartResourcePath As String = lzCIType.ObjectID & ".CIV"
 
             Dim lzResourceAccessProfile As ResourceAccessProfile = Nothing
-            Dim lstrResource As String = ""
-            lint = rzRAM.CheckAccess(rzUserCreds,
-                                    lzSCTitles,
+            Dim lstrAccessMsg As String = ""
+            lintRetVal = rzRAM.CheckAccess(rzUserCreds,
+                                    lzCIGroupUserFields,
                                     ResourceAccessProfile.ITEMS,
-                                    lstrPartResourcePath, ge_AccessLevel.AccessControl, ge_AccessLevel.None, lzResourceAccessProfile, lstrResource, rzErr)
+                                    lstrPartResourcePath, ge_AccessLevel.AccessControl, ge_AccessLevel.None, lzResourceAccessProfile, lstrAccessMsg, rzErr)
 
 
-            If lint > LogEventType.Warning_ Then
-                Return rzErr.AddError(CimeraServerError.CIS290(rzUserCreds.Userid, lzCIType.Name, rzCache.ResolveObjectReferences(lstrResource), lzResourceAccessProfile.ToString(rzCache)))
+            If lintRetVal > LogEventType.Warning_ Then
+                Return rzErr.AddError(CimeraServerError.CIS290(rzUserCreds.Userid, lzCIType.Name, rzCache.ResolveObjectReferences(lstrAccessMsg), lzResourceAccessProfile.ToString(rzCache)))
             End If
 
             Dim lstrLifeCycleStatusID As String
@@ -280,8 +280,8 @@ Partial Public Class CIControl
             Dim lstrPrevVersion As String = ""
             If lzCIVersion Is Nothing = False Then lstrPrevVersion = lzCIVersion.CIVersionName
             Dim lstrNextVersion As String = ""
-            lint = CIControl.GetNextAvailableVersion(rzDBAccessor, lzCIStem.ObjectID, lstrPrevVersion, lstrNextVersion, rzErr)
-            If lint > LogEventType.Warning_ Then Return lint
+            lintRetVal = CIControl.GetNextAvailableVersion(rzDBAccessor, lzCIStem.ObjectID, lstrPrevVersion, lstrNextVersion, rzErr)
+            If lintRetVal > LogEventType.Warning_ Then Return lintRetVal
 
             rzNewCIVersion = New CIVersion(lzCIStem.ToObjectSpec, lzCIType.ObjectID, lstrLifeCycleStatusID, lstrNextVersion)
 
@@ -312,19 +312,19 @@ Partial Public Class CIControl
             rzNewCIVersion.Fields.SetUnconditionalReadOnlyFields(lzCIType.CIVFields, lzCIType.CIVFieldRules)
 
             ' set field level security access level values based on rules and user
-            Dim lzSCVersionTitles As New StringCollection
-            ' Titles are gathered again for the new version together with its stem. They are
-            ' separate from the stem-only titles used for the access check.
-            lint = CIControl.GetAllGroupAndUserFieldsForItem(rzNewCIVersion, lzCIStem, rzDBAccessor, rzCache, lzSCVersionTitles, rzErr)
-            If lint > LogEventType.Warning_ Then Return lint
+            Dim lzCIVersionGroupUserFields As New StringCollection
+            ' Group and user fields are gathered again for the new version together with its stem. They are
+            ' separate from the stem-only fields used for the access check.
+            lintRetVal = CIControl.GetAllGroupAndUserFieldsForItem(rzNewCIVersion, lzCIStem, rzDBAccessor, rzCache, lzCIVersionGroupUserFields, rzErr)
+            If lintRetVal > LogEventType.Warning_ Then Return lintRetVal
             ' Example: type id T and initial status S give the path "T.CIV.S".
             Dim lstrVersionResourcePath As String = lstrPartResourcePath & "." & lstrLifeCycleStatusID
-            lint = CIControl.SetFieldLevelSecurity(rzUserCreds, rzRAM, rzNewCIVersion.Fields, lzCIType.CIVFields, lzCIType.CIVFieldRules, lstrVersionResourcePath, lzSCVersionTitles, rzDBAccessor.DbInfo.CimeraDb.WorkingCalendar, rzErr)
-            If lint > LogEventType.Warning_ Then Return lint
+            lintRetVal = CIControl.SetFieldLevelSecurity(rzUserCreds, rzRAM, rzNewCIVersion.Fields, lzCIType.CIVFields, lzCIType.CIVFieldRules, lstrVersionResourcePath, lzCIVersionGroupUserFields, rzDBAccessor.DbInfo.CimeraDb.WorkingCalendar, rzErr)
+            If lintRetVal > LogEventType.Warning_ Then Return lintRetVal
 
             ' set LinkSet security access level values based on rules
-            lint = CIControl.SetLinkSetSecurityAccessLevel(rzUserCreds, rzRAM, rzCache, rzNewCIVersion.CIType, ge_BasicObjectType.CIVersion, rzNewCIVersion.LinkSets, rzErr)
-            If lint > LogEventType.Warning_ Then Return lint
+            lintRetVal = CIControl.SetLinkSetSecurityAccessLevel(rzUserCreds, rzRAM, rzCache, rzNewCIVersion.CIType, ge_BasicObjectType.CIVersion, rzNewCIVersion.LinkSets, rzErr)
+            If lintRetVal > LogEventType.Warning_ Then Return lintRetVal
 
             If rzObjectBucket Is Nothing Then
                 rzObjectBucket = New LiveObjects
@@ -359,8 +359,8 @@ Partial Public Class CIControl
                 Next
             End If
 
-            lint = CIControl.GetLinkedItems(rzUserCreds.ReadPermittedBucketsAndItemTypes, rzCache.CITypes.BuiltItemTypes, Nothing, rzDBAccessor, rzNewCIVersion, rzObjectBucket, rblnLinkedItemsRequired, rzLinkedItems, rzErr)
-            If lint > LogEventType.Warning_ Then Return lint
+            lintRetVal = CIControl.GetLinkedItems(rzUserCreds.ReadPermittedBucketsAndItemTypes, rzCache.CITypes.BuiltItemTypes, Nothing, rzDBAccessor, rzNewCIVersion, rzObjectBucket, rblnLinkedItemsRequired, rzLinkedItems, rzErr)
+            If lintRetVal > LogEventType.Warning_ Then Return lintRetVal
 
 
             Return 0

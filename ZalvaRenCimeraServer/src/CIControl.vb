@@ -214,7 +214,7 @@ Partial Public Class CIControl
 
             Dim lzCIStem As CIStem = Nothing
             Dim lzAccessProfile As ResourceAccessProfile = Nothing
-            Dim lstrAccessMsg As String = ""
+            Dim lstrItemResourceName As String = ""
             Dim lzCIGroupUserFields As StringCollection = Nothing
 
             ' A version's stem comes from the object bucket filled by the query, so its group
@@ -231,10 +231,10 @@ Partial Public Class CIControl
                 Return lintReturn
             End If
 
-            ' The access message returned here becomes the resource-name prefix for every
+            ' The ITEMS resource name returned here becomes the resource-name prefix for every
             ' field check in SetFieldLevelSecurity. It must be obtained before field security
             ' runs.
-            lintReturn = CheckCIUpdateAccess(rzUserCreds, rzCache, rzCI, lzCIStem, rzRAM, lstrAccessMsg, lzAccessProfile, lzCIGroupUserFields, rzErr)
+            lintReturn = CheckCIUpdateAccess(rzUserCreds, rzCache, rzCI, lzCIStem, rzRAM, lstrItemResourceName, lzAccessProfile, lzCIGroupUserFields, rzErr)
             If lintReturn > 4 Then
                 Return lintReturn
             End If
@@ -289,7 +289,7 @@ Partial Public Class CIControl
                 rzCI.Fields, _
                 lzFields, _
                 lzFieldRules, _
-                lstrAccessMsg, _
+                lstrItemResourceName, _
                 lzCIGroupUserFields, _
                 rzDBAccessor.DbInfo.CimeraDb.WorkingCalendar, _
                 rzErr)

@@ -27,8 +27,8 @@ Public Class CILinkControl
         Try
             Dim lintCIPos As Integer
 
-            Dim lzVersionableCINumbers As New Strings
-            Dim lzNonVersionableCINumbers As New Strings
+            Dim lzListLinksCINumbers As New Strings
+            Dim lzAllLinksCINumbers As New Strings
 
             Dim leDetail As ge_CIDetail
 
@@ -47,14 +47,14 @@ Public Class CILinkControl
                 Select Case leDetail
                     Case ge_CIDetail.NumbersOnly
                     Case ge_CIDetail.SummaryAndListLinks
-                        lzVersionableCINumbers.Add("'" & SqlLiteral(rzCIs.GetLiveObject(lintCIPos).ObjectID) & "'")
+                        lzListLinksCINumbers.Add("'" & SqlLiteral(rzCIs.GetLiveObject(lintCIPos).ObjectID) & "'")
                     Case ge_CIDetail.Everything
-                        lzNonVersionableCINumbers.Add("'" & SqlLiteral(rzCIs.GetLiveObject(lintCIPos).ObjectID) & "'")
+                        lzAllLinksCINumbers.Add("'" & SqlLiteral(rzCIs.GetLiveObject(lintCIPos).ObjectID) & "'")
                 End Select
             Next
 
             '-- The only record returned for an OLK item not meeting either of the above criteria is for a summary
-            If lzNonVersionableCINumbers.Count = 0 AndAlso lzVersionableCINumbers.Count = 0 Then
+            If lzAllLinksCINumbers.Count = 0 AndAlso lzListLinksCINumbers.Count = 0 Then
                 ' When no item asks for links, no query is run and NotFound is returned instead of
                 ' NoError.
                 Return ErrorCodes.NotFound
@@ -72,27 +72,27 @@ Public Class CILinkControl
 
 
             Dim j As Integer
-            If lzNonVersionableCINumbers.Count > 0 Then
+            If lzAllLinksCINumbers.Count > 0 Then
                 ' A new IN list is started every 1000 entries, and the lists are joined by OR. For
                 ' example, 2500 numbers give lists starting at entries 0, 1000 and 2000.
-                For j = 0 To lzNonVersionableCINumbers.Count - 1 Step 1000
+                For j = 0 To lzAllLinksCINumbers.Count - 1 Step 1000
                     If j = 0 Then
-                        lstrSQL = lstrSQL & "OLKObj1ID IN(" & lzNonVersionableCINumbers.GetRange(j, 1000).ToString & ")"
+                        lstrSQL = lstrSQL & "OLKObj1ID IN(" & lzAllLinksCINumbers.GetRange(j, 1000).ToString & ")"
                     Else
-                        lstrSQL = lstrSQL & " OR OLKObj1ID IN(" & lzNonVersionableCINumbers.GetRange(j, 1000).ToString & ")"
+                        lstrSQL = lstrSQL & " OR OLKObj1ID IN(" & lzAllLinksCINumbers.GetRange(j, 1000).ToString & ")"
                     End If
                 Next
-                If lzVersionableCINumbers.Count > 0 Then lstrSQL = lstrSQL & " OR "
+                If lzListLinksCINumbers.Count > 0 Then lstrSQL = lstrSQL & " OR "
             End If
 
             Dim k As Integer
-            If lzVersionableCINumbers.Count > 0 Then
+            If lzListLinksCINumbers.Count > 0 Then
                 lstrSQL &= "("
-                For k = 0 To lzVersionableCINumbers.Count - 1 Step 1000
+                For k = 0 To lzListLinksCINumbers.Count - 1 Step 1000
                     If k = 0 Then
-                        lstrSQL = lstrSQL & "(OLKObj1ID IN(" & lzVersionableCINumbers.GetRange(k, 1000).ToString & ")"
+                        lstrSQL = lstrSQL & "(OLKObj1ID IN(" & lzListLinksCINumbers.GetRange(k, 1000).ToString & ")"
                     Else
-                        lstrSQL = lstrSQL & " OR OLKObj1ID IN(" & lzVersionableCINumbers.GetRange(k, 1000).ToString & ")"
+                        lstrSQL = lstrSQL & " OR OLKObj1ID IN(" & lzListLinksCINumbers.GetRange(k, 1000).ToString & ")"
                     End If
                 Next
                 lstrSQL &= ") AND VLPListLink<>0)"
@@ -121,15 +121,15 @@ Public Class CILinkControl
 
             While lrdr.Read
 
-                Dim lstrSourceObjectID As String
-                Dim lstrDirection As String
+                Dim lstrObjID As String
+                Dim lstrObjCIType As String
                 Dim lstrObjStatus As String = ""
                 Dim lstrObjBucket As String
                 Dim lstrObjCIObjSpec As String
                 Dim lstrObjCIVObjSpec As String = ""
 
-                lstrSourceObjectID = lrdr.GetString(6)
-                lstrDirection = lrdr.GetString(7)
+                lstrObjID = lrdr.GetString(6)
+                lstrObjCIType = lrdr.GetString(7)
 
                 If Not lrdr.IsDBNull(8) Then
                     lstrObjStatus = lrdr.GetString(8)
@@ -141,13 +141,13 @@ Public Class CILinkControl
                     lstrObjCIVObjSpec = lrdr.GetString(11)
                 End If
 
-                Dim lzC1ObjSpec As New ObjectSpec(lstrSourceObjectID, lstrObjCIObjSpec, lstrObjCIVObjSpec, lstrDirection, lstrObjBucket, lstrObjStatus)
+                Dim lzTargetObjSpec As New ObjectSpec(lstrObjID, lstrObjCIObjSpec, lstrObjCIVObjSpec, lstrObjCIType, lstrObjBucket, lstrObjStatus)
                 Dim lzVLKID As New ValidLinkKey(lrdr.GetString(1), lrdr.GetString(2))
 
                 ' OLDCreated and OLDUpdated hold the Int32 written by ToTicksSince2000 in
                 ' CreateCILink and UpdateCILink. CimeraDateTime turns that back into the string
                 ' form the CILink keeps.
-                Dim lzCILink As New CILink(lrdr.GetString(0), ge_CILinkDetail.Everything, lzVLKID, lrdr.GetString(3), lzC1ObjSpec.ObjectID, New CimeraDateTime(CType(lrdr.GetValue(4), Integer)).ToString, New CimeraDateTime(CType(lrdr.GetValue(5), Integer)).ToString)
+                Dim lzCILink As New CILink(lrdr.GetString(0), ge_CILinkDetail.Everything, lzVLKID, lrdr.GetString(3), lzTargetObjSpec.ObjectID, New CimeraDateTime(CType(lrdr.GetValue(4), Integer)).ToString, New CimeraDateTime(CType(lrdr.GetValue(5), Integer)).ToString)
 
 
                 Dim lstrItemNumber As String = lzCILink.SourceObjectID
@@ -162,7 +162,7 @@ Public Class CILinkControl
                 End If
                 ' The target item's spec goes into the shared object bucket, where a target seen
                 ' on several rows is added once.
-                rzObjectBucket.AddIfNotPresent(lzC1ObjSpec)
+                rzObjectBucket.AddIfNotPresent(lzTargetObjSpec)
             End While
 
             Return ErrorCodes.NoError
@@ -891,13 +891,13 @@ Public Class CILinkControl
             ' empty old value and the new value set. The link's own fields are added afterwards by
             ' difference detection.
             Dim lzFieldActions As New FieldActionsList
-            Dim linklink As Link = rzCache.Links("LNK:$ROOT")
+            Dim lnkRootLink As Link = rzCache.Links("LNK:$ROOT")
 
-            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, linklink.DisplayItems("FLD:A$LKOBJID").LabelText, "", rzCILink.ObjectID))
-            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, linklink.DisplayItems("FLD:A$LKSOURCEOBJID").LabelText, "", rzCILink.SourceObjectID))
-            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, linklink.DisplayItems("FLD:A$LKTARGETOBJID").LabelText, "", rzCILink.TargetObjectID))
-            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, linklink.DisplayItems("FLD:O$LKVALIDLINK").LabelText, "", rzValidLink.ObjectID))
-            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, linklink.DisplayItems("FLD:A$LKDIR").LabelText, "", rzCILink.Direction.ToString))
+            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, lnkRootLink.DisplayItems("FLD:A$LKOBJID").LabelText, "", rzCILink.ObjectID))
+            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, lnkRootLink.DisplayItems("FLD:A$LKSOURCEOBJID").LabelText, "", rzCILink.SourceObjectID))
+            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, lnkRootLink.DisplayItems("FLD:A$LKTARGETOBJID").LabelText, "", rzCILink.TargetObjectID))
+            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, lnkRootLink.DisplayItems("FLD:O$LKVALIDLINK").LabelText, "", rzValidLink.ObjectID))
+            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, lnkRootLink.DisplayItems("FLD:A$LKDIR").LabelText, "", rzCILink.Direction.ToString))
             lzFieldActions.Add(rzCache, lnkLink.Fields, lnkLink.DisplayItems, rzCILink.Fields, FieldActionsList.eActionMode.DetectDifferences)
 
             Dim lstrLabel As String
@@ -1135,15 +1135,15 @@ Public Class CILinkControl
 
 
             Dim lnkLink As Link = rzCache.Links(rzValidLink.LinkObjectID)
-            Dim linklink As Link = rzCache.Links("LNK:$ROOT")
+            Dim lnkRootLink As Link = rzCache.Links("LNK:$ROOT")
 
             Dim lzFieldActions As New FieldActionsList
 
-            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, linklink.DisplayItems("FLD:A$LKOBJID").LabelText, lzCILink.ObjectID, ""))
-            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, linklink.DisplayItems("FLD:A$LKSOURCEOBJID").LabelText, lzCILink.SourceObjectID, ""))
-            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, linklink.DisplayItems("FLD:A$LKTARGETOBJID").LabelText, lzCILink.TargetObjectID, ""))
-            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, linklink.DisplayItems("FLD:O$LKVALIDLINK").LabelText, rzValidLink.ObjectID, ""))
-            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, linklink.DisplayItems("FLD:A$LKDIR").LabelText, lzCILink.Direction.ToString, ""))
+            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, lnkRootLink.DisplayItems("FLD:A$LKOBJID").LabelText, lzCILink.ObjectID, ""))
+            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, lnkRootLink.DisplayItems("FLD:A$LKSOURCEOBJID").LabelText, lzCILink.SourceObjectID, ""))
+            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, lnkRootLink.DisplayItems("FLD:A$LKTARGETOBJID").LabelText, lzCILink.TargetObjectID, ""))
+            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, lnkRootLink.DisplayItems("FLD:O$LKVALIDLINK").LabelText, rzValidLink.ObjectID, ""))
+            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, lnkRootLink.DisplayItems("FLD:A$LKDIR").LabelText, lzCILink.Direction.ToString, ""))
             lzFieldActions.Add(rzCache, lnkLink.Fields, lnkLink.DisplayItems, lzCILink.Fields, FieldActionsList.eActionMode.DontDetectDifferences)
 
             Dim lstrLabel As String
@@ -1518,27 +1518,27 @@ Public Class CILinkControl
 
                         For Each lzValidTypeCriteria As ValidTypeCriteria In lzVLP.ValidLinkTypes
                             If rzCache.CITypes(lzValidTypeCriteria.CITypeID).IsCreatable Then
-                                Dim lzRV As String = lzValidTypeCriteria.CITypeID
+                                Dim lstrItemTypeKey As String = lzValidTypeCriteria.CITypeID
 
                                 If lzValidTypeCriteria.CIObjType = CIObject.CIObjectType.ciVersion Then
-                                    lzRV &= ":V"
+                                    lstrItemTypeKey &= ":V"
                                 End If
 
                                 ' An empty rzItemTypeKeys list means all item types.
-                                If rzItemTypeKeys.Count = 0 OrElse rzItemTypeKeys.Contains(lzRV) Then
-                                    lkeyItemTypesToCheck.Add(lzRV)
+                                If rzItemTypeKeys.Count = 0 OrElse rzItemTypeKeys.Contains(lstrItemTypeKey) Then
+                                    lkeyItemTypesToCheck.Add(lstrItemTypeKey)
                                 End If
                             Else
                                 '-- Not creatable so get descendents which are creatable (and not already included as ValidTypeCriteria)
                                 For Each lstrItemType As String In rzCache.CITypes.GetDescendentsExclusive(lzValidTypeCriteria.CITypeID)
                                     If rzCache.CITypes(lstrItemType).IsCreatable Then
-                                        Dim lstrRV As String = lstrItemType
+                                        Dim lstrItemTypeKey As String = lstrItemType
                                         If lzValidTypeCriteria.CIObjType = CIObject.CIObjectType.ciVersion Then
-                                            lstrRV &= ":V"
+                                            lstrItemTypeKey &= ":V"
                                         End If
 
-                                        If rzItemTypeKeys.Count = 0 OrElse rzItemTypeKeys.Contains(lstrRV) Then
-                                            lkeyItemTypesToCheck.Add(lstrRV)
+                                        If rzItemTypeKeys.Count = 0 OrElse rzItemTypeKeys.Contains(lstrItemTypeKey) Then
+                                            lkeyItemTypesToCheck.Add(lstrItemTypeKey)
                                         End If
                                     End If
                                 Next
