@@ -11,8 +11,8 @@ Public Class CacheEntryComparer
     Public Overridable Function Compare(ByVal x As Object, ByVal y As Object) As Integer _
         Implements IComparer.Compare
         Dim entry1 As CacheUpdate = x
-        Dim entry2 As Int32 = Convert.ToInt32(y)
+        Dim lintCacheLevel As Int32 = Convert.ToInt32(y)
         ' Only the sign of the result is used.
-        Compare = entry1.CacheLevel - entry2
+        Compare = entry1.CacheLevel - lintCacheLevel
     End Function
 End Class

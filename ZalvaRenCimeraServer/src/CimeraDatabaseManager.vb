@@ -51,23 +51,23 @@ Public Class CimeraDatabaseManager
 
         Try
             mzDBAccessor = New DBAccessor(mzCimeraDb.MainDb, DBAccessor.ConnectionMode.ReadWrite)
-            Dim nCurrentStatus As CimeraStatus = Nothing
+            Dim zCurrentStatus As CimeraStatus = Nothing
 
             ' Need to check the system status and the schema level
-            nRC = SystemStatusControl.GetSystemStatus(mzDBAccessor, nCurrentStatus, rzErr)
+            nRC = SystemStatusControl.GetSystemStatus(mzDBAccessor, zCurrentStatus, rzErr)
             If nRC > RC.OKWarn Then Return nRC
-            If nCurrentStatus.Status = CimeraStatus.DBStatus.Down Then
-                Return rzErr.AddError(CimeraServerError.CIS186(mzCimeraDb.DBID, nCurrentStatus.DBSchemaLevel.ToString))
+            If zCurrentStatus.Status = CimeraStatus.DBStatus.Down Then
+                Return rzErr.AddError(CimeraServerError.CIS186(mzCimeraDb.DBID, zCurrentStatus.DBSchemaLevel.ToString))
             End If
-            If nCurrentStatus.Status = CimeraStatus.DBStatus.Paused Then
+            If zCurrentStatus.Status = CimeraStatus.DBStatus.Paused Then
                 ' This Cimera DB has been externally paused
                 Return rzErr.AddError(CimeraServerError.CIS187(mzCimeraDb.DBID))
             End If
-            If nCurrentStatus.DBSchemaLevel.DataLevel <> CimeraDb.GetSchemaLevel.DataLevel Then
+            If zCurrentStatus.DBSchemaLevel.DataLevel <> CimeraDb.GetSchemaLevel.DataLevel Then
                 ' The datbase is at the wrong schema level (mismatch between server and datbase)
-                Return rzErr.AddError(CimeraServerError.CIS176(mzCimeraDb.DBID, nCurrentStatus.DBSchemaLevel.ToString, CimeraDb.GetSchemaLevel.DataLevel))
+                Return rzErr.AddError(CimeraServerError.CIS176(mzCimeraDb.DBID, zCurrentStatus.DBSchemaLevel.ToString, CimeraDb.GetSchemaLevel.DataLevel))
             End If
-            mzSchemaLevel = nCurrentStatus.DBSchemaLevel
+            mzSchemaLevel = zCurrentStatus.DBSchemaLevel
             mzSRM = New SharedResourceManager
             mzCache = New Cache(mzCimeraDb)
             nRC = mzCache.Start(mzDBAccessor, rzErr)
@@ -2230,23 +2230,23 @@ Public Class CimeraDatabaseManager
         ' Place a list in place containing the item types that would be incompatible with the
         ' new valid links
         Dim nRC As Integer
-        Dim aLinkedClassItem1 As New List(Of ItemTypeKey)
+        Dim zExistingLinkedTypes As New List(Of ItemTypeKey)
 
         ' Part1
         If Not rzValidLink.Part1.ValidLinkTypes.Equals(zPreviousValidLink.Part1.ValidLinkTypes) Then
-            nRC = CheckValidLinkPartChange(rzValidLink, rzValidLink.Part1, rzDataManager, aLinkedClassItem1, rzErr)
+            nRC = CheckValidLinkPartChange(rzValidLink, rzValidLink.Part1, rzDataManager, zExistingLinkedTypes, rzErr)
             If nRC > RC.OKWarn Then Return nRC
         End If
 
         ' Part2
         If rzValidLink.Part2 IsNot Nothing AndAlso
             Not rzValidLink.Part2.ValidLinkTypes.Equals(zPreviousValidLink.Part2.ValidLinkTypes) Then
-            nRC = CheckValidLinkPartChange(rzValidLink, rzValidLink.Part2, rzDataManager, aLinkedClassItem1, rzErr)
+            nRC = CheckValidLinkPartChange(rzValidLink, rzValidLink.Part2, rzDataManager, zExistingLinkedTypes, rzErr)
             If nRC > RC.OKWarn Then Return nRC
         End If
 
-        If aLinkedClassItem1.Count > 0 Then
-            Return rzErr.AddError(CimeraServerError.CIS034(mzCache, rzValidLink, aLinkedClassItem1))
+        If zExistingLinkedTypes.Count > 0 Then
+            Return rzErr.AddError(CimeraServerError.CIS034(mzCache, rzValidLink, zExistingLinkedTypes))
         Else
             Return RC.OK
         End If
@@ -2259,12 +2259,12 @@ Public Class CimeraDatabaseManager
                                               ByVal rzErr As ErrorInfo) As Integer
         ' Places any existing linked types into rzExistingLinkedTypes
         ' Work out the descendent CI Types for this Part
-        Dim astrTypeIDs As New List(Of ItemTypeKey)
+        Dim zTypeKeys As New List(Of ItemTypeKey)
         For Each zVTC As ValidTypeCriteria In rzPart.ValidLinkTypes
             For Each strTypeID As String In mzCache.CITypes.GetDescendents(zVTC.CITypeID)
                 Dim zItemTypeKey = New ItemTypeKey(strTypeID, zVTC.CIObjType)
-                If Not astrTypeIDs.Contains(zItemTypeKey) Then
-                    astrTypeIDs.Add(zItemTypeKey)
+                If Not zTypeKeys.Contains(zItemTypeKey) Then
+                    zTypeKeys.Add(zItemTypeKey)
                 End If
             Next
         Next
@@ -2280,14 +2280,14 @@ Public Class CimeraDatabaseManager
             strSQL &= "OLKDIR='R'"
         End If
         Dim zDataReader As IDataReader = Nothing
-        Dim nResCount As Integer
+        Dim nRC As Integer
         Try
-            nResCount = rzDataManager.DBAccessor.ExecuteQuery(strSQL, zDataReader, False, "CimeraDatabaseManager::ValidateValidLinkUpdate", rzErr)
-            If nResCount > RC.OKWarn Then Return nResCount
+            nRC = rzDataManager.DBAccessor.ExecuteQuery(strSQL, zDataReader, False, "CimeraDatabaseManager::ValidateValidLinkUpdate", rzErr)
+            If nRC > RC.OKWarn Then Return nRC
 
             While zDataReader.Read
                 Dim zItemTypeKey = New ItemTypeKey(zDataReader.GetString(0), CType(zDataReader.GetByte(1), CIObject.CIObjectType))
-                If Not astrTypeIDs.Contains(zItemTypeKey) Then
+                If Not zTypeKeys.Contains(zItemTypeKey) Then
                     rzExistingLinkedTypes.Add(zItemTypeKey)
                 End If
             End While

@@ -74,7 +74,7 @@ Public Class CimeraIndexingManager
 
         'Read the settings from the Config file, apply some defaults if they are not present
         mzIndexingManagerConfig = New IndexingManagerConfiguration
-        Dim strIndexingSleepPeriodMilliseconds As String
+        Dim strIndexingSleepPeriodMinutes As String
         ' 5 minutes is 300000 ms.
         mzIndexingManagerConfig.SleepPeriodMs = 5 * 60000
 
@@ -82,11 +82,11 @@ Public Class CimeraIndexingManager
         ' follows this pattern. The value is in minutes: 15 gives 900000 ms. CInt rounds fractions
         ' to the nearest even number, and anything above 35791 minutes overflows Integer in the
         ' multiplication.
-        strIndexingSleepPeriodMilliseconds = AppSettings("IndexingSleepPeriodMinutes_" & mzCimeraDb.DBID)
-        If strIndexingSleepPeriodMilliseconds = "" Then strIndexingSleepPeriodMilliseconds = AppSettings("IndexingSleepPeriodMinutes")
-        If strIndexingSleepPeriodMilliseconds <> "" Then
-            If IsNumeric(strIndexingSleepPeriodMilliseconds) Then
-                mzIndexingManagerConfig.SleepPeriodMs = CInt(strIndexingSleepPeriodMilliseconds) * 60000
+        strIndexingSleepPeriodMinutes = AppSettings("IndexingSleepPeriodMinutes_" & mzCimeraDb.DBID)
+        If strIndexingSleepPeriodMinutes = "" Then strIndexingSleepPeriodMinutes = AppSettings("IndexingSleepPeriodMinutes")
+        If strIndexingSleepPeriodMinutes <> "" Then
+            If IsNumeric(strIndexingSleepPeriodMinutes) Then
+                mzIndexingManagerConfig.SleepPeriodMs = CInt(strIndexingSleepPeriodMinutes) * 60000
             End If
         End If
 
@@ -105,14 +105,14 @@ Public Class CimeraIndexingManager
 
         'Maximum file chars to index to keep indexer memory requirements reasonable, there have been problems indexing files up to 500MB or more.
         mzIndexingManagerConfig.MaximumFileChars = 1024 * 1024 * 5
-        Dim strIndexingMaximumFileChars As String
-        strIndexingMaximumFileChars = AppSettings("IndexingMaximumFileCharsMB_" & mzCimeraDb.DBID)
-        If strIndexingMaximumFileChars = "" Then strIndexingMaximumFileChars = AppSettings("IndexingMaximumFileCharsMB")
-        If strIndexingMaximumFileChars <> "" Then
-            If IsNumeric(strIndexingMaximumFileChars) Then
+        Dim strIndexingMaximumFileCharsMB As String
+        strIndexingMaximumFileCharsMB = AppSettings("IndexingMaximumFileCharsMB_" & mzCimeraDb.DBID)
+        If strIndexingMaximumFileCharsMB = "" Then strIndexingMaximumFileCharsMB = AppSettings("IndexingMaximumFileCharsMB")
+        If strIndexingMaximumFileCharsMB <> "" Then
+            If IsNumeric(strIndexingMaximumFileCharsMB) Then
                 '' Limit files to maximum size of 100 meg of chars
-                If CInt(strIndexingMaximumFileChars) > 100 Then strIndexingMaximumFileChars = "100"
-                mzIndexingManagerConfig.MaximumFileChars = CInt(strIndexingMaximumFileChars) * 1024 * 1024
+                If CInt(strIndexingMaximumFileCharsMB) > 100 Then strIndexingMaximumFileCharsMB = "100"
+                mzIndexingManagerConfig.MaximumFileChars = CInt(strIndexingMaximumFileCharsMB) * 1024 * 1024
             End If
         End If
 

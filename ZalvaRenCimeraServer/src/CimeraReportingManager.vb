@@ -760,11 +760,11 @@ Public Class CimeraReportingManager
         'Create quoted Item Type name list for these ItemTypes
         If zAffectedItemTypes.Count > 0 Then
           ' The list holds item type names, each wrapped in single quotes.
-          Dim zQuotedStatusNames As New KeyList()
+          Dim zQuotedItemTypeNames As New KeyList()
           For Each zItemType As ItemType In zAffectedItemTypes
-            zQuotedStatusNames.Add("'" & zItemType.Name & "'")
+            zQuotedItemTypeNames.Add("'" & zItemType.Name & "'")
           Next
-          intRC = ReportingDbControl.UpdateStatusName(mzCache, rzReportingDbAccessor, zExistingStatus.Name, zStatus.Name, zQuotedStatusNames, rzErr)
+          intRC = ReportingDbControl.UpdateStatusName(mzCache, rzReportingDbAccessor, zExistingStatus.Name, zStatus.Name, zQuotedItemTypeNames, rzErr)
           If intRC > CimeraError.RC_HMSG Then Return intRC
         End If
 
@@ -972,19 +972,19 @@ Public Class CimeraReportingManager
 
         'Work out what fields have changed
         Dim zKeyListItemType As KeyList = Nothing
-        Dim blnCascadeDropDrop As Boolean = False
+        Dim blnFieldNamesChanged As Boolean = False
         Dim zAddedFields As FieldDefCollection = Nothing
         Dim zDeletedFields As FieldDefCollection = Nothing
         ' CompareFields only ever sets the flag to True and never clears it, so it must be
         ' passed in as False.
-        CompareFields(zExistingItemType.CIFields, zItemType.CIFields, zAddedFields, zDeletedFields, blnCascadeDropDrop)
+        CompareFields(zExistingItemType.CIFields, zItemType.CIFields, zAddedFields, zDeletedFields, blnFieldNamesChanged)
 
         'Calculate what views need to be dropped in the event of a field name change
         'If name has changed OR field names have changed THEN drop all views which will be affected.
-        If blnNameChanged OrElse zAddedFields.Count > 0 OrElse zDeletedFields.Count > 0 OrElse blnCascadeDropDrop = True Then
+        If blnNameChanged OrElse zAddedFields.Count > 0 OrElse zDeletedFields.Count > 0 OrElse blnFieldNamesChanged = True Then
 
           'Calculate the list of views which need to be dropped.
-          If zAddedFields.Count > 0 OrElse zDeletedFields.Count > 0 OrElse blnCascadeDropDrop = True Then
+          If zAddedFields.Count > 0 OrElse zDeletedFields.Count > 0 OrElse blnFieldNamesChanged = True Then
 
             'Any CI fields modified - drop all views of the latest version. For drop/create all base views will also
             'be recreated at this time.
@@ -996,20 +996,20 @@ Public Class CimeraReportingManager
 
         'Work out what version fields have changed
         Dim zKeyListVersionType As KeyList = Nothing
-        Dim blnCascadeDropCreate As Boolean = False
+        Dim blnVersionFieldNamesChanged As Boolean = False
         Dim zVersionAddedFields As FieldDefCollection = Nothing
         Dim zVersionDeletedFields As FieldDefCollection = Nothing
         ' Version fields are compared only for versionable types. For other types the version
         ' lists stay Nothing and every version step below is skipped.
         If zExistingItemType.IsVersionable Then
-          CompareFields(zExistingItemType.CIVFields, zItemType.CIVFields, zVersionAddedFields, zVersionDeletedFields, blnCascadeDropCreate)
+          CompareFields(zExistingItemType.CIVFields, zItemType.CIVFields, zVersionAddedFields, zVersionDeletedFields, blnVersionFieldNamesChanged)
 
           'Calculate what views need to be dropped in the event of a field name change
           'If name has changed OR field names have changed THEN drop all views which will be affected.
-          If blnNameChanged OrElse zVersionAddedFields.Count > 0 OrElse zVersionDeletedFields.Count > 0 OrElse blnCascadeDropCreate = True Then
+          If blnNameChanged OrElse zVersionAddedFields.Count > 0 OrElse zVersionDeletedFields.Count > 0 OrElse blnVersionFieldNamesChanged = True Then
 
             'Calculate the list of views which need to be dropped.
-            If zVersionAddedFields.Count > 0 OrElse zVersionDeletedFields.Count > 0 OrElse blnCascadeDropCreate = True Then
+            If zVersionAddedFields.Count > 0 OrElse zVersionDeletedFields.Count > 0 OrElse blnVersionFieldNamesChanged = True Then
 
               'Any CI fields modified - drop all views of the latest version. For drop/create all base views will also
               'be recreated at this time.
@@ -1138,28 +1138,28 @@ Public Class CimeraReportingManager
     'Get recipients and subject line
     Dim strRecipients As String
     Dim strSeverity As String
-    Dim strBody As String
+    Dim strAlertType As String
     ' The first matching case wins, so the order fixes the bands. Above RC_HMSG is an error,
     ' above 1 is a warning, and above RC_SUCCESS is information. Anything else sends nothing.
     Select Case rzErr.RC
       Case Is > CimeraError.RC_HMSG
         strRecipients = mzReportingManagerConfig.EmailAddressNotifyOnError
         strSeverity = "*** Error ***"
-        strBody = "The following Error has been generated by the Cimera Reporting Server."
+        strAlertType = "The following Error has been generated by the Cimera Reporting Server."
       Case Is > 1
         strRecipients = mzReportingManagerConfig.EmailAddressNotifyOnWarning
         strSeverity = "Warning"
-        strBody = "The following Warning has been generated by the Cimera Reporting Server. This is for information only, no action is required."
+        strAlertType = "The following Warning has been generated by the Cimera Reporting Server. This is for information only, no action is required."
       Case Is > CimeraError.RC_SUCCESS
         strRecipients = mzReportingManagerConfig.EmailAddressNotifyOnInformation
         strSeverity = "Information"
-        strBody = "The following Information Message has been generated by the Cimera Reporting Server. This is for information only, no action is required."
+        strAlertType = "The following Information Message has been generated by the Cimera Reporting Server. This is for information only, no action is required."
       Case Else
         Return
     End Select
 
     Dim strSubject As String = System.Environment.MachineName & " / " & Me.mzCimeraDb.DBID & " / " & strSeverity & " message from the Cimera Reporting Manager"
-    Dim strBody2 As String = strBody & vbCrLf & _
+    Dim strBody As String = strAlertType & vbCrLf & _
                                          "Database: " & Me.mzCimeraDb.DBID & vbCrLf & _
                                          "Cimera Reporting Server Name: " & System.Environment.MachineName & vbCrLf & _
                                          "Cimera Version: " & GeneralCimeraFunctions.ApplicationVersion() & vbCrLf & _
@@ -1173,7 +1173,7 @@ Public Class CimeraReportingManager
     Try
       mzEmailLog.Write("_______________________________________________________________________________")
       mzEmailLog.Write("Sending mail to: " & strRecipients & ", Subject: " & strSubject)
-      mzEmailLog.Write("Email Body: " & vbCrLf & strBody2)
+      mzEmailLog.Write("Email Body: " & vbCrLf & strBody)
 
       ' An empty recipient list for this severity logs the message without sending it.
       If strRecipients = "" Then
@@ -1181,7 +1181,7 @@ Public Class CimeraReportingManager
       Else
         Dim zMessage As New MailMessage(mzReportingManagerConfig.EmailAddressFrom, strRecipients)
         zMessage.Subject = strSubject
-        zMessage.Body = strBody2
+        zMessage.Body = strBody
         zMessage.IsBodyHtml = False
         zServer.Send(zMessage)
         mzEmailLog.Write("Mail sent successfully")

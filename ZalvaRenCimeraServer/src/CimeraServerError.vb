@@ -1738,8 +1738,8 @@ Public Class CimeraServerError
   ''' General fallback with a caller-supplied title and diagnostics. The diagnostics come before
   ''' the exception text in the details.
   ''' </summary>
-  Public Shared Function CIS999(ByVal rzEx As System.Exception, ByVal rstrDiagnostiticTitle As String, ByVal rstrDiagnostics As String) As CimeraError
-    Return New CimeraError("CIS999E", "Unhandled exception occurred: " & rstrDiagnostiticTitle, _
+  Public Shared Function CIS999(ByVal rzEx As System.Exception, ByVal rstrDiagnosticTitle As String, ByVal rstrDiagnostics As String) As CimeraError
+    Return New CimeraError("CIS999E", "Unhandled exception occurred: " & rstrDiagnosticTitle, _
                            "Diagnostic Information:" & vbCrLf & rstrDiagnostics & vbCrLf & _
                            "Exception: " & rzEx.ToString, 8, 0)
   End Function
