@@ -891,7 +891,7 @@ Public Class CimeraIndexingManager
                 Dim lstrFieldId As String = lzFieldVal.FieldObjectID.Substring(4).ToUpper
                 Dim lstrStringValue As String = ""
 
-                If FieldDef.GetFieldFormat(lzFieldVal.FieldObjectID) = FieldDef.FieldFormat._List_of_file_attachments_fr1 Then
+                If FieldDef.GetFieldFormat(lzFieldVal.FieldObjectID) = FieldDef.FieldFormat.Attachments Then
                     'Special processing for attachments - do this one first as it just needs a continue once completed
 
                     Dim lzAttachments As New FileAttachmentCollection(New SerializedData(lzFieldVal.Value))
@@ -908,7 +908,7 @@ Public Class CimeraIndexingManager
                     lzDoc.Add(New Field(lstrFieldId, lAttachmentsContent.ToString, Field.Store.NO, Field.Index.ANALYZED))                        'Store the field separately, as well as adding it to the 'Contents' field
                     lzAllContents.Append(lAttachmentsContent)
 
-                ElseIf FieldDef.GetFieldFormat(lzFieldVal.FieldObjectID) = FieldDef.FieldFormat._History_over_time_fr2 Then
+                ElseIf FieldDef.GetFieldFormat(lzFieldVal.FieldObjectID) = FieldDef.FieldFormat.History Then
                     'Special processing for history
 
                     Dim lzHistoryEntryList As New HistoryEntryList(lzFieldVal.Value)
@@ -946,7 +946,7 @@ Public Class CimeraIndexingManager
                         ' Reserved system fields leave lstrFieldVal empty, so they go into neither
                         ' their own field nor CONTENTS. Formats that are not listed here are
                         ' dropped in the same way.
-                        Case FieldDef.FieldFormat.Text_box_tb1, FieldDef.FieldFormat.Date_time_da1, FieldDef.FieldFormat.Option_list_op1, FieldDef.FieldFormat.Number_nu1
+                        Case FieldDef.FieldFormat.Text, FieldDef.FieldFormat.Alphanumeric, FieldDef.FieldFormat.Integer
 
                             'Special RESERVED System Fields
                             Select Case lzFieldVal.FieldObjectID
@@ -965,12 +965,12 @@ Public Class CimeraIndexingManager
                                     lstrFieldVal = lzFieldVal.Value
                             End Select
 
-                        Case FieldDef.FieldFormat.Yes_no_yn1
+                        Case FieldDef.FieldFormat.Boolean
                             ' A value CBool cannot convert throws here. The batch catch block then
                             ' reports it as CIS001.
                             lstrFieldVal = CBool(lzFieldVal.Value).ToString
 
-                        Case FieldDef.FieldFormat.BusinessFlowState_bf1
+                        Case FieldDef.FieldFormat.CimeraObject
                             lstrFieldVal = lzFieldVal.Value
 
                     End Select
@@ -980,10 +980,10 @@ Public Class CimeraIndexingManager
                     If lstrFieldVal <> "" Then
 
                         lzFields.Add(lstrFieldId)
-                        ' BusinessFlowState still gets its own field and is listed in _FIELDS;
+                        ' An object (O) field still gets its own field and is listed in _FIELDS;
                         ' only CONTENTS leaves it out.
-                        If FieldDef.GetFieldFormat(lzFieldVal.FieldObjectID) <> FieldDef.FieldFormat.BusinessFlowState_bf1 Then
-                            'Don't index BusinessFlowState into the document, it just gets messy results
+                        If FieldDef.GetFieldFormat(lzFieldVal.FieldObjectID) <> FieldDef.FieldFormat.CimeraObject Then
+                            'Don't index object (O) fields into the document, it just gets messy results
                             lzAllContents.Append(lstrFieldVal)
                             lzAllContents.Append(" ")
                         End If
