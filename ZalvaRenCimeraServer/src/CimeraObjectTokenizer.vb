@@ -1,5 +1,4 @@
-Imports Lucene.Net.Analysis.Tokenattributes
-Imports ITermAttribute = Lucene.Net.Analysis.TokenAttributes.ICharTermAttribute
+Imports Lucene.Net.Analysis.TokenAttributes
 
 ''' <summary>
 ''' Splits a path into one lowercased term per slash-separated segment, with offsets into the
@@ -10,7 +9,7 @@ Public Class CimeraObjectTokenizer
 
     Private mintTokenStart As Integer
     Private mblnDone As Boolean
-    Private mzTermAttr As ITermAttribute
+    Private mzTermAttr As ICharTermAttribute
     Private mzOffsetAttr As IOffsetAttribute
 
     Public Sub New(ByVal input As System.IO.TextReader)
@@ -19,8 +18,8 @@ Public Class CimeraObjectTokenizer
         Me.mintTokenStart = 0
         Me.mblnDone = False
 
-        Me.mzTermAttr = (Me.AddAttribute(Of ITermAttribute)())
-        Me.mzOffsetAttr = (Me.AddAttribute(Of IOffsetAttribute)())
+        Me.mzTermAttr = Me.AddAttribute(Of ICharTermAttribute)()
+        Me.mzOffsetAttr = Me.AddAttribute(Of IOffsetAttribute)()
     End Sub
 
     Public Overrides Sub Reset()

@@ -1,7 +1,6 @@
 Imports System.IO
 Imports Lucene.Net.Analysis
 Imports Lucene.Net.Analysis.Tokenattributes
-Imports ITermAttribute = Lucene.Net.Analysis.TokenAttributes.ICharTermAttribute
 Imports Lucene.Net.Util
 
 ''' <summary>
@@ -15,7 +14,7 @@ Public Class BooleanTokenizer
     ''' Set on the first call so the stream yields exactly one token and then ends.
     ''' </summary>
     Private mblnDone As Boolean = False
-    Dim mzTermAttr As ITermAttribute
+    Dim mzTermAttr As ICharTermAttribute
     Dim mzOffsetAttr As IOffsetAttribute
 
     Public Sub New(ByVal input As TextReader)
@@ -23,7 +22,7 @@ Public Class BooleanTokenizer
 
         ' Attributes are registered here so consumers see the same instances that IncrementToken
         ' fills.
-        mzTermAttr = AddAttribute(Of ITermAttribute)()
+        mzTermAttr = AddAttribute(Of ICharTermAttribute)()
         mzOffsetAttr = AddAttribute(Of IOffsetAttribute)()
 
     End Sub
@@ -61,13 +60,13 @@ Public Class IntegerTokenizer
     Inherits Tokenizer
 
     Private mblnDone As Boolean = False
-    Dim mzTermAttr As ITermAttribute
+    Dim mzTermAttr As ICharTermAttribute
     Dim mzOffsetAttr As IOffsetAttribute
 
     Public Sub New(ByVal input As TextReader)
         MyBase.New(input)
 
-        mzTermAttr = AddAttribute(Of ITermAttribute)()
+        mzTermAttr = AddAttribute(Of ICharTermAttribute)()
         mzOffsetAttr = AddAttribute(Of IOffsetAttribute)()
 
     End Sub
@@ -101,13 +100,13 @@ Public Class FloatTokenizer
     Inherits Tokenizer
 
     Private mblnDone As Boolean = False
-    Dim mzTermAttr As ITermAttribute
+    Dim mzTermAttr As ICharTermAttribute
     Dim mzOffsetAttr As IOffsetAttribute
 
     Public Sub New(ByVal input As TextReader)
         MyBase.New(input)
 
-        mzTermAttr = AddAttribute(Of ITermAttribute)()
+        mzTermAttr = AddAttribute(Of ICharTermAttribute)()
         mzOffsetAttr = AddAttribute(Of IOffsetAttribute)()
 
     End Sub
@@ -142,13 +141,13 @@ Public Class KeywordTokenizer
     Inherits Tokenizer
 
     Private mblnDone As Boolean = False
-    Dim mzTermAttr As ITermAttribute
+    Dim mzTermAttr As ICharTermAttribute
     Dim mzOffsetAttr As IOffsetAttribute
 
     Public Sub New(ByVal input As TextReader)
         MyBase.New(input)
 
-        mzTermAttr = AddAttribute(Of ITermAttribute)()
+        mzTermAttr = AddAttribute(Of ICharTermAttribute)()
         mzOffsetAttr = AddAttribute(Of IOffsetAttribute)()
 
     End Sub
