@@ -426,7 +426,7 @@ Partial Public Class CIControl
                 lstrParentId = CType(rzCI, CIStem).CIParent
             Case CIObject.CIObjectType.CIV
                 'Obtain the GROUPS/USERS fields for both the CIS and current CIV objects
-                ExtractGroupUserFields(lzCIType.CIFields, CType(rzCIStem, CIObject).Fields, rzExtractedGroupUserFields, lstrTypeId)
+                ExtractGroupUserFields(lzCIType.CIFields, rzCIStem.Fields, rzExtractedGroupUserFields, lstrTypeId)
                 ExtractGroupUserFields(lzCIType.CIVFields, rzCI.Fields, rzExtractedGroupUserFields, lstrTypeId)
                 ' A version's parent comes from its stem, so rzCIStem must be set when rzCI is a
                 ' CIV.

@@ -81,7 +81,7 @@ Partial Public Class CIControl
                 If rstrFieldValue <> "" Then
                     ' The value has the form group/user and is split into at most two parts. For
                     ' example, "G1/U1" gives "G1" and "U1", and "G1/U1/X" gives "G1" and "U1/X".
-                    Dim lastrGroupUser As String() = rstrFieldValue.Split(New Char() {CChar("/")}, 2)
+                    Dim lastrGroupUser As String() = rstrFieldValue.Split(New Char() {"/"c}, 2)
                     Dim lstrGroupID As String = lastrGroupUser(0)
 
                     If Not rblnIsUserAdmin Then

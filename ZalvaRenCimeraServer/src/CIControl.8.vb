@@ -155,10 +155,9 @@ Partial Public Class CIControl
 
             ' set the statusObjID 
             If lenumCIType = CIObject.CIObjectType.NonVersionableCI Then
-                Dim lrstrMatrixStatusObjID As String = rzCache.LifeCycles(lzCIType.LifeCycleObjectId).InitialStatusObjectId
                 ' A copied non-versionable CI always restarts at the lifecycle's initial status;
                 ' the source's status is not carried over.
-                rzNewCI.Fields.Item("FLD:O$CISTATUS").Value = lrstrMatrixStatusObjID
+                rzNewCI.Fields.Item("FLD:O$CISTATUS").Value = rzCache.LifeCycles(lzCIType.LifeCycleObjectId).InitialStatusObjectId
             End If
 
             ' Copy LinkSets

@@ -412,8 +412,7 @@ Partial Public Class CIControl
                     Nothing, _
                     True)
 
-            Dim lintReturn As Integer = Query(rzDBAccessor, lzCIQuery, rzQueryResults, rzObjectBucket, rzCIStems, rzReadPermittedBucketsAndItemTypes.AdditionalCIQueryCriteria, rzErr)
-            Return lintReturn
+            Return Query(rzDBAccessor, lzCIQuery, rzQueryResults, rzObjectBucket, rzCIStems, rzReadPermittedBucketsAndItemTypes.AdditionalCIQueryCriteria, rzErr)
 
         Catch ex As Exception
             Return rzErr.AddError(CimeraServerError.CIS001(ex))

@@ -155,7 +155,7 @@ Public Class Cache
                 Else
                     ' Ids starting with "TYP:" are read from the raw item types instead of
                     ' GetCachedObject.
-                    If lstrUpdatedObjID.StartsWith(String.Format("{0}:", "TYP"), StringComparison.OrdinalIgnoreCase) Then
+                    If lstrUpdatedObjID.StartsWith("TYP:", StringComparison.OrdinalIgnoreCase) Then
                         rAddedUpdatedCacheObjects.Insert(0, Me.mzCachedTypes.RawItemTypes.Item(lstrUpdatedObjID))
                     Else
                         rAddedUpdatedCacheObjects.Insert(0, MyBase.GetCachedObject(lstrUpdatedObjID))

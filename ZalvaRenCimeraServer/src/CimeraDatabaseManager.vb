@@ -2055,7 +2055,6 @@ Public Class CimeraDatabaseManager
     Private Function UpdateObjectSpecForItemsOfItemType(ByVal rzUserCreds As UserCredentials, _
                                                         ByVal rzRequest As ServerRequest_UpdateObjectSpecForItemsOfItemType, _
                                                         ByVal rzErr As ErrorInfo) As Integer
-        Dim nRC As Integer
 
         ' Determine what CI types we are interested in
         Dim eCIObjectTypes As CIObject.CIObjectType = Nothing
@@ -2063,9 +2062,8 @@ Public Class CimeraDatabaseManager
         If rzRequest.UpdateCIV Then eCIObjectTypes = eCIObjectTypes Or CIObject.CIObjectType.CIVersion
         If eCIObjectTypes = 0 Then Return RC.OK
 
-        nRC = CIControl.UpdateObjectSpecsForItemType(rzUserCreds, mzCache, mzDBAccessor, rzRequest.ItemTypeObjId,
+        Return CIControl.UpdateObjectSpecsForItemType(rzUserCreds, mzCache, mzDBAccessor, rzRequest.ItemTypeObjId,
                                                      eCIObjectTypes, rzErr)
-        Return nRC
     End Function
 
     Private Class RequiredValidLinkDisplayItems

@@ -866,7 +866,7 @@ Public Class CimeraIndexingManager
         lzDoc.Add(New Field("_ID", rzItem.ObjectID, Field.Store.YES, Field.Index.NOT_ANALYZED))
         ' _TYPE is the part of the ObjectID before the first colon, so CIV:X gives CIV. An ID with
         ' no colon is used whole.
-        lzDoc.Add(New Field("_TYPE", rzItem.ObjectID.Split(CChar(":"))(0), Field.Store.YES, Field.Index.NOT_ANALYZED))
+        lzDoc.Add(New Field("_TYPE", rzItem.ObjectID.Split(":"c)(0), Field.Store.YES, Field.Index.NOT_ANALYZED))
 
         If TypeOf rzItem Is CIVersion Then
             lzDoc.Add(New Field("O$CITYPE", CType(rzItem, CIVersion).CIType, Field.Store.YES, Field.Index.NOT_ANALYZED))

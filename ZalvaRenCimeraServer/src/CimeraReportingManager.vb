@@ -728,7 +728,7 @@ Public Class CimeraReportingManager
       ' Any action other than Add or Update is handled as a delete. The same rule applies in the
       ' other Process methods.
       Case Else
-        intRC = mzCache.DeleteCacheObject(rzReportingDbAccessor, CType(zBucket, CacheObject).ObjectID, rzErr)
+        intRC = mzCache.DeleteCacheObject(rzReportingDbAccessor, zBucket.ObjectID, rzErr)
         If intRC > CimeraError.RC_HMSG Then Return intRC
     End Select
     Return CimeraError.RC_SUCCESS
@@ -752,7 +752,7 @@ Public Class CimeraReportingManager
         'status change. (any views that included the old status name may have but never
         'will again or vice versa).
         'Get all life cycles that include this status
-        Dim zLifeCycles As LifeCycleCollection = mzCache.LifeCycles.GetAllLifeCyclesUsingStatus(CType(zStatus, CacheObject).ObjectID)
+        Dim zLifeCycles As LifeCycleCollection = mzCache.LifeCycles.GetAllLifeCyclesUsingStatus(zStatus.ObjectID)
         ' Only item types whose life cycles use this status are affected. If there are none, the
         ' rename step is skipped, but the status is still stored.
         Dim zAffectedItemTypes As ItemTypeCollection = mzCache.CITypes.GetItemTypesUsingLifeCycles(zLifeCycles.KeyList)
@@ -775,7 +775,7 @@ Public Class CimeraReportingManager
         intRC = mzCache.StoreCacheObject(rzReportingDbAccessor, zStatus, rzErr)
         If intRC > CimeraError.RC_HMSG Then Return intRC
       Case Else
-        intRC = mzCache.DeleteCacheObject(rzReportingDbAccessor, CType(zStatus, CacheObject).ObjectID, rzErr)
+        intRC = mzCache.DeleteCacheObject(rzReportingDbAccessor, zStatus.ObjectID, rzErr)
         If intRC > CimeraError.RC_HMSG Then Return intRC
     End Select
     Return CimeraError.RC_SUCCESS
@@ -802,7 +802,7 @@ Public Class CimeraReportingManager
         intRC = mzCache.StoreCacheObject(rzReportingDbAccessor, zGroup, rzErr)
         If intRC > CimeraError.RC_HMSG Then Return intRC
       Case Else
-        intRC = mzCache.DeleteCacheObject(rzReportingDbAccessor, CType(zGroup, CacheObject).ObjectID, rzErr)
+        intRC = mzCache.DeleteCacheObject(rzReportingDbAccessor, zGroup.ObjectID, rzErr)
         If intRC > CimeraError.RC_HMSG Then Return intRC
     End Select
     Return CimeraError.RC_SUCCESS
@@ -854,7 +854,7 @@ Public Class CimeraReportingManager
 
       Case ReportingQueueAction.Update
 
-        Dim zExistingValidLink As ValidLink = mzCache.ValidLinks(CType(zValidLink, CacheObject).ObjectID)
+        Dim zExistingValidLink As ValidLink = mzCache.ValidLinks(zValidLink.ObjectID)
         'If it is an update then rename views
         If zExistingValidLink.Name <> zValidLink.Name Then
           intRC = ReportingDbControl.UpdateValidLinkName(mzCache, rzReportingDbAdmin, zExistingValidLink, zValidLink, rzErr)
@@ -870,7 +870,7 @@ Public Class CimeraReportingManager
         intRC = mzCache.StoreCacheObject(rzReportingDbAdmin.DBAccessor, zValidLink, rzErr)
         If intRC > CimeraError.RC_HMSG Then Return intRC
       Case Else
-        intRC = mzCache.DeleteCacheObject(rzReportingDbAdmin.DBAccessor, CType(zValidLink, CacheObject).ObjectID, rzErr)
+        intRC = mzCache.DeleteCacheObject(rzReportingDbAdmin.DBAccessor, zValidLink.ObjectID, rzErr)
         If intRC > CimeraError.RC_HMSG Then Return intRC
     End Select
 
@@ -893,7 +893,7 @@ Public Class CimeraReportingManager
 
       Case ReportingQueueAction.Update
 
-        Dim zExistingLink As Link = mzCache.Links(CType(zLink, CacheObject).ObjectID)
+        Dim zExistingLink As Link = mzCache.Links(zLink.ObjectID)
 
         'Work out what fields have changed
         Dim blnNameChanged As Boolean = False
@@ -905,7 +905,7 @@ Public Class CimeraReportingManager
         If zAddedFields.Count > 0 OrElse zDeletedFields.Count > 0 OrElse blnNameChanged Then
 
           'Drop all views that reference this Link Type
-          Dim zValidLinks As ValidLinkCollection = mzCache.ValidLinks.GetAllValidLinksUsingLink(CType(zExistingLink, CacheObject).ObjectID)
+          Dim zValidLinks As ValidLinkCollection = mzCache.ValidLinks.GetAllValidLinksUsingLink(zExistingLink.ObjectID)
           ' The order is drop the views, alter the fields, store the Link, then recreate the
           ' views. The views are dropped before the table fields change and rebuilt after the
           ' new definition is stored.
@@ -931,7 +931,7 @@ Public Class CimeraReportingManager
       Case ReportingQueueAction.Delete
 
         'If it is a delete just delete from the cache
-        intRC = mzCache.DeleteCacheObject(rzReportingDbAdmin.DBAccessor, CType(zLink, CacheObject).ObjectID, rzErr)
+        intRC = mzCache.DeleteCacheObject(rzReportingDbAdmin.DBAccessor, zLink.ObjectID, rzErr)
         If intRC > CimeraError.RC_HMSG Then Return intRC
 
     End Select
@@ -1063,7 +1063,7 @@ Public Class CimeraReportingManager
         intRC = ReportingDbControl.DeleteItemType(mzCache, rzReportingDbAdmin, zItemType, rzErr)
         If intRC > CimeraError.RC_HMSG Then Return intRC
 
-        intRC = mzCache.DeleteCacheObject(rzReportingDbAdmin.DBAccessor, CType(zItemType, CacheObject).ObjectID, rzErr)
+        intRC = mzCache.DeleteCacheObject(rzReportingDbAdmin.DBAccessor, zItemType.ObjectID, rzErr)
         If intRC > CimeraError.RC_HMSG Then Return intRC
 
     End Select
