@@ -28,9 +28,9 @@ Partial Public Class CIControl
 
             lrstrPartResourcePath = ""
             lintRetVal = CIControl.CheckCICreationAccess(rzUserCreds, rzCache, rzRAM, rstrBucketObjID, rstrTypeObjID, lenumCIType, lrstrPartResourcePath, rzErr)
-            ' Return codes up to Warning_ count as success. Anything higher stops the build and is
+            ' Return codes up to Warning count as success. Anything higher stops the build and is
             ' passed back as is.
-            If lintRetVal > LogEventType.Warning_ Then Return lintRetVal
+            If lintRetVal > ge_ReturnCode.Warning Then Return lintRetVal
 
             Dim lrstrName As String
             lrstrName = ""
@@ -87,11 +87,11 @@ Partial Public Class CIControl
             ' set field level security access level values based on rules and user
             lzCIGroupUserFields = New StringCollection
             lintRetVal = CIControl.SetFieldLevelSecurity(rzUserCreds, rzRAM, rzNewCI.Fields, lzCIType.CIFields, lzCIType.CIFieldRules, lrstrResourcePath, lzCIGroupUserFields, rzCache.CimeraDb.WorkingCalendar, rzErr)
-            If lintRetVal > LogEventType.Warning_ Then Return lintRetVal
+            If lintRetVal > ge_ReturnCode.Warning Then Return lintRetVal
 
             ' set LinkSet security access level values based on rules
             lintRetVal = CIControl.SetLinkSetSecurityAccessLevel(rzUserCreds, rzRAM, rzCache, rzNewCI.CIType, ge_BasicObjectType.CIStem, rzNewCI.LinkSets, rzErr)
-            If lintRetVal > LogEventType.Warning_ Then Return lintRetVal
+            If lintRetVal > ge_ReturnCode.Warning Then Return lintRetVal
 
         Catch ex As Exception
             Return rzErr.AddError(CimeraServerError.CIS182(ex))
@@ -131,7 +131,7 @@ Partial Public Class CIControl
             ' Build the copy through GetNewCI first. Defaults, read-only rules and security are
             ' then in place before any source values are written over them.
             lintRetVal = GetNewCI(rzUserCreds, rzCache, rzRAM, lzCIType.ObjectID, lzCIBucket.ObjectID, rzNewCI, rzErr)
-            If lintRetVal > LogEventType.Warning_ Then Return lintRetVal
+            If lintRetVal > ge_ReturnCode.Warning Then Return lintRetVal
 
             Dim lzFieldDef As FieldDef
             For Each lzFieldDef In lzCIType.CIFields
@@ -235,7 +235,7 @@ Partial Public Class CIControl
 
             Dim lzLiveObjects As LiveObjects = Nothing
             Dim lintRetVal As Integer = CIControl.Query(rzDBAccessor, lzCIQuery, lzLiveObjects, lzLiveObjects, lzLiveObjects, rzUserCreds.ReadPermittedBucketsAndItemTypes.AdditionalCIQueryCriteria, rzErr)
-            If lintRetVal > LogEventType.Warning_ Then
+            If lintRetVal > ge_ReturnCode.Warning Then
                 Return lintRetVal
             End If
             Dim lzCIVersion As CIVersion = Nothing
@@ -252,7 +252,7 @@ Partial Public Class CIControl
             Dim lzCIGroupUserFields As New StringCollection
 
             lintRetVal = GetAllGroupAndUserFieldsForItem(lzCIStem, Nothing, rzDBAccessor, rzCache, lzCIGroupUserFields, rzErr)
-            If lintRetVal > LogEventType.Warning_ Then Return lintRetVal
+            If lintRetVal > ge_ReturnCode.Warning Then Return lintRetVal
 
             ' Read-only users are refused before the resource access check is made.
             If rzCache.Users.Item(rzUserCreds.UserObjectID).AccessLevel = User.eAccessLevel.ReadOnly Then
@@ -269,7 +269,7 @@ Partial Public Class CIControl
                                     lstrPartResourcePath, ge_AccessLevel.AccessControl, ge_AccessLevel.None, lzResourceAccessProfile, lstrAccessMsg, rzErr)
 
 
-            If lintRetVal > LogEventType.Warning_ Then
+            If lintRetVal > ge_ReturnCode.Warning Then
                 Return rzErr.AddError(CimeraServerError.CIS290(rzUserCreds.Userid, lzCIType.Name, rzCache.ResolveObjectReferences(lstrAccessMsg), lzResourceAccessProfile.ToString(rzCache)))
             End If
 
@@ -280,7 +280,7 @@ Partial Public Class CIControl
             If lzCIVersion Is Nothing = False Then lstrPrevVersion = lzCIVersion.CIVersionName
             Dim lstrNextVersion As String = ""
             lintRetVal = CIControl.GetNextAvailableVersion(rzDBAccessor, lzCIStem.ObjectID, lstrPrevVersion, lstrNextVersion, rzErr)
-            If lintRetVal > LogEventType.Warning_ Then Return lintRetVal
+            If lintRetVal > ge_ReturnCode.Warning Then Return lintRetVal
 
             rzNewCIVersion = New CIVersion(lzCIStem.ToObjectSpec, lzCIType.ObjectID, lstrLifeCycleStatusID, lstrNextVersion)
 
@@ -315,15 +315,15 @@ Partial Public Class CIControl
             ' Group and user fields are gathered again for the new version together with its stem. They are
             ' separate from the stem-only fields used for the access check.
             lintRetVal = CIControl.GetAllGroupAndUserFieldsForItem(rzNewCIVersion, lzCIStem, rzDBAccessor, rzCache, lzCIVersionGroupUserFields, rzErr)
-            If lintRetVal > LogEventType.Warning_ Then Return lintRetVal
+            If lintRetVal > ge_ReturnCode.Warning Then Return lintRetVal
             ' Example: type id T and initial status S give the path "T.CIV.S".
             Dim lstrVersionResourcePath As String = lstrPartResourcePath & "." & lstrLifeCycleStatusID
             lintRetVal = CIControl.SetFieldLevelSecurity(rzUserCreds, rzRAM, rzNewCIVersion.Fields, lzCIType.CIVFields, lzCIType.CIVFieldRules, lstrVersionResourcePath, lzCIVersionGroupUserFields, rzDBAccessor.DbInfo.CimeraDb.WorkingCalendar, rzErr)
-            If lintRetVal > LogEventType.Warning_ Then Return lintRetVal
+            If lintRetVal > ge_ReturnCode.Warning Then Return lintRetVal
 
             ' set LinkSet security access level values based on rules
             lintRetVal = CIControl.SetLinkSetSecurityAccessLevel(rzUserCreds, rzRAM, rzCache, rzNewCIVersion.CIType, ge_BasicObjectType.CIVersion, rzNewCIVersion.LinkSets, rzErr)
-            If lintRetVal > LogEventType.Warning_ Then Return lintRetVal
+            If lintRetVal > ge_ReturnCode.Warning Then Return lintRetVal
 
             If rzObjectBucket Is Nothing Then
                 rzObjectBucket = New LiveObjects
@@ -359,7 +359,7 @@ Partial Public Class CIControl
             End If
 
             lintRetVal = CIControl.GetLinkedItems(rzUserCreds.ReadPermittedBucketsAndItemTypes, rzCache.CITypes.BuiltItemTypes, Nothing, rzDBAccessor, rzNewCIVersion, rzObjectBucket, rblnLinkedItemsRequired, rzLinkedItems, rzErr)
-            If lintRetVal > LogEventType.Warning_ Then Return lintRetVal
+            If lintRetVal > ge_ReturnCode.Warning Then Return lintRetVal
 
 
             Return 0
@@ -384,7 +384,7 @@ Partial Public Class CIControl
             If rstrPreviousVersion <> "" Then
                 rstrNewVersion = CIVersion.GetNextVersionName(rstrPreviousVersion)
                 lintRetVal = DoesVersionExist(rzDBAccessor, rstrCIStemObjID, rstrNewVersion, lblnExists, rzErr)
-                If lintRetVal > LogEventType.Warning_ Then Return lintRetVal
+                If lintRetVal > ge_ReturnCode.Warning Then Return lintRetVal
                 If lblnExists = False Then
                     Return 0
                 Else
@@ -397,7 +397,7 @@ Partial Public Class CIControl
                     ' "2.2.1", "2.3.1" and so on. The first one not in the database wins.
                     rstrNewVersion = rstrPreviousVersion & "." & CStr(lintRev) & ".1"
                     lintRetVal = DoesVersionExist(rzDBAccessor, rstrCIStemObjID, rstrNewVersion, lblnExists, rzErr)
-                    If lintRetVal > LogEventType.Warning_ Then Return lintRetVal
+                    If lintRetVal > ge_ReturnCode.Warning Then Return lintRetVal
 
                     ' This loop ends only when a free name is found or a database check fails.
                     ' Each pass costs one query.
@@ -405,7 +405,7 @@ Partial Public Class CIControl
                         lintRev = lintRev + 1
                         rstrNewVersion = rstrPreviousVersion & "." & CStr(lintRev) & ".1"
                         lintRetVal = DoesVersionExist(rzDBAccessor, rstrCIStemObjID, rstrNewVersion, lblnExists, rzErr)
-                        If lintRetVal > LogEventType.Warning_ Then Return lintRetVal
+                        If lintRetVal > ge_ReturnCode.Warning Then Return lintRetVal
                     End While
                     Return 0
                 End If
@@ -414,7 +414,7 @@ Partial Public Class CIControl
                 ' exists, there is no fallback search; the call fails with CIS133.
                 rstrNewVersion = "1"
                 lintRetVal = DoesVersionExist(rzDBAccessor, rstrCIStemObjID, rstrNewVersion, lblnExists, rzErr)
-                If lintRetVal > LogEventType.Warning_ Then Return lintRetVal
+                If lintRetVal > ge_ReturnCode.Warning Then Return lintRetVal
                 If lblnExists = False Then
                     Return 0
                 Else
@@ -440,7 +440,7 @@ Partial Public Class CIControl
 
             lzDBRequest = New DBRequest_CHECK_CIV_UNIQUE(rzDBAccessor.DbInfo, rstrCIStemObjID, rstrVersion)
             Dim lintRetVal As Integer = rzDBAccessor.ExecuteQueryRequest(lzDBRequest, lzIDatareader, False, "CIControl::DoesVersionExist", rzErr)
-            If lintRetVal > LogEventType.Warning_ Then Return lintRetVal
+            If lintRetVal > ge_ReturnCode.Warning Then Return lintRetVal
 
             ' The version exists if the uniqueness query returns at least one row.
             If lzIDatareader.Read = True Then
@@ -475,7 +475,7 @@ Partial Public Class CIControl
 
             lzDBRequest = New DBRequest_SELECT_OBJ(rzDBAccessor.DbInfo, rstrObjID)
             Dim lintRetVal As Integer = rzDBAccessor.ExecuteQueryRequest(lzDBRequest, lzIDatareader, False, "", rzErr)
-            If lintRetVal > LogEventType.Warning_ Then Return lintRetVal
+            If lintRetVal > ge_ReturnCode.Warning Then Return lintRetVal
 
             ' An unknown object id is an error (CIS003), not an empty result.
             If lzIDatareader.Read = False Then
@@ -555,7 +555,7 @@ Partial Public Class CIControl
             Else
                 lintRetVal = rzDBAccessor.ExecuteQuery(lstrSQL, lzIDatareader, False, "CIControl::GetItemPaths", rzErr)
             End If
-            If lintRetVal > LogEventType.Warning_ Then Return lintRetVal
+            If lintRetVal > ge_ReturnCode.Warning Then Return lintRetVal
             rzPaths = New StringCollection
             While lzIDatareader.Read
                 ' The child id (column 0) is the key and the path (column 1) is the value.
