@@ -150,7 +150,7 @@
             rzCacheMsgs.AddError("Lifecycle has an Initial Status of '" & Me.InitialStatusObjectId & "'.  This is not a valid Status")
         End If
 
-        '1000245 - Statuses can only appear once in a Lifecycle (name-wise)
+        'Statuses can only appear once in a Lifecycle (name-wise)
         Dim uniqueStatusList As New KeyList
         For Each rzStatus As Status In GetAllStatuses(rzCache)
             If uniqueStatusList.Contains(rzStatus.Name.ToUpper) Then

@@ -430,7 +430,7 @@ Public Class ReferenceResolver
                             If mDisplayItems Is Nothing OrElse Not mDisplayItems.Exists(lstrKeyToResolveIgnoringCase) Then
                                 Return lstrValue
                             Else
-                                'bug 21563 - default value shouldn't ever be used for Update. It is only for create which has no fields. If replaced in create the rule
+                                'Default value shouldn't ever be used for Update. It is only for create which has no fields. If replaced in create the rule
                                 'will always be false on displayed form (unless default is also true).
                                 Return mDisplayItems(lstrKeyToResolveIgnoringCase).GetFormattedString(lFieldDef.Type, lstrValue, "", Nothing, 100, True)
                             End If

@@ -159,7 +159,6 @@ Public Class CQLTokenizer
                 Else
                     Throw New TokenizerException(mzPos, "No closing ']' found")
                 End If
-            'CC-1125 CQL parser issue on the Admin->Form Set editor
             Case "/"c
                 If mchrCQL(mintCurrentPos + 1) = "*" Then
                     mintCurrentPos += 2

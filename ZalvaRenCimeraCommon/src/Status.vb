@@ -195,8 +195,6 @@ Public Class Status
       rstrMsg = ValidateDescription(Description)
       If rstrMsg <> "" Then rzCacheMsgs.AddError(rstrMsg)
 
-      'CIMS-1125-5
-      'JIRA/CIMS-1436 Add more validation for a Final Status in Status and Lifecycle validation utility page.
       If IsFinal AndAlso IsChange Then
          rzCacheMsgs.AddError("Status is set to be an 'Agent for Change' and a 'Final' state, this is an invalid combination.")
          System.Diagnostics.Debug.WriteLine("SSP DEBUG LifeCycle: Status: ", ToFlags(), " : ", Me.CacheObjectName)
@@ -217,7 +215,6 @@ Public Class Status
          rzCacheMsgs.AddWarning("There is already a Status defined with this name and the same attributes (id: '" & identicalStatus.ObjectID & "')")
       End If
 
-      'V4#12=
       For Each rzLifeCycle As LifeCycle In rzCache.LifeCycles.GetAllLifeCyclesUsingStatus(ObjectID)
          ' Only lifecycles that use this status are searched, so equal names in unrelated
          ' lifecycles pass. The clashing status raises the same error when it is validated in
@@ -254,7 +251,6 @@ Public Class Status
          End If
       Next
 
-      '' JIRA/CIMPRP-1084 FindIdenticalStatus logic not working 
       '' identical status SHOULD at this point, Return NULL rather than throwing an exception.
       Return Nothing
    End Function
