@@ -106,7 +106,7 @@ Public Module GeneralCimeraFunctions
     ''' export, with rstrFormatOverride in place of the display format; the link targets come back
     ''' in rzLinkTargetList.
     ''' </summary>
-    Public Function GetValueFormattedFromLiveObject_(ByVal rzLiveObject As LiveObject, ByVal rzCache As CacheBase, ByVal rzObjectBucket As LiveObjects, ByVal rstrFieldID As String, ByVal rstrFormatOverride As String, ByVal rintTruncateValueAtLength As Integer, ByVal rblnTruncateValueAtCRLF As Boolean, ByRef rzLinkTargetList As KeyList) As String
+    Public Function GetValueFormattedFromLiveObject(ByVal rzLiveObject As LiveObject, ByVal rzCache As CacheBase, ByVal rzObjectBucket As LiveObjects, ByVal rstrFieldID As String, ByVal rstrFormatOverride As String, ByVal rintTruncateValueAtLength As Integer, ByVal rblnTruncateValueAtCRLF As Boolean, ByRef rzLinkTargetList As KeyList) As String
         Dim lzObjectSpecs As New ObjectSpecs
         If rzObjectBucket IsNot Nothing Then
             For Each lzObject As LiveObject In rzObjectBucket

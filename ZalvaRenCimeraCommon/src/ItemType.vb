@@ -571,7 +571,7 @@ Partial Public Class ItemType
     ''' <summary>
     ''' Parent items are cloned first, so MergeChild changes the copies and not the parent's
     ''' collection. A child item whose ObjectID matches a parent item is merged into that copy. Any
-    ''' other child item is new and goes to lzOperationX with its parent overrides removed. Only
+    ''' other child item is new and goes to lzNewChildDisplayItems with its parent overrides removed. Only
     ''' items returned by the nine Find calls below reach the result.
     ''' </summary>
     Friend Shared Function InheritDisplayItems(
@@ -582,12 +582,12 @@ Partial Public Class ItemType
         For Each lzFDI As FormDisplayItem In rzParentDisplayItems
             lzNewDisplayItems.Add(lzFDI.Clone)
         Next
-        Dim lzOperationX As FormDisplayItemCollection = New FormDisplayItemCollection
+        Dim lzNewChildDisplayItems As FormDisplayItemCollection = New FormDisplayItemCollection
         For Each lzDIunbuilt As FormDisplayItem In rzChildDisplayItems
             If lzNewDisplayItems.Exists(lzDIunbuilt.ObjectID) Then
                 lzNewDisplayItems.Item(lzDIunbuilt.ObjectID).MergeChild(lzDIunbuilt)
             Else
-                lzOperationX.Add(lzDIunbuilt.CloneRemovingParentOverrides)
+                lzNewChildDisplayItems.Add(lzDIunbuilt.CloneRemovingParentOverrides)
             End If
         Next
         ' The result is ordered band by band: Top, then Middle, then Bottom. Within each band, new
@@ -596,17 +596,17 @@ Partial Public Class ItemType
         ' (Top, Before) and D (Top, After) give C, A, B, D.
         Dim lzNewList As New FormDisplayItemCollection
 
-        lzNewList.Add(lzOperationX.Find(PreferredPositionEnum.Top, PositionNegotiationEnum.Before))
+        lzNewList.Add(lzNewChildDisplayItems.Find(PreferredPositionEnum.Top, PositionNegotiationEnum.Before))
         lzNewList.Add(lzNewDisplayItems.Find(PreferredPositionEnum.Top))
-        lzNewList.Add(lzOperationX.Find(PreferredPositionEnum.Top, PositionNegotiationEnum.After))
+        lzNewList.Add(lzNewChildDisplayItems.Find(PreferredPositionEnum.Top, PositionNegotiationEnum.After))
 
-        lzNewList.Add(lzOperationX.Find(PreferredPositionEnum.Middle, PositionNegotiationEnum.Before))
+        lzNewList.Add(lzNewChildDisplayItems.Find(PreferredPositionEnum.Middle, PositionNegotiationEnum.Before))
         lzNewList.Add(lzNewDisplayItems.Find(PreferredPositionEnum.Middle))
-        lzNewList.Add(lzOperationX.Find(PreferredPositionEnum.Middle, PositionNegotiationEnum.After))
+        lzNewList.Add(lzNewChildDisplayItems.Find(PreferredPositionEnum.Middle, PositionNegotiationEnum.After))
 
-        lzNewList.Add(lzOperationX.Find(PreferredPositionEnum.Bottom, PositionNegotiationEnum.Before))
+        lzNewList.Add(lzNewChildDisplayItems.Find(PreferredPositionEnum.Bottom, PositionNegotiationEnum.Before))
         lzNewList.Add(lzNewDisplayItems.Find(PreferredPositionEnum.Bottom))
-        lzNewList.Add(lzOperationX.Find(PreferredPositionEnum.Bottom, PositionNegotiationEnum.After))
+        lzNewList.Add(lzNewChildDisplayItems.Find(PreferredPositionEnum.Bottom, PositionNegotiationEnum.After))
 
         Return lzNewList
     End Function
@@ -622,27 +622,27 @@ Partial Public Class ItemType
         For Each lzParentSection As FormSection In rzParentFormSections
             lzNewFormSections.Add(lzParentSection.Clone)
         Next
-        Dim lzOperationX As FormSectionCollection = New FormSectionCollection
+        Dim lzNewChildSections As FormSectionCollection = New FormSectionCollection
         For Each lzChildSection As FormSection In rzChildFormSections
             If lzNewFormSections.Exists(lzChildSection.ID) Then
                 lzNewFormSections.Item(lzChildSection.ID).MergeChild(lzChildSection)
             Else
-                lzOperationX.Add(lzChildSection.CloneRemovingParentOverrides)
+                lzNewChildSections.Add(lzChildSection.CloneRemovingParentOverrides)
             End If
         Next
         Dim lzNewList As New FormSectionCollection
 
-        lzNewList.Add(lzOperationX.Find(PreferredPositionEnum.Top, PositionNegotiationEnum.Before))
+        lzNewList.Add(lzNewChildSections.Find(PreferredPositionEnum.Top, PositionNegotiationEnum.Before))
         lzNewList.Add(lzNewFormSections.Find(PreferredPositionEnum.Top))
-        lzNewList.Add(lzOperationX.Find(PreferredPositionEnum.Top, PositionNegotiationEnum.After))
+        lzNewList.Add(lzNewChildSections.Find(PreferredPositionEnum.Top, PositionNegotiationEnum.After))
 
-        lzNewList.Add(lzOperationX.Find(PreferredPositionEnum.Middle, PositionNegotiationEnum.Before))
+        lzNewList.Add(lzNewChildSections.Find(PreferredPositionEnum.Middle, PositionNegotiationEnum.Before))
         lzNewList.Add(lzNewFormSections.Find(PreferredPositionEnum.Middle))
-        lzNewList.Add(lzOperationX.Find(PreferredPositionEnum.Middle, PositionNegotiationEnum.After))
+        lzNewList.Add(lzNewChildSections.Find(PreferredPositionEnum.Middle, PositionNegotiationEnum.After))
 
-        lzNewList.Add(lzOperationX.Find(PreferredPositionEnum.Bottom, PositionNegotiationEnum.Before))
+        lzNewList.Add(lzNewChildSections.Find(PreferredPositionEnum.Bottom, PositionNegotiationEnum.Before))
         lzNewList.Add(lzNewFormSections.Find(PreferredPositionEnum.Bottom))
-        lzNewList.Add(lzOperationX.Find(PreferredPositionEnum.Bottom, PositionNegotiationEnum.After))
+        lzNewList.Add(lzNewChildSections.Find(PreferredPositionEnum.Bottom, PositionNegotiationEnum.After))
 
         Return lzNewList
     End Function

@@ -101,13 +101,13 @@ Public Class ItemTypeCollection
 
 #Region "Overrides"
   Public Overrides Function ToString() As String
-    Dim infList As New Strings
+    Dim lzNames As New Strings
 
-    For Each act As ItemType In Me
-      infList.Add(act.Name)
+    For Each lzItemType As ItemType In Me
+      lzNames.Add(lzItemType.Name)
     Next
 
-    Return infList.ToString
+    Return lzNames.ToString
   End Function
   Public Function ToList() As List(Of ItemType)
     Dim lstReturn As New List(Of ItemType)

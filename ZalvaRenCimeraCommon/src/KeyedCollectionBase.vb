@@ -61,15 +61,15 @@ Public MustInherit Class KeyedCollectionBase
     Me.New()
 
     Dim lintCount As Integer
-    Dim llstrKey As String
+    Dim lstrKey As String
 
     lintCount = roCopyFrom.Count
     If lintCount > 0 Then
       With roCopyFrom
         For lintCount = 1 To lintCount
-          llstrKey = .Key(lintCount)
-          mzValues.Add(llstrKey, roCopyFrom(lintCount))
-          mzKeys.Add(llstrKey)
+          lstrKey = .Key(lintCount)
+          mzValues.Add(lstrKey, roCopyFrom(lintCount))
+          mzKeys.Add(lstrKey)
         Next
       End With
     End If
@@ -223,57 +223,57 @@ Public MustInherit Class KeyedCollectionBase
   Public Sub SortByKey(Optional ByVal reType As ge_CollectionKeyType = ge_CollectionKeyType.eCollectionNumeric, Optional ByVal rblnDescending As Boolean = False)
     Dim lintStepSize As Integer
 
-    Dim llintCount As Integer
-    Dim llintIndex As Integer
-    Dim llblnSwapped As Boolean
-    Dim llblnSort As Boolean
+    Dim lintCount As Integer
+    Dim lintIndex As Integer
+    Dim lblnSwapped As Boolean
+    Dim lblnSort As Boolean
     Dim lstrTemp As String
     Dim lstrV1 As String
     Dim lstrV2 As String
 
-    llintCount = mzKeys.Count
+    lintCount = mzKeys.Count
 
     ' Each pass bubbles items across the current gap until no swap happens, then halves the gap.
     ' Convert.ToInt32 rounds halves to even, so 5 items start at gap 2 (2.5) and 3 items also at 2
     ' (1.5). The gap always reaches 1 before 0, and the gap-1 pass completes the sort. Fewer than
     ' 2 items skip sorting.
-    lintStepSize = Convert.ToInt32(llintCount / 2)
+    lintStepSize = Convert.ToInt32(lintCount / 2)
 
     Do While lintStepSize > 0
-      llblnSwapped = True
+      lblnSwapped = True
 
-      Do While llblnSwapped
-        llblnSwapped = False
-        For llintIndex = 0 To llintCount - 1 - lintStepSize
-          llblnSort = False
+      Do While lblnSwapped
+        lblnSwapped = False
+        For lintIndex = 0 To lintCount - 1 - lintStepSize
+          lblnSort = False
 
           Select Case reType
             Case ge_CollectionKeyType.eCollectionString
               ' Xor with rblnDescending inverts the comparison for descending order.
-              If mzKeys(llintIndex) > mzKeys(llintIndex + lintStepSize) Xor rblnDescending Then
-                llblnSort = True
+              If mzKeys(lintIndex) > mzKeys(lintIndex + lintStepSize) Xor rblnDescending Then
+                lblnSort = True
               End If
             Case ge_CollectionKeyType.eCollectionDate
               ' CDate throws if a key is not a date.
-              If CDate(mzKeys(llintIndex)) > CDate(mzKeys(llintIndex + lintStepSize)) Xor rblnDescending Then
-                llblnSort = True
+              If CDate(mzKeys(lintIndex)) > CDate(mzKeys(lintIndex + lintStepSize)) Xor rblnDescending Then
+                lblnSort = True
               End If
             Case ge_CollectionKeyType.eCollectionNumeric
-              lstrV1 = mzKeys(llintIndex)
-              lstrV2 = mzKeys(llintIndex + lintStepSize)
+              lstrV1 = mzKeys(lintIndex)
+              lstrV2 = mzKeys(lintIndex + lintStepSize)
               If GeneralCimeraFunctions.CompareStrings_Is_A_gt_B(lstrV1, lstrV2) Xor rblnDescending Then
-                llblnSort = True
+                lblnSort = True
               End If
           End Select
 
           ' Only keys move, and values are still found by key.
-          If llblnSort Then
-            lstrTemp = mzKeys(llintIndex)
-            mzKeys(llintIndex) = mzKeys(llintIndex + lintStepSize)
-            mzKeys(llintIndex + lintStepSize) = lstrTemp
-            llblnSwapped = True
+          If lblnSort Then
+            lstrTemp = mzKeys(lintIndex)
+            mzKeys(lintIndex) = mzKeys(lintIndex + lintStepSize)
+            mzKeys(lintIndex + lintStepSize) = lstrTemp
+            lblnSwapped = True
           End If
-        Next llintIndex
+        Next lintIndex
 
       Loop
       lintStepSize = Convert.ToInt32(lintStepSize / 2)

@@ -314,14 +314,14 @@
     ''' Every status ID passed in must exist in the cache. The text is padded to 37 characters so
     ''' the "to" column lines up across rows.
     ''' </summary>
-    Private Shared Function Convert_StatusObjID_To_Text(mzCache As CacheBase, rstrStatusID As String) As String
-        Dim zStatus As Common.Status = mzCache.Statuses(rstrStatusID)
-        Dim strStatusDetial As String = zStatus.Name & " (" & zStatus.ObjectID & " " & zStatus.ToFlags() & ")"
-        Dim retString As String = strStatusDetial.PadRight(37)
+    Private Shared Function Convert_StatusObjID_To_Text(rzCache As CacheBase, rstrStatusID As String) As String
+        Dim zStatus As Common.Status = rzCache.Statuses(rstrStatusID)
+        Dim strStatusDetail As String = zStatus.Name & " (" & zStatus.ObjectID & " " & zStatus.ToFlags() & ")"
+        Dim retString As String = strStatusDetail.PadRight(37)
         Return retString
     End Function
-    Public Function GetItemTypesUsingLifecycle(mzCache As CacheBase) As ItemTypeCollection
-        Return mzCache.CITypes.GetItemTypesUsingLifeCycle(Me.ObjectID)
+    Public Function GetItemTypesUsingLifecycle(rzCache As CacheBase) As ItemTypeCollection
+        Return rzCache.CITypes.GetItemTypesUsingLifeCycle(Me.ObjectID)
     End Function
 
 #End Region

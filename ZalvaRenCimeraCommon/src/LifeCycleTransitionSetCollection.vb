@@ -124,20 +124,20 @@ Public Class LifeCycleTransitionSetCollection
          End If
 
          ' A non-initial status with outgoing transitions but no transition leading into it is
-         ' reported as an orphan. rblnFound stays True only when nothing targets it.
+         ' reported as an orphan. lblnIsOrphan stays True only when nothing targets it.
          For Each rzTransitionCollection As LifeCycleTransitionCollection In Me
             Dim rstrStatusId As String = rzTransitionCollection.FromStatusID
             If rstrStatusId <> rzLifeCycle.InitialStatusObjectId Then
-               Dim rblnFound As Boolean = True
+               Dim lblnIsOrphan As Boolean = True
                For Each rzTransitionFindCollection As LifeCycleTransitionCollection In Me
                   For Each rzTransition As LifeCycleTransition In rzTransitionFindCollection
                      If rzTransition.ToStatusObjectID = rstrStatusId Then
-                        rblnFound = False
+                        lblnIsOrphan = False
                      End If
                   Next
                Next
 
-               If rblnFound Then
+               If lblnIsOrphan Then
                   rzCacheMsgs.AddWarning("Status '" & rzCache.Statuses.Item(rstrStatusId).Name & "' is an orphan, there is no preceeding status in the lifecycle")
                End If
             End If

@@ -77,14 +77,14 @@ Public Class LinkSetCollection
     Public Sub AddLink(ByVal rzCILink As CILink,
                        ByVal blnAsOriginal As Boolean)
         '01 If the Link set hasn't been added to our list yet, we add it now... with no links.
-        Dim lstrVlk As ValidLinkKey = rzCILink.ValidLinkKey
+        Dim lzVlk As ValidLinkKey = rzCILink.ValidLinkKey
         Dim lzLinkSet As LinkSet
 
         ' A missing set is created from the link's object ID and direction, with Read access and
         ' no links.
-        If Me.Exists(lstrVlk.ToString) Then
+        If Me.Exists(lzVlk.ToString) Then
             '02 Set variable to the linkset in the collection
-            lzLinkSet = Me.Item(lstrVlk.ToString)
+            lzLinkSet = Me.Item(lzVlk.ToString)
         Else
             '01 NEW: Create the missing link set and add it to our collection.
             lzLinkSet = New LinkSet(rzCILink.ValidLinkObjectID, rzCILink.Direction)

@@ -26,23 +26,23 @@ Public Class MemberCredentials
             'these MemberPrivileges are EXCLUSIVELY for the Member with the GroupObjectID passed in
             Dim lzGroupMemberships As GroupMembershipCollection = rzGroupMembershipsUmbrella.GroupMembers.Item(rstrMemberObjID).GroupMemberships
             'now iterate thru the GroupMemberships attached to that GroupMembers record
-            Dim mblnContinue As Int32
-            Dim mintGroupMembershipCount As Int32 = lzGroupMemberships.Count
-            Dim mintCurrentGroup As Int32
+            Dim lintAddResult As Int32
+            Dim lintGroupMembershipCount As Int32 = lzGroupMemberships.Count
+            Dim lintCurrentGroup As Int32
             ' The membership collection is indexed from 1.
-            For mintCurrentGroup = 1 To mintGroupMembershipCount
-                With lzGroupMemberships.Item(mintCurrentGroup)
+            For lintCurrentGroup = 1 To lintGroupMembershipCount
+                With lzGroupMemberships.Item(lintCurrentGroup)
                     'Note that any Group or Role memberships directly assigned to the user
                     'Are placed in such a way that AddGroupAndRole returns that it already exists therefore your
                     'user cannot get permission to that group via a role that is also assigned thru inheritance from a GroupObjectID in their
                     'constructed Hierarchy.  Or Said Differently, G2U GroupObjectID assignments appear first
-                    For Each mstrRoleObjectID As String In .Roles  'roles in each GroupMember will NEVER be System Roles like OWNER
+                    For Each lstrRoleObjectID As String In .Roles  'roles in each GroupMember will NEVER be System Roles like OWNER
                         'Member is an Additive Member of the Group
-                        mblnContinue = AddGroupAndRole(.GroupObjectID, mstrRoleObjectID)
+                        lintAddResult = AddGroupAndRole(.GroupObjectID, lstrRoleObjectID)
                         ' Only a newly added pair is followed. Every recursive call therefore
                         ' adds a pair, and because pairs are finite the walk ends even when
                         ' groups nest in a cycle.
-                        If mblnContinue = 0 Then
+                        If lintAddResult = 0 Then
                             DetermineGroupMemberships(.GroupObjectID, rzGroupMembershipsUmbrella)
                         End If
                     Next
@@ -53,11 +53,11 @@ Public Class MemberCredentials
     Private Function AddGroupAndRole(ByVal rstrGroupObjID As String, ByVal rstrRoleObjID As String) As Integer
         '-->RETURN 0=Not Already Added Successfully   4=Already Exists
         If Me.GroupAndRoleCount > 0 Then
-            Dim mintRow As Integer
-            For mintRow = 1 To Me.GroupAndRoleCount
+            Dim lintRow As Integer
+            For lintRow = 1 To Me.GroupAndRoleCount
                 ' Linear scan over all pairs, so building the lists is quadratic in the number
                 ' of pairs.
-                If GetGroupObjectID(mintRow) = rstrGroupObjID AndAlso GetRoleObjectID(mintRow) = rstrRoleObjID Then
+                If GetGroupObjectID(lintRow) = rstrGroupObjID AndAlso GetRoleObjectID(lintRow) = rstrRoleObjID Then
                     Return 4
                 End If
             Next

@@ -140,11 +140,11 @@ Public Class RelatedQueryParametersCollection
                 lstrResultDetails += "Base Query" & vbCrLf
 
                 ' Becomes True when any RQP marks the base results as intermediary.
-                Dim lblnBaseQueryResultsAreNotIntermediate As Boolean = False
+                Dim lblnBaseQueryResultsAreIntermediate As Boolean = False
                 For Each lzRQP As RelatedQueryParameters In Me
-                    If lzRQP.BaseQueryResultsAreIntermediary_DoNotReturnResults Then lblnBaseQueryResultsAreNotIntermediate = True
+                    If lzRQP.BaseQueryResultsAreIntermediary_DoNotReturnResults Then lblnBaseQueryResultsAreIntermediate = True
                 Next
-                lstrResultDetails += "Base Query is Intermediate, don't return results : " & lblnBaseQueryResultsAreNotIntermediate.ToString & vbCrLf
+                lstrResultDetails += "Base Query is Intermediate, don't return results : " & lblnBaseQueryResultsAreIntermediate.ToString & vbCrLf
 
                 lstrResultDetails += "Base Query Items Returned : " & rzQueryResults.Count & vbCrLf
                 For Each lzCI As Common.CIObject In rzQueryResults

@@ -47,28 +47,28 @@ Public Class ResourceACLEntry
     '-------------------------------------------------------
 #Region "TO STRING"
     Public Overrides Function ToString() As String
-        Dim strText1 As String
+        Dim strGroupText As String
 
         ' An ID with the "GRP:" prefix is a group; any other non-empty value is labelled a
         ' field.
         If mstrGroupObjID = "" Then
-            strText1 = "GROUP: *"
+            strGroupText = "GROUP: *"
         ElseIf mstrGroupObjID.StartsWith("GRP:") Then
-            strText1 = "GROUP: ^" & mstrGroupObjID & "^"
+            strGroupText = "GROUP: ^" & mstrGroupObjID & "^"
         Else
-            strText1 = "FIELD: ^" & mstrGroupObjID & "^"
+            strGroupText = "FIELD: ^" & mstrGroupObjID & "^"
         End If
 
-        Dim strText2 As String
+        Dim strUserText As String
         If mstrUserObjID = "" Then
-            strText2 = "USER: *"
+            strUserText = "USER: *"
         ElseIf mstrUserObjID.StartsWith("USR:") Then
-            strText2 = "USER: ^" & mstrUserObjID & "^"
+            strUserText = "USER: ^" & mstrUserObjID & "^"
         Else
-            strText2 = "ROLE: ^" & mstrUserObjID & "^"
+            strUserText = "ROLE: ^" & mstrUserObjID & "^"
         End If
 
-        Return strText1 & " | " & strText2 & " | Access: " & meAccess.ToString
+        Return strGroupText & " | " & strUserText & " | Access: " & meAccess.ToString
     End Function
 #End Region
 

@@ -355,14 +355,14 @@ Public Class DBIndex
     ''' <summary>
     ''' Each of Primary, Unique and Clustered is required; a missing one fails on its Value.
     ''' </summary>
-    Public Sub New(rzColumnNode As XmlNode)
-        Name = rzColumnNode.Attributes("Name").Value
-        IsPrimary = CBool(rzColumnNode.Attributes("Primary").Value)
-        IsUnique = CBool(rzColumnNode.Attributes("Unique").Value)
-        IsClustered = CBool(rzColumnNode.Attributes("Clustered").Value)
+    Public Sub New(rzIndexNode As XmlNode)
+        Name = rzIndexNode.Attributes("Name").Value
+        IsPrimary = CBool(rzIndexNode.Attributes("Primary").Value)
+        IsUnique = CBool(rzIndexNode.Attributes("Unique").Value)
+        IsClustered = CBool(rzIndexNode.Attributes("Clustered").Value)
         ' Index columns are written straight under the Index element with no wrapper, so every
         ' child node here is read as an index column and must carry Name and Order attributes.
-        For Each lzColNode As XmlNode In rzColumnNode.ChildNodes
+        For Each lzColNode As XmlNode In rzIndexNode.ChildNodes
             Columns.Add(New DBIndexColumn(lzColNode))
         Next
 

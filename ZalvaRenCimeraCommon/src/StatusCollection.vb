@@ -51,9 +51,9 @@ Imports System.Runtime.Serialization
     ''' Each ID is read through Item, so every one must be present. GetValidStatusIDsFromStatusIDs
     ''' can split out unknown IDs first.
     ''' </summary>
-    Public Function GetStatusNames(rstrStatusIDs As KeyList) As Strings
+    Public Function GetStatusNames(rzStatusIDs As KeyList) As Strings
         Dim retStrings As New Strings
-        For Each strStatusID As String In rstrStatusIDs
+        For Each strStatusID As String In rzStatusIDs
             Dim rzStatus As Status = Me.Item(strStatusID)
             retStrings.Add(rzStatus.Name)
         Next

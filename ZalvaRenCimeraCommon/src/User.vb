@@ -286,11 +286,11 @@ Public Class Group
     Private mzEmailNotifyees As Strings
     Private mblnWorkflow As Boolean
 
-    Public Sub New(ByVal rstrObjID As String, ByVal rstrName As String, ByVal rstrDesc As String, ByVal rblnEnabled As Boolean, rzEmailNotifyees As Strings, ByVal rintLastCacheUpdateLevel As Int32)
+    Public Sub New(ByVal rstrObjID As String, ByVal rstrName As String, ByVal rstrDesc As String, ByVal rblnWorkflow As Boolean, rzEmailNotifyees As Strings, ByVal rintLastCacheUpdateLevel As Int32)
         MyBase.New(rstrObjID, rintLastCacheUpdateLevel)
         mstrName = rstrName
         mstrDesc = rstrDesc
-        mblnWorkflow = rblnEnabled
+        mblnWorkflow = rblnWorkflow
         mzEmailNotifyees = rzEmailNotifyees
     End Sub
     'for serialization

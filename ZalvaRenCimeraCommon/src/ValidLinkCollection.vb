@@ -172,12 +172,12 @@ Public Class ValidLinkCollection
         Return oValidLinkKeys
     End Function
 
-    Public Function GetAllValidLinksKeysBetweenItemTypes(ByVal rzItemTypeID1 As String, ByVal reBasicObjectType1 As ge_BasicObjectType, ByVal rzItemTypeID2 As String, ByVal reBasicObjectType2 As ge_BasicObjectType, ByVal rzCache As CacheBase) As KeyList
+    Public Function GetAllValidLinksKeysBetweenItemTypes(ByVal rstrItemTypeID1 As String, ByVal reBasicObjectType1 As ge_BasicObjectType, ByVal rstrItemTypeID2 As String, ByVal reBasicObjectType2 As ge_BasicObjectType, ByVal rzCache As CacheBase) As KeyList
         ' Return a list of Valid Link keys referencing TWO ItemType IDs
-        Dim oItemTypeIDs1AndChildren As KeyList = rzCache.CITypes.GetAncestors(rzItemTypeID1)
-        Dim oItemTypeIDs2AndChildren As KeyList = rzCache.CITypes.GetAncestors(rzItemTypeID2)
+        Dim oItemTypeIDs1AndAncestors As KeyList = rzCache.CITypes.GetAncestors(rstrItemTypeID1)
+        Dim oItemTypeIDs2AndAncestors As KeyList = rzCache.CITypes.GetAncestors(rstrItemTypeID2)
 
-        ' Then search each Valid Link for instance of passed in ItemType ID or its Child ItemTypeIDs
+        ' Then search each Valid Link for instance of passed in ItemType ID or its ancestor ItemTypeIDs
         Dim oValidLinkKeys As New KeyList
         For Each oValidLink As ValidLink In Me
             Select Case oValidLink.Type 'switch off the LinkType Enum
@@ -185,20 +185,20 @@ Public Class ValidLinkCollection
                     ' Forward means type 1 fits Part1 and type 2 fits Part2. Reverse, below, swaps
                     ' them. When both types fit either way, for example the same type twice, the
                     ' link yields both an F key and an R key.
-                    If oValidLink.GetAllTypeIDsPart1(reBasicObjectType1).Contains(oItemTypeIDs1AndChildren) = True Then
-                        If oValidLink.GetAllTypeIDsPart2(reBasicObjectType2).Contains(oItemTypeIDs2AndChildren) = True Then
+                    If oValidLink.GetAllTypeIDsPart1(reBasicObjectType1).Contains(oItemTypeIDs1AndAncestors) = True Then
+                        If oValidLink.GetAllTypeIDsPart2(reBasicObjectType2).Contains(oItemTypeIDs2AndAncestors) = True Then
                             oValidLinkKeys.Add(New ValidLinkKey(oValidLink.ObjectID, ValidLink.Direction.F).ToString)
                         End If
                     End If
                     'Now check in reverse direction
-                    If oValidLink.GetAllTypeIDsPart1(reBasicObjectType2).Contains(oItemTypeIDs2AndChildren) = True Then
-                        If oValidLink.GetAllTypeIDsPart2(reBasicObjectType1).Contains(oItemTypeIDs1AndChildren) = True Then
+                    If oValidLink.GetAllTypeIDsPart1(reBasicObjectType2).Contains(oItemTypeIDs2AndAncestors) = True Then
+                        If oValidLink.GetAllTypeIDsPart2(reBasicObjectType1).Contains(oItemTypeIDs1AndAncestors) = True Then
                             oValidLinkKeys.Add(New ValidLinkKey(oValidLink.ObjectID, ValidLink.Direction.R).ToString)
                         End If
                     End If
                 Case ValidLink.LinkType.NonDirectional
                     ' Both types are checked against Part1, each with its own basic object type.
-                    If oValidLink.GetAllTypeIDsPart1(reBasicObjectType1).Contains(oItemTypeIDs1AndChildren) = True AndAlso oValidLink.GetAllTypeIDsPart1(reBasicObjectType2).Contains(oItemTypeIDs2AndChildren) = True Then
+                    If oValidLink.GetAllTypeIDsPart1(reBasicObjectType1).Contains(oItemTypeIDs1AndAncestors) = True AndAlso oValidLink.GetAllTypeIDsPart1(reBasicObjectType2).Contains(oItemTypeIDs2AndAncestors) = True Then
                         oValidLinkKeys.Add(New ValidLinkKey(oValidLink.ObjectID, ValidLink.Direction.N).ToString)
                     End If
             End Select
@@ -208,9 +208,9 @@ Public Class ValidLinkCollection
     End Function
 
     'Deprecated USE PropertyCollection.GetValidLinksFromNames
-    Public Function GetValidLinksFromValidLinkIDs(ByVal rstrValidLinkIDs As KeyList) As ValidLinkCollection
+    Public Function GetValidLinksFromValidLinkIDs(ByVal rzValidLinkIDs As KeyList) As ValidLinkCollection
         Dim oValidLinks As New ValidLinkCollection
-        For Each strValidLinkID As String In rstrValidLinkIDs
+        For Each strValidLinkID As String In rzValidLinkIDs
             oValidLinks.Add(Me.Item(strValidLinkID))
         Next
         Return oValidLinks

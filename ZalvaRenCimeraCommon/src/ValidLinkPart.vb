@@ -115,8 +115,8 @@ Public Class ValidLinkPart
         End If
     End Function
 
-    Public Shared Function ValidateMaxLinks(ByVal rintMin As Integer) As String
-        If rintMin < 0 OrElse rintMin > 999 Then
+    Public Shared Function ValidateMaxLinks(ByVal rintMax As Integer) As String
+        If rintMax < 0 OrElse rintMax > 999 Then
             Return "Maximum number of links must be between 0 and 999"
         Else
             Return ""

@@ -952,7 +952,7 @@ Public Class ExtractDatabaseControl
                             Dim strFormat As String = ""
                             FieldDef.GetDBStringFormatFromFieldType(lpFieldDef.Type, rzDBAccessor.DBInfo.DBType, strFormat)
 
-                            Dim strValueFormatted As String = GeneralCimeraFunctions.GetValueFormattedFromLiveObject_(rzItem, rzCache, rzObjectBucket, lpFieldData.FieldObjectID, strFormat, 0, False, Nothing)
+                            Dim strValueFormatted As String = GeneralCimeraFunctions.GetValueFormattedFromLiveObject(rzItem, rzCache, rzObjectBucket, lpFieldData.FieldObjectID, strFormat, 0, False, Nothing)
 
                             Dim lpDBColumn As DBColumn = lpDBTable.Columns.Item(lpFieldData.FieldObjectID)
                             Dim lpDBRequestParm As DBRequestParm = DBAdministrator.CreateDBRequestParmForColumn(lpDBColumn, strValueFormatted, rzDBAccessor.DBInfo)
