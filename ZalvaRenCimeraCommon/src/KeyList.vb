@@ -248,7 +248,7 @@ End Class
   End Function
 
   Public Overloads Function Contains(ByVal rzKeys As KeyList) As Boolean
-    Return Me.Contains(CType(rzKeys, KeyList), Nothing)
+    Return Me.Contains(rzKeys, Nothing)
   End Function
 
   ''' <summary>

@@ -356,10 +356,10 @@ Public Class QueryCondition
               Dim bolField As Boolean = CBool(rzFields.Fields(FieldName).Value)
               Select Case Me.Operator
                 Case QueryOperator.eEQ
-                  bolResult = CBool(bolField = CBool(zValues(0)))
+                  bolResult = bolField = CBool(zValues(0))
 
                 Case QueryOperator.eNE
-                  bolResult = CBool(bolField <> CBool(zValues(0)))
+                  bolResult = bolField <> CBool(zValues(0))
 
                 Case Else
                   Throw New QueryConditionException("Invalid operator '" & Me.OperatorToString & "' found in query for boolean field '" & FieldName & "'")
@@ -370,22 +370,22 @@ Public Class QueryCondition
               Dim dblField As Double = CDbl(rzFields.Fields(FieldName).Value)
               Select Case Me.Operator
                 Case QueryOperator.eEQ
-                  bolResult = CBool(dblField = CDbl(zValues(0)))
+                  bolResult = dblField = CDbl(zValues(0))
 
                 Case QueryOperator.eGE
-                  bolResult = CBool(dblField >= CDbl(zValues(0)))
+                  bolResult = dblField >= CDbl(zValues(0))
 
                 Case QueryOperator.eGT
-                  bolResult = CBool(dblField > CDbl(zValues(0)))
+                  bolResult = dblField > CDbl(zValues(0))
 
                 Case QueryOperator.eLE
-                  bolResult = CBool(dblField <= CDbl(zValues(0)))
+                  bolResult = dblField <= CDbl(zValues(0))
 
                 Case QueryOperator.eLT
-                  bolResult = CBool(dblField < CDbl(zValues(0)))
+                  bolResult = dblField < CDbl(zValues(0))
 
                 Case QueryOperator.eNE
-                  bolResult = CBool(dblField <> CDbl(zValues(0)))
+                  bolResult = dblField <> CDbl(zValues(0))
 
                 Case QueryOperator.eIN
                   For Each s As String In zValues
@@ -413,22 +413,22 @@ Public Class QueryCondition
               Dim lngField As Long = CLng(rzFields.Fields(FieldName).Value)
               Select Case Me.Operator
                 Case QueryOperator.eEQ
-                  bolResult = CBool(lngField = CLng(zValues(0)))
+                  bolResult = lngField = CLng(zValues(0))
 
                 Case QueryOperator.eGE
-                  bolResult = CBool(lngField >= CLng(zValues(0)))
+                  bolResult = lngField >= CLng(zValues(0))
 
                 Case QueryOperator.eGT
-                  bolResult = CBool(lngField > CLng(zValues(0)))
+                  bolResult = lngField > CLng(zValues(0))
 
                 Case QueryOperator.eLE
-                  bolResult = CBool(lngField <= CLng(zValues(0)))
+                  bolResult = lngField <= CLng(zValues(0))
 
                 Case QueryOperator.eLT
-                  bolResult = CBool(lngField < CLng(zValues(0)))
+                  bolResult = lngField < CLng(zValues(0))
 
                 Case QueryOperator.eNE
-                  bolResult = CBool(lngField <> CLng(zValues(0)))
+                  bolResult = lngField <> CLng(zValues(0))
 
                 Case QueryOperator.eIN
                   For Each s As String In zValues

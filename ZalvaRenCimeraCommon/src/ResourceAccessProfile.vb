@@ -277,7 +277,7 @@ Public Class ResourceAccessProfile
 		Dim zChanges As New FieldActionsList
 		zChanges.Add(New FieldAction(FieldAction.FieldChangeType.eNormal, "Class", "", Me.ClassName))
 		zChanges.Add(New FieldAction(FieldAction.FieldChangeType.eNormal, "Resource Mask", "", Me.ProfileName))
-		zChanges.Add(New FieldAction(FieldAction.FieldChangeType.eNormal, "Default Access", "", CType(Me.UACC, ge_AccessLevel).ToString))
+		zChanges.Add(New FieldAction(FieldAction.FieldChangeType.eNormal, "Default Access", "", Me.UACC.ToString))
 		Return zChanges
 	End Function
 
@@ -285,7 +285,7 @@ Public Class ResourceAccessProfile
 		Dim zChanges As New FieldActionsList
 		zChanges.Add(New FieldAction(FieldAction.FieldChangeType.eNormal, "Class", Me.ClassName, ""))
 		zChanges.Add(New FieldAction(FieldAction.FieldChangeType.eNormal, "Resource Mask", Me.ProfileName, ""))
-		zChanges.Add(New FieldAction(FieldAction.FieldChangeType.eNormal, "Default Access", CType(Me.UACC, ge_AccessLevel).ToString, ""))
+		zChanges.Add(New FieldAction(FieldAction.FieldChangeType.eNormal, "Default Access", Me.UACC.ToString, ""))
 		Return zChanges
 	End Function
 
@@ -302,7 +302,7 @@ Public Class ResourceAccessProfile
 			zChanges.Add(New FieldAction(FieldAction.FieldChangeType.eNormal, "Resource Mask", rzOriginalProfile.ProfileName, Me.ProfileName))
 		End If
 		If rzOriginalProfile.UACC <> Me.UACC Then
-			zChanges.Add(New FieldAction(FieldAction.FieldChangeType.eNormal, "Default Access", CType(rzOriginalProfile.UACC, ge_AccessLevel).ToString, CType(Me.UACC, ge_AccessLevel).ToString))
+			zChanges.Add(New FieldAction(FieldAction.FieldChangeType.eNormal, "Default Access", rzOriginalProfile.UACC.ToString, Me.UACC.ToString))
 		End If
 		Return zChanges
 	End Function

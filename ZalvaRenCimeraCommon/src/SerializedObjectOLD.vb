@@ -198,7 +198,7 @@ Public Class SerializedObjectOLD
 		If mzValues(rintIndex) = "" Then
 			GetSO = Nothing
 		Else
-			GetSO = New SerializedObject(CStr(mzValues(rintIndex)))
+			GetSO = New SerializedObject(mzValues(rintIndex))
 		End If
 
 	End Function

@@ -71,7 +71,7 @@ Public Class SimpleObjectSpecs
     End Sub
 
     Public Sub New(rzObjectSpecs As SimpleObjectSpecs)
-        MyBase.New(DirectCast(rzObjectSpecs, SerializableKeyedCollectionBase))
+        MyBase.New(rzObjectSpecs)
     End Sub
 
     Public Sub New(info As System.Runtime.Serialization.SerializationInfo,

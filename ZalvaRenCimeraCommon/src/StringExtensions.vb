@@ -197,7 +197,7 @@ Public Module StringExtensions
             ' Matches that touch each other produce an empty non-match between them.
             lzResult.NonMatches.Add(this.Substring(lintPrevMatchEnd,
                                           lzMatches.Item(lintNdx).Index - lintPrevMatchEnd))
-            lzResult.Matches.Add(lzMatches.Item(lintNdx).Value.ToString)
+            lzResult.Matches.Add(lzMatches.Item(lintNdx).Value)
             lintPrevMatchEnd = lzMatches.Item(lintNdx).Index + lzMatches.Item(lintNdx).Length
         Next
 

@@ -99,7 +99,7 @@ Public Class UserQuery
         Return rzXMLSerializer.CreateObjectNode(Me.GetType.Name, MyBase.XMLSerializeObject(rzXMLSerializer),
                                                 rzXMLSerializer.CreateNode("CQL", mstrCQL),
                                                 rzXMLSerializer.CreateNode("View", CStr(CInt(meView))),
-                                                rzXMLSerializer.CreateNode("Symbolics", CType(mzSymbolics, ICimeraSerializableXML)))
+                                                rzXMLSerializer.CreateNode("Symbolics", mzSymbolics))
     End Function
 
 #End Region

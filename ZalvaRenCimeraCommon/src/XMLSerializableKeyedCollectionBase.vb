@@ -99,9 +99,8 @@ Public MustInherit Class XMLSerializableKeyedCollectionBase
     ''' </summary>
     Public Function XMLSerializeObject(rzXMLSerializer As CimeraXMLSerializer) As Xml.XmlNode Implements ICimeraSerializableXML.XMLSerializeObject
 
-        ' Keys and values are passed separately. The DirectCast requires mzKeys to hold an
-        ' ArrayList and throws InvalidCastException otherwise.
-        Return rzXMLSerializer.CreateObjectNode(Me.GetType.Name, Nothing, DirectCast(Me.mzKeys, ArrayList), Me.mzValues)
+        ' Keys and values are passed separately.
+        Return rzXMLSerializer.CreateObjectNode(Me.GetType.Name, Nothing, Me.mzKeys, Me.mzValues)
 
     End Function
 
