@@ -442,7 +442,7 @@ Partial Public Class ItemType
         Name = rzXMLSerializedObject.GetValue("Name")
         Description = rzXMLSerializedObject.GetValue("Desc")
         LifeCycleObjectId = rzXMLSerializedObject.GetValue("LifeCycleObjID").ToUpper
-        mCategory = CType(CInt(rzXMLSerializedObject.GetValue("Category", CStr(1))), CategoryType)
+        mCategory = CType(CInt(rzXMLSerializedObject.GetValue("Category", CStr(CInt(CategoryType.Supplemental)))), CategoryType)
         mblnIsVersionable = CBool(rzXMLSerializedObject.GetValue("IsVersionable"))
         IsFile = CBool(rzXMLSerializedObject.GetValue("IsFile"))
         IsChangeAgent = CBool(rzXMLSerializedObject.GetValue("IsChangeAgent"))
@@ -1196,7 +1196,7 @@ Partial Public Class ItemType
         If rstrSortFields = "" Then
             lstrError = ""
         ElseIf rstrSortFields.Length > MAX_SORTFIELDS_LENGTH Then
-            lstrError = String.Format("{0} sorting '{1}' exceeds {2} characters.", lstrVersionOrItem, rstrSortFields, MAX_OBJECTSPEC_LENGTH)
+            lstrError = String.Format("{0} sorting '{1}' exceeds {2} characters.", lstrVersionOrItem, rstrSortFields, MAX_SORTFIELDS_LENGTH)
         Else
             Dim lstrComponents() As String = rstrSortFields.Split(New Char() {","c}, 2)
             If Not rzFields.Exists(lstrComponents(0)) Then

@@ -149,7 +149,7 @@ Public Class QuerySymbolic
     Public Function GetItemTypeId() As String
         ' ItemTypeSpec must not be Nothing; e.g. "ABC:V" returns "ABC".
         If Me.ItemTypeSpec.EndsWith(VERSIONSUFFIX) Then
-            Return Me.ItemTypeSpec.Substring(0, Me.ItemTypeSpec.Length - 2)
+            Return Me.ItemTypeSpec.Substring(0, Me.ItemTypeSpec.Length - VERSIONSUFFIX.Length)
         Else
             Return Me.ItemTypeSpec
         End If

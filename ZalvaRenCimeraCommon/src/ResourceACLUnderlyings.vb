@@ -132,7 +132,7 @@ Public Class GroupMembershipCollection
 
         ' CHECK FOR CYCLE CHECKS
         ' Only relevant to groups (TREE)
-        If rzCacheMsgs.MaxRc <= 4 AndAlso _
+        If rzCacheMsgs.MaxRc <= CacheValidationMessages.HighestMessageSeverity.Warning AndAlso _
                 CacheBase.IsGroup(rstrKeyMemberID) AndAlso rzCache.Groups.Exists(rstrKeyMemberID) Then
             Dim zG As Group = rzCache.Groups.Item(rstrKeyMemberID)
 

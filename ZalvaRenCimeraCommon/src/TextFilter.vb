@@ -104,7 +104,7 @@ Public Class TextFilter
 
         ' Any nonzero HRESULT returns Nothing, so callers cannot tell a missing filter from a
         ' failed load.
-        If lintReturn <> 0 Then
+        If lintReturn <> IFilterReturnCodes.S_OK Then
             Return Nothing
         Else
             Return lzPPIUnk
@@ -319,7 +319,7 @@ Public Class TextFilter
 
         lintResult = rzIfilter.GetChunk(lzChunk)
         ' Stops on any nonzero HRESULT. FILTER_E_END_OF_CHUNKS is the normal end.
-        Do While lintResult = 0
+        Do While lintResult = IFilterReturnCodes.S_OK
 
             ' This is an equality test, not a bit test, so a chunk flagged as both text and
             ' value is skipped.
