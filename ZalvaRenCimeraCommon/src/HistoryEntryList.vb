@@ -135,12 +135,8 @@ Public Class HistoryEntryList
 
     'this is required for backward compatibility
     Private Function IsNewFormat(rHistoryData As String) As Boolean
-        Dim lblnResult As Boolean
-
         ' Only the first and last characters decide the format.
-        lblnResult = rHistoryData.StartsWith("[") AndAlso rHistoryData.EndsWith("]")
-
-        Return lblnResult
+        Return rHistoryData.StartsWith("[") AndAlso rHistoryData.EndsWith("]")
     End Function
 
     ''' <summary>
@@ -425,11 +421,9 @@ Public Class HistoryEntryListChanges
         If rSerializedData.IsEmpty Then
             DeletedIds = New KeyList
         Else
-            Dim lintIndex As Integer = 0
-            DeletedIds = New KeyList(rSerializedData.Values(lintIndex))
+            DeletedIds = New KeyList(rSerializedData.Values(0))
             For i = 1 To rSerializedData.Values.Count - 1
-                Dim lzRec As New HistoryEntry(New SerializedData(rSerializedData.Values(i)))
-                Add(lzRec)
+                Add(New HistoryEntry(New SerializedData(rSerializedData.Values(i))))
             Next
         End If
     End Sub

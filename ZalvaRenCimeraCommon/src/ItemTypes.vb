@@ -698,7 +698,6 @@ Public Class ItemTypes
 
     Public Function GetStatuses(ByVal rzItemTypeIDs As KeyList, ByVal rzCache As CacheBase) As StatusCollection
         Dim lzIDs As New KeyList
-        Dim lzAllStatuses As StatusCollection
         Dim lzItemType As ItemType
 
         For Each lstrTypeObjID As String In rzItemTypeIDs
@@ -708,9 +707,7 @@ Public Class ItemTypes
             lzIDs.AddIfNotPresent(lzItemType.GetStatusesInLifecycle(rzCache).StatusIDs)
         Next
 
-        lzAllStatuses = rzCache.Statuses.GetStatusesFromStatusIDs(lzIDs)
-
-        Return lzAllStatuses
+        Return rzCache.Statuses.GetStatusesFromStatusIDs(lzIDs)
 
     End Function
 

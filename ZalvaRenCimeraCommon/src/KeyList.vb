@@ -476,12 +476,10 @@ End Class
   End Sub
 
   Overloads Sub Add(ByVal rstrDelimitedList As String, ByVal rchrDelimiter As Char, ByVal rblnTrimSpaces As Boolean)
-    Dim lzItems As New Strings(rstrDelimitedList, rchrDelimiter, rblnTrimSpaces)
-    Me.Add(lzItems)
+    Me.Add(New Strings(rstrDelimitedList, rchrDelimiter, rblnTrimSpaces))
   End Sub
   Overloads Sub Add(ByVal rstrDelimitedList As String, ByVal rstrSingleDelimiterChar As String, ByVal rblnTrimSpaces As Boolean)
-    Dim lzItems As New Strings(rstrDelimitedList, rstrSingleDelimiterChar, rblnTrimSpaces)
-    Me.Add(lzItems)
+    Me.Add(New Strings(rstrDelimitedList, rstrSingleDelimiterChar, rblnTrimSpaces))
   End Sub
   ''' <summary>
   ''' ArrayList.Contains uses Equals, so the check is an exact, case-sensitive match.
@@ -517,8 +515,7 @@ End Class
   End Sub
 
   Overloads Sub AddIfNotPresent(ByVal rstrDelimitedList As String, ByVal rchrDelimiter As Char, ByVal rblnTrimSpaces As Boolean)
-    Dim lzItems As New Strings(rstrDelimitedList, rchrDelimiter, rblnTrimSpaces)
-    AddIfNotPresent(lzItems)
+    AddIfNotPresent(New Strings(rstrDelimitedList, rchrDelimiter, rblnTrimSpaces))
   End Sub
 
   Public Function Exists(ByVal rstrString As String) As Boolean
@@ -585,11 +582,9 @@ End Class
   End Function
 
   Function GetDuplicates() As List(Of String)
-    Dim lzDupItems As New List(Of String)
-    Dim lzAllList As List(Of String) = Me.ToList
     ' Each value that occurs more than once is returned once, in order of first appearance. For
     ' example, {"A","B","A","A"} gives {"A"}.
-    Return (From s In lzAllList Group s By s Into g = Group Where g.Count > 1 Select g.First).ToList
+    Return (From s In Me.ToList Group s By s Into g = Group Where g.Count > 1 Select g.First).ToList
   End Function
 
 

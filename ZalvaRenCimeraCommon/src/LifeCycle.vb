@@ -234,8 +234,7 @@
             For Each stParticipatingStatusID As String In Me.GetAllStatusIDs()
                 ' A status is never offered a transition to itself.
                 If stParticipatingStatusID = rstrFromState Then Continue For
-                Dim lct As New LifeCycleTransition(rstrFromState, stParticipatingStatusID, False)
-                rzReturnCol.Add(lct)
+                rzReturnCol.Add(New LifeCycleTransition(rstrFromState, stParticipatingStatusID, False))
             Next
         Else
             ' A current status outside this lifecycle can only move to the initial status.
@@ -258,17 +257,14 @@
     ''' lifecycle. An empty initial ID is left out.
     ''' </summary>
     Public Function GetAllStatusIDs() As KeyList
-        Dim lstStatusIDs As New KeyList
-        lstStatusIDs = mzTransitionSets.GetAllStatusIDs()
+        Dim lstStatusIDs As KeyList = mzTransitionSets.GetAllStatusIDs()
         If Me.InitialStatusObjectId <> "" Then
             lstStatusIDs.AddIfNotPresent(Me.InitialStatusObjectId)
         End If
         Return lstStatusIDs
     End Function
     Public Function GetAllStatuses(rzCache As CacheBase) As StatusCollection
-        Dim lstStatusIDs As KeyList = GetAllStatusIDs()
-        Dim zRtnStatuses As StatusCollection = rzCache.Statuses.GetStatusesFromStatusIDs(lstStatusIDs)
-        Return zRtnStatuses
+        Return rzCache.Statuses.GetStatusesFromStatusIDs(GetAllStatusIDs())
     End Function
     Public Function GetAllStatusIDs_FinalState(rzCache As CacheBase, rblnIsFinal As Boolean) As KeyList
         Return GetAllStatuses_FinalState(rzCache, rblnIsFinal).KeyList
@@ -317,8 +313,7 @@
     Private Shared Function Convert_StatusObjID_To_Text(rzCache As CacheBase, rstrStatusID As String) As String
         Dim zStatus As Common.Status = rzCache.Statuses(rstrStatusID)
         Dim strStatusDetail As String = zStatus.Name & " (" & zStatus.ObjectID & " " & zStatus.ToFlags() & ")"
-        Dim retString As String = strStatusDetail.PadRight(37)
-        Return retString
+        Return strStatusDetail.PadRight(37)
     End Function
     Public Function GetItemTypesUsingLifecycle(rzCache As CacheBase) As ItemTypeCollection
         Return rzCache.CITypes.GetItemTypesUsingLifeCycle(Me.ObjectID)

@@ -66,17 +66,13 @@ Public Class LinkCollection
 			For Each rzFld As FieldDef In redRootLink.Fields : rzFields.Add(rzFld) : Next
 			For Each rzFld As FieldDef In rzLink.Fields : rzFields.Add(rzFld) : Next
 
-			Dim rzFieldRules As New FieldRuleCollection
-			rzFieldRules = ItemType.InheritFieldRules(redRootLink.FieldRules, rzLink.FieldRules, rzFields)
+			Dim rzFieldRules As FieldRuleCollection = ItemType.InheritFieldRules(redRootLink.FieldRules, rzLink.FieldRules, rzFields)
 
-			Dim rzSections As New FormSectionCollection
-			rzSections = ItemType.InheritFormSections(redRootLink.Sections, rzLink.Sections)
+			Dim rzSections As FormSectionCollection = ItemType.InheritFormSections(redRootLink.Sections, rzLink.Sections)
 
-			Dim rzDisplayItems As New FormDisplayItemCollection
-			rzDisplayItems = ItemType.InheritDisplayItems(redRootLink.DisplayItems, rzLink.DisplayItems)
+			Dim rzDisplayItems As FormDisplayItemCollection = ItemType.InheritDisplayItems(redRootLink.DisplayItems, rzLink.DisplayItems)
 
-			Dim rzInheritedLink As New Link(rzLink, rzFields, rzFieldRules, rzSections, rzDisplayItems)
-			Return rzInheritedLink
+			Return New Link(rzLink, rzFields, rzFieldRules, rzSections, rzDisplayItems)
 		End If
 	End Function
 #End Region

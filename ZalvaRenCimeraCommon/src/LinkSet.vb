@@ -117,8 +117,7 @@ Public Class LinkSetCollection
         Return lLinkSet.CreateLink(rTargetObjectId)
     End Function
     Public Function CreateLink(ByVal rValidLinkKey As String, ByVal rTargetObjectId As String) As CILink
-        Dim lValidLinkKey As New ValidLinkKey(rValidLinkKey)
-        Return Me.CreateLink(lValidLinkKey, rTargetObjectId)
+        Return Me.CreateLink(New ValidLinkKey(rValidLinkKey), rTargetObjectId)
     End Function
     ''' <summary>
     ''' Returns Nothing when the key has no link set. A found link may be marked Deleted, so callers
@@ -129,8 +128,7 @@ Public Class LinkSetCollection
             Return Nothing
         End If
 
-        Dim lLinkSet As LinkSet = Me.Item(rValidLinkKey)
-        Return lLinkSet.FindLink(rTargetObjectId)
+        Return Me.Item(rValidLinkKey).FindLink(rTargetObjectId)
     End Function
     ''' <summary>
     ''' Returns the first link, in collection order, that is not marked Deleted. Returns Nothing if

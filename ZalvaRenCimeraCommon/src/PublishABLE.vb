@@ -150,8 +150,7 @@ Public MustInherit Class PublishableItem
     ''' own entries here.
     ''' </summary>
     Public Overridable Function GetAuditDetailsForUpdate(rzCache As CacheBase, rzOriginalItem As PublishableItem) As FieldActionsList
-        Dim lzFieldActionsList As FieldActionsList = Me.mzPublishingOptions.GetAuditDetailsForUpdate(rzCache, rzOriginalItem.PublishingOptions)
-        Return lzFieldActionsList
+        Return Me.mzPublishingOptions.GetAuditDetailsForUpdate(rzCache, rzOriginalItem.PublishingOptions)
     End Function
 
 #End Region

@@ -239,12 +239,11 @@ Public Class CQLTokenizer
                         mzPos.Char += 1
                     Loop
                     Dim TokenString As String = zTokenSB.ToString
-                    Dim TokenUCString As String = TokenString.ToUpper
 
                     ' Keywords match in any case, while an ordinary word keeps its original
                     ' case. NOTIN, INLIKE, ISNULL and ISNOTNULL are single words, so "NOT IN"
                     ' yields a NOT token followed by an IN token.
-                    Select Case TokenUCString
+                    Select Case TokenString.ToUpper
                         Case "FIND"
                             zPT = New parserToken_FIND(zPosStart)
                         Case "WHERE"

@@ -138,9 +138,8 @@ Public MustInherit Class SerializableKeyedCollectionBase
 
         ' if the serialized objects don't have the same number of items
         ' then it is not this object
-        Dim _intCount As Integer = Count
         ' A count mismatch is a quick exit before any item is serialized.
-        If _intCount <> other.Count Then Return False
+        If Count <> other.Count Then Return False
 
         ' don't care about order to make sure that all items are equal
         ' put all serialized objects together for comparison sake...order doesn't matter
@@ -178,10 +177,9 @@ Public MustInherit Class SerializableKeyedCollectionBase
 
         ' if the serialized objects don't have the same number of items
         ' then it is not this object
-        Dim _intCount As Integer = Count
         ' When checkOrder is False this overload compares items only, the same as Equals(other).
         ' When it is True, keys are compared as well.
-        If _intCount <> other.Count Then Return False
+        If Count <> other.Count Then Return False
 
         ' if not checking order, then just compare list
         If Not checkOrder Then Return Equals(other)

@@ -98,8 +98,7 @@ Public MustInherit Class SerializableTypedArrayList
 
         ' if the serialized objects don't have the same number of items
         ' then it is not this object
-        Dim _intCount As Integer = Count
-        If _intCount <> other.Count Then Return False
+        If Count <> other.Count Then Return False
 
         ' don't care about order to make sure that all items are equal
         ' put all serialized objects together for comparison sake...order doesn't matter

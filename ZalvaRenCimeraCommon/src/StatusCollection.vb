@@ -54,8 +54,7 @@ Imports System.Runtime.Serialization
     Public Function GetStatusNames(rzStatusIDs As KeyList) As Strings
         Dim retStrings As New Strings
         For Each strStatusID As String In rzStatusIDs
-            Dim rzStatus As Status = Me.Item(strStatusID)
-            retStrings.Add(rzStatus.Name)
+            retStrings.Add(Me.Item(strStatusID).Name)
         Next
         Return retStrings
     End Function

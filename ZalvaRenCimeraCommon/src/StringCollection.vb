@@ -49,8 +49,7 @@ Public Class StringCollection
     ''' Add a string to the list
     ''' </summary>
     Public Overloads Sub Add(ByVal rstrString As String, ByVal rstrKey As String)
-        Dim _rzKSV As New KeyValuePair(rstrKey, rstrString)
-        Add(_rzKSV)
+        Add(New KeyValuePair(rstrKey, rstrString))
     End Sub
 
     ''' <summary>
@@ -66,8 +65,7 @@ Public Class StringCollection
     ''' Replaces an existing key or adds the string if the key is not used 
     ''' </summary>
     Public Overloads Sub AddReplace(ByVal rstrString As String, ByVal rstrKey As String)
-        Dim _rzKSV As New KeyValuePair(rstrKey, rstrString)
-        AddReplace(_rzKSV)
+        AddReplace(New KeyValuePair(rstrKey, rstrString))
     End Sub
 
     ''' <summary>
@@ -105,8 +103,7 @@ Public Class StringCollection
     ''' </summary>
     Public ReadOnly Property KeyValue(rintIndex As Integer) As KeyValuePair
         Get
-            Dim _rzKSV As KeyValuePair = DirectCast(MyBase.Item(rintIndex), KeyValuePair)
-            Return _rzKSV
+            Return DirectCast(MyBase.Item(rintIndex), KeyValuePair)
         End Get
     End Property
 

@@ -341,8 +341,7 @@ Public Class TextFilter
                     If pcwcBuffer > 0 AndAlso lzBuffer.Length > 0 Then
                         ' Appends only the characters GetText reported, capped at the
                         ' builder's length.
-                        Dim text As String = lzBuffer.ToString(0, Math.Min(pcwcBuffer, lzBuffer.Length))
-                        lzInfo.Append(text)
+                        lzInfo.Append(lzBuffer.ToString(0, Math.Min(pcwcBuffer, lzBuffer.Length)))
                     End If
                 Loop
             End If

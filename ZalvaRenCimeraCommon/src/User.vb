@@ -235,8 +235,7 @@ Public Class GroupCollection
             For Each lstrFieldID As String In lzFieldIDs
                 ' One condition per field, ORed together, so a value in any single group field
                 ' is enough.
-                Dim lzQC As QueryCondition = New QueryCondition(lstrFieldID, QueryCondition.QueryOperator.eINLIKE, lzfieldValues)
-                lzQueryORFieldIDs.QueryBlocks.Add(lzQC)
+                lzQueryORFieldIDs.QueryBlocks.Add(New QueryCondition(lstrFieldID, QueryCondition.QueryOperator.eINLIKE, lzfieldValues))
             Next
 
             'if we have an item type, then we need the CITYPE =

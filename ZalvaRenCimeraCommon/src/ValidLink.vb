@@ -257,11 +257,9 @@ Public Class ValidLink
     End Function
 
     Public Function GetAllTypeIDsParts1and2() As KeyList
-        Dim zKL As New KeyList
-        ' zKL is replaced by Part1's list, so the KeyList created above is not used. Part1 IDs
-        ' come first, then Part2 IDs not already present. For NonDirectional this equals
+        ' Part1 IDs come first, then Part2 IDs not already present. For NonDirectional this equals
         ' Part1's list.
-        zKL = GetAllTypeIDsPart1()
+        Dim zKL As KeyList = GetAllTypeIDsPart1()
         For Each strCITypeID As String In GetAllTypeIDsPart2()
             If Not zKL.Contains(strCITypeID) Then
                 zKL.Add(strCITypeID)

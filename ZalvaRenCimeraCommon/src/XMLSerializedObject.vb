@@ -64,12 +64,9 @@ Public Class XMLSerializedObject
   Public Function GetSerializedObjects() As XMLSerializedObjectList
     Dim lzList As New XMLSerializedObjectList
 
-    Dim lzList2 As Xml.XmlNodeList
-
     ' A wrapped node with no children gives an empty list.
     If mzNode.ChildNodes.Count > 0 Then
-      lzList2 = mzNode.SelectSingleNode("SO/Values").ChildNodes
-      For Each lzNode As Xml.XmlNode In lzList2
+      For Each lzNode As Xml.XmlNode In mzNode.SelectSingleNode("SO/Values").ChildNodes
         lzList.Add(New XMLSerializedObject(lzNode))
       Next
     End If
@@ -112,9 +109,7 @@ Public Class XMLSerializedObject
       Dim lzNode As Xml.XmlNode
       lzNode = mzNode.SelectSingleNode("SO/Values")
       If lzNode IsNot Nothing Then
-        Dim lzNodeList As Xml.XmlNodeList
-        lzNodeList = lzNode.ChildNodes
-        For Each lzChildNode As Xml.XmlNode In lzNodeList
+        For Each lzChildNode As Xml.XmlNode In lzNode.ChildNodes
           lzStrings.Add(lzChildNode.InnerText)
         Next
       End If
