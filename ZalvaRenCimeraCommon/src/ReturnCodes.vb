@@ -23,10 +23,6 @@ Public Enum eReturnCodes
     Warning = 4
 End Enum
 
-Public Enum LogEventType
-    Warning_ = 4
-End Enum
-
 ''' <summary>
 ''' Failure is the access-denied level: only codes above it are errors that end the caller.
 ''' </summary>

@@ -1,6 +1,6 @@
 Imports System.IO
 Imports Lucene.Net.Analysis
-Imports Lucene.Net.Analysis.Tokenattributes
+Imports Lucene.Net.Analysis.TokenAttributes
 Imports Lucene.Net.Util
 
 ''' <summary>
