@@ -146,9 +146,9 @@ Public Class DBSchema
 	Public Function ToXML() As XmlDocument
 
 		'	Export the schema object as a string
-		Dim zTextWriter_TempFile As String = FileOperations.GetTempFileName("xml")
-		Dim zStringBuilder As String
-		Using zXmlTextWriter As XmlTextWriter = New XmlTextWriter(zTextWriter_TempFile, System.Text.Encoding.UTF8)
+		Dim strTempFilePath As String = FileOperations.GetTempFileName("xml")
+		Dim strSchemaXML As String
+		Using zXmlTextWriter As XmlTextWriter = New XmlTextWriter(strTempFilePath, System.Text.Encoding.UTF8)
 			zXmlTextWriter.Formatting = Formatting.Indented
 
 			zXmlTextWriter.WriteStartElement("Schema")
@@ -163,12 +163,12 @@ Public Class DBSchema
 			zXmlTextWriter.Close()
 		End Using
 
-		zStringBuilder = ZalvaRen.Utilities.FileOperations.File_To_String(zTextWriter_TempFile)
-		File.Delete(zTextWriter_TempFile)
+		strSchemaXML = ZalvaRen.Utilities.FileOperations.File_To_String(strTempFilePath)
+		File.Delete(strTempFilePath)
 
 		'	Load the string in a new XML Document and return it
 		Dim zSchemaXMLDoc As New XmlDocument
-		zSchemaXMLDoc.LoadXml(zStringBuilder)
+		zSchemaXMLDoc.LoadXml(strSchemaXML)
 		Return zSchemaXMLDoc
 
 	End Function

@@ -83,7 +83,6 @@ Public Class DataloadRowValueField
         Else
             zzFieldDef = rItemType.CIFields.FindByNameOrId(rNameOrId)
         End If
-        Dim zzSCFD = rItemType.CIFields.FindByNameOrId(rNameOrId)
         If zzFieldDef Is Nothing Then
             Throw New DataloadInvalidDataException(String.Format("Field '{0}' does not exist on Item Type {1}", rNameOrId, rItemType.Name))
         End If
@@ -154,9 +153,9 @@ Public Class DataloadRowValueField
 
                     Dim zzUser = rCache.Users.FindByNameOrUseridOrId(zzValues(1))
                     If zzUser Is Nothing Then Throw New DataloadInvalidDataException(String.Format("Invalid User specified '{0}'", zzValues(1)))
-                    Dim zzstrGideKey = String.Format("{0}/{1}", zzGroup.ObjectID, zzUser.ObjectID)
-                    If Not rGroupsAndUsersList.Exists(zzstrGideKey) Then Throw New DataloadInvalidDataException(String.Format("User '{0}' is not a member of group '{1}'", zzValues(1), zzValues(0)))
-                    Return zzstrGideKey
+                    Dim zzstrGroupUserKey = String.Format("{0}/{1}", zzGroup.ObjectID, zzUser.ObjectID)
+                    If Not rGroupsAndUsersList.Exists(zzstrGroupUserKey) Then Throw New DataloadInvalidDataException(String.Format("User '{0}' is not a member of group '{1}'", zzValues(1), zzValues(0)))
+                    Return zzstrGroupUserKey
                 End If
             Case FieldDef.FieldType.Date
                 ' CDate parses the raw value using the current culture; an unparsable value

@@ -416,11 +416,11 @@ Option Strict On
 
     Dim lstrText As New System.Text.StringBuilder
     '   Assume we are not within quotes.
-    Dim llngInQuote As Boolean = False
+    Dim lblnInQuote As Boolean = False
     '   Assume we are not within a comment
-    Dim llngInComment As Boolean = False
+    Dim lblnInComment As Boolean = False
     '   Assume we are not within a block comment.
-    Dim llngInBlockComment As Boolean = False
+    Dim lblnInBlockComment As Boolean = False
     '   Loop through the text character by character
     '   looking for quotes and comments, copying over only
     '   the text not inside comments, and being mindful of
@@ -433,27 +433,27 @@ Option Strict On
       If lstrWorkSql.Substring(lintIndex, 2) = vbCrLf Then
         ' Only a CR LF pair ends a line comment, and a bare LF does not. The pair itself is then
         ' copied, so line breaks survive.
-        llngInComment = False
+        lblnInComment = False
       End If
-      If Not llngInComment Then
-        If llngInBlockComment Then
+      If Not lblnInComment Then
+        If lblnInBlockComment Then
           '   Check if this is the end of the block comment.
           If lstrWorkSql.Substring(lintIndex, 2) = "*/" Then
-            llngInBlockComment = False
+            lblnInBlockComment = False
             lintIndex += 1 ' Move past the terminating slash.
           End If
         Else
-          If llngInQuote Then
+          If lblnInQuote Then
             '   Check if this is the end of the quote.
             If lstrWorkSql.Substring(lintIndex, 1) = "'" Then
               ' A doubled quote closes and at once reopens the quote. So in 'it''s -- x' the
               ' text stays quoted and the dashes are kept.
-              llngInQuote = False
+              lblnInQuote = False
             End If
           Else
             '   Check if this is the start of a single line comment.
             If lstrWorkSql.Substring(lintIndex, 2) = "--" Then
-              llngInComment = True
+              lblnInComment = True
               ' The dashes are not copied, and everything up to the next CR LF is dropped. An
               ' unclosed block comment likewise drops the rest of the text.
               lintIndex += 1 ' Move past the second dash.
@@ -461,13 +461,13 @@ Option Strict On
             End If
             '   Check if this is the start of a block comment.
             If lstrWorkSql.Substring(lintIndex, 2) = "/*" Then
-              llngInBlockComment = True
+              lblnInBlockComment = True
               lintIndex += 1 ' Move past the astrisk.
               Continue For ' Back to the For statement
             End If
             '   Check if this is the start of a quote.
             If lstrWorkSql.Substring(lintIndex, 1) = "'" Then
-              llngInQuote = True
+              lblnInQuote = True
             End If
           End If
           '   Add the current character to our output text since it is not

@@ -172,20 +172,20 @@ Public Class FieldData
     ''' <param name="rstrValue">The value to format</param>
     ''' <param name="rstrFieldObjectID">The ID of the fld we are formatting</param>
     Public Shared Function ValueFormattedforExpressions(rstrValue As String, rstrFieldObjectID As String) As String
-        Dim rstrTemp As String
-        rstrTemp = rstrValue
-        rstrTemp = rstrTemp.Replace("'", "\'")
+        Dim lstrEscapedValue As String
+        lstrEscapedValue = rstrValue
+        lstrEscapedValue = lstrEscapedValue.Replace("'", "\'")
         Select Case FieldDef.GetFieldFormat(rstrFieldObjectID)
             Case FieldDef.FieldFormat.Alphanumeric
-                Return "'" + rstrTemp + "'"
+                Return "'" + lstrEscapedValue + "'"
             Case FieldDef.FieldFormat.Float, FieldDef.FieldFormat.Integer
                 If rstrValue = "" Then
                     Return "0"
                 Else
-                    Return rstrTemp
+                    Return lstrEscapedValue
                 End If
             Case FieldDef.FieldFormat.Boolean
-                Select Case GeneralCimeraFunctions.CTriState(rstrTemp)
+                Select Case GeneralCimeraFunctions.CTriState(lstrEscapedValue)
                     Case ge_TriState.eTrue
                         Return ("'TRUE'")
                     Case ge_TriState.eFalse
@@ -196,9 +196,9 @@ Public Class FieldData
                         Return ("''")
                 End Select
             Case FieldDef.FieldFormat.UserOpt, FieldDef.FieldFormat.Option, FieldDef.FieldFormat.Group_Option, FieldDef.FieldFormat.User
-                Return "'" + rstrTemp + "'"
+                Return "'" + lstrEscapedValue + "'"
             Case Else
-                Return "'" + rstrTemp + "'"
+                Return "'" + lstrEscapedValue + "'"
         End Select
     End Function
 

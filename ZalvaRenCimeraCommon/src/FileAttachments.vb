@@ -111,22 +111,22 @@ Public Class FileAttachmentCollection
     ''' </summary>
     Public Sub GetAudit(ByVal rzFieldActions As FieldActionsList, ByVal rstrFieldName As String, ByVal rzNewAttachments As FileAttachmentCollection)
 
-        Dim lzNewAttachments As FileAttachmentsEntry
+        Dim lzOldAttachment As FileAttachmentsEntry
 
-        For Each lzNewAttachments In Me
-            If rzNewAttachments.Exists(lzNewAttachments.ItemLibraryID) Then
+        For Each lzOldAttachment In Me
+            If rzNewAttachments.Exists(lzOldAttachment.ItemLibraryID) Then
                 'Delta
-                If Not lzNewAttachments.IsEqual(rzNewAttachments.Item(lzNewAttachments.ItemLibraryID)) Then
+                If Not lzOldAttachment.IsEqual(rzNewAttachments.Item(lzOldAttachment.ItemLibraryID)) Then
                     'If the timestamp is different than add a DELTA action (update) if oterwise nothing
-                    rzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.eDelta, rstrFieldName, lzNewAttachments.ToString, rzNewAttachments.Item(lzNewAttachments.ItemLibraryID).ToString))
+                    rzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.eDelta, rstrFieldName, lzOldAttachment.ToString, rzNewAttachments.Item(lzOldAttachment.ItemLibraryID).ToString))
                 End If
                 ' Matched entries are removed from the caller's rzNewAttachments, so on return
                 ' it holds only the added ones.
-                rzNewAttachments.Remove(lzNewAttachments.ItemLibraryID)
+                rzNewAttachments.Remove(lzOldAttachment.ItemLibraryID)
             Else
-                rzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.eDelta, rstrFieldName, lzNewAttachments.ToString, ""))
+                rzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.eDelta, rstrFieldName, lzOldAttachment.ToString, ""))
             End If
-        Next lzNewAttachments
+        Next lzOldAttachment
 
         ' Whatever was not matched above exists only in the new collection, so it is reported
         ' as added.

@@ -293,23 +293,23 @@ Public Class FormSection : Implements ICimeraSerializable, ICimeraSerializableXM
 
 
     ' Supplies $MODE$ and $ITEM-TYPE-HAS-PARENT$ so expressions that use them can be checked.
-    Dim rSymbols As StringCollection = New StringCollection()
-    rSymbols.Add("CREATE", "$MODE$")
-    rSymbols.Add("TRUE", "$ITEM-TYPE-HAS-PARENT$")
+    Dim lzSymbolicValues As StringCollection = New StringCollection()
+    lzSymbolicValues.Add("CREATE", "$MODE$")
+    lzSymbolicValues.Add("TRUE", "$ITEM-TYPE-HAS-PARENT$")
 
     ' Expressions are checked as the cache's USR:$ADMIN user. The evaluator is disposed after the
     ' checks.
-    Using rEx As ExpressionEvaluator = New ExpressionEvaluator(rzCache.CimeraDb.WorkingCalendar, rzCache.Users("USR:$ADMIN"), rSymbols)
-      s = FieldRule.ValidateMandatoryExpression(Me.MandatoryExpression, Me.ID, rEx, rzFieldDefs)
+    Using lzEvaluator As ExpressionEvaluator = New ExpressionEvaluator(rzCache.CimeraDb.WorkingCalendar, rzCache.Users("USR:$ADMIN"), lzSymbolicValues)
+      s = FieldRule.ValidateMandatoryExpression(Me.MandatoryExpression, Me.ID, lzEvaluator, rzFieldDefs)
       If s <> "" Then rzCacheMsgs.AddError("Section '" & Name & "' (" & ID & "): " & s)
 
-      s = FieldRule.ValidateReadOnlyExpression(Me.ReadOnlyExpression, Me.ID, rEx, rzFieldDefs)
+      s = FieldRule.ValidateReadOnlyExpression(Me.ReadOnlyExpression, Me.ID, lzEvaluator, rzFieldDefs)
       If s <> "" Then rzCacheMsgs.AddError("Section '" & Name & "' (" & ID & "): " & s)
 
-      s = FormSection.ValidateHideFromDisplayItemExpression(Me.HideFromDisplayItemExpression, Me.ID, rEx, rzFieldDefs)
+      s = FormSection.ValidateHideFromDisplayItemExpression(Me.HideFromDisplayItemExpression, Me.ID, lzEvaluator, rzFieldDefs)
       If s <> "" Then rzCacheMsgs.AddError("Section '" & Name & "' (" & ID & "): " & s)
 
-      s =Thresholds.ValidateThresholds(Nothing, rEx, rzFieldDefs)
+      s =Thresholds.ValidateThresholds(Nothing, lzEvaluator, rzFieldDefs)
     End Using
   End Sub
 
