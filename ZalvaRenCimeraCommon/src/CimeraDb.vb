@@ -662,26 +662,17 @@ Public Class CimeraObjects
 	End Function
 
 	''' <summary>
-	''' The collection seen through the base class, whose Item the typed Items below wrap.
-	''' </summary>
-	Private ReadOnly Property InnerCollection As KeyedCollectionBase
-		Get
-			Return Me
-		End Get
-	End Property
-
-	''' <summary>
 	''' Lookup by ObjectID; the Integer overload below looks up by position.
 	''' </summary>
 	Default Public Overloads ReadOnly Property Item(ByVal rstrObjID As String) As CimeraObject
 		Get
-			Return CType(Me.InnerCollection.Item(rstrObjID), CimeraObject)
+			Return CType(MyBase.Item(rstrObjID), CimeraObject)
 		End Get
 	End Property
 
 	Default Public Overloads ReadOnly Property Item(ByVal rintIndex As Integer) As CimeraObject
 		Get
-			Return CType(Me.InnerCollection.Item(rintIndex), CimeraObject)
+			Return CType(MyBase.Item(rintIndex), CimeraObject)
 		End Get
 	End Property
 End Class

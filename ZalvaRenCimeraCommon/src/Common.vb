@@ -3,7 +3,6 @@ Option Explicit On
 
 Imports System.IO
 Imports System.Security.Cryptography
-Imports ZalvaRenUtilities
 Imports System.Runtime.Serialization
 Imports System.Text
 

@@ -482,11 +482,3 @@ Option Strict On
   End Function
 
 End Class ' ExternalDataSource Class
-
-''' <summary>
-''' The reconcile options under the names the server uses; the values are those of
-''' ExternalDataSource.ReconcileOptions.
-''' </summary>
-<Flags()> Public Enum ExternalDataSourceOptions
-  CreateIfMissing = ExternalDataSource.ReconcileOptions.eAddIfNotPresent
-End Enum

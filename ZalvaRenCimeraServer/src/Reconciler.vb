@@ -196,7 +196,7 @@ Public Class Reconciler
 
             ' The bucket column is needed only when missing items may be created, because GetNewCI
             ' takes the bucket from it. Updates never read it.
-            If BucketColIdx < 0 AndAlso (mExtDataSrc.Options And ExternalDataSourceOptions.CreateIfMissing) > 0 Then
+            If BucketColIdx < 0 AndAlso (mExtDataSrc.Options And ExternalDataSource.ReconcileOptions.eAddIfNotPresent) > 0 Then
                 Return rErr.AddError(CimeraServerError.CIS147())
             End If
 
@@ -433,7 +433,7 @@ Public Class Reconciler
                                 ctItemsNoChange += 1
                             End If
 
-                        ElseIf ((mExtDataSrc.Options And ExternalDataSourceOptions.CreateIfMissing) > 0) Then
+                        ElseIf ((mExtDataSrc.Options And ExternalDataSource.ReconcileOptions.eAddIfNotPresent) > 0) Then
 
                             '--------------------------------------------------
                             ' Create the item, if required
