@@ -551,7 +551,6 @@ Public Class FormDisplayItem
             rzCacheMsgs.AddError(lstrMsgDisplayItem & "Pixels Before Control is 'inherit' but there is nothing to inherit from")
         End If
 
-        ' [EVENT - 364] - reduce max label width from 9999 to 999
         If Me.LabelWidth < -2 OrElse Me.LabelWidth = -1 OrElse Me.LabelWidth > 999 Then
             rzCacheMsgs.AddError(lstrMsgDisplayItem & "Label Width must be -2 (use default value) or in the range 0 - 999")
         End If
