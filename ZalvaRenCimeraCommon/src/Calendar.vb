@@ -98,7 +98,7 @@ Public Class Calendar
         Next
 
         ' Entries are joined one per line with CRLF.
-        Return rzStrings.ToString("" & vbCrLf & "")
+        Return rzStrings.ToString(vbCrLf)
 
 
     End Function

@@ -270,9 +270,9 @@ End Structure
     ''' Never null; the date part is dropped.
     ''' </summary>
     Public Sub New(rdteTime As Date)
-        mintHours = CInt(rdteTime.Hour)
-        mintMinutes = CInt(rdteTime.Minute)
-        mintSeconds = CInt(rdteTime.Second)
+        mintHours = rdteTime.Hour
+        mintMinutes = rdteTime.Minute
+        mintSeconds = rdteTime.Second
         SetIsNull(False)
     End Sub
 

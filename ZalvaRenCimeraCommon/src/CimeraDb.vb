@@ -412,7 +412,7 @@ Imports System.Runtime.Serialization
 	''' read by the SerializedObject constructor. Reordering breaks objects serialized earlier.
 	''' </summary>
 	Public Function SerializeObject() As SerializedObject Implements ICimeraSerializable.SerializeObject
-		Return New SerializedObject(Me.GetType.Name, CType(Nothing, SerializedObject), mstrDBID, mzMainDbInfo, mzReportingDbInfo, mstrItemLibrary, mstrSchedulerUserID, mblnEnabled, mblnIndexEnabled, mstrIndexDir, mstrPluginsMasterDir, mstrDescription, mzWorkingCalendar, mblnReportingDbEnabled, mstrWebUrl)
+		Return New SerializedObject(Me.GetType.Name, Nothing, mstrDBID, mzMainDbInfo, mzReportingDbInfo, mstrItemLibrary, mstrSchedulerUserID, mblnEnabled, mblnIndexEnabled, mstrIndexDir, mstrPluginsMasterDir, mstrDescription, mzWorkingCalendar, mblnReportingDbEnabled, mstrWebUrl)
 	End Function
 
 	Public Overrides Function ToString() As String

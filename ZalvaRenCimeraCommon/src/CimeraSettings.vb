@@ -72,9 +72,8 @@ Public Class CimeraSettings
       ' Only XmlException is caught here, so other load failures reach the caller.
       lxmlDoc.Load(lstrPath)
     Catch ex As XmlException
-      Dim lxmlEx As XmlException = CType(ex, XmlException)
       ' Xml syntax exception
-      Return rzErr.AddError(CimeraError.CIM105(lstrPath, lxmlEx))
+      Return rzErr.AddError(CimeraError.CIM105(lstrPath, ex))
     End Try
 
     ' The path is absolute, so the root element must be Settings or no settings are read.

@@ -620,9 +620,9 @@ Public Class FieldActionsList
 
 	Private Shared Function FormatBooleanValue(rstrValue As String) As String
 		Select Case rstrValue
-			Case CStr(0)
+			Case "0"
 				Return "False"
-			Case CStr(1)
+			Case "1"
 				Return "True"
 			Case Else
 				Return ""

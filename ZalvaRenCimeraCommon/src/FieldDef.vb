@@ -1136,8 +1136,7 @@ Public Class FieldDef : Implements ICimeraSerializable, ICimeraSerializableXML
 					' Besides the length limit, only the three listed item object id kinds are
 					' accepted.
 					If rstrValue.Length > 255 Then Return "Value is greater than maximum length of 255 characters"
-					Dim tCiObjType = CIObject.GetCIObjType(rstrValue)
-					Select Case tCiObjType
+					Select Case CIObject.GetCIObjType(rstrValue)
 						Case CIObject.CIObjectType.CIIVersion, CIObject.CIObjectType.CIIId, CIObject.CIObjectType.CIVersion
 							Return ""
 						Case Else

@@ -15,15 +15,13 @@ Public Class FieldDefCollection
     ''' </summary>
     Public Sub New(ByVal rFieldDefs1 As FieldDefCollection, ByVal rFieldDefs2 As FieldDefCollection)
         Me.New()
-        Dim rzOtherColl As FieldDefCollection = rFieldDefs1
-        Dim rzOtherCollB As FieldDefCollection = rFieldDefs2
         Dim rzFieldDef1, rzFieldDef2 As FieldDef
 
-        For Each rzFieldDef1 In rzOtherColl
+        For Each rzFieldDef1 In rFieldDefs1
             Me.Add(rzFieldDef1)
         Next
 
-        For Each rzFieldDef2 In rzOtherCollB
+        For Each rzFieldDef2 In rFieldDefs2
             If Not Me.Exists(rzFieldDef2.ID) Then
                 'Duplicate names are possible so we need to test by ID first
                 Me.Add(rzFieldDef2)
@@ -144,10 +142,8 @@ Public Class FieldDefCollection
     ''' </summary>
     Public Sub CacheValidation(ByVal rzCache As CacheBase, rzRawFieldDefs As FieldDefCollection, ByVal reCIVersionLink As ge_BasicObjectType, ByVal rzItemTypeBeingValidated As ItemType, ByVal rzLinkBeingValidated As Link, ByVal rzCacheMsgs As CacheValidationMessages)
         Dim rzField As FieldDef
-        Dim reCIVersionLinkTemp As ge_BasicObjectType
         For Each rzField In rzRawFieldDefs
-            reCIVersionLinkTemp = reCIVersionLink
-            Select Case reCIVersionLinkTemp
+            Select Case reCIVersionLink
                 Case ge_BasicObjectType.CI
                     ' The type being validated is passed as an exclusion list, so its own use of
                     ' the ID is not reported as a clash.

@@ -540,7 +540,7 @@ Public Class FieldRule
                 End Select
 
             Case FieldDef.FieldType.YesNo
-                Dim truefalse As Boolean = CBool(False)
+                Dim truefalse As Boolean = False
                 Try
                     ' CBool also accepts numeric text, so "0" and "1" pass as well as True and
                     ' False.

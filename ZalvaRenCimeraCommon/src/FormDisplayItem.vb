@@ -1333,7 +1333,7 @@ Public Class FormDisplayItem
         If lstrFormat <> "" Then
             ' ",No" is appended so a format with one value still has a 'false' entry. "On,Off"
             ' gives On/Off. "Y" gives Y/No. An undecided value always shows as an empty string.
-            lastrYesNo = CStr(lstrFormat & ",No").Split(","c)
+            lastrYesNo = (lstrFormat & ",No").Split(","c)
         End If
 
         ' Values that CTriState cannot map to a known state end in an ArgumentException.
@@ -1352,12 +1352,12 @@ Public Class FormDisplayItem
     Public Shared Function GetFieldValueFormatted_History(ByVal rstrFieldValue As String) As String
         If rstrFieldValue = "" Then Return ""
 
-        Return CType(New HistoryEntryList(rstrFieldValue), HistoryEntryList).ToFormattedString(HistoryEntry.FormatStyle.Export)
+        Return New HistoryEntryList(rstrFieldValue).ToFormattedString(HistoryEntry.FormatStyle.Export)
     End Function
     Public Shared Function GetFieldValueFormattedHTML_History(ByVal rstrFieldValue As String) As String
         If rstrFieldValue = "" Then Return ""
 
-        Return CType(New HistoryEntryList(rstrFieldValue), HistoryEntryList).ToFormattedString(HistoryEntry.FormatStyle.Html)
+        Return New HistoryEntryList(rstrFieldValue).ToFormattedString(HistoryEntry.FormatStyle.Html)
     End Function
     Public Shared Function GetFieldValueFormatted_Attachments(ByVal rstrFieldValue As String) As String
         If rstrFieldValue = "" Then Return ""

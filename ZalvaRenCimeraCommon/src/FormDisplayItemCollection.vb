@@ -83,8 +83,7 @@ Public Class FormDisplayItemCollection
             If lDisplayItem.DisplaysAValidLink Then
                 ' Several items can map to the same ValidLinkKey Id, so duplicates are dropped
                 ' here. The key list below keeps one ObjectID per item instead.
-                Dim lstrLDOID As String = New ValidLinkKey(lDisplayItem.ObjectID).Id
-                lList.AddIfNotPresent(lstrLDOID)
+                lList.AddIfNotPresent(New ValidLinkKey(lDisplayItem.ObjectID).Id)
             End If
         Next
         Return lList

@@ -189,9 +189,7 @@ Public Class FormSectionCollection
         If Not rzDisplayItems.Exists(rstrFieldID) Then Return FormSection.NewSkeleton(rstrFieldID)
 
         Dim rstrSectionID As String = rzDisplayItems.Item(rstrFieldID).SectionID
-        Dim rzFormSection As FormSection = rzFormSections.Item(rstrSectionID)
-
-        Return rzFormSection
+        Return rzFormSections.Item(rstrSectionID)
     End Function
 
 #End Region
