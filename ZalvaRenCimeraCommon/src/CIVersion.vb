@@ -297,7 +297,7 @@ Public Class CIVersion
     ''' spec is empty, gives "ABC-".
     ''' </summary>
     Public Overrides Function ToString() As String
-        Return Me.mstrCIObjSpec & "-" & Me.mstrCIVObjSpec
+        Return Me.mstrCIObjSpec & VERSION_DELIMITER & Me.mstrCIVObjSpec
     End Function
 
 

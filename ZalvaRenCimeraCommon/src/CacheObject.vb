@@ -127,7 +127,7 @@ Public MustInherit Class CacheObject
    ''' </summary>
    Public Shared Function IsObjectIdValid(rstrObjId As String, rstrAllowedObjectIdPrefix As String) As Boolean
       '  Check input ObjId length
-      If rstrObjId.Length > MAX_NAME_LENGTH Then
+      If rstrObjId.Length > MAX_OBJECT_ID_LENGTH Then
          Return False
       End If
 
@@ -243,7 +243,7 @@ Public MustInherit Class CacheObject
          Return "Object ID '" & rstrObjId & "' is less than " & (rstrAllowedObjectIdPrefix.Length + 2) & " characters long"
 
       ElseIf Not IsObjectIdValid(rstrObjId, rstrAllowedObjectIdPrefix) Then
-         Return "Object ID '" & rstrObjId & "' has invalid format or exceeds " & CacheObject.MAX_NAME_LENGTH & " characters"
+         Return "Object ID '" & rstrObjId & "' has invalid format or exceeds " & CimeraObject.MAX_OBJECT_ID_LENGTH & " characters"
 
       Else
          Return "" '  Valid ObjectId

@@ -56,7 +56,7 @@ Public Class CacheValidationMessages
       mMessages.Add(rzMessage)
       ' Math.Max keeps the code from dropping, so an error followed by a warning still leaves
       ' 8.
-      mintMaxRc = Math.Max(mintMaxRc, 8)
+      mintMaxRc = Math.Max(mintMaxRc, HighestMessageSeverity.Error)
       Return rzMessage
    End Function
 
@@ -75,7 +75,7 @@ Public Class CacheValidationMessages
    Public Function AddWarning(rstrMessage As String) As CacheValidationMessage
       Dim rzMessage As New CacheValidationMessage(CacheValidationMessage.MessageSeverity.Warning, rstrMessage)
       mMessages.Add(rzMessage)
-      mintMaxRc = Math.Max(mintMaxRc, 4)
+      mintMaxRc = Math.Max(mintMaxRc, HighestMessageSeverity.Warning)
       Return rzMessage
    End Function
 

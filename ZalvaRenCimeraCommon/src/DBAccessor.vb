@@ -250,7 +250,7 @@ Public Class DBAccessor 'DO NOT MAKE INHERITABLE
                 miDBTransaction.Rollback()
                 miDBTransaction = Nothing
                 rzErr.AddError(CimeraError.CIM032())
-                lintRC = 4
+                lintRC = ErrorHandling.RC_Warning
             End If
             If miDBConnection IsNot Nothing Then
                 ' Close comes before Dispose, and the field is cleared so that the next

@@ -407,7 +407,7 @@ Public Class FieldDef : Implements ICimeraSerializable, ICimeraSerializableXML
 	Public Shared Function ValidateId(rstrId As String) As String
 		If Not rstrId.ToUpper.StartsWith("FLD:") Then Return "Field Id, '" & rstrId & "', does not begin with FLD:"
 		If rstrId.Length < 6 Then Return "Field Id, '" & rstrId & "', must be at least 6 characters long."
-		If Not rstrId.IsValidCimeraObjectId Then Return "Field Id '" & rstrId & "' is invalid format or exceeds " & MAX_FIELD_NAME_LENGTH & " characters"
+		If Not rstrId.IsValidCimeraObjectId Then Return "Field Id '" & rstrId & "' is invalid format or exceeds " & CimeraObject.MAX_OBJECT_ID_LENGTH & " characters"
 		Return ""
 	End Function
 
@@ -419,7 +419,7 @@ Public Class FieldDef : Implements ICimeraSerializable, ICimeraSerializableXML
 		If rstrName = "" Then Return "No name specified"
 		If rstrName.Length > MAX_FIELD_NAME_LENGTH Then Return "Name '" & rstrName & "' exceeds " & MAX_FIELD_NAME_LENGTH & " characters."
 		For Each chTest As Char In rstrName.ToUpper.ToCharArray
-			If Not VALID_FIELD_NAME_CHARS.Contains(chTest) Then Return "Name '" & rstrName & "' contains illegal characters. Allowed characters are A-Z, 0-9, space, $@_#-"
+			If Not VALID_FIELD_NAME_CHARS.Contains(chTest) Then Return "Name '" & rstrName & "' contains illegal characters. Allowed characters are " & VALID_FIELD_NAME_CHARS_USER
 		Next
 		Return ""
 	End Function
