@@ -80,7 +80,6 @@ Public MustInherit Class CIObject
         <Description("Item Version")> Version = CIVersion
         <Description("Non-Versionable Item OR Stem")> StemOrBase = CI
         <Description("Non-Versionable Item OR Stem")> CIUniqueID = CI
-        <Description("Non-Versionable Item OR Stem")> ass = CI
         AnyObject = NonVersionableCI Or VersionableCIStem Or CIVersion
         CIView = AnyObject
         Item = AnyObject

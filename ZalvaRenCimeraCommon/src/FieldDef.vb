@@ -1137,7 +1137,7 @@ Public Class FieldDef : Implements ICimeraSerializable, ICimeraSerializableXML
 					' accepted.
 					If rstrValue.Length > 255 Then Return "Value is greater than maximum length of 255 characters"
 					Select Case CIObject.GetCIObjType(rstrValue)
-						Case CIObject.CIObjectType.CIIVersion, CIObject.CIObjectType.CIIId, CIObject.CIObjectType.CIVersion
+						Case CIObject.CIObjectType.VersionableCIStem, CIObject.CIObjectType.NonVersionableCI, CIObject.CIObjectType.CIVersion
 							Return ""
 						Case Else
 							Return $"Value does not contain a valid Item object id"

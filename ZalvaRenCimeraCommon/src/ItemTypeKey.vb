@@ -49,7 +49,7 @@ Public Class ItemTypeKey
 
         IsVersion = False
         Select Case rObjType
-            Case CIObject.CIObjectType.CIItem, CIObject.CIObjectType.CISharedItemSet
+            Case CIObject.CIObjectType.NonVersionableCI, CIObject.CIObjectType.VersionableCIStem
                 Me.IsVersion = False
             Case CIObject.CIObjectType.CIVersion
                 Me.IsVersion = True

@@ -155,7 +155,7 @@ Public Class QueryLinkedItems
             ' The selected column depends on the inner query's object type: CIID for item
             ' types, CIObjID for versions.
             Select Case Me.Query.CIObjType
-                Case Common.CIObject.CIObjectType.NonVersionableCI, Common.CIObject.CIObjectType.VersionableCIHistorical, Common.CIObject.CIObjectType.VersionableCIStem
+                Case Common.CIObject.CIObjectType.NonVersionableCI, Common.CIObject.CIObjectType.CI, Common.CIObject.CIObjectType.VersionableCIStem
                     lsbSQL.Append("CIID")
                 Case Common.CIObject.CIObjectType.CIVersion
                     lsbSQL.Append("CIObjID")

@@ -122,8 +122,8 @@ Partial Public Class CIControl
 					' only versions are passed down. That also holds for the child's
 					' descendants.
 					Dim leChildObjectType As CIObject.CIObjectType = 0
-					If (reObjectType And CIObject.CIObjectType.StemOrBase) = CIObject.CIObjectType.StemOrBase AndAlso lzChildItemType.CIObjectSpecFormat = "" Then
-						leChildObjectType = CIObject.CIObjectType.StemOrBase
+					If (reObjectType And CIObject.CIObjectType.CI) = CIObject.CIObjectType.CI AndAlso lzChildItemType.CIObjectSpecFormat = "" Then
+						leChildObjectType = CIObject.CIObjectType.CI
 					End If
 
 					If (reObjectType And CIObject.CIObjectType.Version) = CIObject.CIObjectType.Version AndAlso lzChildItemType.CIVObjectSpecFormat = "" Then
@@ -150,7 +150,7 @@ Partial Public Class CIControl
 			' Non-versionable types keep only the stem flag, so no versions are queried.
 			If Not rzItemType.IsVersionable Then
 				'Make sure not to process versions for this type
-				reObjectType = reObjectType And CIObject.CIObjectType.StemOrBase
+				reObjectType = reObjectType And CIObject.CIObjectType.CI
 			End If
 
 			' Nothing left to rebuild, so the query is skipped.
@@ -165,7 +165,7 @@ Partial Public Class CIControl
 			' sees their values.
 			Dim geCIDetail As ge_CIDetail = ge_CIDetail.None
 			Dim geCIVDetail As ge_CIDetail = ge_CIDetail.None
-			If (reObjectType And CIObject.CIObjectType.StemOrBase) = CIObject.CIObjectType.StemOrBase Then
+			If (reObjectType And CIObject.CIObjectType.CI) = CIObject.CIObjectType.CI Then
 				geCIDetail = ge_CIDetail.Complete
 			End If
 			If (reObjectType And CIObject.CIObjectType.Version) = CIObject.CIObjectType.Version Then
@@ -508,7 +508,7 @@ Partial Public Class CIControl
 				rzCondition = New QueryAND(rzCondition2, rzCondition1)
 			End If
 
-			Dim rzCIQuery As New CIQuery(CIObject.CIObjectType.StemOrBase, ge_CIDetail.Complete, ge_CIDetail.None, ge_CIDetail.None, rzCondition)
+			Dim rzCIQuery As New CIQuery(CIObject.CIObjectType.CI, ge_CIDetail.Complete, ge_CIDetail.None, ge_CIDetail.None, rzCondition)
 
 			Dim strSQL As String = BuildQuerySql(rzDBAccessor, rzCIQuery, 0, "CIUpdated", Nothing)
 

@@ -182,7 +182,7 @@ Partial Public Class CIControl
         rzQuery.CIVersionStemDetail >= ge_CIDetail.Fields Then
       lstrSQL &= ",CIUserData"
     End If
-    If (rzQuery.CIObjType And CIObject.CIObjectType.Stem) > 0 OrElse
+    If (rzQuery.CIObjType And CIObject.CIObjectType.NonVersionableCI) > 0 OrElse
         (rzQuery.CIObjType And CIObject.CIObjectType.Version) > 0 Then
       lstrSQL &= ",CIAssignee,CIStatus,CIFile"
       If (rzQuery.CIObjType And CIObject.CIObjectType.Version) > 0 Then
@@ -316,7 +316,7 @@ Partial Public Class CIControl
       lintIndex += 1
     End If
 
-    If lintCIType = CIObject.CIObjectType.Stem OrElse
+    If lintCIType = CIObject.CIObjectType.NonVersionableCI OrElse
       lintCIType = CIObject.CIObjectType.Version Then
 
       If rirdr.IsDBNull(lintIndex) Then
@@ -362,10 +362,10 @@ Partial Public Class CIControl
         End If
 
       End If '.Version
-    End If '.Stem Or .Version
+    End If '.NonVersionableCI Or .Version
 
     Select Case lintCIType
-      Case CIObject.CIObjectType.Stem
+      Case CIObject.CIObjectType.NonVersionableCI
         'Non-versionable CI
         Select Case rzQuery.CIDetail
           Case ge_CIDetail.ID
@@ -498,7 +498,7 @@ Partial Public Class CIControl
     ' A CIUID that parses as a stem, version or CI object identifier is rejected.
     Dim leCIObjType As CIObject.CIObjectType = CIObject.GetCIObjType(lstrCIUID)
     Select Case leCIObjType 'Case of CIs and versions specified with Version or CI UID 
-      Case CIObject.CIObjectType.Stem, CIObject.CIObjectType.Version, CIObject.CIObjectType.CI
+      Case CIObject.CIObjectType.NonVersionableCI, CIObject.CIObjectType.Version, CIObject.CIObjectType.CI
         'This is not allowed
         Return rzErr.AddError(CimeraServerError.CIS168(lstrCIUID))
     End Select

@@ -89,7 +89,7 @@ Partial Public Class CIControl
                 '----------------------------------------------------------------------------------
                 'Access permissions checks.
                 '----------------------------------------------------------------------------------
-                If rzUpdatedCI.ObjType = CIObjectType.NonVersionableCI OrElse rzUpdatedCI.ObjType = CIObjectType.NonVersionStem Then
+                If rzUpdatedCI.ObjType = CIObjectType.NonVersionableCI OrElse rzUpdatedCI.ObjType = CIObjectType.VersionableCIStem Then
 
                     '----------------------------------------------------------------------------------
                     'Verify the update is permitted for the NEW bucket specified.(If bucket has been 

@@ -74,7 +74,7 @@ Partial Public Class CIControl
                 lzCondition = New QueryCondition("FLD:A$CIUID", QueryCondition.QueryOperator.eqEqual, rstrCIObjID)
 
                 lzCIQuery = New CIQuery( _
-                        CIObject.CIObjectType.CIUniqueID, _
+                        CIObject.CIObjectType.CI, _
                         reRequiredCIDetail, _
                         ge_CIDetail.NoData, _
                         ge_CIDetail.NoData, _
@@ -188,7 +188,7 @@ Partial Public Class CIControl
                 lzCondition = New QueryCondition("FLD:A$CIUID", QueryCondition.QueryOperator.eqEqual, rstrCIObjID)
 
                 lzCIQuery = New CIQuery( _
-                        CIObject.CIObjectType.CIUniqueID, _
+                        CIObject.CIObjectType.CI, _
                         reRequiredCIDetail, _
                         ge_CIDetail.NoData, _
                         ge_CIDetail.NoData, _
@@ -517,7 +517,7 @@ Partial Public Class CIControl
     ''' <summary>
     ''' Loads the item at Primary detail, then hands it to the CheckCIAccess overload that takes
     ''' read results. Only IDs starting "CIV:" are read as versions. All others are queried as
-    ''' CIUniqueID, still matched on A$CIOBJID.
+    ''' CI, still matched on A$CIOBJID.
     ''' </summary>
     Public Shared Function CheckCIAccess(ByRef rzUserCreds As UserCredentials, ByRef rzCache As Cache, ByRef rzRAM As ResourceAccessManager, ByRef rzDBAccessor As DBAccessor, ByVal rstrCIObjID As String, ByVal reRequiredAccess As ge_AccessLevel, ByRef rzMatchingProfile As ResourceAccessProfile, ByRef rstrAccessMsg As String, ByRef rzErr As ErrorInfo) As Integer
 
@@ -537,7 +537,7 @@ Partial Public Class CIControl
                      Nothing, _
                      False)
             Else
-                lzCIQuery = New CIQuery(CIObject.CIObjectType.CIUniqueID, _
+                lzCIQuery = New CIQuery(CIObject.CIObjectType.CI, _
                     ge_CIDetail.Primary, _
                     ge_CIDetail.NoData, _
                     ge_CIDetail.NoData, _

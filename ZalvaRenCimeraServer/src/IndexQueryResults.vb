@@ -206,7 +206,7 @@ Public Class IndexQueryResults
         If lobjs.Count > 0 Then
             ' Only do the query to get the names if needed... takes some time.
 
-            Dim lzQuery As New CIQuery(CIObject.CIObjectType.CIItem, ge_CIDetail.SummaryView, ge_CIDetail.SummaryView, ge_CIDetail.None, New QueryCondition("FLD:A$CIOBJID", QueryCondition.QueryOperator.In, lobjs))
+            Dim lzQuery As New CIQuery(CIObject.CIObjectType.NonVersionableCI, ge_CIDetail.SummaryView, ge_CIDetail.SummaryView, ge_CIDetail.None, New QueryCondition("FLD:A$CIOBJID", QueryCondition.QueryOperator.In, lobjs))
 
             Dim lzLiveObjects As LiveObjects = Nothing
             Dim lintError As Integer = CIControl.Query(rzDataManager.DBAccessor, lzQuery, lzLiveObjects, Nothing, Nothing, Nothing, rzErr)

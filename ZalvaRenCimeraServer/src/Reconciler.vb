@@ -297,7 +297,7 @@ Public Class Reconciler
                     Dim QBlock As New QueryCondition("FLD:A$CIUID", QueryCondition.QueryOperator.IsOneOfList, DL_KeySubset)
                     ' Link detail is fetched only when a link column is present, so link values
                     ' take part in the change check. Otherwise name-level detail is enough.
-                    Dim CIQuery As New CIQuery(CIObject.CIObjectType.ass, _
+                    Dim CIQuery As New CIQuery(CIObject.CIObjectType.CI, _
                                                If(IsLinkColPresent, ge_CIDetail.CILinks, ge_CIDetail.CIName), _
                                                ge_CIDetail.None, _
                                                ge_CIDetail.None, _
