@@ -323,7 +323,7 @@ Public Class CQLParser
 			Select Case rzFieldDef.Type
 				Case FieldDef.FieldType.SelectionListRestricted
 					blnOK = False
-				Case FieldDef.FieldType.SelectionList, FieldDef.FieldType.SelectionListExtensible
+				Case FieldDef.FieldType.SelectionListUnrestricted
 					blnOK = True
 			End Select
 

@@ -195,7 +195,7 @@ Public Class FieldData
                     Case Else
                         Return ("''")
                 End Select
-            Case FieldDef.FieldFormat.UserOpt, FieldDef.FieldFormat.Option, FieldDef.FieldFormat.Group_Option, FieldDef.FieldFormat.User
+            Case FieldDef.FieldFormat.CimeraObject
                 Return "'" + lstrEscapedValue + "'"
             Case Else
                 Return "'" + lstrEscapedValue + "'"

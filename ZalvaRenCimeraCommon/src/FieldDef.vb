@@ -25,24 +25,16 @@ Public Class FieldDef : Implements ICimeraSerializable, ICimeraSerializableXML
 		Attachments = Asc("X")
 		CimeraObject = Asc("O")
 		[Option] = CimeraObject
-		Option_list_op1 = Alphanumeric
-		Date_time_da1 = Alphanumeric
 		BoolList = [Boolean]
-		Yes_no_yn1 = [Boolean]
 		Number = [Integer]
-		Number_nu1 = [Integer]
 		HTML = History
-		_History_over_time_fr2 = History
-		Text_box_tb1 = Text
 		Attachment = History
 		FileAttachment = Attachments
-		_List_of_file_attachments_fr1 = Attachments
 		User = CimeraObject
 		UserOpt = CimeraObject
 		Group_Option = CimeraObject
 		[Object] = CimeraObject
 		ObjectReference = CimeraObject
-		BusinessFlowState_bf1 = CimeraObject
 		MultipleAttachment = Attachments
 		[Date] = 2
 	End Enum

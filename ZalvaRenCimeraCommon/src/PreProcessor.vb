@@ -422,8 +422,8 @@ Public Class ReferenceResolver
                         ' Lookup-style field types are shown through mCache, which must then
                         ' be set. Other types use the display item's formatting when one
                         ' exists for the field, else the raw value.
-                        Case FieldDef.FieldType.Bucket, FieldDef.FieldType.Group, FieldDef.FieldType.Status, FieldDef.FieldType.User,
-                             FieldDef.FieldType.ItemType, FieldDef.FieldType.ParentChild, FieldDef.FieldType.ParentChildX 'Status field as cache object - only applies to a lookup field which is specific to CMS
+                        Case FieldDef.FieldType.CIBucket, FieldDef.FieldType.Group, FieldDef.FieldType.CIStatus, FieldDef.FieldType.User,
+                             FieldDef.FieldType.CIType, FieldDef.FieldType.ParentChild, FieldDef.FieldType.ParentChildX 'Status field as cache object - only applies to a lookup field which is specific to CMS
                             Return mCache.ToString(lstrValue)
                         Case Else
                             ' Note = lFieldDefs shouldnt ever be nothing unless we are converting a rule from a specific FORM

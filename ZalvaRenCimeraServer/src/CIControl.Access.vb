@@ -458,10 +458,10 @@ Partial Public Class CIControl
     'Looping through the fields and extract the custom GROUP and USER field values into rzExtractedGroupUserFields
     Private Shared Sub ExtractGroupUserFields(ByVal rzFieldDefs As FieldDefCollection, ByVal rzFieldValues As FieldDataCollection, ByVal rzExtractedFields As StringCollection, ByVal rstrOptionalTypeIdPrefix As String)
         For Each lzFieldDef As FieldDef In rzFieldDefs
-            If lzFieldDef.Type = FieldDef.FieldType.GROUP_TYPE OrElse
-                lzFieldDef.Type = FieldDef.FieldType.TITLED_GROUP_TYPE OrElse
-                lzFieldDef.Type = FieldDef.FieldType.USER_TYPE OrElse
-                lzFieldDef.Type = FieldDef.FieldType.TITLED_USER_TYPE Then
+            If lzFieldDef.Type = FieldDef.FieldType.Group OrElse
+                lzFieldDef.Type = FieldDef.FieldType.Group_OptUser OrElse
+                lzFieldDef.Type = FieldDef.FieldType.User OrElse
+                lzFieldDef.Type = FieldDef.FieldType.Group_User Then
                 Dim lstrFieldId As String = lzFieldDef.ID
                 If rstrOptionalTypeIdPrefix <> "" Then 'prefix the id with type id for item belonging to parent buckets
                     ' Parent fields are keyed by the parent's type id. For example, field OWNER on

@@ -41,14 +41,14 @@ Partial Public Class CIControl
         rstrFieldValue = rstrFieldValue.ToUpper
 
         Select Case rzFieldDef.Type
-            Case FieldDef.FieldType.Bucket
+            Case FieldDef.FieldType.CIBucket
                 lintRet = ValidateBucket(rstrFieldValue, rzItemType, rzCache, rzUserCreds, rzRAM, rzErr)
                 ' Results of 4 or less do not stop validation, so the rule checks still run.
                 If lintRet > 4 Then
                     Return lintRet
                 End If
 
-            Case FieldDef.FieldType.Status
+            Case FieldDef.FieldType.CIStatus
                 ' An empty from-status makes this a new item, so non-admins may only set the
                 ' lifecycle's initial status.
                 lintRet = ValidateStatus("", rstrFieldValue, rzItemType, rzCache, rblnIsUserAdmin, rzErr)
@@ -77,7 +77,7 @@ Partial Public Class CIControl
                     End If
                 End If
 
-            Case FieldDef.FieldType.WorkflowDestination, FieldDef.FieldType.WorkflowOrigin
+            Case FieldDef.FieldType.Group_User, FieldDef.FieldType.Group_OptUser
                 If rstrFieldValue <> "" Then
                     ' The value has the form group/user and is split into at most two parts. For
                     ' example, "G1/U1" gives "G1" and "U1", and "G1/U1/X" gives "G1" and "U1/X".

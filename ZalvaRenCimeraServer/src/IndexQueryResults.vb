@@ -112,7 +112,7 @@ Public Class IndexQueryResults
 
                     Dim strFieldNameWithPrefix As String = "FLD:" & strFieldName
 
-                    If FieldDef.GetFieldFormat(strFieldNameWithPrefix) = FieldDef.FieldFormat.Attachment Then
+                    If FieldDef.GetFieldFormat(strFieldNameWithPrefix) = FieldDef.FieldFormat.History Then
                         Dim lstrValuesWithPaths As String = lzDoc.Get("_" & strFieldName)
 
                         Dim lstrValuePaths() As String = lstrValuesWithPaths.Split("|"c)
@@ -167,7 +167,7 @@ Public Class IndexQueryResults
                             If lstrHighlitContents = "" Then
                                 Select Case FieldDef.GetFieldFormat(strFieldNameWithPrefix)
                                     Case FieldDef.FieldFormat.[Boolean], FieldDef.FieldFormat.Float, _
-                                        FieldDef.FieldFormat.[Integer], FieldDef.FieldFormat.[Object]
+                                        FieldDef.FieldFormat.[Integer], FieldDef.FieldFormat.CimeraObject
                                         ' 4.0. This is what we have been using up to this point for query results.
                                         lzFieldTokenStream = mzAnalyzer.TokenStream(strFieldName, New StringReader(lstrValue))
                                         lstrHighlitContents = mzFragmentHighlighter.GetBestFragments(lzFieldTokenStream, lstrValue, 3, "...")

@@ -245,10 +245,10 @@ Public Class IndexQueryServer
                         Dim fmt As FieldDef.FieldFormat = FieldDef.GetFieldFormat(strFldName)
 
                         '   IF ATTACHMENT OR TEXT ATTACHMENT FIELD, SEACH THE EXTRACTED INDEXED TEXT FOR THE END OF THE FILE TO CREATE THE PREVIEW (RTF, HTML OR TXT FORMAT)
-                        If fmt = FieldDef.FieldFormat.Attachment OrElse fmt = FieldDef.FieldFormat.MultipleAttachment Then
+                        If fmt = FieldDef.FieldFormat.History OrElse fmt = FieldDef.FieldFormat.Attachments Then
 
                             '	FOR ORIGINAL ATTACHMENT FIELDS SEARCH THE INDEXED TEXT FOR START OF THE FILE TO CREATE THE PREVIEW (RTF, HTML OR TXT FORMAT)
-                            If FieldDef.GetFieldFormat(strFldName) = FieldDef.FieldFormat.Attachment Then
+                            If FieldDef.GetFieldFormat(strFldName) = FieldDef.FieldFormat.History Then
 
                                 ' Get ORIGINAL attachment field's text in case want to display if file not present
                                 Dim strFieldValueText = indexDoc.Get(String.Format("_{0}_TEXT", strFld))

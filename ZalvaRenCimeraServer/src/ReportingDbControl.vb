@@ -624,10 +624,10 @@ Public Class ReportingDbControl
       End If
     Else
       Select Case rzFieldDef.Type
-        Case FieldDef.FieldType.Userid
+        Case FieldDef.FieldType.User
           rzView.Columns.Add(New DBViewColumn(GetUseridColumnName(rzFieldDef.ID), GetUseridColumnName(rzFieldDef.Name)))
           rzView.Columns.Add(New DBViewColumn(GetUserNameColumnName(rzFieldDef.ID), GetUserNameColumnName(rzFieldDef.Name)))
-        Case FieldDef.FieldType.Group, FieldDef.FieldType.GroupUser, FieldDef.FieldType.Group_OptUser
+        Case FieldDef.FieldType.Group, FieldDef.FieldType.Group_User, FieldDef.FieldType.Group_OptUser
           rzView.Columns.Add(New DBViewColumn(GetGroupColumnName(rzFieldDef.ID), GetGroupColumnName(rzFieldDef.Name)))
           rzView.Columns.Add(New DBViewColumn(GetUseridColumnName(rzFieldDef.ID), GetUseridColumnName(rzFieldDef.Name)))
           rzView.Columns.Add(New DBViewColumn(GetUserNameColumnName(rzFieldDef.ID), GetUserNameColumnName(rzFieldDef.Name)))
@@ -961,9 +961,9 @@ Public Class ReportingDbControl
     '-----------------------
     Dim lintMaxLength As Integer
     Select Case rzFieldDef.Type
-      Case FieldDef.FieldType.Employee, FieldDef.FieldType.Bucket, FieldDef.FieldType.ItemType, FieldDef.FieldType.Status
+      Case FieldDef.FieldType.Employee, FieldDef.FieldType.CIBucket, FieldDef.FieldType.CIType, FieldDef.FieldType.CIStatus
         rzParms.Add(New DBRequestParm(lstrColumnName, DbType.String, rzCache.ToString(rzFieldData.Value).ToString))
-      Case FieldDef.FieldType.Group, FieldDef.FieldType.GroupUser, FieldDef.FieldType.Group_OptUser
+      Case FieldDef.FieldType.Group, FieldDef.FieldType.Group_User, FieldDef.FieldType.Group_OptUser
         ' The value is split on '/' into a group and an optional user. For example, "G/u" fills
         ' the group column from G and the user columns from user u, while "G" or "G/ " fills only
         ' the group column.
@@ -973,10 +973,10 @@ Public Class ReportingDbControl
           rzParms.Add(New DBRequestParm(GetUseridColumnName(lstrColumnName), DbType.String, rzCache.Users(lstrValueBits(1)).Userid))
           rzParms.Add(New DBRequestParm(GetUserNameColumnName(lstrColumnName), DbType.String, rzCache.Users(lstrValueBits(1)).FullName))
         End If
-      Case FieldDef.FieldType.Userid
+      Case FieldDef.FieldType.User
         rzParms.Add(New DBRequestParm(GetUseridColumnName(lstrColumnName), DbType.String, rzCache.Users(rzFieldData.Value).Userid))
         rzParms.Add(New DBRequestParm(GetUserNameColumnName(lstrColumnName), DbType.String, rzCache.Users(rzFieldData.Value).FullName))
-      Case FieldDef.FieldType.Alpha, FieldDef.FieldType.CodeSamples, FieldDef.FieldType.Colour
+      Case FieldDef.FieldType.Alphanumeric, FieldDef.FieldType.CodeSamples, FieldDef.FieldType.Colour
         ' Cut to the length AddColumn gives the column: TextLength when set, else 255. A
         ' 300-character value with no TextLength keeps its first 255 characters.
         lintMaxLength = 255
@@ -994,17 +994,17 @@ Public Class ReportingDbControl
         Dim lzHistoryEntryList As New HistoryEntryList(rzFieldData.OriginalValue)
         lzHistoryEntryList.ApplyChanges(New HistoryEntryListChanges(New SerializedData(rzFieldData.NewValue)))
         rzParms.Add(lstrColumnName, DbType.String, lzHistoryEntryList.ToFormattedString(HistoryEntry.FormatStyle.Normal))
-      Case FieldDef.FieldType.ValidLink, FieldDef.FieldType.Hyperlink, FieldDef.FieldType.Text, FieldDef.FieldType.SelectionListRestricted, FieldDef.FieldType.SelectionListUnrestricted
+      Case FieldDef.FieldType.CIObject, FieldDef.FieldType.Hyperlink, FieldDef.FieldType.Text, FieldDef.FieldType.SelectionListRestricted, FieldDef.FieldType.SelectionListUnrestricted
         rzParms.Add(lstrColumnName, DbType.String, rzFieldData.Value)
-      Case FieldDef.FieldType.Logic
+      Case FieldDef.FieldType.YesNo
         ' CBool, CLng and CDbl throw on text they cannot convert, and nothing in this method or in
         ' StoreItem, StoreVersion or StoreLink catches the exception.
         rzParms.Add(lstrColumnName, DbType.Boolean, CBool(rzFieldData.Value))
-      Case FieldDef.FieldType.Cache, FieldDef.FieldType.Citext, FieldDef.FieldType.Counter, FieldDef.FieldType.Hexadecimal, FieldDef.FieldType.Binary
+      Case FieldDef.FieldType.Cache, FieldDef.FieldType.Citext, FieldDef.FieldType.[Integer], FieldDef.FieldType.Hexadecimal, FieldDef.FieldType.Binary
         rzParms.Add(lstrColumnName, DbType.Int64, CLng(rzFieldData.Value))
-      Case FieldDef.FieldType.Financial
+      Case FieldDef.FieldType.Float
         rzParms.Add(lstrColumnName, DbType.Double, CDbl(rzFieldData.Value))
-      Case FieldDef.FieldType.Timestamp
+      Case FieldDef.FieldType.DateTime
         rzParms.Add(lstrColumnName, DbType.DateTime, New CimeraDateTime(rzFieldData.Value).ToDateAndTime(CimeraDateTime.TimeZoneMode.Local))
       Case FieldDef.FieldType.TimestampUTC, FieldDef.FieldType.Time
         'Added to allow creation of Timestamp UTC fields in data extract after auto feature
@@ -1027,7 +1027,7 @@ Public Class ReportingDbControl
     Dim lintMaxLength As Integer
 
     Select Case rzFieldDef.Type
-      Case FieldDef.FieldType.Alpha, FieldDef.FieldType.CodeSamples, FieldDef.FieldType.Colour
+      Case FieldDef.FieldType.Alphanumeric, FieldDef.FieldType.CodeSamples, FieldDef.FieldType.Colour
         lintMaxLength = 255
         If rzFieldDef.TextLength > 0 Then lintMaxLength = rzFieldDef.TextLength
         ' The object ID is the only non-nullable text column and gets its own index options.
@@ -1038,17 +1038,17 @@ Public Class ReportingDbControl
           rzTable.Columns.Add(New DBColumn(lstrColumnName, DBDataType.String, True, lintMaxLength))
           rzTable.AddIndexForColumn(lstrColumnName, True, False, False, False)
         End If
-      Case FieldDef.FieldType.ValidLink, FieldDef.FieldType.Employee, FieldDef.FieldType.Bucket, FieldDef.FieldType.ItemType, FieldDef.FieldType.Status, FieldDef.FieldType.SelectionListRestricted, FieldDef.FieldType.SelectionListUnrestricted
+      Case FieldDef.FieldType.CIObject, FieldDef.FieldType.Employee, FieldDef.FieldType.CIBucket, FieldDef.FieldType.CIType, FieldDef.FieldType.CIStatus, FieldDef.FieldType.SelectionListRestricted, FieldDef.FieldType.SelectionListUnrestricted
         rzTable.Columns.Add(New DBColumn(lstrColumnName, DBDataType.String, True, 255))
         rzTable.AddIndexForColumn(lstrColumnName, True, False, False, False)
-      Case FieldDef.FieldType.Group, FieldDef.FieldType.GroupUser, FieldDef.FieldType.Group_OptUser
+      Case FieldDef.FieldType.Group, FieldDef.FieldType.Group_User, FieldDef.FieldType.Group_OptUser
         rzTable.Columns.Add(New DBColumn(GetGroupColumnName(lstrColumnName), DBDataType.String, True, 255))
         rzTable.AddIndexForColumn(GetGroupColumnName(lstrColumnName), True, False, False, False)
         rzTable.Columns.Add(New DBColumn(GetUseridColumnName(lstrColumnName), DBDataType.String, True, 255))
         rzTable.AddIndexForColumn(GetUseridColumnName(lstrColumnName), True, False, False, False)
         rzTable.Columns.Add(New DBColumn(GetUserNameColumnName(lstrColumnName), DBDataType.String, True, 255))
         rzTable.AddIndexForColumn(GetUserNameColumnName(lstrColumnName), True, False, False, False)
-      Case FieldDef.FieldType.Userid
+      Case FieldDef.FieldType.User
         rzTable.Columns.Add(New DBColumn(GetUseridColumnName(lstrColumnName), DBDataType.String, True, 255))
         rzTable.AddIndexForColumn(GetUseridColumnName(lstrColumnName), True, False, False, False)
         rzTable.Columns.Add(New DBColumn(GetUserNameColumnName(lstrColumnName), DBDataType.String, True, 255))
@@ -1056,15 +1056,15 @@ Public Class ReportingDbControl
       ' Long text types get a Text column with no length and no index.
       Case FieldDef.FieldType.Attachments, FieldDef.FieldType.History, FieldDef.FieldType.Hyperlink, FieldDef.FieldType.Text
         rzTable.Columns.Add(New DBColumn(lstrColumnName, DBDataType.Text, True))
-      Case FieldDef.FieldType.Logic
+      Case FieldDef.FieldType.YesNo
         rzTable.Columns.Add(New DBColumn(lstrColumnName, DBDataType.Boolean, True))
-      Case FieldDef.FieldType.Cache, FieldDef.FieldType.Citext, FieldDef.FieldType.Counter, FieldDef.FieldType.Hexadecimal, FieldDef.FieldType.Binary
+      Case FieldDef.FieldType.Cache, FieldDef.FieldType.Citext, FieldDef.FieldType.[Integer], FieldDef.FieldType.Hexadecimal, FieldDef.FieldType.Binary
         rzTable.Columns.Add(New DBColumn(lstrColumnName, DBDataType.Int64, True))
         rzTable.AddIndexForColumn(lstrColumnName, True, False, False, False)
-      Case FieldDef.FieldType.Financial
+      Case FieldDef.FieldType.Float
         rzTable.Columns.Add(New DBColumn(lstrColumnName, DBDataType.Double, True))
         rzTable.AddIndexForColumn(lstrColumnName, True, False, False, False)
-      Case FieldDef.FieldType.Timestamp
+      Case FieldDef.FieldType.DateTime
         rzTable.Columns.Add(New DBColumn(lstrColumnName, DBDataType.DateTime, True))
         rzTable.AddIndexForColumn(lstrColumnName, True, False, False, False)
       Case FieldDef.FieldType.FormLayout, FieldDef.FieldType.FileDropbox, FieldDef.FieldType.RichText
@@ -1202,7 +1202,7 @@ Public Class ReportingDbControl
       '-------------------------
       For Each lzFieldDef As FieldDef In lzItemType.CIFields
 
-        If lzFieldDef.Type = FieldDef.FieldType.Employee OrElse lzFieldDef.Type = FieldDef.FieldType.GroupUser OrElse lzFieldDef.Type = FieldDef.FieldType.Group_OptUser OrElse lzFieldDef.Type = FieldDef.FieldType.Group Then
+        If lzFieldDef.Type = FieldDef.FieldType.Employee OrElse lzFieldDef.Type = FieldDef.FieldType.Group_User OrElse lzFieldDef.Type = FieldDef.FieldType.Group_OptUser OrElse lzFieldDef.Type = FieldDef.FieldType.Group Then
 
           'Build update request
           '--------------------
@@ -1224,7 +1224,7 @@ Public Class ReportingDbControl
       If lzItemType.IsVersionable Then
         For Each lzFieldDef As FieldDef In lzItemType.CIVFields
 
-          If lzFieldDef.Type = FieldDef.FieldType.Employee OrElse lzFieldDef.Type = FieldDef.FieldType.GroupUser OrElse lzFieldDef.Type = FieldDef.FieldType.Group_OptUser OrElse lzFieldDef.Type = FieldDef.FieldType.Group Then
+          If lzFieldDef.Type = FieldDef.FieldType.Employee OrElse lzFieldDef.Type = FieldDef.FieldType.Group_User OrElse lzFieldDef.Type = FieldDef.FieldType.Group_OptUser OrElse lzFieldDef.Type = FieldDef.FieldType.Group Then
 
             'Build update request
             '--------------------
@@ -1271,7 +1271,7 @@ Public Class ReportingDbControl
       '-------------------------
       For Each lzFieldDef As FieldDef In lzItemType.CIFields
 
-        If lzFieldDef.Type = FieldDef.FieldType.Userid OrElse lzFieldDef.Type = FieldDef.FieldType.GroupUser OrElse lzFieldDef.Type = FieldDef.FieldType.Group_OptUser OrElse lzFieldDef.Type = FieldDef.FieldType.Group Then
+        If lzFieldDef.Type = FieldDef.FieldType.User OrElse lzFieldDef.Type = FieldDef.FieldType.Group_User OrElse lzFieldDef.Type = FieldDef.FieldType.Group_OptUser OrElse lzFieldDef.Type = FieldDef.FieldType.Group Then
 
           'Build update request
           '--------------------
@@ -1295,7 +1295,7 @@ Public Class ReportingDbControl
       If lzItemType.IsVersionable Then
         For Each lzFieldDef As FieldDef In lzItemType.CIVFields
 
-          If lzFieldDef.Type = FieldDef.FieldType.Userid OrElse lzFieldDef.Type = FieldDef.FieldType.GroupUser OrElse lzFieldDef.Type = FieldDef.FieldType.Group_OptUser OrElse lzFieldDef.Type = FieldDef.FieldType.Group Then
+          If lzFieldDef.Type = FieldDef.FieldType.User OrElse lzFieldDef.Type = FieldDef.FieldType.Group_User OrElse lzFieldDef.Type = FieldDef.FieldType.Group_OptUser OrElse lzFieldDef.Type = FieldDef.FieldType.Group Then
 
             'Build update request
             '--------------------
