@@ -415,7 +415,7 @@ Partial Public Class CIControl
 
                     Dim fa As FieldActionsList
                     fa = New FieldActionsList
-                    fa.Add(rzCache, targetFDefs, targetFDisplayItems, rzNewCI.Fields, FieldActionsList.eActionMode.SetFields)
+                    fa.Add(rzCache, targetFDefs, targetFDisplayItems, rzNewCI.Fields, FieldActionsList.eActionMode.eCreate)
 
                     ' The primary object is only set when the activity has none. Within a larger
                     ' activity, the first object recorded stays primary.

@@ -465,7 +465,7 @@ Partial Public Class CIControl
 			Dim rzFieldActions As New FieldActionsList
 			' Field values are taken from the in-memory object after its rows are gone, so the
 			' action keeps a record of the deleted values.
-			rzFieldActions.Add(rzCache, rzFieldDefs, rzDisplayItems, rzCIToDelete.Fields, FieldActionsList.eActionMode.DeletedObjectInfo)
+			rzFieldActions.Add(rzCache, rzFieldDefs, rzDisplayItems, rzCIToDelete.Fields, FieldActionsList.eActionMode.eDelete)
 			Dim rzAction As New Action(rzActivity.ID, New CimeraDateTime(Now).ToString, ZalvaRen.Cimera.Common.Action.ActionType.DeleteCI, rzCIToDelete.ObjectID, rzCIToDelete.ToString, "", "", "", "", rzFieldActions)
 
 			rzActivity.Actions.Add(rzAction)

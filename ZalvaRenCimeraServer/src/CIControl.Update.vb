@@ -405,8 +405,8 @@ Partial Public Class CIControl
                     '...................................................................
                     'Log activity: Action for changes.
                     Dim lFieldActions As New FieldActionsList
-                    lFieldActions.Add(rzCache, lFieldDefs, lDisplayItems, rzOriginalCI.Fields, FieldActionsList.eActionMode.Created)
-                    Dim lAction As New Action(rzActivity.ID, lUpdatedDateTime.ToString, Action.ActionType.Update, rzOriginalCI.ObjectID, rzOriginalCI.ToString, "", "", "", "", lFieldActions)
+                    lFieldActions.Add(rzCache, lFieldDefs, lDisplayItems, rzOriginalCI.Fields, FieldActionsList.eActionMode.eUpdate)
+                    Dim lAction As New Action(rzActivity.ID, lUpdatedDateTime.ToString, Action.ActionType.eAction_UpdateCI, rzOriginalCI.ObjectID, rzOriginalCI.ToString, "", "", "", "", lFieldActions)
 
                     rzActivity.Actions.Add(lAction)
 

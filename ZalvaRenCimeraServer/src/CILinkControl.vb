@@ -893,12 +893,12 @@ Public Class CILinkControl
             Dim lzFieldActions As New FieldActionsList
             Dim lnkRootLink As Link = rzCache.Links("LNK:$ROOT")
 
-            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, lnkRootLink.DisplayItems("FLD:A$LKOBJID").LabelText, "", rzCILink.ObjectID))
-            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, lnkRootLink.DisplayItems("FLD:A$LKSOURCEOBJID").LabelText, "", rzCILink.SourceObjectID))
-            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, lnkRootLink.DisplayItems("FLD:A$LKTARGETOBJID").LabelText, "", rzCILink.TargetObjectID))
-            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, lnkRootLink.DisplayItems("FLD:O$LKVALIDLINK").LabelText, "", rzValidLink.ObjectID))
-            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, lnkRootLink.DisplayItems("FLD:A$LKDIR").LabelText, "", rzCILink.Direction.ToString))
-            lzFieldActions.Add(rzCache, lnkLink.Fields, lnkLink.DisplayItems, rzCILink.Fields, FieldActionsList.eActionMode.DetectDifferences)
+            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.eNormal, lnkRootLink.DisplayItems("FLD:A$LKOBJID").LabelText, "", rzCILink.ObjectID))
+            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.eNormal, lnkRootLink.DisplayItems("FLD:A$LKSOURCEOBJID").LabelText, "", rzCILink.SourceObjectID))
+            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.eNormal, lnkRootLink.DisplayItems("FLD:A$LKTARGETOBJID").LabelText, "", rzCILink.TargetObjectID))
+            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.eNormal, lnkRootLink.DisplayItems("FLD:O$LKVALIDLINK").LabelText, "", rzValidLink.ObjectID))
+            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.eNormal, lnkRootLink.DisplayItems("FLD:A$LKDIR").LabelText, "", rzCILink.Direction.ToString))
+            lzFieldActions.Add(rzCache, lnkLink.Fields, lnkLink.DisplayItems, rzCILink.Fields, FieldActionsList.eActionMode.eCreate)
 
             Dim lstrLabel As String
             ' The text for the link's own direction comes first: Forward gives "ForwardText /
@@ -1072,7 +1072,7 @@ Public Class CILinkControl
 
             Dim lzFieldActions As New FieldActionsList
 
-            lzFieldActions.Add(rzCache, lnkLink.Fields, lnkLink.DisplayItems, lzCILink.Fields, FieldActionsList.eActionMode.ActionLogForSingleItem)
+            lzFieldActions.Add(rzCache, lnkLink.Fields, lnkLink.DisplayItems, lzCILink.Fields, FieldActionsList.eActionMode.eUpdate)
 
             Dim lstrLabel As String
             If lzCILink.Direction = ValidLink.Direction.Forward Then
@@ -1139,12 +1139,12 @@ Public Class CILinkControl
 
             Dim lzFieldActions As New FieldActionsList
 
-            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, lnkRootLink.DisplayItems("FLD:A$LKOBJID").LabelText, lzCILink.ObjectID, ""))
-            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, lnkRootLink.DisplayItems("FLD:A$LKSOURCEOBJID").LabelText, lzCILink.SourceObjectID, ""))
-            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, lnkRootLink.DisplayItems("FLD:A$LKTARGETOBJID").LabelText, lzCILink.TargetObjectID, ""))
-            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, lnkRootLink.DisplayItems("FLD:O$LKVALIDLINK").LabelText, rzValidLink.ObjectID, ""))
-            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.Created, lnkRootLink.DisplayItems("FLD:A$LKDIR").LabelText, lzCILink.Direction.ToString, ""))
-            lzFieldActions.Add(rzCache, lnkLink.Fields, lnkLink.DisplayItems, lzCILink.Fields, FieldActionsList.eActionMode.DontDetectDifferences)
+            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.eNormal, lnkRootLink.DisplayItems("FLD:A$LKOBJID").LabelText, lzCILink.ObjectID, ""))
+            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.eNormal, lnkRootLink.DisplayItems("FLD:A$LKSOURCEOBJID").LabelText, lzCILink.SourceObjectID, ""))
+            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.eNormal, lnkRootLink.DisplayItems("FLD:A$LKTARGETOBJID").LabelText, lzCILink.TargetObjectID, ""))
+            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.eNormal, lnkRootLink.DisplayItems("FLD:O$LKVALIDLINK").LabelText, rzValidLink.ObjectID, ""))
+            lzFieldActions.Add(New FieldAction(FieldAction.FieldChangeType.eNormal, lnkRootLink.DisplayItems("FLD:A$LKDIR").LabelText, lzCILink.Direction.ToString, ""))
+            lzFieldActions.Add(rzCache, lnkLink.Fields, lnkLink.DisplayItems, lzCILink.Fields, FieldActionsList.eActionMode.eDelete)
 
             Dim lstrLabel As String
             If lzCILink.Direction = ValidLink.Direction.Forward Then

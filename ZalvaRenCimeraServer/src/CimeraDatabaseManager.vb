@@ -387,7 +387,7 @@ Public Class CimeraDatabaseManager
 
             ' Log the activity
             Dim zDBAccessor As New DBAccessor(mzCimeraDb.MainDb, DBAccessor.ConnectionMode.ReadWrite)
-            Dim zActivity As New Activity(rstrSessionID, rzUser.ObjectID, Activity.ActivityType.Logon)
+            Dim zActivity As New Activity(rstrSessionID, rzUser.ObjectID, Activity.ActivityType.eActivity_Connect)
             zActivity.SetPrimaryObject(rzUser.ObjectID, rzUser.ToString)
             nRC = TransactionLogControl.WriteActivity(zDBAccessor, zActivity, rzErr)
 
@@ -460,7 +460,7 @@ Public Class CimeraDatabaseManager
 
             ' Log the activity
             Dim zDBAccessor As New DBAccessor(mzCimeraDb.MainDb, DBAccessor.ConnectionMode.ReadWrite)
-            Dim zActivity As New Activity(rstrSessionID, rzUser.ObjectID, Activity.ActivityType.Logon)
+            Dim zActivity As New Activity(rstrSessionID, rzUser.ObjectID, Activity.ActivityType.eActivity_Connect)
             zActivity.SetPrimaryObject(rzUser.ObjectID, rzUser.ToString)
             nRC = TransactionLogControl.WriteActivity(zDBAccessor, zActivity, rzErr)
 
@@ -1019,7 +1019,7 @@ Public Class CimeraDatabaseManager
             eActivityType = Activity.ActivityType.CIUpdate
             If rzRequest.CIToUpdate.HasStatus Then
                 If rzRequest.CIToUpdate.Fields("FLD:O$CISTATUS").IsChanged Then
-                    eActivityType = Activity.ActivityType.CIStatusChange
+                    eActivityType = Activity.ActivityType.eActivity_PromoteCI
                 End If
             End If
 
@@ -1267,7 +1267,7 @@ Public Class CimeraDatabaseManager
 
         Try
             Dim zActivity As Activity = New Activity(rstrSessionID, rzUserCreds.UserObjectID,
-                                                     Activity.ActivityType.Undefined_CreateExternalDataSource)
+                                                     Activity.ActivityType.eActivity_CreateExternalDataSource)
 
             nRC = ExternalDataSourceControl.CreateExternalDataSource(rzUserCreds, mzCache, mzRAM, rzDataManager.DBAccessor,
                                                                      zActivity, rzRequest.ExternalDataSource, rzErr)
@@ -1297,7 +1297,7 @@ Public Class CimeraDatabaseManager
             If nRC > RC.OKWarn Then Return nRC
 
             Dim zActivity As Activity = New Activity(rstrSessionID, rzUserCreds.UserObjectID,
-                                                     Activity.ActivityType.Undefined_UpdateExternalDataSource)
+                                                     Activity.ActivityType.eActivity_UpdateExternalDataSource)
 
             zActivity.SetPrimaryObject(zExternalDataSource.ObjectID, zExternalDataSource.ToString)
             nRC = ExternalDataSourceControl.UpdateExternalDataSource(rzUserCreds, mzCache, mzRAM, rzDataManager.DBAccessor,
@@ -1328,7 +1328,7 @@ Public Class CimeraDatabaseManager
             If nRC > RC.OKWarn Then Return nRC
 
             Dim zActivity As Activity = New Activity(rstrSessionID, rzUserCreds.UserObjectID,
-                                                     Activity.ActivityType.Undefined_DeleteExternalDataSource)
+                                                     Activity.ActivityType.eActivity_DeleteExternalDataSource)
 
             zActivity.SetPrimaryObject(zExternalDataSource.ObjectID, zExternalDataSource.ToString)
 
@@ -1433,7 +1433,7 @@ Public Class CimeraDatabaseManager
 
         Try
             Dim zActivity As Activity = New Activity(rstrSessionID, rzUserCreds.UserObjectID,
-                                                     Activity.ActivityType.Undefined_CreateScheduledJob)
+                                                     Activity.ActivityType.eActivity_CreateScheduledJob)
 
             nRC = ScheduleControl.CreateScheduledJob(rzUserCreds, mzCache, mzRAM, rzDataManager.DBAccessor,
                                                                       zActivity, rzRequest.ScheduledJob, rzErr)
@@ -1463,7 +1463,7 @@ Public Class CimeraDatabaseManager
             If nRC > RC.OKWarn Then Return nRC
 
             Dim zActivity As Activity = New Activity(rstrSessionID, rzUserCreds.UserObjectID,
-                                                     Activity.ActivityType.Undefined_UpdateScheduledJob)
+                                                     Activity.ActivityType.eActivity_UpdateScheduledJob)
 
             zActivity.SetPrimaryObject(zScheduledJob.ObjectID, zScheduledJob.ToString)
             nRC = ScheduleControl.UpdateScheduledJob(rzUserCreds, mzCache, mzRAM, rzDataManager.DBAccessor,
@@ -1495,7 +1495,7 @@ Public Class CimeraDatabaseManager
             If nRC > RC.OKWarn Then Return nRC
 
             Dim zActivity As Activity = New Activity(rstrSessionID, rzUserCreds.UserObjectID,
-                                                     Activity.ActivityType.Undefined_DeleteScheduledJob)
+                                                     Activity.ActivityType.eActivity_DeleteScheduledJob)
 
             zActivity.SetPrimaryObject(zScheduledJob.ObjectID, zScheduledJob.ToString)
 

@@ -285,7 +285,7 @@ Public Class ExtractDatabaseControl
 
         Try
             Dim lngRC As Integer
-            Dim lpActivity As New Activity(rstrSessionID, rzUserCreds.UserObjectID, Activity.ActivityType.Maintenance_ExtractDB_Create, Nothing)
+            Dim lpActivity As New Activity(rstrSessionID, rzUserCreds.UserObjectID, Activity.ActivityType.eActivity_CreateExtractDatabase, Nothing)
             lpActivity.SetPrimaryObject(rzUserCreds.UserObjectID, rzUserCreds.Userid)
 
             ' Drops every table carrying this prefix, including tables no longer in the template,

@@ -508,13 +508,13 @@ Public Class QueryServer
 
         ' The status restriction applies only with a real condition, a non-empty list and the
         ' CIS bit clear.
-        If rzRelatedQueryParameters.RestrictToStatusesCondition <> Common.RelatedQueryParameters.eRestrictToStatusesCondition.NoRestrictions AndAlso
+        If rzRelatedQueryParameters.RestrictToStatusesCondition <> Common.RelatedQueryParameters.eRestrictToStatusesCondition.AnyStatuses AndAlso
         rzRelatedQueryParameters.RestrictToStatusIDsList.Count > 0 AndAlso
         (rzRelatedQueryParameters.CIObjType And Common.CIObject.CIObjectType.CIS) = 0 Then
 
             Dim qc3 As New Common.QueryCondition("FLD:O$CISTATUS", Common.QueryCondition.QueryOperator.IsInList, rzRelatedQueryParameters.RestrictToStatusIDsList)
-            If rzRelatedQueryParameters.RestrictToStatusesCondition = Common.RelatedQueryParameters.eRestrictToStatusesCondition.DoNotIncludeItemsWithTheseStatuses OrElse
-            rzRelatedQueryParameters.RestrictToStatusesCondition = Common.RelatedQueryParameters.eRestrictToStatusesCondition.OnlyIncludeItemsInTheseBuckets Then
+            If rzRelatedQueryParameters.RestrictToStatusesCondition = Common.RelatedQueryParameters.eRestrictToStatusesCondition.StatusNotInList OrElse
+            rzRelatedQueryParameters.RestrictToStatusesCondition = Common.RelatedQueryParameters.eRestrictToStatusesCondition.NotInFinalState Then
                 qc3.NOT = True
             End If
             relatedItemsQueryCriteria.QueryBlocks.Add(qc3)

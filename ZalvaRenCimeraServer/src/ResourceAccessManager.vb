@@ -844,7 +844,7 @@ Check_Next_ACL:
                     If GetUser(rzUserCreds.UserObjectID).IsAdministrator = False Then
                         Return rzErr.AddError(CimeraServerError.CIS082(rzUser.Userid))
                     End If
-                    rzActivity = New Activity(rstrSessionID, rzUserCreds.UserObjectID, Activity.ActivityType.eSetOtherUserPassword, Nothing)
+                    rzActivity = New Activity(rstrSessionID, rzUserCreds.UserObjectID, Activity.ActivityType.eActivity_SetPassword, Nothing)
                     rzActivity.SetPrimaryObject(rzUser.ObjectID, rzUser.ToString)
                 End If
             End If

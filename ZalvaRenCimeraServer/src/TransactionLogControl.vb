@@ -291,7 +291,7 @@ Public Class TransactionLogControl
 
         ' Action types are passed as their integer values and read back As Integer below.
         Dim zEventTypeInts As New Strings
-        zEventTypeInts.Add(CInt(Action.ActionType.DeleteCIraw))
+        zEventTypeInts.Add(CInt(Action.ActionType.eAction_DeleteCI))
         zEventTypeInts.Add(CInt(Action.ActionType.DeleteCIVraw))
         Return GetIDsOfCIsAndLinksFromActions(rzDBAccessor, rzLastActionDateTime, zEventTypeInts, rintLastActionDateTimeTicks, rstrSQL, rzDeletedObjIDs, rzErr)
 
