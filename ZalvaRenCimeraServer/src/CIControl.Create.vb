@@ -439,11 +439,11 @@ Partial Public Class CIControl
                     Next
 
                     Dim itemCategoryRequired As ge_BasicObjectType
-                    ' Versions are checked against valid links for CIVersionFieldsItem. Stems and
-                    ' other types are checked against CIVersionItem.
-                    itemCategoryRequired = ZalvaRen.Cimera.Common.ge_BasicObjectType.CIVersionItem
+                    ' Versions are checked against valid links for CIV. Stems and
+                    ' other types are checked against CI.
+                    itemCategoryRequired = ZalvaRen.Cimera.Common.ge_BasicObjectType.CI
                     If rzNewCI.ObjType = CIObject.CIObjectType.CIVersion Then
-                        itemCategoryRequired = ZalvaRen.Cimera.Common.ge_BasicObjectType.CIVersionFieldsItem
+                        itemCategoryRequired = ZalvaRen.Cimera.Common.ge_BasicObjectType.CIV
 
                     End If
 

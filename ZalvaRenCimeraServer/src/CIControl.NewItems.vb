@@ -90,7 +90,7 @@ Partial Public Class CIControl
             If lintRetVal > ge_ReturnCode.Warning Then Return lintRetVal
 
             ' set LinkSet security access level values based on rules
-            lintRetVal = CIControl.SetLinkSetSecurityAccessLevel(rzUserCreds, rzRAM, rzCache, rzNewCI.CIType, ge_BasicObjectType.CIStem, rzNewCI.LinkSets, rzErr)
+            lintRetVal = CIControl.SetLinkSetSecurityAccessLevel(rzUserCreds, rzRAM, rzCache, rzNewCI.CIType, ge_BasicObjectType.CI, rzNewCI.LinkSets, rzErr)
             If lintRetVal > ge_ReturnCode.Warning Then Return lintRetVal
 
         Catch ex As Exception
@@ -322,7 +322,7 @@ Partial Public Class CIControl
             If lintRetVal > ge_ReturnCode.Warning Then Return lintRetVal
 
             ' set LinkSet security access level values based on rules
-            lintRetVal = CIControl.SetLinkSetSecurityAccessLevel(rzUserCreds, rzRAM, rzCache, rzNewCIVersion.CIType, ge_BasicObjectType.CIVersion, rzNewCIVersion.LinkSets, rzErr)
+            lintRetVal = CIControl.SetLinkSetSecurityAccessLevel(rzUserCreds, rzRAM, rzCache, rzNewCIVersion.CIType, ge_BasicObjectType.CIV, rzNewCIVersion.LinkSets, rzErr)
             If lintRetVal > ge_ReturnCode.Warning Then Return lintRetVal
 
             If rzObjectBucket Is Nothing Then

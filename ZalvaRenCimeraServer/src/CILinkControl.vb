@@ -255,11 +255,11 @@ Public Class CILinkControl
                 For i As Integer = 1 To lzLinkSetChanges.Count
                     Dim llinkdata As CILinkData = lzLinkSetChanges.Item(i)
 
-                    If Not llinkdata.ChangeType = CILinkData.LinkChange.Unchanged Then
+                    If Not llinkdata.ChangeType = CILinkData.LinkChange.NoChange Then
 
                         Select Case llinkdata.ChangeType
 
-                            Case CILinkData.LinkChange.LinkCreated
+                            Case CILinkData.LinkChange.Added
                                 '-- Check Source CIObject's Status
                                 If Not lblnSourceCIStatusHasBeenChecked Then
                                     '-- But only check if it has not already been checked and:
@@ -307,7 +307,7 @@ Public Class CILinkControl
                                     rzErr.AddError(CimeraServerError.CIS276(rzCache.ResolveObjectReferences(rzSourceCI.ToString), rzCache.ResolveObjectReferences(lzTargetCIObject.ToString), lzcacheVL.ToString))
                                 End If
 
-                            Case CILinkData.LinkChange.LinkDelete
+                            Case CILinkData.LinkChange.Deleted
                                 '-- Check access to the Target CIObject
                                 Dim lstrTargetObjectID As String = llinkdata.CILink.TargetObjectID
                                 If lzTargetVLP.AccessRequired >= ge_AccessLevel.AllowEdit Then
@@ -328,7 +328,7 @@ Public Class CILinkControl
                                 ' reloads the link from the database.
                                 lintRV = DeleteCILink(rzCache, rzDBAccessor, rzActivity, lzcacheVL, llinkdata.ObjectID, rzErr)
 
-                            Case CILinkData.LinkChange.LinkUpdate
+                            Case CILinkData.LinkChange.Updated
                                 '-- Check access to the Target CIObject
                                 Dim lstrTargetObjectID As String = llinkdata.CILink.TargetObjectID
                                 If lzTargetVLP.AccessRequired >= ge_AccessLevel.AllowEdit Then
@@ -356,7 +356,7 @@ Public Class CILinkControl
                         End If
 
                         '-- Add target CIObjects for link added/removed to the keylist 
-                        If llinkdata.ChangeType = CILinkData.LinkChange.LinkCreated OrElse llinkdata.ChangeType = CILinkData.LinkChange.LinkDelete Then
+                        If llinkdata.ChangeType = CILinkData.LinkChange.Added OrElse llinkdata.ChangeType = CILinkData.LinkChange.Deleted Then
                             Dim reverseVLKey As ValidLinkKey = New ValidLinkKey(llinkdata.CILink.ValidLinkObjectID, llinkdata.CILink.Direction)
                             ' The target's own OLK row for this link carries the reverse direction
                             ' (see the second insert in CreateCILink), so its count is checked
@@ -1590,8 +1590,8 @@ Public Class CILinkControl
 
                     If lzCreatableItemTypeKeys.Count Then       'I.e. if at least one creatable ItemTypeNo has been selected
                         '-- Need to get all VLKs which are relevant to the selected ItemTypeNo
-                        Dim eobjecttype As ge_BasicObjectType = ge_BasicObjectType.NonVersionable
-                        If lboolIsVersion Then eobjecttype = ge_BasicObjectType.Version
+                        Dim eobjecttype As ge_BasicObjectType = ge_BasicObjectType.CI
+                        If lboolIsVersion Then eobjecttype = ge_BasicObjectType.CIV
                         ' Version keys look for valid links on version objects, and other keys on
                         ' non-versionable objects.
                         Dim lzVLKs As KeyList = rzCache.ValidLinks.GetAllValidLinksKeysReferencingItemTypes(lstrItemTypeToBeChecked, eobjecttype, rzCache, True)

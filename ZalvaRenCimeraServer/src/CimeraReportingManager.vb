@@ -685,12 +685,12 @@ Public Class CimeraReportingManager
         For Each zCILinkData As CILinkData In zLinkSet.CILinks.GetChangedLinks()
 
           'Delete the changed instance first unless it is newly added
-          If zCILinkData.ChangeType <> CILinkData.LinkChange.Add Then
+          If zCILinkData.ChangeType <> CILinkData.LinkChange.Added Then
             Dim intRC As Integer = ReportingDbControl.DeleteLink(mzCache, rzReportingDbAccessor, zCILinkData.CILink, rzErr)
             If intRC > CimeraError.RC_HMSG Then Return intRC
           End If
 
-          If zCILinkData.ChangeType <> CILinkData.LinkChange.Delete Then
+          If zCILinkData.ChangeType <> CILinkData.LinkChange.Deleted Then
             Dim intRC As Integer = ReportingDbControl.StoreLink(mzCache, rzReportingDbAccessor, zCILinkData.CILink, False, rzErr)
             ' OneToOne valid links get a second StoreLink call with the flag set to True.
             If zValidLink.Type = ValidLink.LinkType.OneToOne Then
@@ -1163,7 +1163,7 @@ Public Class CimeraReportingManager
                                          "Database: " & Me.mzCimeraDb.DBID & vbCrLf & _
                                          "Cimera Reporting Server Name: " & System.Environment.MachineName & vbCrLf & _
                                          "Cimera Version: " & GeneralCimeraFunctions.ApplicationVersion() & vbCrLf & _
-                                         "Email created: " & New CimeraDateTime(Now, CimeraDateTime.TimeZoneMode.localTime).ToString("dd MMM yyy HH:mm:ss") & vbCrLf & _
+                                         "Email created: " & New CimeraDateTime(Now, CimeraDateTime.TimeZoneMode.eLocal).ToString("dd MMM yyy HH:mm:ss") & vbCrLf & _
                                          "Reporting DB connection string: " & Me.mzCimeraDb.ReportingDb.ConnectionString & vbCrLf & _
                                          "A history of all messages can be found in the log file: " & mzReportingManagerConfig.LogFilePath & vbCrLf & vbCrLf & _
                                          "Message details:" & vbCrLf & vbCrLf & _

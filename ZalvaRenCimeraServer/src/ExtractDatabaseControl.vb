@@ -198,7 +198,7 @@ Public Class ExtractDatabaseControl
             ' The target uses the source's DBInfo on a separate non-transactional connection. The
             ' extract tables therefore live in the source database, kept apart only by their
             ' "XTR_" name prefix.
-            rzDBA_Target = New DBAccessor(rzDBAccessor_Source.DBInfo, DBAccessor.ConnectionMode.NonTransactional)
+            rzDBA_Target = New DBAccessor(rzDBAccessor_Source.DBInfo, DBAccessor.ConnectionMode.Update)
             rzDBA_Target.Connect(rzErr)
             If rzErr.RC > 0 Then Return rzErr.RC
 

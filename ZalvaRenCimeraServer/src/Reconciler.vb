@@ -122,7 +122,7 @@ Public Class Reconciler
             Dim DS_ExtData As DataSet = Nothing
             ' Taken before the query and written as the last successful run time only at the end.
             ' So the stored instant is never later than the moment the source data was read.
-            Dim InstantOfNewStart As New CimeraDateTime(Now(), CimeraDateTime.TimeZoneMode.Universal)
+            Dim InstantOfNewStart As New CimeraDateTime(Now(), CimeraDateTime.TimeZoneMode.eUTC)
             RC1 = ExternalDataSourceControl.QueryExternalDataSource(mExtDataSrc.Type, mExtDataSrc.ConnectionString, sql, DS_ExtData, rErr)
             ' Return codes are ordered by severity. Anything worse than Good_with_Warning ends the
             ' run.

@@ -217,7 +217,7 @@ Public Class SchedulerNEW
 
 			mzLog.Write("Email Errors to: " & mzConfig.EmailAddressNotifyOnError)
 
-			mzDbAccessor = New DBAccessor(mzCimeraDBManager.CimeraDb.MainDb, DBAccessor.ConnectionMode.SqlServer)
+			mzDbAccessor = New DBAccessor(mzCimeraDBManager.CimeraDb.MainDb, DBAccessor.ConnectionMode.Query)
 
 			lzCredentials = Nothing
 			lstrUserID = ""

@@ -34,7 +34,7 @@ Public MustInherit Class SchedulerTask
         _Started = Now
         ' Start time in app time zone with ":" removed. It prefixes both the running log name
         ' and the completed name.
-        mLogFilePfx = Started.LocalTimeToCimeraDateTime.ToString(CimeraDateTime.TimeZoneMode.AppTimeZone).Replace(":", "")    ' trim illegal chars for windows filename
+        mLogFilePfx = Started.LocalTimeToCimeraDateTime.ToString(CimeraDateTime.TimeZoneMode.eLocal).Replace(":", "")    ' trim illegal chars for windows filename
         ' One log folder per job; ":" in the job ObjectID becomes "-".
         Me.mLog = New DatabaseLog(Me.mDbManager.CimeraDb.DBID, $"Scheduler\{Job.ObjectID.Replace(":"c, "-"c)}", $"{mLogFilePfx} running", True)
 

@@ -25,7 +25,7 @@ Public Class TransactionLogControl
             zParms.Add("ACVID", Data.DbType.AnsiString, rzActivity.ID)
             ' Stored as ticks since 2000 in app time zone; Query reads this value back with
             ' CInt.
-            zParms.Add("ACVDateTime", Data.DbType.AnsiString, New CimeraDateTime(rzActivity.DateTime, CimeraDateTime.TimeZoneMode.AppTimeZone).ToTicksSince2000())
+            zParms.Add("ACVDateTime", Data.DbType.AnsiString, New CimeraDateTime(rzActivity.DateTime, CimeraDateTime.TimeZoneMode.eLocal).ToTicksSince2000())
             zParms.Add("ACVUser", Data.DbType.AnsiString, rzActivity.UserObjectID)
             zParms.Add("ACVSession", Data.DbType.AnsiString, rzActivity.SessionID)
             ' SQL Server gets an Int16 parameter for ACVType, other systems a Byte.
@@ -84,7 +84,7 @@ Public Class TransactionLogControl
             zParms = New DBRequestParmList
             zParms.Add("ACTACVID", Data.DbType.AnsiString, rzActivity.ID)
             zParms.Add("ACTSeqNo", Data.DbType.Int32, rintActionIX)
-            zParms.Add("ACTDateTime", Data.DbType.Int32, New CimeraDateTime(zAction.DateTime, CimeraDateTime.TimeZoneMode.AppTimeZone).ToTicksSince2000())
+            zParms.Add("ACTDateTime", Data.DbType.Int32, New CimeraDateTime(zAction.DateTime, CimeraDateTime.TimeZoneMode.eLocal).ToTicksSince2000())
             If rzDBAccessor.DbInfo.DBType = DbInfo.DBSystemType.SQLSERVER Then
                 zParms.Add("ACTType", Data.DbType.Int16, CInt(zAction.Type))
             Else
