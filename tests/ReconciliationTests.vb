@@ -41,7 +41,7 @@ Public Class ReconciliationTests
 
     ''' <summary>The name of each item of the type, by its UID.</summary>
     Private Function ItemNames(ByVal rzSession As ZalvaRen.Cimera.UI.Session) As Dictionary(Of String, String)
-        Dim zQuery As New CIQuery(CIObject.CIObjectType.CI, ge_CIDetail.CIName, ge_CIDetail.None, ge_CIDetail.None, New QueryCondition("FLD:O$CITYPE", QueryCondition.QueryOperator.Equal, mzServer.TypeID), False, False, Nothing, False)
+        Dim zQuery As New CIQuery(CIObject.CIObjectType.CI, ge_CIDetail.Summary, ge_CIDetail.None, ge_CIDetail.None, New QueryCondition("FLD:O$CITYPE", QueryCondition.QueryOperator.Equal, mzServer.TypeID), False, False, Nothing, False)
         Dim zResults As LiveObjects = Nothing, zBucket As LiveObjects = Nothing, zErr As New ErrorInfo
         rzSession.Query(zQuery, zResults, zBucket, zErr)
         Assert.True(zErr.RC <= 4, zErr.ToString())

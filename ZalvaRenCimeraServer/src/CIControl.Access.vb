@@ -561,7 +561,7 @@ Partial Public Class CIControl
 
         Try
             Dim lzQueryCondition As New QueryCondition("FLD:A$CIPARENT", QueryCondition.QueryOperator.EQUALS, rstrParentObjId)
-            Dim lzCIQuery As New CIQuery(CIObject.CIObjectType.CI Or CIObject.CIObjectType.CIS, ge_CIDetail.CUSTOM_FIELDS_AND_ELEMENTS, ge_CIDetail.UNDEFINED, ge_CIDetail.UNDEFINED, lzQueryCondition, False, False, Nothing, False)
+            Dim lzCIQuery As New CIQuery(CIObject.CIObjectType.CI Or CIObject.CIObjectType.CIS, ge_CIDetail.Fields, ge_CIDetail.UNDEFINED, ge_CIDetail.UNDEFINED, lzQueryCondition, False, False, Nothing, False)
 
             FindChildItems = Query(rzDBAccessor, lzCIQuery, rzChildItems, Nothing, Nothing, "", rzErr)
 

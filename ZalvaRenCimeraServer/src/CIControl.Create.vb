@@ -99,14 +99,14 @@ Partial Public Class CIControl
                     raPolicy = Nothing
                     Dim restrictions As String
                     restrictions = ""
-                    rc = rzRAM.CheckAccess(rzUserCreds, cisGroups, ZalvaRen.Cimera.Common.ResourceAccessProfile.ITEMS, fqCIIDRes, ge_AccessLevel.DevelFull, ge_AccessLevel.None, raPolicy, restrictions, rzErr)
+                    rc = rzRAM.CheckAccess(rzUserCreds, cisGroups, ZalvaRen.Cimera.Common.ResourceAccessProfile.ITEMS, fqCIIDRes, ge_AccessLevel.Administrator, ge_AccessLevel.None, raPolicy, restrictions, rzErr)
                     If rc > 4 Then
                         Return rzErr.AddError(CimeraServerError.CIS018(rzUserCreds.Userid, rzCache.ResolveObjectReferences("^" & rzNewCI.CIType & "^ (" & rzNewCI.CIType & ")"), rzCache.ResolveObjectReferences(restrictions), raPolicy.ToString(rzCache)))
                     End If
-                    ' Version creation needs DevelFull on both the item type resource and the
+                    ' Version creation needs Administrator on both the item type resource and the
                     ' parent stem's bucket. raPolicy and restrictions are overwritten by this
                     ' second check.
-                    rc = rzRAM.CheckAccess(rzUserCreds, cisGroups, ZalvaRen.Cimera.Common.ResourceAccessProfile.BUCKETS, myParentStem.CIBucket, ge_AccessLevel.DevelFull, ge_AccessLevel.None, raPolicy, restrictions, rzErr)
+                    rc = rzRAM.CheckAccess(rzUserCreds, cisGroups, ZalvaRen.Cimera.Common.ResourceAccessProfile.BUCKETS, myParentStem.CIBucket, ge_AccessLevel.Administrator, ge_AccessLevel.None, raPolicy, restrictions, rzErr)
                     If rc > 4 Then
                         Return rzErr.AddError(CimeraServerError.CIS013(rzUserCreds.Userid, rzCache.ResolveObjectReferences("^" & myParentStem.CIBucket & "^ (" & myParentStem.CIBucket & ")"), rzCache.ResolveObjectReferences(restrictions), raPolicy.ToString(rzCache)))
                     End If

@@ -230,7 +230,7 @@ Partial Public Class CIControl
             If CIObject.GetCIObjType(rstrFromCIObjID) = CIObject.CIObjectType.CIStem Then
                 lzCIQuery = New ZalvaRen.Cimera.Common.CIQuery(ZalvaRen.Cimera.Common.CIObject.CIObjectType.CIStem, ge_CIDetail.LinkSets, ge_CIDetail.Nothing, ge_CIDetail.Nothing, lzQueryCondition, False, False, Nothing, False)
             Else
-                lzCIQuery = New ZalvaRen.Cimera.Common.CIQuery(ZalvaRen.Cimera.Common.CIObject.CIObjectType.CIVersion, ge_CIDetail.Nothing, ge_CIDetail.CIVersions, ge_CIDetail.Fields, lzQueryCondition, False, False, Nothing, False)
+                lzCIQuery = New ZalvaRen.Cimera.Common.CIQuery(ZalvaRen.Cimera.Common.CIObject.CIObjectType.CIVersion, ge_CIDetail.Nothing, ge_CIDetail.eFullLinks, ge_CIDetail.Fields, lzQueryCondition, False, False, Nothing, False)
             End If
 
             Dim lzLiveObjects As LiveObjects = Nothing

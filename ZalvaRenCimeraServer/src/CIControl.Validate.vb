@@ -214,7 +214,7 @@ Partial Public Class CIControl
                              ResourceAccessProfile.BUCKETS, _
                              rstrBucketID, _
                              ge_AccessLevel.Read, _
-                             ge_AccessLevel.Deny, _
+                             ge_AccessLevel.None, _
                              lzProfile, lstrAccessMsg, rzErr) > 4 Then
             Return rzErr.AddError(CimeraServerError.CIS012(rzUserCreds.Userid, lzBucket.ToString, rzCache.ResolveObjectReferences(lstrAccessMsg), lzProfile.ToString(rzCache)))
         End If

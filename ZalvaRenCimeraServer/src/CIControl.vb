@@ -126,12 +126,12 @@ Partial Public Class CIControl
 
         Try
             ' Editing needs at least Primary detail. Completed is lowered to
-            ' LinkSets_ValidLinks because link-set security and linked-item reading below run
-            ' only when the level equals LinkSets_ValidLinks exactly.
+            ' eFullLinks because link-set security and linked-item reading below run
+            ' only when the level equals eFullLinks exactly.
             If reRequiredCIDetail < ge_CIDetail.Primary Then
                 reRequiredCIDetail = ge_CIDetail.Primary
             ElseIf reRequiredCIDetail = ge_CIDetail.Completed Then
-                reRequiredCIDetail = ge_CIDetail.LinkSets_ValidLinks
+                reRequiredCIDetail = ge_CIDetail.eFullLinks
             End If
 
             Dim lintReturn As Integer
@@ -300,7 +300,7 @@ Partial Public Class CIControl
             ' Below this level link sets are not secured and no linked items are read.
             ' rzLinkedItems is then left as the caller passed it, rather than reset to an
             ' empty collection.
-            If reRequiredCIDetail = ge_CIDetail.LinkSets_ValidLinks Then
+            If reRequiredCIDetail = ge_CIDetail.eFullLinks Then
                 ' check link-set security
                 lintReturn = SetLinkSetSecurityAccessLevel(rzUserCreds, rzRAM, rzCache, rzCI.CIType, lenBasicObjType, rzCI.LinkSets, rzErr)
                 If lintReturn > 4 Then
@@ -373,7 +373,7 @@ Partial Public Class CIControl
                 lzItemsToRead, _
                 ge_CIDetail.Completed, _
                 ge_CIDetail.Completed, _
-                ge_CIDetail.Status_CreateDt_CreateBy, _
+                ge_CIDetail.Summary, _
                 rzDBAccessor, _
                 rzLinkedItems, _
                 rzObjectBucket, _

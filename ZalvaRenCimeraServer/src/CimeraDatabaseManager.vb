@@ -56,7 +56,7 @@ Public Class CimeraDatabaseManager
             ' Need to check the system status and the schema level
             nRC = SystemStatusControl.GetSystemStatus(mzDBAccessor, zCurrentStatus, rzErr)
             If nRC > RC.OKWarn Then Return nRC
-            If zCurrentStatus.Status = CimeraStatus.DBStatus.Down Then
+            If zCurrentStatus.Status = CimeraStatus.DBStatus.Empty Then
                 Return rzErr.AddError(CimeraServerError.CIS186(mzCimeraDb.DBID, zCurrentStatus.DBSchemaLevel.ToString))
             End If
             If zCurrentStatus.Status = CimeraStatus.DBStatus.Paused Then

@@ -405,7 +405,7 @@ Public Class IndexQueryServer
 
                 '   Create the query condition and query
                 Dim rzQryCondtion As New QueryCondition("FLD:A$CIOBJID", QueryCondition.QueryOperator.IN_Keaywords, lstKeys)
-                Dim rzSubQuery As New CIQuery(CIObject.CIObjectType.Item, ge_CIDetail.dm_DefaultAttached, ge_CIDetail.dm_DefaultAttached, ge_CIDetail.dm_DefaultNone, rzQryCondtion, False, False, Nothing, False)
+                Dim rzSubQuery As New CIQuery(CIObject.CIObjectType.Item, ge_CIDetail.Attributes, ge_CIDetail.Attributes, ge_CIDetail.None, rzQryCondtion, False, False, Nothing, False)
 
                 '	Execute the query in case allowed for this user and the caller does not
                 Dim rzLiveObjs As LiveObjects = Nothing

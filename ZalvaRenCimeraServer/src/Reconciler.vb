@@ -298,7 +298,7 @@ Public Class Reconciler
                     ' Link detail is fetched only when a link column is present, so link values
                     ' take part in the change check. Otherwise name-level detail is enough.
                     Dim CIQuery As New CIQuery(CIObject.CIObjectType.CI, _
-                                               If(IsLinkColPresent, ge_CIDetail.CILinks, ge_CIDetail.CIName), _
+                                               If(IsLinkColPresent, ge_CIDetail.CILinks, ge_CIDetail.Summary), _
                                                ge_CIDetail.None, _
                                                ge_CIDetail.None, _
                                                QBlock, _
@@ -347,7 +347,7 @@ Public Class Reconciler
                                     If RC1 > ErrorInfo.ReturnCodes.Good_with_Warning Then Return RC1
 
                                     RC1 = CIControl.GetCIForUpdate(mUserCreds, mCache, mCimeraDbManager.RAM, mDbAccessor, Stem.ObjectID, _
-                                                                            If(IsLinkColPresent, ge_CIDetail.CILinks, ge_CIDetail.CIName), _
+                                                                            If(IsLinkColPresent, ge_CIDetail.CILinks, ge_CIDetail.Summary), _
                                                                             CurrentItem,
                                                                             Nothing,
                                                                             False, False, Nothing, rErr)

@@ -20,7 +20,7 @@ Public Class ReportingServer
 
     Public Sub New(ByVal rblnUseWindowsAuthentication As Boolean)
         mblnUseWindowsAuthentication = rblnUseWindowsAuthentication
-        meStatus = CimeraServiceStatus.ECSS_Stopped
+        meStatus = CimeraServiceStatus.Stopped
     End Sub
 
     ''' <summary>
@@ -56,7 +56,7 @@ Public Class ReportingServer
                 End If
             Next
             If zStartErr.RC > 4 Then Return zStartErr.AddError(CimeraServerError.CIS032())
-            meStatus = CimeraServiceStatus.ECSS_Started
+            meStatus = CimeraServiceStatus.Started
             Return zStartErr.AddError(CimeraServerError.CIS031())
         Catch ex As Exception
             zStartErr.AddError(CimeraServerError.CIS001(ex))
@@ -78,7 +78,7 @@ Public Class ReportingServer
                 zMgr.Stop(rzErr)
             Next
 
-            meStatus = CimeraServiceStatus.ECSS_Stopped
+            meStatus = CimeraServiceStatus.Stopped
             Return rzErr.AddError(CimeraServerError.CIS033())
         Catch ex As Exception
             Return rzErr.AddError(CimeraServerError.CIS001(ex))
@@ -95,8 +95,8 @@ Public Class ReportingServer
     ''' </summary>
     Private Function GetReportingManagerStatus(ByVal rstrDBID As String, ByRef reStatus As CimeraServiceStatus, ByRef rzErr As ZalvaRen.Cimera.Common.ErrorInfo) As Integer Implements IReportingServer.GetReportingManagerStatus
         Try
-            If MyClass.GetStatus <> CimeraServiceStatus.ECSS_Started Then
-                reStatus = CimeraServiceStatus.ECSS_Stopped
+            If MyClass.GetStatus <> CimeraServiceStatus.Started Then
+                reStatus = CimeraServiceStatus.Stopped
             Else
                 reStatus = mzReportingManagers.Item(rstrDBID).Status
             End If
