@@ -91,7 +91,6 @@ Public Class CimeraError
     Public Const RC_SUCCESS As Integer = 0
     Public Const RC_HMSG As Integer = 4
     Public Const ErrorLevel_Warning As Integer = 4
-    Public Const eACLError As Integer = 4
 
 #Region "Properties"
 

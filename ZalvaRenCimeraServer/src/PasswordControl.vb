@@ -21,9 +21,9 @@ Public Class PasswordControl
 
             lngStatus = rzDBAccessor.ExecuteQuery(lstrSQL, idrData, False, _
                                                  "PasswordControl::GetAllPasswords", rzErr)
-            ' Statuses up to CimeraError.eACLError count as success. A higher one is returned
+            ' Statuses up to CimeraError.ErrorLevel_Warning count as success. A higher one is returned
             ' before any row is read.
-            If lngStatus > CimeraError.eACLError Then Return lngStatus
+            If lngStatus > CimeraError.ErrorLevel_Warning Then Return lngStatus
 
             While idrData.Read
                 ' Neither column is checked for DBNull, so a NULL makes GetString throw. Rows

@@ -19,9 +19,9 @@ Public Class ProfileControl
 
             lngStatus = rzDBAccessor.ExecuteQuery(lstrSQL, idrData, False,
                                                   "ProfileControl::GetAllProfiles", rzErr)
-            ' Statuses up to CimeraError.eACLError count as success. On a higher one, rzProfiles
+            ' Statuses up to CimeraError.ErrorLevel_Warning count as success. On a higher one, rzProfiles
             ' is left as the caller passed it.
-            If lngStatus > CimeraError.eACLError Then Return lngStatus
+            If lngStatus > CimeraError.ErrorLevel_Warning Then Return lngStatus
 
             ' ALE rows are grouped first by ALEPROID, one ResourceACL per profile ID, so each PRO
             ' row below gets its full list in one lookup.
@@ -54,7 +54,7 @@ Public Class ProfileControl
 
             lngStatus = rzDBAccessor.ExecuteQuery(lstrSQL, idrData, False,
                                                   "ProfileControl::GetAllProfiles", rzErr)
-            If lngStatus > CimeraError.eACLError Then Return lngStatus
+            If lngStatus > CimeraError.ErrorLevel_Warning Then Return lngStatus
 
             ' A new collection replaces whatever the caller passed; nothing is appended to the old
             ' one.
