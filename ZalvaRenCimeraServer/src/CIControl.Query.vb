@@ -303,7 +303,7 @@ Partial Public Class CIControl
     If Not rirdr.IsDBNull(14) Then lstrObjSpec = rirdr.GetString(14)
 
     ' Optional columns start at 15 and are read in the order BuildQuerySql appends them. The
-    ' query's CIObjType must include the Stem or Version flag for every row type it can return, or
+    ' query's CIObjType must include the NonVersionableCI or Version flag for every row type it can return, or
     ' these reads will be taken from the wrong columns.
     lintIndex = 15
     If rzQuery.CIDetail >= ge_CIDetail.Fields OrElse
