@@ -23,10 +23,10 @@ Public Class ExternalDataSourceControl
       While rs.Read
         Dim strDesc As String = ""
         If Not rs.IsDBNull(2) Then strDesc = rs.GetString(2)
-        Dim strDTLastPlDtd As String = ""
-        If Not rs.IsDBNull(8) Then strDTLastPlDtd = rs.GetString(8)
+        Dim strLastSuccessfulRun As String = ""
+        If Not rs.IsDBNull(8) Then strLastSuccessfulRun = rs.GetString(8)
 
-        Dim xPath As New ExternalDataSource(rs.GetString(0),
+        Dim zExtDataSrc As New ExternalDataSource(rs.GetString(0),
                                             rs.GetString(1),
                                             strDesc,
                                             CType(rs.GetValue(3), ExternalDataSource.DataSourceType),
@@ -34,11 +34,11 @@ Public Class ExternalDataSourceControl
                                             rs.GetString(5),
                                             rs.GetString(6),
                                             CType(rs.GetValue(7), ExternalDataSource.ReconcileOptions),
-                                            New CimeraDateTime(strDTLastPlDtd),
+                                            New CimeraDateTime(strLastSuccessfulRun),
                                             CType(rs.GetValue(9), Integer),
                                             CType(rs.GetValue(10), Integer))
 
-        rzExtDataSrcs.Add(xPath)
+        rzExtDataSrcs.Add(zExtDataSrc)
       End While
 
       Return 0
@@ -69,8 +69,8 @@ Public Class ExternalDataSourceControl
       If rs.Read Then
         Dim strDesc As String = ""
         If Not rs.IsDBNull(2) Then strDesc = rs.GetString(2)
-        Dim strDTLastPlDtd As String = ""
-        If Not rs.IsDBNull(8) Then strDTLastPlDtd = rs.GetString(8)
+        Dim strLastSuccessfulRun As String = ""
+        If Not rs.IsDBNull(8) Then strLastSuccessfulRun = rs.GetString(8)
         rzExtDataSrc = New ExternalDataSource(rs.GetString(0),
                                             rs.GetString(1),
                                             strDesc,
@@ -79,7 +79,7 @@ Public Class ExternalDataSourceControl
                                             rs.GetString(5),
                                             rs.GetString(6),
                                             CType(rs.GetValue(7), ExternalDataSource.ReconcileOptions),
-                                            New CimeraDateTime(strDTLastPlDtd),
+                                            New CimeraDateTime(strLastSuccessfulRun),
                                             CType(rs.GetValue(9), Integer),
                                             CType(rs.GetValue(10), Integer))
       Else
@@ -430,19 +430,19 @@ Public Class ExternalDataSourceControl
   End Function
 
   Private Shared Function Validate(ByRef rzDataSource As ExternalDataSource, ByRef rzCache As Cache, ByRef rzErr As ErrorInfo) As Integer
-    Dim intErrCount As Integer = 0
+    Dim intRC As Integer = 0
 
-    If rzDataSource.Name = "" OrElse rzDataSource.Name.Length > 50 Then intErrCount = rzErr.AddError(CimeraServerError.CIS281("Name", "Either not supplied or greater than 50 characters"))
-    If rzDataSource.Description.Length > 255 Then intErrCount = rzErr.AddError(CimeraServerError.CIS281("Description", "Exceeds maximum length of 255 characters"))
+    If rzDataSource.Name = "" OrElse rzDataSource.Name.Length > 50 Then intRC = rzErr.AddError(CimeraServerError.CIS281("Name", "Either not supplied or greater than 50 characters"))
+    If rzDataSource.Description.Length > 255 Then intRC = rzErr.AddError(CimeraServerError.CIS281("Description", "Exceeds maximum length of 255 characters"))
     If rzDataSource.ItemType = "" Then
-      intErrCount = rzErr.AddError(CimeraServerError.CIS281("Item Type", "Not supplied"))
+      intRC = rzErr.AddError(CimeraServerError.CIS281("Item Type", "Not supplied"))
     ElseIf Not rzCache.CITypes.Exists(rzDataSource.ItemType) Then
-      intErrCount = rzErr.AddError(CimeraServerError.CIS281("Item Type", "Not a valid Item Type"))
+      intRC = rzErr.AddError(CimeraServerError.CIS281("Item Type", "Not a valid Item Type"))
     End If
-    If rzDataSource.ConnectionString = "" OrElse rzDataSource.ConnectionString.Length > 255 Then intErrCount = rzErr.AddError(CimeraServerError.CIS281("Connection String", "Either not supplied or greater than 255 characters"))
-    If rzDataSource.SQL = "" Then intErrCount = rzErr.AddError(CimeraServerError.CIS281("SQL", "Not supplied"))
+    If rzDataSource.ConnectionString = "" OrElse rzDataSource.ConnectionString.Length > 255 Then intRC = rzErr.AddError(CimeraServerError.CIS281("Connection String", "Either not supplied or greater than 255 characters"))
+    If rzDataSource.SQL = "" Then intRC = rzErr.AddError(CimeraServerError.CIS281("SQL", "Not supplied"))
 
-    Return intErrCount
+    Return intRC
   End Function
 
   Private Shared Function CheckUniqueName(ByVal rzDBAccessor As DBAccessor, ByRef rstrName As String, ByRef rzErr As common.ErrorInfo) As Integer

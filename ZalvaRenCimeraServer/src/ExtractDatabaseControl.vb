@@ -515,20 +515,20 @@ Public Class ExtractDatabaseControl
             rzLog.Write("There were " & lpColumnsMissing.Count & " columns that have data in the Source (Standard Cimera) Database but do not have columns defined in the Extract DB " & lpColumnsMissing.ToStringCRLF)
 
             ' Only links recorded with the AddLink action since lpSince are collected into
-            ' lpDeletedOLKs. Those links are then re-copied from OLK.
+            ' lpAddedOLKs. Those links are then re-copied from OLK.
             Dim lpActions As New Strings
             With lpActions
                 .Add(CType(TransactionLogControl.ActionType.AddLink, String))
             End With
 
-            Dim lpDeletedOLKs As KeyList = Nothing
-            lngRC = TransactionLogControl.GetIDsOfCIsAndLinksFromActions(rzDBAccessor_Source, lpSince, lpActions, 0, Nothing, lpDeletedOLKs, rzErr)
+            Dim lpAddedOLKs As KeyList = Nothing
+            lngRC = TransactionLogControl.GetIDsOfCIsAndLinksFromActions(rzDBAccessor_Source, lpSince, lpActions, 0, Nothing, lpAddedOLKs, rzErr)
             If lngRC > CimeraError.ErrorLevel_Warning Then
                 Return lngRC
             End If
 
             Dim lpBatch As Strings = Nothing
-            While lpDeletedOLKs.Batch_GetNext(900, lpBatch)
+            While lpAddedOLKs.Batch_GetNext(900, lpBatch)
                 ' Example: a batch holding L1 and L2 gives " OLKID IN ('L1','L2') ". The same text
                 ' filters the source OLK select and the delete from the link table, since both
                 ' tables have an OLKID column.
@@ -537,7 +537,7 @@ Public Class ExtractDatabaseControl
                 SelectOLKRows_WriteLinkRows(rzDBAccessor_Source, rzDBAccessor_Target, rblnOutsideTransaction, rzCache, lpExtractDBSchema_MTD.Tables.Item("LinkTable"), _
                                             strOLKWhere, rzLog, rzErr)
                 If rzErr.RC > 0 Then Return rzErr.RC
-                rzLog.Write("Added " & lpDeletedOLKs.BatchPointer & " new link records")
+                rzLog.Write("Added " & lpAddedOLKs.BatchPointer & " new link records")
             End While
 
             Dim lpDeletedItemIDs As KeyList = Nothing

@@ -16,19 +16,18 @@ Public Class NAKControl
         Dim intCount As Integer = 0
         Do
             Dim rzDataReader As System.Data.IDataReader = Nothing
-            Dim strQuery As String = ""
+            Dim strProgress As String = ""
             Dim rzInnerErr As ErrorInfo = New ErrorInfo
 
             Try
-                ' strQuery only names the step reached, so the error report shows where an
-                ' attempt failed.
-                strQuery = "Select " & rstrKeyName
+                ' The step reached is kept so that the error report shows where an attempt failed.
+                strProgress = "Select " & rstrKeyName
                 ' The key is placed inside a SQL string literal, so single quotes are doubled.
                 Dim strSafeKeyName As String = Replace(rstrKeyName, "'", "''")
                 Dim strSQL As String = "SELECT NAKKeyName,NAKNextNumber FROM " & rzDBAccessor.GetTableRef("NAK") &
                                        " WHERE NAKKeyName='" & strSafeKeyName & "'"
 
-                strQuery = "Get"
+                strProgress = "Get"
                 ' A result above 4 counts as failure. Exit Try skips Exit Do, so the attempt
                 ' is retried.
                 If rzDBAccessor.ExecuteQuery(strSQL, rzDataReader, False, "NAKControl::GetNextAvailableNumber", rzInnerErr) > 4 Then Exit Try
@@ -38,7 +37,7 @@ Public Class NAKControl
 
                     Dim rzParms As DBRequestParmList = New DBRequestParmList()
                     rzParms.Add("NAKNextNumber", DbType.Int32, rintNextAvailableNumber + 1)
-                    strQuery = "Update"
+                    strProgress = "Update"
                     If rzDBAccessor.ExecuteUPDATE("NAK", rzParms, "NAKKeyName='" & strSafeKeyName & "'", False, "NAKControl::GetNextAvailableNumber", rzInnerErr) > 4 Then Exit Try
                 Else
                     rzDataReader.Close()
@@ -47,14 +46,14 @@ Public Class NAKControl
                     rzParms.Add("NAKKeyName", DbType.AnsiString, rstrKeyName)
                     ' A new key is stored as 2 because 1 is handed out now.
                     rzParms.Add("NAKNextNumber", DbType.Int32, 2)
-                    strQuery = "Insert"
+                    strProgress = "Insert"
                     If rzDBAccessor.ExecuteINSERT("NAK", rzParms, False, "NAKControl::GetNextAvailableNumber", rzInnerErr) > 4 Then Exit Try
                     rintNextAvailableNumber = 1
                 End If
 
                 Exit Do
             Catch ex As Exception
-                rzInnerErr.AddError(CimeraServerError.CIS261(ex, rstrKeyName, rintNextAvailableNumber, strQuery))
+                rzInnerErr.AddError(CimeraServerError.CIS261(ex, rstrKeyName, rintNextAvailableNumber, strProgress))
             Finally
                 If rzDataReader IsNot Nothing AndAlso rzDataReader.IsClosed = False Then rzDataReader.Close()
             End Try

@@ -28,23 +28,23 @@ Public Class ProfileControl
             Dim lzKC As New KeyedCollection() ' read all ACLs before Profiles; unique Profile ObjID
             While idrData.Read
                 Dim lstrAccessProfileObjID As String = idrData.GetString(0)
-                Dim lstrString2 As String
+                Dim lstrGroupObjID As String
                 ' NULL group or role/user columns become empty strings. UpdateProfile maps an
                 ' empty ID back to IS NULL when deleting rows.
-                If IsDBNull(idrData.GetValue(1)) Then lstrString2 = "" Else lstrString2 = idrData.GetString(1)
-                Dim lstrString3 As String
-                If IsDBNull(idrData.GetValue(2)) Then lstrString3 = "" Else lstrString3 = idrData.GetString(2)
+                If IsDBNull(idrData.GetValue(1)) Then lstrGroupObjID = "" Else lstrGroupObjID = idrData.GetString(1)
+                Dim lstrUserObjID As String
+                If IsDBNull(idrData.GetValue(2)) Then lstrUserObjID = "" Else lstrUserObjID = idrData.GetString(2)
                 ' ALEAccess is passed as the raw object from GetValue, not converted here.
-                Dim lzACLEnt As New ResourceACLEntry(lstrString2, lstrString3, idrData.GetValue(3))
+                Dim lzACLEnt As New ResourceACLEntry(lstrGroupObjID, lstrUserObjID, idrData.GetValue(3))
 
-                Dim lzAccessList1 As ResourceACL
+                Dim lzAccessList As ResourceACL
                 If lzKC.Exists(lstrAccessProfileObjID) Then
-                    lzAccessList1 = lzKC(lstrAccessProfileObjID)
+                    lzAccessList = lzKC(lstrAccessProfileObjID)
                 Else
-                    lzAccessList1 = New ResourceACL
-                    lzKC.Add(lzAccessList1, lstrAccessProfileObjID)
+                    lzAccessList = New ResourceACL
+                    lzKC.Add(lzAccessList, lstrAccessProfileObjID)
                 End If
-                lzAccessList1.Add(lzACLEnt)
+                lzAccessList.Add(lzACLEnt)
             End While
 
             ' The reader must be closed before idrData is reused for the second query. The Finally
@@ -62,15 +62,15 @@ Public Class ProfileControl
 
             While idrData.Read
                 Dim lstrAccessProfileObjID As String = idrData.GetString(0) ' database ID should be unique... assume it
-                Dim lzAccessList1 As ResourceACL
+                Dim lzAccessList As ResourceACL
                 ' A profile with no ALE rows gets an empty ResourceACL. Two PRO rows with the same
                 ' ID would share one ResourceACL instance. ALE rows whose ID has no PRO row are
                 ' read but attached to nothing.
                 If lzKC.Exists(lstrAccessProfileObjID) Then
-                    lzAccessList1 = lzKC(lstrAccessProfileObjID)
+                    lzAccessList = lzKC(lstrAccessProfileObjID)
                 Else
-                    lzAccessList1 = New ResourceACL
-                    lzKC.Add(lzAccessList1, lstrAccessProfileObjID)
+                    lzAccessList = New ResourceACL
+                    lzKC.Add(lzAccessList, lstrAccessProfileObjID)
                 End If
                 ' Columns 0 to 2 are read with GetString and no DBNull check, so a NULL there
                 ' throws into the catch below. PROUACC and PROUpdateLevel pass through as raw
@@ -79,7 +79,7 @@ Public Class ProfileControl
                                                                   idrData.GetString(1),
                                                                   idrData.GetString(2),
                                                                   idrData.GetValue(3),
-                                                                  lzAccessList1,
+                                                                  lzAccessList,
                                                                   idrData.GetValue(4))
                 rzProfiles.Add(lzAccessProfile)
             End While

@@ -323,10 +323,10 @@ Public Class ReportingDbControl
           For Each lzCIVersion As CIVersion In lzItems
 
             'Next ItemVersion
-            Dim lziType As ItemType = lzMainDbCache.CITypes.GetTypeDef(lzCIVersion.CIType)
+            Dim lzItemType As ItemType = lzMainDbCache.CITypes.GetTypeDef(lzCIVersion.CIType)
 
             'Copy the Version info
-            lintResult = ReportingDbControl.StoreVersion(lzMainDbCache, lzReportingDbAccessor, lzCIVersion, lziType, rzErr)
+            lintResult = ReportingDbControl.StoreVersion(lzMainDbCache, lzReportingDbAccessor, lzCIVersion, lzItemType, rzErr)
             If lintResult > 4 Then Return lintResult
             lintItemVersionsCopied += 1
             lintTotalCopied += 1
@@ -650,25 +650,25 @@ Public Class ReportingDbControl
                                             ByVal rzItemType As ItemType) As StringBuilder
 
     Dim lzSb As New StringBuilder
-    Dim lstrParentTable As String = rzDbInfo.GetTableRef(rzItemType.ReportingDbTableName)
+    Dim lstrTypeTable As String = rzDbInfo.GetTableRef(rzItemType.ReportingDbTableName)
 
     For Each lstrParentTypeObjectId As String In rzItemType.GetParentTypeObjectIds
       Dim lzParentType As ItemType = rzItemTypes.GetTypeDef(lstrParentTypeObjectId)
-      Dim lstrChildTable As String = rzDbInfo.GetTableRef(lzParentType.ReportingDbTableName)
+      Dim lstrParentTypeTable As String = rzDbInfo.GetTableRef(lzParentType.ReportingDbTableName)
       Dim lstrJoinType As String = "INNER"
       ' Snapshot ancestors are outer-joined, so an item with no row in a snapshot table still
       ' appears in the view, with those columns null.
       If lzParentType.Category = ItemType.CategoryType.Snapshot Then lstrJoinType = "LEFT OUTER"
-      lzSb.Append(String.Format(" {0} JOIN {1} ON {2}.{3}=", lstrJoinType, lstrChildTable, lstrParentTable, "FLD:A$CIOBJID".ToValidSqlObjectName))
+      lzSb.Append(String.Format(" {0} JOIN {1} ON {2}.{3}=", lstrJoinType, lstrParentTypeTable, lstrTypeTable, "FLD:A$CIOBJID".ToValidSqlObjectName))
 
       ' The root has no parents, so recursion stops here. Both branches append the same join
       ' condition.
       If lzParentType.ObjectID = "TYP:$ROOT" Then
         'Join on item objid
-        lzSb.Append(lstrChildTable & "." & "FLD:A$CIOBJID".ToValidSqlObjectName)
+        lzSb.Append(lstrParentTypeTable & "." & "FLD:A$CIOBJID".ToValidSqlObjectName)
       Else
         'Join on child objid
-        lzSb.Append(lstrChildTable & "." & "FLD:A$CIOBJID".ToValidSqlObjectName)
+        lzSb.Append(lstrParentTypeTable & "." & "FLD:A$CIOBJID".ToValidSqlObjectName)
         'Add joins for child
         lzSb.Append(JoinToParentTypes(rzDbInfo, rzItemTypes, lzParentType))
       End If
@@ -689,24 +689,24 @@ Public Class ReportingDbControl
                                                    ByVal rzItemType As ItemType) As StringBuilder
 
     Dim lzSb As New StringBuilder
-    Dim lstrParentTable As String = rzDbInfo.GetTableRef(rzItemType.ReportingDbTableNameVersionable)
+    Dim lstrTypeTable As String = rzDbInfo.GetTableRef(rzItemType.ReportingDbTableNameVersionable)
 
     For Each lstrParentTypeObjectId As String In rzItemType.GetParentTypeObjectIds
       Dim lzParentType As ItemType = rzItemTypes.GetTypeDef(lstrParentTypeObjectId)
       Select Case lzParentType.ObjectID
         Case "TYP:$ROOT"
           'Add custom join ($VER on $ROOT)
-          Dim lstrChildTable As String = rzDbInfo.GetTableRef(lzParentType.ObjectID.ToValidSqlObjectName)
-          lzSb.Append(String.Format(" INNER JOIN {0} ON {1}.{2}=", lstrChildTable, lstrParentTable, "FLD:A$CIVCIID".ToValidSqlObjectName))
-          lzSb.Append(lstrChildTable & "." & "FLD:A$CIOBJID".ToValidSqlObjectName)
+          Dim lstrParentTypeTable As String = rzDbInfo.GetTableRef(lzParentType.ObjectID.ToValidSqlObjectName)
+          lzSb.Append(String.Format(" INNER JOIN {0} ON {1}.{2}=", lstrParentTypeTable, lstrTypeTable, "FLD:A$CIVCIID".ToValidSqlObjectName))
+          lzSb.Append(lstrParentTypeTable & "." & "FLD:A$CIOBJID".ToValidSqlObjectName)
         Case Else
           If lzParentType.IsVersionable Then
             'Add join for real parent type
-            Dim lstrChildTable As String = rzDbInfo.GetTableRef(lzParentType.ReportingDbTableNameVersionable)
+            Dim lstrParentTypeTable As String = rzDbInfo.GetTableRef(lzParentType.ReportingDbTableNameVersionable)
             Dim lstrJoinType As String = "INNER"
             If lzParentType.Category = ItemType.CategoryType.Snapshot Then lstrJoinType = "LEFT OUTER"
-            lzSb.Append(String.Format(" {0} JOIN {1} ON {2}.{3}=", lstrJoinType, lstrChildTable, lstrParentTable, "FLD:A$CIOBJID".ToValidSqlObjectName))
-            lzSb.Append(lstrChildTable & "." & "FLD:A$CIOBJID".ToValidSqlObjectName)
+            lzSb.Append(String.Format(" {0} JOIN {1} ON {2}.{3}=", lstrJoinType, lstrParentTypeTable, lstrTypeTable, "FLD:A$CIOBJID".ToValidSqlObjectName))
+            lzSb.Append(lstrParentTypeTable & "." & "FLD:A$CIOBJID".ToValidSqlObjectName)
             'Add joins for child
             lzSb.Append(JoinToVersionParentTypes(rzDbInfo, rzItemTypes, lzParentType))
           End If

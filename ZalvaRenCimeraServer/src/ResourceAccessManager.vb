@@ -1216,7 +1216,7 @@ Check_Next_ACL:
         Dim rzUser As User
         Dim rzGroup As Group
         Dim rzUserGroups As MemberGroupPairCollection
-        Dim rzOwnerFields As Strings
+        Dim rzObjectSpecs As Strings
 
         ' Only user members for whom this role is their single role in a group are checked.
         ' Deleting the role would take such a user out of that group.
@@ -1232,13 +1232,13 @@ Check_Next_ACL:
             If rzLOResults.Count > 0 Then
                 rzUser = mzCache.Users(rzGroupRole.MemberID)
                 rzGroup = mzCache.Groups(rzGroupRole.GroupID)
-                rzOwnerFields = New Strings
+                rzObjectSpecs = New Strings
                 ' At most 10 items are listed. With 25 items, 10 are named and the count 25 is
                 ' reported.
                 For i As Integer = 1 To Math.Min(rzLOResults.Count, 10)
-                    rzOwnerFields.Add(mzCache.ResolveObjectReferences(CType(rzLOResults.GetLiveObject(i), ObjectSpec).ToString))
+                    rzObjectSpecs.Add(mzCache.ResolveObjectReferences(CType(rzLOResults.GetLiveObject(i), ObjectSpec).ToString))
                 Next
-                rzErr.AddError(CimeraServerError.CIS227(rzUser, rzGroup, rzRole, rzOwnerFields, rzLOResults.Count))
+                rzErr.AddError(CimeraServerError.CIS227(rzUser, rzGroup, rzRole, rzObjectSpecs, rzLOResults.Count))
             End If
         Next
         ' One error is added per affected member and group. rzErr.RC is returned, so errors
@@ -1274,7 +1274,7 @@ Check_Next_ACL:
         Dim rzUser As User
         Dim rintRC As Integer
         Dim rzMemberPrivileges As MemberPrivileges
-        Dim rzOwnerFields As Strings
+        Dim rzGroupIDs As Strings
         Dim rzReferencedGroups As Strings
         Dim rzActivity As Activity
         Dim rzNewUser As User
@@ -1300,12 +1300,12 @@ Check_Next_ACL:
             If rzMemberPrivileges.GroupMemberships.Count > 0 Then
                 'If the user is an assignee on any content items which the Owner's Group, as a whole, they are a member of, do not allow the user to be disabled.
                 'If a user will be removed from a group and that group owns a field, do not allow disableing/deleting user.
-                rzOwnerFields = New Strings
+                rzGroupIDs = New Strings
                 For Each rzGroupMembership As GroupMembership In rzMemberPrivileges.GroupMemberships
-                    rzOwnerFields.Add(rzGroupMembership.GroupObjectID)
+                    rzGroupIDs.Add(rzGroupMembership.GroupObjectID)
                 Next
                 rzReferencedGroups = Nothing
-                rintRC = FindOwnedAssignedCIs(rzOwnerFields, rstrUserObjID, rzReferencedGroups, rzErr)
+                rintRC = FindOwnedAssignedCIs(rzGroupIDs, rstrUserObjID, rzReferencedGroups, rzErr)
                 If rintRC > RC_NON_CRITICAL_ERROR Then
                     Return rintRC
                 ElseIf rzReferencedGroups.Count > 0 Then
@@ -1388,7 +1388,7 @@ Check_Next_ACL:
     ''' The caller receives the found groups in rzReferencedGroups, each at most once.
     ''' </summary>
     Private Function FindOwnedAssignedCIs(ByRef rzGroupList As Strings, ByVal rstrUserObjID As String, ByRef rzReferencedGroups As Strings, ByRef rzErr As ErrorInfo) As Integer
-        Dim rzOwnerFields As CIQuery
+        Dim rzCIQuery As CIQuery
         Dim rzDBAccessor As DBAccessor
         Dim rzLOResults As LiveObjects = Nothing
         Dim rintRC As Integer
@@ -1404,11 +1404,11 @@ Check_Next_ACL:
             rzQCondAssignee.AddValue(rstrGroupObjID & "/" & rstrUserObjID)
         Next
 
-        rzOwnerFields = New CIQuery(CIObject.CIObjectType.eContentItem, ge_CIDetail.eSequenceNumber, ge_CIDetail.eSequenceNumber, ge_CIDetail.eNone, New QueryOR(New QueryBlock() {rzQCondOwner, rzQCondAssignee}), True, False, Nothing, False)
+        rzCIQuery = New CIQuery(CIObject.CIObjectType.eContentItem, ge_CIDetail.eSequenceNumber, ge_CIDetail.eSequenceNumber, ge_CIDetail.eNone, New QueryOR(New QueryBlock() {rzQCondOwner, rzQCondAssignee}), True, False, Nothing, False)
         ' This uses its own connection to the main database rather than the data manager's
         ' accessor, and disconnects it after the query.
         rzDBAccessor = New DBAccessor(mzCimeraDb.MainDb, DBAccessor.ConnectionMode.eMainConnection)
-        rintRC = CIControl.Query(rzDBAccessor, rzOwnerFields, rzLOResults, Nothing, Nothing, Nothing, rzErr)
+        rintRC = CIControl.Query(rzDBAccessor, rzCIQuery, rzLOResults, Nothing, Nothing, Nothing, rzErr)
         If rintRC > RC_NON_CRITICAL_ERROR Then
             Return rintRC
         End If

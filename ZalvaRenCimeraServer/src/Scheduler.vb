@@ -151,7 +151,7 @@ Public Class Scheduler
     Public Sub Run()
         Dim lintRc As Integer
         Dim lzCreds As Common.UserCredentials
-        Dim lErrMsg As String
+        Dim lstrSessionID As String
         Dim lzErr As Common.ErrorInfo
 
         Try
@@ -167,9 +167,9 @@ Public Class Scheduler
             mzDbAccessor = New Cimera.Common.DBAccessor(mzCimeraDBManager.CimeraDb.MainDb, Common.DBAccessor.ConnectionMode.ReadOnly)
 
             lzCreds = Nothing
-            lErrMsg = ""
+            lstrSessionID = ""
             lzErr = New Common.ErrorInfo
-            lintRc = mzCimeraDBManager.InternalLogon(mzConfig.Userid, lErrMsg, lzCreds, lzErr)
+            lintRc = mzCimeraDBManager.InternalLogon(mzConfig.Userid, lstrSessionID, lzCreds, lzErr)
             ' A return code of 4 or less is treated as a warning and the logon goes ahead.
             If lintRc > 4 Then
                 Throw New UnrecoverableErrorException("The Scheduler is unable to log on with the specified Scheduler Userid of '" & mzCimeraDBManager.CimeraDb.SchedulerUserID & "'. Cannot continue. (Note: Specify the Scheduler Userid using the Cimera Server Utilities) " & vbNewLine & lzErr.ToString)
@@ -381,16 +381,16 @@ Public Class Scheduler
     ''' email is queued per address. A failure to queue is only logged and is not retried.
     ''' </summary>
     Private Sub SendTaskNotifications(ByVal rTask As SchedulerTask)
-        Dim lstrFailureNotifyees As New Cimera.Common.Strings
+        Dim lstrNotifyees As New Cimera.Common.Strings
 
         If rTask.TaskRc > 4 Then
-            lstrFailureNotifyees = rTask.Job.FailureNotifyees
+            lstrNotifyees = rTask.Job.FailureNotifyees
         Else
-            lstrFailureNotifyees = rTask.Job.SuccessNotifyees
+            lstrNotifyees = rTask.Job.SuccessNotifyees
         End If
 
-        If lstrFailureNotifyees.Count > 0 Then
-            For Each lstrNotifyee As String In lstrFailureNotifyees
+        If lstrNotifyees.Count > 0 Then
+            For Each lstrNotifyee As String In lstrNotifyees
                 Dim lintRc = mzCimeraDBManager.SendNotification(New Cimera.Common.EmailNotificationScheduledJob(mzCimeraDBManager.CimeraDb, lstrNotifyee, "Job Scheduler", rTask.Job.ObjectID, rTask.Job.Name, rTask.TaskRc, rTask.GetLogText))
                 If lintRc > 4 Then
                     mzLog.Write("Unable to queue email notifications for job " & rTask.Job.Name & " (" & rTask.Job.ObjectID & ")")

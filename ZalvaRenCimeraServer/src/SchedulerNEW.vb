@@ -195,7 +195,7 @@ Public Class SchedulerNEW
 	'**********************************************************
 	Public Sub Run()
 		Dim lintRC As Int32
-		Dim lstrUserID As String
+		Dim lstrSessionID As String
 		Dim lzErr As ErrorInfo
 		Dim lzCredentials As UserCredentials
 
@@ -220,9 +220,9 @@ Public Class SchedulerNEW
 			mzDbAccessor = New DBAccessor(mzCimeraDBManager.CimeraDb.MainDb, DBAccessor.ConnectionMode.Query)
 
 			lzCredentials = Nothing
-			lstrUserID = ""
+			lstrSessionID = ""
 			lzErr = New ErrorInfo
-			lintRC = mzCimeraDBManager.InternalLogon(mzConfig.Userid, lstrUserID, lzCredentials, lzErr)
+			lintRC = mzCimeraDBManager.InternalLogon(mzConfig.Userid, lstrSessionID, lzCredentials, lzErr)
 
 			' Return codes up to 4 are treated as success with warnings. Anything higher means
 			' the logon failed.
@@ -315,15 +315,14 @@ Public Class SchedulerNEW
 			For lintCount = 0 To 99       'wait max 50 seconds for them to finish
 				System.Threading.Thread.Sleep(500)
 
-				Dim lblnAllITasksStopped As Boolean = False
+				Dim lblnAnyTaskRunning As Boolean = False
 				For Each lzTask As SchedulerTask In mzTasks
 					If lzTask.Status = SchedulerTaskStatus.Running Then
-						' The flag is set to True when any task is still running.
-						lblnAllITasksStopped = True
+						lblnAnyTaskRunning = True
 					End If
 				Next
 
-				If Not lblnAllITasksStopped Then
+				If Not lblnAnyTaskRunning Then
 					'All tasks have stopped so can return
 					Return
 				End If

@@ -383,8 +383,8 @@ Public Class UserSession
     ''' ignoring case. A later failed attempt does not clear an earlier success; the current
     ''' state is returned either way.
     ''' </summary>
-    Public Function Authenticate(ByVal mstrAuthenticationKey As String) As Boolean
-        If SecurityServices.Decrypt(mstrAuthenticationKey, SessionKey).ToUpper = UserObjectID.ToUpper Then
+    Public Function Authenticate(ByVal rstrAuthenticationKey As String) As Boolean
+        If SecurityServices.Decrypt(rstrAuthenticationKey, SessionKey).ToUpper = UserObjectID.ToUpper Then
             mblnAuthenticated = True
         End If
         Return mblnAuthenticated

@@ -148,21 +148,21 @@ Public Class TransactionLogControl
 
                     ' Column 7 is ACVUser, 4 ACVObjectID, 5 ACVObjectSpec, 6 ACVReasonText and
                     ' 2 ACVSession. They go to the Activity constructor in the order shown.
-                    Dim zstrPrimaryObjectID As String = zrdr.GetString(7)
+                    Dim zstrUserObjID As String = zrdr.GetString(7)
+                    Dim zstrPrimaryObjectID As String = ""
+                    If Not zrdr.IsDBNull(4) Then zstrPrimaryObjectID = zrdr.GetString(4)
                     Dim zstrPrimaryObjectSpec As String = ""
-                    If Not zrdr.IsDBNull(4) Then zstrPrimaryObjectSpec = zrdr.GetString(4)
-                    Dim zstrSecondaryObjectID As String = ""
-                    If Not zrdr.IsDBNull(5) Then zstrSecondaryObjectID = zrdr.GetString(5)
-                    Dim zstrSecondaryObjectSpec As String = ""
-                    If Not zrdr.IsDBNull(6) Then zstrSecondaryObjectSpec = zrdr.GetString(6)
+                    If Not zrdr.IsDBNull(5) Then zstrPrimaryObjectSpec = zrdr.GetString(5)
+                    Dim zstrReasonText As String = ""
+                    If Not zrdr.IsDBNull(6) Then zstrReasonText = zrdr.GetString(6)
                     zActivity = New Activity(zrdr.GetString(0), _
                                              New CimeraDateTime(CInt(zrdr.GetValue(1))).ToString, _
                                              zrdr.GetString(2), _
-                                             zstrPrimaryObjectID, _
+                                             zstrUserObjID, _
                                              CInt(zrdr.GetValue(3)), _
+                                             zstrPrimaryObjectID, _
                                              zstrPrimaryObjectSpec, _
-                                             zstrSecondaryObjectID, _
-                                             zstrSecondaryObjectSpec)
+                                             zstrReasonText)
                     ' save any Reason info
                     If Not zrdr.IsDBNull(8) Then     ' ACRCIObjID
                         zstrCurrentCIInstance = zrdr.GetString(8)
