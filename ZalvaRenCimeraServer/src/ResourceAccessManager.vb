@@ -580,7 +580,7 @@ Check_Next_ACL:
             rstrSessionID = rzUserSession.SessionID
             ' The encryption key is taken from the user's entry in mzPasswords, looked up by
             ' object ID.
-            rstrEncryptedSessionKey = SecurityServices.Encrypt(rzUser.ObjectID & "|" & rzUserSession.SessionKey, mzPasswords(rzUser.ObjectID).g)
+            rstrEncryptedSessionKey = SecurityServices.Encrypt(rzUser.ObjectID & "|" & rzUserSession.SessionKey, mzPasswords(rzUser.ObjectID).Key)
 
             Return RC_SUCCESS
         Catch ex As Exception
@@ -820,7 +820,7 @@ Check_Next_ACL:
             ' The current-password checks apply only when one is supplied. The new password must
             ' then also differ from it.
             If rstrCurrentPassword <> "" Then
-                If mzPasswords(rzUser.ObjectID).g <> SecurityServices.GetKeyFromPassword(rstrCurrentPassword) Then
+                If mzPasswords(rzUser.ObjectID).Key <> SecurityServices.GetKeyFromPassword(rstrCurrentPassword) Then
                     Return rzErr.AddError(CimeraServerError.CIS084())
                 End If
                 If rstrCurrentPassword = rstrNewPassword Then

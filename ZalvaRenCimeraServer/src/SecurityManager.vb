@@ -287,7 +287,7 @@ Public Class Password
     ''' a logon's session key is encrypted with, and what a given current password is checked
     ''' against.
     ''' </summary>
-    Public ReadOnly Property g() As String
+    Public ReadOnly Property Key() As String
         Get
             Return mstrPassword
         End Get
