@@ -34,7 +34,6 @@ Public Class QueryCondition
     InList = eIN
     IsInList = eIN
     IsOneOfList = eIN
-    IN_Keaywords = eIN
   End Enum
 
   Private mstrEnum() As String = {"=", ">=", ">", "<=", "<", "<>", "IN", "NOT IN", "LIKE", "LIKE", "LIKE", "LIKE", "ISNULL", "ISNOTNULL", "IN", "NOT IN"}

@@ -404,8 +404,8 @@ Public Class IndexQueryServer
             If lstKeys.Count > 0 Then
 
                 '   Create the query condition and query
-                Dim rzQryCondtion As New QueryCondition("FLD:A$CIOBJID", QueryCondition.QueryOperator.IN_Keaywords, lstKeys)
-                Dim rzSubQuery As New CIQuery(CIObject.CIObjectType.Item, ge_CIDetail.Attributes, ge_CIDetail.Attributes, ge_CIDetail.None, rzQryCondtion, False, False, Nothing, False)
+                Dim rzQryCondition As New QueryCondition("FLD:A$CIOBJID", QueryCondition.QueryOperator.eIN, lstKeys)
+                Dim rzSubQuery As New CIQuery(CIObject.CIObjectType.Item, ge_CIDetail.Attributes, ge_CIDetail.Attributes, ge_CIDetail.None, rzQryCondition, False, False, Nothing, False)
 
                 '	Execute the query in case allowed for this user and the caller does not
                 Dim rzLiveObjs As LiveObjects = Nothing
