@@ -1407,7 +1407,7 @@ Check_Next_ACL:
         rzCIQuery = New CIQuery(CIObject.CIObjectType.eContentItem, ge_CIDetail.eSequenceNumber, ge_CIDetail.eSequenceNumber, ge_CIDetail.eNone, New QueryOR(New QueryBlock() {rzQCondOwner, rzQCondAssignee}), True, False, Nothing, False)
         ' This uses its own connection to the main database rather than the data manager's
         ' accessor, and disconnects it after the query.
-        rzDBAccessor = New DBAccessor(mzCimeraDb.MainDb, DBAccessor.ConnectionMode.eMainConnection)
+        rzDBAccessor = New DBAccessor(mzCimeraDb.MainDb, DBAccessor.ConnectionMode.Update)
         rintRC = CIControl.Query(rzDBAccessor, rzCIQuery, rzLOResults, Nothing, Nothing, Nothing, rzErr)
         If rintRC > RC_NON_CRITICAL_ERROR Then
             Return rintRC

@@ -17,7 +17,7 @@ Public Class SchedulerTask_ReconcileEds
     ''' </summary>
     Protected Overrides Function DoWork() As Integer
 
-        Dim zDbA As New DBAccessor(mDbManager.CimeraDb.MainDb, DBAccessor.ConnectionMode.KeepOpen)
+        Dim zDbA As New DBAccessor(mDbManager.CimeraDb.MainDb, DBAccessor.ConnectionMode.Update)
         Dim zEDS As ExternalDataSource = Nothing
         Dim zErr As New ErrorInfo
         Dim intRc As Integer
