@@ -987,9 +987,9 @@ Public Class DBAdministrator
                     zDBRequestParam = New DBRequestParm(rzDBColumn.Name, DbType.Byte, CType(rstrValue, Integer))
                 End If
             Case DBDataType.MemoFixed, DBDataType.MemoVariable
-                zDBRequestParam = New DBRequestParm(rzDBColumn.Name, DbType.String, CType(rstrValue, String))
+                zDBRequestParam = New DBRequestParm(rzDBColumn.Name, DbType.String, rstrValue)
             Case DBDataType.CharFixed, DBDataType.CharVariable
-                zDBRequestParam = New DBRequestParm(rzDBColumn.Name, DbType.AnsiString, CType(rstrValue, String))
+                zDBRequestParam = New DBRequestParm(rzDBColumn.Name, DbType.AnsiString, rstrValue)
             Case DBDataType.Date
                 zDBRequestParam = New DBRequestParm(rzDBColumn.Name, DbType.Date, rstrValue)
             Case DBDataType.DateTime

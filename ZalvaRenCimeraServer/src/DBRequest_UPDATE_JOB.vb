@@ -24,9 +24,8 @@ Public Class DBRequest_UPDATE_JOB
 		' Notifyee lists are stored through their ToString() form.
 		Me.AddParm("JOBSuccessNotifyees", DbType.String, rzUpdatedJob.SuccessNotifyees.ToString())
 		Me.AddParm("JOBFailureNotifyees", DbType.String, rzUpdatedJob.FailureNotifyees.ToString())
-		' CType throws InvalidCastException if Calendar cannot convert to
-		' XMLSerializableTypedArrayList. The calendar is stored as serialized XML text.
-		Me.AddParm("JOBCalendar", DbType.String, CType(rzUpdatedJob.Calendar, XMLSerializableTypedArrayList).XMLSerializeObject(New CimeraXMLSerializer()).OuterXml)
+		' The calendar is stored as serialized XML text.
+		Me.AddParm("JOBCalendar", DbType.String, rzUpdatedJob.Calendar.XMLSerializeObject(New CimeraXMLSerializer()).OuterXml)
 		Me.AddParm("JOBUpdateLevel", DbType.Int32, rzUpdatedJob.UpdateLevel)
 		Me.AddParm("JOBID", DbType.AnsiString, rstrJOBID)
 	End Sub

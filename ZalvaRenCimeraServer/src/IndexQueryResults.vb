@@ -73,20 +73,13 @@ Public Class IndexQueryResults
         '   (3) for each field returned, map which of those are attachments, and info respective to those attachments
         '   (4) build up the results with the fields, with attachment info in some cases.
         Dim lzPage As New IndexQueryPage(mzHits.TotalHits)
-        Dim lintStart As Integer = CInt(((rintPage - 1) * mintResultsPerPage))
+        Dim lintStart As Integer = (rintPage - 1) * mintResultsPerPage
         Dim lintEnd As Integer = Math.Min(mzHits.ScoreDocs.Length, lintStart + mintResultsPerPage) - 1
-
-        Dim lstrBucketID As String
-        Dim lstrItemID As String
 
         For lintCount As Integer = lintStart To lintEnd
             Dim lzDoc As Lucene.Net.Documents.Document = mzIndexSearcher.Doc(mzHits.ScoreDocs(lintCount).Doc)
 
             Dim lstrID As String = lzDoc.Get("_ID")
-
-            lstrItemID = lstrID.Split(":"c)(0)
-
-            lstrBucketID = ""
 
             ' Make the entry object (we'll return it)
             Dim lzResult As IndexQueryResult = Nothing

@@ -101,14 +101,12 @@ Public Class IndexingServer
         If lzIndexingManager.Log Is Nothing Then
             rzSystemInfo.IndexingManagerLogRecentHistory = "There is no Indexing Manager Log"
         Else
-            ' DirectCast throws InvalidCastException unless the log is a Log, and nothing here
-            ' catches it.
-            rzSystemInfo.IndexingManagerLogRecentHistory = DirectCast(lzIndexingManager.Log, Log).GetRecentHistory()
+            rzSystemInfo.IndexingManagerLogRecentHistory = lzIndexingManager.Log.GetRecentHistory()
         End If
         If lzIndexingManager.EmailLog Is Nothing Then
             rzSystemInfo.IndexingManagerEmailLogRecentHistory = "There is no Indexing Manager Email Log"
         Else
-            rzSystemInfo.IndexingManagerEmailLogRecentHistory = DirectCast(lzIndexingManager.EmailLog, Log).GetRecentHistory()
+            rzSystemInfo.IndexingManagerEmailLogRecentHistory = lzIndexingManager.EmailLog.GetRecentHistory()
         End If
         rzSystemInfo.IndexingServerConfig = IndexingServerConfig
         rzSystemInfo.IndexingServerStatus = GetStatus()

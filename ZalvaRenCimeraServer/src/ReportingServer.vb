@@ -128,15 +128,13 @@ Public Class ReportingServer
         If rzMgr.Log Is Nothing Then
             rzSystemInfo.ReportingManagerLogRecentHistory = "There is no Reporting Manager Log"
         Else
-            ' The cast requires the log to be a Common.Log; any other type throws
-            ' InvalidCastException here.
-            rzSystemInfo.ReportingManagerLogRecentHistory = CType(rzMgr.Log, ZalvaRen.Cimera.Common.Log).GetRecentHistory
+            rzSystemInfo.ReportingManagerLogRecentHistory = rzMgr.Log.GetRecentHistory
         End If
 
         If rzMgr.EmailLog Is Nothing Then
             rzSystemInfo.ReportingManagerEmailLogRecentHistory = "There is no Reporting Manager Email Log"
         Else
-            rzSystemInfo.ReportingManagerEmailLogRecentHistory = CType(rzMgr.EmailLog, ZalvaRen.Cimera.Common.Log).GetRecentHistory
+            rzSystemInfo.ReportingManagerEmailLogRecentHistory = rzMgr.EmailLog.GetRecentHistory
         End If
 
         rzSystemInfo.ReportingServerConfig = ReportingServerConfig

@@ -211,7 +211,7 @@ Public Class ScheduleControl
       rzParmList.Add("JOBFailureNotifyees", DbType.String, rzNewJob.FailureNotifyees.ToString())
       ' The calendar is stored as XML text, which GetAllJobs and GetJob rebuild through
       ' XMLSerializedObject.
-      rzParmList.Add("JOBCalendar", DbType.String, CType(rzNewJob.Calendar, XMLSerializableTypedArrayList).XMLSerializeObject(New CimeraXMLSerializer()).OuterXml)
+      rzParmList.Add("JOBCalendar", DbType.String, rzNewJob.Calendar.XMLSerializeObject(New CimeraXMLSerializer()).OuterXml)
       rzParmList.Add("JOBUpdateLevel", DbType.Int32, rzNewJob.UpdateLevel)
 
       rtn = rzDBAccessor.ExecuteINSERT("JOB", rzParmList, False, "", rzErr)
