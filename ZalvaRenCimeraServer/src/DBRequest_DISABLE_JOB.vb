@@ -12,7 +12,7 @@ Public Class DBRequest_DISABLE_JOB
 		Me.Sql = "UPDATE " & rzDbInfo.GetTableRef("JOB") & " SET JOBStatus=" & rzDbInfo.GetParmRef("JOBStatus") & " WHERE JOBID=" & rzDbInfo.GetParmRef("JOBID")
 
 		' This status is sent as a Byte here.
-		Me.AddParm("JOBStatus", DbType.Byte, 2)
+		Me.AddParm("JOBStatus", DbType.Byte, CInt(ScheduledJob.JobStatus.DisabledAfterFailure))
 		Me.AddParm("JOBID", DbType.AnsiString, rstrJOBID)
 	End Sub
 End Class

@@ -79,7 +79,7 @@ Public Class ExtractDatabaseControl
 
                 lngRC = Me.mzDBAccessor.ExecuteQuery(strQuery, rdrReader, False, "ExtractDatabaseStatusControl::GetExtractDBStatus", rzErr)
                 ' Return codes of 4 or less count as success here and in the rest of this file.
-                If lngRC > 4 Then Return lngRC
+                If lngRC > CimeraError.ErrorLevel_Warning Then Return lngRC
 
                 If rdrReader.Read Then
                     rzExtractDatabaseStatus.CreatedUTC = New CimeraDateTime(rdrReader.GetValue(0).ToString)
@@ -143,7 +143,7 @@ Public Class ExtractDatabaseControl
                 Else
                     lngRC = Me.mzDBAccessor.ExecuteINSERT(Me.mzDBTable_Status.Name, lpDBRequestParmList, False, "ExtractDatabaseStatusControl::SetExtractDBStatus", rzErr)
                 End If
-                If lngRC > 4 Then
+                If lngRC > CimeraError.ErrorLevel_Warning Then
                     rzErr.AddError(CimeraError.CIM289(Me.mzDBTable_Status.Name, Me.mzDBTable_Status.Name & " / " & _
                                                                             rzExtractDatabaseStatus.CreatedUTC.ToString & " / " & _
                                                                             rzExtractDatabaseStatus.LastSuccessfulUpdateUTC.ToString & " / " & _
@@ -360,7 +360,7 @@ Public Class ExtractDatabaseControl
             ' SQLite locks the whole database for the request's transaction once it writes, so there
             ' the activity goes through the target's connection, which writes the status row next.
             lngRC = TransactionLogControl.WriteActivity(If(rzDBAccessor_Source.DBInfo.DBType = DBInfo.DBSystemType.SQLITE, rzDBAccessor_Target, rzDBAccessor_Source), lpActivity, rzErr)
-            If lngRC > 4 Then Return lngRC
+            If lngRC > CimeraError.ErrorLevel_Warning Then Return lngRC
 
 
             lpExtractDBStatus.Status = "Create Complete"
@@ -864,7 +864,7 @@ Public Class ExtractDatabaseControl
         rzLog.Write("Dropping " & lpTableNames.Count & " tables : " & vbCrLf & lpTableNames.ToStringDelim(vbTab))
         If lpTableNames.Count > 0 Then
             lpDBA_Target.DropAllTablesInList(lpTableNames, rzErr)
-            If rzErr.RC > 4 Then Return rzErr.RC
+            If rzErr.RC > CimeraError.ErrorLevel_Warning Then Return rzErr.RC
             rzLog.Write(lpTableNames.Count & " Tables dropped successfully")
         End If
     End Function
@@ -993,7 +993,7 @@ Public Class ExtractDatabaseControl
             End If
 
             Dim lngRC As Integer = rzDBAccessor.ExecuteINSERT(lpDBTable.Name, lpDBRequestParList, rblnOutsideTransaction, "ExtractDatabaseControl::WriteItemToExtractDB", rzErr)
-            If lngRC > 4 Then
+            If lngRC > CimeraError.ErrorLevel_Warning Then
                 rzErr.AddError(CimeraError.CIM287(lpDBTable.Name, rzItem.SerializeObject().ToString))
                 Return lngRC
             End If
@@ -1025,7 +1025,7 @@ Public Class ExtractDatabaseControl
         Dim lpCondition As New QueryCondition("FLD:A$CIOBJID", QueryCondition.QueryOperator._In, rzObjectIDs)
         Dim lpCIQuery As New CIQuery(CIObject.CIObjectType.CI Or CIObject.CIObjectType.CIVersion, ge_CIDetail.Full, ge_CIDetail.Full, ge_CIDetail.Full, lpCondition)
         Dim lngRC As Integer = CIControl.Query(rzDBAccessor, lpCIQuery, rzQueryResults, rzObjectBucket, rzCIStems, Nothing, rzErr)
-        If lngRC > 4 Then Return lngRC
+        If lngRC > CimeraError.ErrorLevel_Warning Then Return lngRC
 
     End Function
 
@@ -1041,7 +1041,7 @@ Public Class ExtractDatabaseControl
                 ' IDs are taken only from the CIV table; they drive the CIV query in SelectItems.
                 strQuery = "SELECT CIObjID FROM " & rzDBAccessor.GetTableRef("CIV")
                 lngRC = rzDBAccessor.ExecuteQuery(strQuery, rdrReader, False, "ExtractDatabaseControl::SelectAllItemIDsInSourceDB", rzErr)
-                If lngRC > 4 Then Return lngRC
+                If lngRC > CimeraError.ErrorLevel_Warning Then Return lngRC
                 rzItemIDs = New KeyList
                 While rdrReader.Read
                     rzItemIDs.Add(rdrReader.GetString(0))
@@ -1084,19 +1084,19 @@ Public Class ExtractDatabaseControl
             End If
 
             lngRC = rzDBAccessor_Source.ExecuteQuery(strQuery, rdrReader, False, "ExtractDatabaseControl::SelectOLKRows_WriteLinkRows", rzErr)
-            If lngRC > 4 Then Return lngRC
+            If lngRC > CimeraError.ErrorLevel_Warning Then Return lngRC
 
             ' Link rows are deleted only after the source select has succeeded.
             If rstrOLKWhereCriteria <> "" Then
                 lngRC = DeleteLinksFromLinkTable(rzDBAccessor_Target, rzLinkDBTable, rblnOutsideTransaction, rstrOLKWhereCriteria, rzErr)
-                If lngRC > 4 Then Return lngRC
+                If lngRC > CimeraError.ErrorLevel_Warning Then Return lngRC
             End If
 
             Dim lngCount As Integer
             While rdrReader.Read
                 lngCount += 1
                 lngRC = WriteLinkRow(rzDBAccessor_Target, rblnOutsideTransaction, rzCache, rzLinkDBTable, rdrReader.GetString(0), rdrReader.GetString(1), rdrReader.GetString(2), rdrReader.GetString(3), rdrReader.GetString(4), rzErr)
-                If lngRC > 4 Then Return lngRC
+                If lngRC > CimeraError.ErrorLevel_Warning Then Return lngRC
                 ' Progress is logged only for a full copy. For example, 2,500 rows log 1000 and
                 ' 2000, and then the final 2500.
                 If rstrOLKWhereCriteria = "" Then
@@ -1154,7 +1154,7 @@ Public Class ExtractDatabaseControl
             lpDBRequestParList.Add(lpRequestParm)
 
             lngRC = rzDBAccessor_Target.ExecuteINSERT(rzLinkDBTable.Name, lpDBRequestParList, rblnOutsideTransaction, "ExtractDatabaseControl::WriteLinkRow", rzErr)
-            If lngRC > 4 Then
+            If lngRC > CimeraError.ErrorLevel_Warning Then
                 rzErr.AddError(CimeraError.CIM287(rzLinkDBTable.Name, rstrOLKID & " / " & rstrOLKObj1 & " / " & rstrOLKObj2 & " / " & rstrOLKDir & " / " & rstrOLKVLKID))
                 Return lngRC
             End If

@@ -80,14 +80,14 @@ Public Class PasswordControl
                                                          "", rzErr)
                 ' Statuses of 4 or less pass. A higher one returns before any audit action is
                 ' recorded.
-                If lngStatus > 4 Then Return lngStatus
+                If lngStatus > CimeraError.ErrorLevel_Warning Then Return lngStatus
 
             Else
 
                 Dim lzDBRequest As DBRequest = New DBRequest_SET_PASSWORD(rzDBAccessor.DbInfo,
                                                                           rzPassword)
                 lngStatus = rzDBAccessor.ExecuteRequest(lzDBRequest, False, "", rzErr)
-                If lngStatus > 4 Then Return lngStatus
+                If lngStatus > CimeraError.ErrorLevel_Warning Then Return lngStatus
             End If
 
             '  Log activity
@@ -123,7 +123,7 @@ Public Class PasswordControl
 
             Dim lzDBRequest As DBRequest = New DBRequest_DELETE_PASSWORD(rzDBAccessor.DbInfo, rstrUserObjID)
             lngStatus = rzDBAccessor.ExecuteRequest(lzDBRequest, False, "", rzErr)
-            If lngStatus > 4 Then Return lngStatus
+            If lngStatus > CimeraError.ErrorLevel_Warning Then Return lngStatus
 
             Return 0
 

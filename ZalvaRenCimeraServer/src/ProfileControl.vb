@@ -120,9 +120,9 @@ Public Class ProfileControl
             Dim lintNumber As Integer
 
             ' The object ID is built from the next number for PRO; for example, 17 gives "PRO:17".
-            ' Statuses above 4 are returned before anything is written.
+            ' Statuses above ErrorLevel_Warning are returned before anything is written.
             lngStatus = NAKControl.GetNextAvailableNumber("PRO", rzDBAccessor, lintNumber, rzErr)
-            If lngStatus > 4 Then Return lngStatus
+            If lngStatus > CimeraError.ErrorLevel_Warning Then Return lngStatus
 
             Dim lstrObjectID As String = "PRO:" & CStr(lintNumber)
 
@@ -140,7 +140,7 @@ Public Class ProfileControl
             lzDBReqKeyParms.Add("PROUpdateLevel", DbType.Int32, rzNewProfile.UpdateLevel)
 
             lngStatus = rzDBAccessor.ExecuteINSERT("PRO", lzDBReqKeyParms, False, "", rzErr)
-            If lngStatus > 4 Then Return lngStatus
+            If lngStatus > CimeraError.ErrorLevel_Warning Then Return lngStatus
 
             ' The create action is logged after the PRO row is written and before any ALE row.
             ' This function undoes nothing itself. If an ALE insert later fails, the PRO row, the
@@ -163,7 +163,7 @@ Public Class ProfileControl
                 lzDBReqKeyParms.Add("ALEAccess", DbType.Byte, CInt(lzEntry.AccessLevel))
 
                 lngStatus = rzDBAccessor.ExecuteINSERT("ALE", lzDBReqKeyParms, False, "", rzErr)
-                If lngStatus > 4 Then Return lngStatus
+                If lngStatus > CimeraError.ErrorLevel_Warning Then Return lngStatus
 
                 Dim lstrGroupObjectID As String = ""
                 Dim lstrGroupObjSpec As String = ""
@@ -247,7 +247,7 @@ Public Class ProfileControl
             ' The row is matched on PROID, with any single quote in the ID doubled inside the SQL
             ' literal.
             lngStatus = rzDBAccessor.ExecuteUPDATE("PRO", lzDBReqKeyParms, "PROID='" & Replace(rzUpdatedProfile.ObjectID, "'", "''") & "'", False, "", rzErr)
-            If lngStatus > 4 Then Return lngStatus
+            If lngStatus > CimeraError.ErrorLevel_Warning Then Return lngStatus
 
             ' ChangeAccessProfile is logged only when the class, resource name or UACC differ from
             ' the original. The UpdateLevel bump alone logs nothing.
@@ -283,7 +283,7 @@ Public Class ProfileControl
                     lstrSQLCommand &= " AND   (ALERoleOrUser   IS NULL)"
                 End If
                 lngStatus = rzDBAccessor.ExecuteCommand(lstrSQLCommand, False, "", rzErr)
-                If lngStatus > 4 Then Return lngStatus
+                If lngStatus > CimeraError.ErrorLevel_Warning Then Return lngStatus
                 Dim lstrGroupObjectID As String = ""
                 Dim lstrGroupObjSpec As String = ""
                 ' Audit fields follow the same prefix and cache rules as in CreateProfile.
@@ -333,7 +333,7 @@ Public Class ProfileControl
                     lstrSQLCommand &= " AND   (ALERoleOrUser IS NULL)"
                 End If
                 lngStatus = rzDBAccessor.ExecuteCommand(lstrSQLCommand, False, "", rzErr)
-                If lngStatus > 4 Then Return lngStatus
+                If lngStatus > CimeraError.ErrorLevel_Warning Then Return lngStatus
 
                 lzDBReqKeyParms = New DBRequestParmList()
 
@@ -343,7 +343,7 @@ Public Class ProfileControl
                 lzDBReqKeyParms.Add("ALEAccess", DbType.Byte, CInt(lzEntry.AccessLevel))
 
                 lngStatus = rzDBAccessor.ExecuteINSERT("ALE", lzDBReqKeyParms, False, "", rzErr)
-                If lngStatus > 4 Then Return lngStatus
+                If lngStatus > CimeraError.ErrorLevel_Warning Then Return lngStatus
 
                 Dim lstrGroupObjectID As String = ""
                 Dim lstrGroupObjSpec As String = ""
@@ -446,13 +446,13 @@ Public Class ProfileControl
                                            " WHERE ALEPROID='" & Replace(rzProfileToDelete.ObjectID, "'", "''") & "'"
             lngStatus = rzDBAccessor.ExecuteCommand(lstrSQLCommand,
                                                     False, "", rzErr)
-            If lngStatus > 4 Then Return lngStatus
+            If lngStatus > CimeraError.ErrorLevel_Warning Then Return lngStatus
 
             lstrSQLCommand = "DELETE FROM " & rzDBAccessor.GetTableRef("PRO") &
                              " WHERE PROID='" & Replace(rzProfileToDelete.ObjectID, "'", "''") & "'"
             lngStatus = rzDBAccessor.ExecuteCommand(lstrSQLCommand,
                                                     False, "", rzErr)
-            If lngStatus > 4 Then Return lngStatus
+            If lngStatus > CimeraError.ErrorLevel_Warning Then Return lngStatus
             ' DeleteAccessProfile is logged only after both deletes have succeeded.
             Dim lzAction2 As New Action(rzActivity.ID,
                     New CimeraDateTime(Now, CimeraDateTime.TimeZoneMode.Local).ToString(), ZalvaRen.Cimera.Common.Action.ActionType.DeleteAccessProfile,

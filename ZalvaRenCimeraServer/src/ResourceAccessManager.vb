@@ -89,7 +89,7 @@ Public Class ResourceAccessManager
         ' Sessions are created last. After a failed start mzUserSessions stays Nothing.
         mzUserSessions = New UserSessionCollection
 
-        Return 0
+        Return RC_SUCCESS
     End Function
 
     ''' <summary>
@@ -1001,14 +1001,14 @@ Check_Next_ACL:
             Return rzErr.AddError(CimeraServerError.CIS281("Password", "Either not supplied or greater than 20 characters"))
         End If
 
-        Return 0
+        Return RC_SUCCESS
 
     End Function
 
     Private Function ValidateUserUpdate(rzUpdatedUser As User, rzOriginalUser As User, rzDataManager As CimeraDataManager, rzErr As ErrorInfo) As Integer
 
 
-        Return 0
+        Return RC_SUCCESS
 
     End Function
 
@@ -1018,14 +1018,14 @@ Check_Next_ACL:
             Return rzErr.AddError(CimeraServerError.CIS132(rzUser.Userid))
         End If
 
-        Return 0
+        Return RC_SUCCESS
 
     End Function
 
     Private Function ValidateGroupCreate(rzGroup As Group, rzDataManager As CimeraDataManager, rzErr As ErrorInfo) As Integer
 
 
-        Return 0
+        Return RC_SUCCESS
 
     End Function
 
@@ -1199,13 +1199,13 @@ Check_Next_ACL:
     Private Function ValidateRoleCreate(rzRole As Role, rzDataManager As CimeraDataManager, rzErr As ErrorInfo) As Integer
 
 
-        Return 0
+        Return RC_SUCCESS
 
     End Function
 
     Private Function ValidateRoleUpdate(rzUpdatedRole As Role, rzOriginalRole As Role, rzDataManager As CimeraDataManager, rzErr As ErrorInfo) As Integer
 
-        Return 0
+        Return RC_SUCCESS
 
     End Function
 
