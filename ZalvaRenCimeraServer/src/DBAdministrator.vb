@@ -593,7 +593,7 @@ Public Class DBAdministrator
         If nRC > 4 Then Return nRC
 
         ' Add the SYS table row
-        Dim strSql = "INSERT INTO " & DBAccessor.GetTableRef("SYS") & " (SYSStatus,SYSDBSchema,SYSCacheLevel) VALUES(" & CStr(0) & ",'" & rzSchema.SchemaLevel.ToString & "',0)"
+        Dim strSql = "INSERT INTO " & DBAccessor.GetTableRef("SYS") & " (SYSStatus,SYSDBSchema,SYSCacheLevel) VALUES(0,'" & rzSchema.SchemaLevel.ToString & "',0)"
         ' SYS must exist at this point, either created above from the schema or already
         ' present. The row records status 0, the schema level and cache level 0.
         nRC = DBAccessor.ExecuteCommand(strSql, False, "DBAdministrator::LoadSchema", rzErr)
@@ -693,11 +693,11 @@ Public Class DBAdministrator
                         attr.Value = CBool(dr(10)).ToString
                         columnElement.Attributes.Append(attr)
 
-                        Dim nColLengthOrOrdinal = 0
+                        Dim nColLength = 0
                         ' A null maximum length, as for numeric and date columns, leaves the
                         ' value at 0. It is only written out for the text types below.
                         If Not IsDBNull(dr(13)) Then
-                            nColLengthOrOrdinal = CInt(dr(13))
+                            nColLength = CInt(dr(13))
                         End If
 
                         attr = schemaDoc.CreateAttribute("DataType")
@@ -763,7 +763,7 @@ Public Class DBAdministrator
                             ' MemoFixed and the non-text types carry no TextLength attribute.
                             Case DBDataType.CharVariable, DBDataType.CharFixed, DBDataType.MemoVariable
                                 attr = schemaDoc.CreateAttribute("TextLength")
-                                attr.Value = CStr(nColLengthOrOrdinal)
+                                attr.Value = CStr(nColLength)
                                 columnElement.Attributes.Append(attr)
                         End Select
 

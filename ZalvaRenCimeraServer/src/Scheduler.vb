@@ -246,7 +246,7 @@ Public Class Scheduler
                            lintNbrRunningJobs < mzConfig.MaxConcurrentJobs Then
                             ' Only items prefixed "EXT:" start a task. Other due jobs are matched
                             ' again on every cycle but never started here.
-                            If lzJob.ItemToRun.StartsWith(String.Format("{0}:", "EXT")) Then
+                            If lzJob.ItemToRun.StartsWith("EXT:") Then
                                 mzLog.Write(lzJob.Name & " (" & lzJob.ObjectID & ") starting")
                                 AddTask(New SchedulerTask_ReconcileEds(lzJob, mzCimeraDBManager, lzCreds))
                             End If
