@@ -180,7 +180,7 @@ Public Class CIQuery
                "CIDetail: " & Me.CIDetail.ToString & vbNewLine & _
                "CIVersionDetail: " & Me.CIVersionDetail.ToString & vbNewLine & _
                "CIVersionStemDetail: " & Me.CIVersionStemDetail.ToString & vbNewLine & _
-               "Criteria: " & vbNewLine & Criteria.ToString & _
+               "Criteria: " & vbNewLine & Convert.ToString(Criteria) & _
                vbNewLine & "GetItemsInFinalState: " & _
                vbNewLine & Me.IgnoreItemsInFinalState.ToString & vbNewLine & _
                "VlksToIgnoreLinkedItemsInFinalState" & vbNewLine & _
