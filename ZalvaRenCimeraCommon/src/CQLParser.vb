@@ -248,6 +248,7 @@ Public Class CQLParser
 
 			If TypeOf rzTokens.GetCurrentToken Is parserToken_AND OrElse TypeOf rzTokens.GetCurrentToken Is parserToken_OR Then
 				Dim rzLogOp As parserToken_LogicalOperator = rzTokens.ConsumeToken
+				If rzTokens.EOF Then Throw New ParserException($"Condition expected following logical operator. Position {rzTokens.GetEOFPos.ToString}")
 
 				' The comparison is strictly greater, so an operator of equal precedence stays
 				' on the stack. A chain like A OR B OR C therefore groups from the right, as
