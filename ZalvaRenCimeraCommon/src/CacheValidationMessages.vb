@@ -40,6 +40,7 @@ Public Class CacheValidationMessages
    Public Function AddOverridableError(rstrMessage As String) As CacheValidationMessage
       If mblnConvertErrorsToWarnings Then
          ' The suffix shows the message was softened. It raises MaxRc to 4, not 8.
+         mblnErrorsConverted = True
          Return AddWarning(rstrMessage & " [Converted to Warning]")
       Else
          Return AddError(rstrMessage)
