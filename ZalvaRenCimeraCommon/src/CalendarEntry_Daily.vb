@@ -91,7 +91,7 @@ Public Class CalendarEntry_Daily
 		' With no day enabled, the Do Until RunOnDay loops in AddPeriod would never end, so no
 		' run is scheduled.
 		If zDone = False Then
-			Return Date.MinValue
+			Return Date.MaxValue
 		End If
 
 		' Only hours and minutes count. For example, 08:30 gives 30,600 s, or 306,000,000,000
@@ -134,10 +134,13 @@ Public Class CalendarEntry_Daily
 		Dim rlngTicks As Long
 
 		rdteNext = rdtePreviousTime
-		' This path adds exactly one day and keeps the last run's time of day. It consults
-		' neither the window nor RunOnDay.
+		' This path adds days and keeps the last run's time of day. It skips days that are
+		' not enabled in RunOnDay and does not consult the window.
 		If Me.Minutes = 0 Then
 			rdteNext = rdteNext.AddDays(1)
+			Do Until Me.RunOnDay(rdteNext.DayOfWeek)
+				rdteNext = rdteNext.AddDays(1)
+			Loop
 			Return rdteNext
 		End If
 		rdteNext = rdteNext.AddMinutes(Me.Minutes)
