@@ -79,12 +79,12 @@ Public Class CimeraDateTime
 
 
     Public Shared Function MinDateTime() As CimeraDateTime
-        Return New CimeraDateTime(Date.MinValue.ToString())
+        Return New CimeraDateTime(Date.MinValue, TimeZoneMode.eUTC)
     End Function
 
 
     Public Shared Function MaxDateTime() As CimeraDateTime
-        Return New CimeraDateTime(Date.MaxValue.ToString())
+        Return New CimeraDateTime(Date.MaxValue, TimeZoneMode.eUTC)
     End Function
 
 
@@ -261,7 +261,8 @@ Public Class CimeraDateTime
 
     Public Function GetTime(ByVal reMode As TimeZoneMode) As CimeraTime
 
-        If reMode = TimeZoneMode.eUTC Then
+        If reMode = TimeZoneMode.eUTC OrElse
+            mzDate.IsNull = True Then
             Return mzTime
         Else
             Return New CimeraTime(Me.GetDateTime.ToLocalTime)
