@@ -117,11 +117,11 @@ Imports System.Runtime.Serialization
     If lzId.Length <> 2 Then Return False
 
 
-    ' Once the length and colon checks pass, every prefix returns True, whether or not it is
-    ' listed.
+    ' Once the length and colon checks pass, an unlisted prefix returns True, while a listed
+    ' prefix also needs every character of the ID part to be valid.
     Select Case lzId(0)
       Case "CI", "CIS", "CIV", "TYP", "LCY", "STA", "LNK", "VLK", "USR", "GRP", "ROL", "QRY", "DSH", "PUG", "PUB", "FLD", "TAB", "BKT", "JOB", "PRO", "EXT", "OLK"
-        For Each lchar As Char In lzId(0).ToUpper.ToCharArray()
+        For Each lchar As Char In lzId(1).ToUpper.ToCharArray()
           If Not CIMERA_OBJECT_ID_VALID_CHARS.Contains(lchar) Then Return False
         Next lchar
         Return True
