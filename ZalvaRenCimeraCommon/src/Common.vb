@@ -790,17 +790,19 @@ Public Class SecurityServices
 			Dim rstrKeyParts() As String
 
 			rzEncryption = SymmetricAlgorithm.Create
-			rstrKeyParts = rstrKeyAndIV.Split("#"c)
-			rbyKey = System.Convert.FromBase64String(rstrKeyParts(0))
-			rbyIV = System.Convert.FromBase64String(rstrKeyParts(1))
+			Using rzEncryption
+				rstrKeyParts = rstrKeyAndIV.Split("#"c)
+				rbyKey = System.Convert.FromBase64String(rstrKeyParts(0))
+				rbyIV = System.Convert.FromBase64String(rstrKeyParts(1))
 
-			Dim rzCryptoStream As New CryptoStream(rzInput, rzEncryption.CreateDecryptor(rbyKey, rbyIV), CryptoStreamMode.Read)
-			Dim rstrReader As New StreamReader(rzCryptoStream, True)
-			rstrDecryptedData = rstrReader.ReadToEnd
-			rstrReader.Close()
-			rzCryptoStream.Close()
-			rzInput.Close()
-			Return rstrDecryptedData
+				Using rzDecryptor As ICryptoTransform = rzEncryption.CreateDecryptor(rbyKey, rbyIV), rzCryptoStream As New CryptoStream(rzInput, rzDecryptor, CryptoStreamMode.Read), rstrReader As New StreamReader(rzCryptoStream, True)
+					rstrDecryptedData = rstrReader.ReadToEnd
+					rstrReader.Close()
+					rzCryptoStream.Close()
+					rzInput.Close()
+					Return rstrDecryptedData
+				End Using
+			End Using
 		End Using
 	End Function
 
