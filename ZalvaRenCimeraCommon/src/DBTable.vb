@@ -153,6 +153,8 @@ Public Class DBTable
 
 		Columns.ToXML(rzXmlTw)
 
+		Indexes.ToXML(rzXmlTw)
+
 		rzXmlTw.WriteEndElement()
 
 	End Sub
