@@ -6,7 +6,7 @@
 ''' <remarks></remarks>
 Public Class DataloadLinkedItemsLookup
     ''' <summary>
-    ''' Maps a combined "linkKey|itemName" key to the CI object id found for that link.
+    ''' Maps a combined "length:linkKey|itemName" key to the CI object id found for that link.
     ''' </summary>
     Private mzSavedItemList As StringCollection
 
@@ -14,18 +14,22 @@ Public Class DataloadLinkedItemsLookup
         mzSavedItemList = New StringCollection()
     End Sub
 
+    Private Shared Function MakeKey(ByVal rstrValidLinkKey As String, ByVal rstrItemName As String) As String
+        Return CStr(Len(rstrValidLinkKey)) & ":" & rstrValidLinkKey & "|" & rstrItemName
+    End Function
+
     Public Function GetLinkedItem(ByVal rstrValidLinkKey As String, ByVal rstrItemName As String) As String
-        ' Keys are joined with "|". For example, "A|B" with "C" and "A" with "B|C" both give the
-        ' key "A|B|C".
-        Return mzSavedItemList.Item(rstrValidLinkKey & "|" & rstrItemName)
+        ' Keys are joined with "|" after the length of the link key, so each pair gives its own
+        ' key.
+        Return mzSavedItemList.Item(MakeKey(rstrValidLinkKey, rstrItemName))
     End Function
 
     Public Function Exists(ByVal rstrValidLinkKey As String, ByVal rstrItemName As String) As Boolean
-        Return mzSavedItemList.Exists(rstrValidLinkKey & "|" & rstrItemName)
+        Return mzSavedItemList.Exists(MakeKey(rstrValidLinkKey, rstrItemName))
     End Function
 
     Public Sub AddLinkedItem(ByVal rstrValidLinkKey As String, ByVal rstrItemName As String, ByVal rstrCIObjID As String)
-        mzSavedItemList.Add(rstrCIObjID, rstrValidLinkKey & "|" & rstrItemName)
+        mzSavedItemList.Add(rstrCIObjID, MakeKey(rstrValidLinkKey, rstrItemName))
         Return
     End Sub
 End Class
