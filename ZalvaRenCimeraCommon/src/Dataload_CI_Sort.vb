@@ -143,7 +143,7 @@ Public Class DataloadRowValueField
                 Dim zzGroup = rCache.Groups.FindByNameOrId(zzValues(0))
                 If zzGroup Is Nothing Then Throw New DataloadInvalidDataException(String.Format("Invalid Group specified '{0}'", zzValues(0)))
 
-                If zzValues.Length = 1 Then
+                If zzValues.Length = 1 OrElse zzValues(1) = "" Then
                     If rFieldDef.Type = FieldDef.FieldType.Group_User Then
                         Throw New DataloadInvalidDataException("User is not optional and must be provided")
                     Else
