@@ -260,7 +260,7 @@ Public Class DateTimeReferenceResolver
                         Case DateTimeReferenceResolver.TimeUnits.Minutes
                             Return rdteBaseDate.AddMinutes(CInt(wstrDateModifier.Substring(1)))
                         Case DateTimeReferenceResolver.TimeUnits.WorkingDays
-                            Return mWorkingCalendar.AddDays(rdteBaseDate.ToLocalTime(), CInt(wstrDateModifier.Substring(1)))
+                            Return mWorkingCalendar.AddDays(rdteBaseDate, CInt(wstrDateModifier.Substring(1)))
                         Case DateTimeReferenceResolver.TimeUnits.WorkingHours
                             Return mWorkingCalendar.AddHours(rdteBaseDate, CInt(wstrDateModifier.Substring(1)))
                         Case DateTimeReferenceResolver.TimeUnits.WorkingMinutes
