@@ -9,7 +9,8 @@ Public Class ExpressionEvaluatorException
     Public Sub New(ByVal rstrExpression As String, ByVal rstrEvaluatingTo As String, ByVal rstrExceptionText As String)
         MyBase.New("Invalid rule syntax or format. Contact your Cimera administrator." & vbCrLf &
                    "Expression being evaluated: " & rstrExpression & vbCrLf &
-                   "Result format: " & rstrEvaluatingTo)
+                   "Result format: " & rstrEvaluatingTo & vbCrLf &
+                   "Error: " & rstrExceptionText)
     End Sub
 End Class
 
