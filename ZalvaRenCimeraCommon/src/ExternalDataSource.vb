@@ -197,6 +197,9 @@ Option Strict On
     If rzOriginalDataSource.Type <> Type Then
       lzFieldActionsList.Add(New FieldAction(FieldAction.FieldChangeType.eNormal, "Data Source Type", CStr(CInt(rzOriginalDataSource.Type)), CStr(CInt(Type))))
     End If
+    If rzOriginalDataSource.Options <> Options Then
+      lzFieldActionsList.Add(New FieldAction(FieldAction.FieldChangeType.eNormal, "Reconcile Options", CStr(CInt(rzOriginalDataSource.Options)), CStr(CInt(Options))))
+    End If
     If rzOriginalDataSource.ConnectionString <> ConnectionString Then
       lzFieldActionsList.Add(New FieldAction(FieldAction.FieldChangeType.eNormal, "Connection String", rzOriginalDataSource.ConnectionString, ConnectionString))
     End If
@@ -430,8 +433,8 @@ Option Strict On
     ' original position. The loop stops before that space, so it never reaches the output.
     For lintIndex As Integer = 0 To lstrWorkSql.Length - 2 ' Minus 2, because if the last char is a single dash, it doesn't need to be checked because it can't be the beginning of a comment.
       '   A line break ends a single line comment.
-      If lstrWorkSql.Substring(lintIndex, 2) = vbCrLf Then
-        ' Only a CR LF pair ends a line comment, and a bare LF does not. The pair itself is then
+      If lstrWorkSql.Substring(lintIndex, 2) = vbCrLf OrElse lstrWorkSql.Substring(lintIndex, 1) = vbLf Then
+        ' A CR LF pair or a bare LF ends a line comment. The line break itself is then
         ' copied, so line breaks survive.
         lblnInComment = False
       End If
@@ -454,7 +457,7 @@ Option Strict On
             '   Check if this is the start of a single line comment.
             If lstrWorkSql.Substring(lintIndex, 2) = "--" Then
               lblnInComment = True
-              ' The dashes are not copied, and everything up to the next CR LF is dropped. An
+              ' The dashes are not copied, and everything up to the next line break is dropped. An
               ' unclosed block comment likewise drops the rest of the text.
               lintIndex += 1 ' Move past the second dash.
               Continue For ' Back to the For statement
