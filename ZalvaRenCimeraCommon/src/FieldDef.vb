@@ -199,6 +199,7 @@ Public Class FieldDef : Implements ICimeraSerializable, ICimeraSerializableXML
 		End Select
 		mblnIsAggregate = False
 		StoreInReportingDb = True
+		mstrRangeLow = ""
 		mstrRangeHigh = ""
 		mintTextLength = 0
 		mstrComments = ""
