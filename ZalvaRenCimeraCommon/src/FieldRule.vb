@@ -135,7 +135,7 @@ Public Class FieldRule
 
             ' Same combination rules as the read-only expression: full override, or carry the
             ' host-form-section marker and OR the two sides.
-            If rzChildFieldRule.MandatoryExpression.Contains("[OVERRIDES_PARENTFIELDRULE]") Then
+            If rzChildFieldRule.MandatoryExpression.IndexOf("[OVERRIDES_PARENTFIELDRULE]", StringComparison.OrdinalIgnoreCase) > -1 Then
                 'We use the child expression as completely overriding the parent the parent
                 MandatoryExpressionString = rzChildFieldRule.MandatoryExpression.Replace("[OVERRIDES_PARENTFIELDRULE]", "", StringComparison.OrdinalIgnoreCase)
             Else
@@ -949,8 +949,9 @@ Public Class FieldRule
                           ByVal rzHostFormSection As FormSection) As Boolean
 
         ' Declared outside the Try so the Finally block can see whether the status value was
-        ' swapped. It stays "" on the early returns, so nothing is restored then.
+        ' swapped. The flag stays False on the early returns, so nothing is restored then.
         Dim strStatusOriginalValue = ""
+        Dim blnStatusSwapped As Boolean = False
         Try
 
             'Combine expressions
@@ -987,6 +988,7 @@ Public Class FieldRule
                 If rzFieldValues("FLD:O$CISTATUS").IsChanged Then
                     If rzFieldValues("FLD:O$CISTATUS").OriginalValue <> "" Then
                         strStatusOriginalValue = rzFieldValues("FLD:O$CISTATUS").Value
+                        blnStatusSwapped = True
                         rzFieldValues("FLD:O$CISTATUS").Value = rzFieldValues("FLD:O$CISTATUS").OriginalValue
                     End If
                 End If
@@ -999,7 +1001,7 @@ Public Class FieldRule
             ' Restores the changed status value after evaluation, whether it returned or
             ' threw. The Finally block is reached only after the swap above, or after an early
             ' return where no swap took place.
-            If strStatusOriginalValue <> "" Then rzFieldValues("FLD:O$CISTATUS").Value = strStatusOriginalValue
+            If blnStatusSwapped Then rzFieldValues("FLD:O$CISTATUS").Value = strStatusOriginalValue
         End Try
     End Function
 
