@@ -261,7 +261,7 @@ Public Class FormSectionCollection
 
                     Case ge_BasicObjectType.CIV
 
-                        Dim rzItemTypeVersion As ItemType = rzCache.CITypes.GetItemTypeVersionUsingFieldDefId(rzFormSection.ID, rzTypesToValidateAgainst)
+                        Dim rzItemTypeVersion As ItemType = rzCache.CITypes.GetItemTypeVersionUsingSectionId(rzFormSection.ID, rzTypesToValidateAgainst)
 
                         If rzItemTypeVersion IsNot Nothing Then
                             rzCacheMsgs.AddError("SectionID '" & rzFormSection.ID & "' is already being used by a Version's Form Section on Type '" & rzItemTypeVersion.Name & "'. SectionID must be unique across all Versions")
