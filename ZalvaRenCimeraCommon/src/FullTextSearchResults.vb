@@ -25,6 +25,9 @@ Public Class FullTextSearchResults
 
       mzKeepAliveThread = New System.Threading.Thread( _
         New System.Threading.ThreadStart(AddressOf KeepResultsAlive))
+      mzKeepAliveThread.IsBackground = True
+
+      mblnKeepResultsAlive = True
 
       mzKeepAliveThread.Start()
     End If
@@ -71,10 +74,12 @@ Public Class FullTextSearchResults
 
   Public Sub KeepResultsAlive()
 
-    mblnKeepResultsAlive = True
-
     While mblnKeepResultsAlive
-      mzResults.KeepAlive()
+      Try
+        mzResults.KeepAlive()
+      Catch ex As Exception
+        Exit While
+      End Try
 
       Try
         System.Threading.Thread.Sleep(30000)
