@@ -317,11 +317,11 @@ Public Class HistoryEntry
             ' For Export and Html the user's time zone found above is reused for the edit
             ' time.
             If EditedTimestamp.IsNotNull Then
-                If rStyle = FormatStyle.History Then
+                If rStyle = FormatStyle.History AndAlso EditedTimezoneName <> "" Then
                     lzTimeZoneInfo = TimeZoneInfo.FindSystemTimeZoneById(EditedTimezoneName)
                 End If
                 lzTimestamp = GetEditedTimestamp(lzTimeZoneInfo)
-                lzResult.Append($"Edited: {EncodeForStyle(EditedUserName, rStyle)} {EditedTimestamp.ToString("dd MMM yyyy HH:mm")}")
+                lzResult.Append($"Edited: {EncodeForStyle(EditedUserName, rStyle)} {lzTimestamp.ToString("dd MMM yyyy HH:mm")}")
                 If rStyle = FormatStyle.History Then
                     lzResult.Append($" ({ lzTimeZoneInfo.GetTimeZoneName(lzTimestamp)})")
                 End If
@@ -443,8 +443,8 @@ Public Class HistoryEntryListChanges
     End Function
 
     Public Function IsEmpty() As Boolean
-        If Me.Count = 0 Then Return True
         If DeletedIds.Count > 0 Then Return False
+        If Me.Count = 0 Then Return True
         For Each changedEntry In Me
             If Not changedEntry.IsEmpty Then Return False
         Next
