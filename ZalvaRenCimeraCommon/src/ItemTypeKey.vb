@@ -67,7 +67,7 @@ Public Class ItemTypeKey
         End If
     End Function
 
-    Overloads Function Equals(obj As Object) As Boolean
+    Overloads Overrides Function Equals(obj As Object) As Boolean
 
         If Not TypeOf obj Is ItemTypeKey Then
             Return False
@@ -85,6 +85,10 @@ Public Class ItemTypeKey
         ' The id comparison is exact. Only the single-string constructor upper-cases its
         ' input.
         Return Me.ItemTypeId = other.ItemTypeId AndAlso Me.IsVersion = other.IsVersion
+    End Function
+
+    Overrides Function GetHashCode() As Integer
+        Return If(Me.ItemTypeId, "").GetHashCode() Xor Me.IsVersion.GetHashCode()
     End Function
 
 End Class
