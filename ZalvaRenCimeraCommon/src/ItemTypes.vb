@@ -419,14 +419,14 @@ Public Class ItemTypes
             lstrCandidate = lzCommonAncestors.Item(X)
             lblnRemove = False
             For Z = 0 To lzCommonAncestors.Count - 1
-                If X <> Z Then
+                If X <> Z AndAlso lzCommonAncestors.Item(Z) <> lstrCandidate Then
                     If GetAncestors(lzCommonAncestors.Item(Z)).Contains(lstrCandidate) Then
                         lblnRemove = True
                         Exit For
                     End If
                 End If
             Next
-            If Not lblnRemove Then
+            If Not lblnRemove AndAlso Not lzResults.Contains(lstrCandidate) Then
                 lzResults.Add(lstrCandidate)
             End If
         Next
@@ -454,6 +454,10 @@ Public Class ItemTypes
                 lzTemp.RemoveAt(X)
             End If
         Next
+
+        If lzTemp.Count = 0 Then
+            Return ""
+        End If
 
         Return lzTemp.Item(0)
 
