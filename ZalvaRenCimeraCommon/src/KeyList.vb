@@ -172,6 +172,7 @@ End Class
   ''' in "A,,B", are dropped by Add(String).
   ''' </summary>
   Public Overloads Sub Add(ByVal rstrDelimitedList As String, ByVal rchrDelimiter As Char, ByVal rblnTrimSpaces As Boolean)
+    If rstrDelimitedList Is Nothing Then Return
     For Each lstrKey As String In rstrDelimitedList.Split(rchrDelimiter)
       If rblnTrimSpaces Then
         Me.Add(lstrKey.Trim)
