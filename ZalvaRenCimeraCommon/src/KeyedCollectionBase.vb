@@ -354,8 +354,8 @@ Public MustInherit Class KeyedCollectionBase
 
   Public Function Exists(ByVal rstrKey As String) As Boolean
     Dim lstrKey As String
-    ' In VB, Nothing equals "", so a Nothing key also returns False here before ToUpper is called.
-    If rstrKey = "" Then Return False
+    ' A Nothing key returns False here before ToUpper is called; an empty key is looked up.
+    If rstrKey Is Nothing Then Return False
     lstrKey = rstrKey.ToUpperIfNotNull()
     Return mzValues.Contains(lstrKey)
   End Function
