@@ -119,7 +119,8 @@ Public Class LifeCycleTransitionSetCollection
 
          ' The initial status must exist in the cache for its name to be looked up in this
          ' message.
-         If GetTransitionsAll().Count > 0 AndAlso Not Exists(rzLifeCycle.InitialStatusObjectId) Then
+         ' An initial status missing from the cache is reported by LifeCycle.CacheValidation.
+         If GetTransitionsAll().Count > 0 AndAlso Not Exists(rzLifeCycle.InitialStatusObjectId) AndAlso rzCache.Statuses.Exists(rzLifeCycle.InitialStatusObjectId) Then
             rzCacheMsgs.AddWarning("There are no Transitions from the Initial Status '" & rzCache.Statuses.Item(rzLifeCycle.InitialStatusObjectId).Name & "'")
          End If
 
