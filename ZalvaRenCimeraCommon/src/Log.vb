@@ -129,7 +129,7 @@ Public MustInherit Class Log
   ''' writer to close.
   ''' </summary>
   Public Sub Close()
-    mzWriter.Close()
+    If mzWriter IsNot Nothing Then mzWriter.Close()
     mzWriter = Nothing
   End Sub
 
