@@ -53,7 +53,7 @@
     ' This chains with Undefined and then sets the type from the text before the first colon of
     ' the ID. Any prefix other than CI, CIV or CIS leaves the type Undefined.
     Me.New(rstrObjId, CIObject.CIObjectType.Undefined, rstrCiObjSpec, rstrCivObjSpec, rstrTypeId, rstrBucketId, rstrStatus)
-    Select Case rstrObjId.Split(":")(0)
+    Select Case mstrObjId.Split(":")(0)
       Case "CI" 'Non-Versionable CI
         meObjType = CIObject.CIObjectType.NonVersionableCI
       Case "CIV" 'CI Version
