@@ -125,6 +125,7 @@ Public Class ReferenceResolver
         mFieldDefs = rFieldDefs
         mCache = rCache
         mFieldId = rFieldId
+        mDisplayItems = rDisplayItems
         mFieldValues = rFieldValues
         ' Defaults for the value and keyword collections let later Exists and Contains calls
         ' run without null checks. Field definitions, cache, calendar and user may stay
