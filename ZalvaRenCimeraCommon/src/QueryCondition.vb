@@ -265,19 +265,20 @@ Public Class QueryCondition
     For intrLoop = 0 To intNumFields - 1
 
       Dim bolResult As Boolean = False
+      Dim strFieldName As String = FieldName.Split(","c)(intrLoop)
 
       Select Case Me.Operator
         Case QueryOperator.eISNULL
-          bolResult = (rzFields.Fields(FieldName).Value = "")
+          bolResult = (rzFields.Fields(strFieldName).Value = "")
         Case QueryOperator.eISNOTNULL
-          bolResult = (rzFields.Fields(FieldName).Value <> "")
+          bolResult = (rzFields.Fields(strFieldName).Value <> "")
         Case Else
           If mzValues.Count = 0 Then Return [NOT]
 
           Select Case FieldDef.GetFieldFormat(FieldName)
 
             Case FieldDef.FieldFormat.Alphanumeric, FieldDef.FieldFormat.CimeraObject, FieldDef.FieldFormat.Attachments
-              Dim strField As String = rzFields.Fields(FieldName).Value.ToUpper
+              Dim strField As String = rzFields.Fields(strFieldName).Value.ToUpper
               Select Case Me.Operator
                 Case QueryOperator.eEQ
                   bolResult = strField = zValues(0)
@@ -352,7 +353,7 @@ Public Class QueryCondition
               End Select
 
             Case FieldDef.FieldFormat.Boolean
-              Dim bolField As Boolean = CBool(rzFields.Fields(FieldName).Value)
+              Dim bolField As Boolean = CBool(rzFields.Fields(strFieldName).Value)
               Select Case Me.Operator
                 Case QueryOperator.eEQ
                   bolResult = bolField = CBool(zValues(0))
@@ -366,7 +367,7 @@ Public Class QueryCondition
               End Select
 
             Case FieldDef.FieldFormat.Float
-              Dim dblField As Double = CDbl(rzFields.Fields(FieldName).Value)
+              Dim dblField As Double = CDbl(rzFields.Fields(strFieldName).Value)
               Select Case Me.Operator
                 Case QueryOperator.eEQ
                   bolResult = dblField = CDbl(zValues(0))
@@ -409,7 +410,7 @@ Public Class QueryCondition
               End Select
 
             Case FieldDef.FieldFormat.Integer
-              Dim lngField As Long = CLng(rzFields.Fields(FieldName).Value)
+              Dim lngField As Long = CLng(rzFields.Fields(strFieldName).Value)
               Select Case Me.Operator
                 Case QueryOperator.eEQ
                   bolResult = lngField = CLng(zValues(0))
