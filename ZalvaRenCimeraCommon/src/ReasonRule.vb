@@ -76,7 +76,7 @@ Public Class ReasonRule
             rzCacheMsgs.AddError("Reason Rule Description, '" & Me.Description & "', must not be greater than " & MaxLengthDesc & " characters.")
         End If
 
-        If Not rzCache.Statuses.Exists(Me.ToState) Then
+        If Me.ToState <> "" AndAlso Not rzCache.Statuses.Exists(Me.ToState) Then
             rzCacheMsgs.AddError("Reason Rule To Status has been specified as """ & Me.ToState & """ which does does not exist.")
         End If
     End Sub
