@@ -151,8 +151,8 @@ Public Class ScheduledJob
                                                 rzXMLSerializer.CreateNode("NextRunDue", mzNextRunDue.ToString),
                                                 rzXMLSerializer.CreateNode("ItemToRun", mstrItemToRun),
                                                 rzXMLSerializer.CreateNode("HighestRC", CStr(mintHighestRC)),
-                                                rzXMLSerializer.CreateNode("SuccessNotifyees", mzCalendar),
-                                                rzXMLSerializer.CreateNode("FailureNotifyees", mzCalendar),
+                                                rzXMLSerializer.CreateNode("SuccessNotifyees", mzSuccessNotifyees),
+                                                rzXMLSerializer.CreateNode("FailureNotifyees", mzFailureNotifyees),
                                                 rzXMLSerializer.CreateNode("Calendar", mzCalendar),
                                                 rzXMLSerializer.CreateNode("UpdateLevel", CStr(mintUpdateLevel)))
     End Function
