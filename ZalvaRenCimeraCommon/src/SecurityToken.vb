@@ -61,10 +61,10 @@ Imports ZalvaRen.ZalvaRenUtilities.SecurityServices
         End Get
     End Property
     Public Function IsValid(ByVal rstrSessionKey As String) As Boolean
-        ' An empty encrypted stamp passes without decrypting. Otherwise the check compares
+        ' An empty encrypted stamp passes without decrypting only when the session key is "SSPI". Otherwise the check compares
         ' text, so a deserialized token only validates if the timestamp text survives
         ' CimeraDateTime parsing and ToString unchanged.
-        If Me.IsSystemAuthenticated OrElse (Decrypt(mstrEncryptedTimeStamp, rstrSessionKey) = mzTimeStamp.ToString) Then
+        If (Me.IsSystemAuthenticated AndAlso rstrSessionKey = "SSPI") OrElse (Not Me.IsSystemAuthenticated AndAlso Decrypt(mstrEncryptedTimeStamp, rstrSessionKey) = mzTimeStamp.ToString) Then
             Return True
         Else
             Return False
