@@ -40,7 +40,7 @@ Public Class SerializableFileInfoCollection
             zCimeraDateTime = New CimeraDateTime(zzFileInfo.LastWriteTime, CimeraDateTime.TimeZoneMode.eLocal)
             ' The extra character skips the separator after the root, e.g. root "C:\Data" and
             ' file "C:\Data\sub\a.txt" give "sub\a.txt".
-            Add(New SerializableFileInfo(zstrFilePath.Substring(rstrPath.Length + 1), zCimeraDateTime))
+            Add(New SerializableFileInfo(zstrFilePath.Substring(rstrPath.TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar).Length + 1), zCimeraDateTime))
         Next
     End Sub
 
