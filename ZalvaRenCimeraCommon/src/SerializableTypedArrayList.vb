@@ -90,6 +90,17 @@ Public MustInherit Class SerializableTypedArrayList
     End Function
 
     ''' <summary>
+    ''' Returns a hash code built from the serialized text of the items, regardless of their order.
+    ''' </summary>
+    Public Overrides Function GetHashCode() As Integer
+        Dim _hash As Integer = Count
+        For Each _item As ICimeraSerializable In Me
+            _hash = _hash Xor _item.SerializeObject.ToString.GetHashCode
+        Next
+        Return _hash
+    End Function
+
+    ''' <summary>
     ''' Returns true if two SerializableTypedArrayList objects are equal.
     ''' </summary>
     Public Overloads Function Equals(other As SerializableTypedArrayList) As Boolean Implements IEquatable(Of SerializableTypedArrayList).Equals
