@@ -133,7 +133,7 @@ Public Module StringExtensions
 
         ' If start of object name is a number, add _ at beginning.
         ' This wll concern only things like WKS-1234
-        If IsNumeric(lstrRet.Substring(0, 1)) Then
+        If lstrRet.Length > 0 AndAlso IsNumeric(lstrRet.Substring(0, 1)) Then
             lstrRet = "_" & lstrRet
         End If
 
