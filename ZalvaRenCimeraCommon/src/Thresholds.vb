@@ -72,8 +72,8 @@
                 If rzExtraSymbolics IsNot Nothing Then
                     For Each key As String In rzExtraSymbolics.Keys
                         ' Each key found in the condition is replaced by its value. Replace here
-                        ' is ordinal and case-sensitive.
-                        strModifiedCondition = strModifiedCondition.Replace(key, rzExtraSymbolics(key))
+                        ' is ordinal and ignores case.
+                        strModifiedCondition = strModifiedCondition.Replace(key, rzExtraSymbolics(key), StringComparison.OrdinalIgnoreCase)
                     Next
                 End If
 
@@ -157,7 +157,7 @@
 
 		Dim strModifiedCondition = strCondition
 
-		' Unlike GetColours, the keys here are matched without regard to case.
+		' As in GetColours, the keys here are matched without regard to case.
 		For Each key As String In rzExtraSymbolics.Keys
 			strModifiedCondition = strModifiedCondition.Replace(key, rzExtraSymbolics(key), StringComparison.OrdinalIgnoreCase)
 		Next
