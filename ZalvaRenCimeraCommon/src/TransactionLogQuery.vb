@@ -51,7 +51,7 @@ Public Class TransactionLogQuery
     End Sub
 
     Public Overrides Function XMLSerializeObject(ByVal rzXMLSerializer As CimeraXMLSerializer) As System.Xml.XmlNode
-        Return rzXMLSerializer.CreateObjectNode("QueryCondition", MyBase.XMLSerializeObject(rzXMLSerializer), _
+        Return rzXMLSerializer.CreateObjectNode("TransactionLogQuery", MyBase.XMLSerializeObject(rzXMLSerializer), _
                                                            rzXMLSerializer.CreateNode("GetActions", CStr(mblnGetActions)))
     End Function
 
