@@ -447,10 +447,12 @@ Me.Notifyees.ToString <> rzOriginalGroup.Notifyees.ToString Then Return True
             ' original text.
             lstrEMailAddress = lstrEMailAddress.Trim
             Try
-                ' Parsing with MailAddress is the format test. Only FormatException is turned
-                ' into a validation error.
+                ' Parsing with MailAddress is the format test. FormatException and
+                ' ArgumentException are turned into a validation error.
                 Dim lobjEMailAddress = New System.Net.Mail.MailAddress(lstrEMailAddress)
             Catch ex As System.FormatException
+                rzCacheMsgs.AddError("Notification email address is invalid: " & lstrEMailAddress)
+            Catch ex As System.ArgumentException
                 rzCacheMsgs.AddError("Notification email address is invalid: " & lstrEMailAddress)
             End Try
         Next
