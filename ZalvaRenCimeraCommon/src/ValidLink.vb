@@ -117,7 +117,11 @@ Public Class ValidLink
         InterTypeObjType = CType(rzSO.GetString(7), CIObject.CIObjectType)
         MatchingField = rzSO.GetString(8)
         mzPart1 = New ValidLinkPart(rzSO.GetSO(9))
-        mzPart2 = New ValidLinkPart(rzSO.GetSO(10))
+        If Type = LinkType.NonDirectional Then
+            mzPart2 = mzPart1
+        Else
+            mzPart2 = New ValidLinkPart(rzSO.GetSO(10))
+        End If
     End Sub
 
     Public Overrides Function SerializeObject() As SerializedObject
@@ -417,7 +421,7 @@ Public Class ValidLink
 
         'Valid Link Parts logic
         If Type = LinkType.Standard OrElse Type = LinkType.Owner OrElse Type = LinkType.NonDirectional Then Part1.CacheValidation(rzCache, rzCacheMsgs)
-        If Type = LinkType.Standard Then Part2.CacheValidation(rzCache, rzCacheMsgs)
+        If Type = LinkType.Standard OrElse Type = LinkType.Owner Then Part2.CacheValidation(rzCache, rzCacheMsgs)
     End Sub
 
     'Object specific functions
