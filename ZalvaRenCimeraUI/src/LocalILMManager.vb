@@ -112,9 +112,8 @@ Public Class LocalILMManager
 
             End If
 
-            ' Recorded only after a successful upload. Convert.ToInt32 throws for files over
-            ' 2,147,483,647 bytes, after the upload has already happened.
-            mzTransferredFiles.AddReplace(New LocalFile(rstrLocalFilePath, Convert.ToInt32(lzFileInfo.Length), lzFileInfo.LastWriteTimeUtc, lstrItemLibraryFileName))
+            ' Recorded only after a successful upload. The full file size is kept as a Long.
+            mzTransferredFiles.AddReplace(New LocalFile(rstrLocalFilePath, lzFileInfo.Length, lzFileInfo.LastWriteTimeUtc, lstrItemLibraryFileName))
             rstrItemLibraryFileName = lstrItemLibraryFileName
 
             Return 0
@@ -169,21 +168,28 @@ End Class
 Public Class LocalFile
     Private mstrFilePath As String
     Private mintFileSize As Integer
+    Private mlngFileSize As Long
     Private mdteLastUpdated As Date
     Private mstrItemLibraryFileName As String
 
     Public Sub New(ByVal rstrFilePath As String, ByVal rintFileSize As Integer, ByVal rdteLastUpdated As Date, ByVal rstrItemLibraryFileName As String)
         mstrFilePath = rstrFilePath
         mintFileSize = rintFileSize
+        mlngFileSize = rintFileSize
         mdteLastUpdated = rdteLastUpdated
         mstrItemLibraryFileName = rstrItemLibraryFileName
+    End Sub
+
+    Public Sub New(ByVal rstrFilePath As String, ByVal rlngFileSize As Long, ByVal rdteLastUpdated As Date, ByVal rstrItemLibraryFileName As String)
+        Me.New(rstrFilePath, CInt(Math.Min(rlngFileSize, CLng(Integer.MaxValue))), rdteLastUpdated, rstrItemLibraryFileName)
+        mlngFileSize = rlngFileSize
     End Sub
 
     ''' <summary>
     ''' A difference in either size or UTC last write time counts as a change.
     ''' </summary>
     Public Function IsFileUpdated(ByRef rzFileInfo As FileInfo) As Boolean
-        If mintFileSize = rzFileInfo.Length AndAlso mdteLastUpdated = rzFileInfo.LastWriteTimeUtc Then
+        If mlngFileSize = rzFileInfo.Length AndAlso mdteLastUpdated = rzFileInfo.LastWriteTimeUtc Then
             Return False
 
         End If
