@@ -141,7 +141,7 @@ Partial Public Class CIControl
                         lCIStem = DirectCast(lCI2, CIStem)
                     End If
 
-                    GetAllGroupAndUserFieldsForItem(rzOriginalCI, lCIStem, rzDBAccessor, rzCache, lGroupedFields, rzErr)
+                    lRC = GetAllGroupAndUserFieldsForItem(rzOriginalCI, lCIStem, rzDBAccessor, rzCache, lGroupedFields, rzErr)
                     If lRC > eReturnCodes.Warning Then Return lRC
 
                     ' Access resource for the status transition, for example type "T1" moving
