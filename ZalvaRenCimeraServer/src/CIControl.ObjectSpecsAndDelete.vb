@@ -519,7 +519,7 @@ Partial Public Class CIControl
 
 			' This text is only carried by the CIReader for display. It is not part of the
 			' executed query.
-			Dim strActualCIQuerySQL As String = strSQL & ControlChars.NewLine & "   From date: " & rzLastDateTime.ToString & ControlChars.NewLine & "     To date: " & New CimeraDateTime(Now.Subtract(New TimeSpan(0, 0, 30))).ToString
+			Dim strActualCIQuerySQL As String = strSQL & ControlChars.NewLine & "   From date: " & rzLastDateTime.ToString & ControlChars.NewLine & "     To date: " & If(rintDelaySecs = 0, "(none)", New CimeraDateTime(Now.Subtract(New TimeSpan(0, 0, rintDelaySecs))).ToString)
 
 			rzUpdatedCIsReader = New CIReader(rzCIQuery, rzDataReader, strActualCIQuerySQL)
 			' The open reader now belongs to rzUpdatedCIsReader. Clearing the local stops the
@@ -567,7 +567,7 @@ Partial Public Class CIControl
 				Return intResult
 			End If
 
-			Dim strActualCIQuerySQL As String = strOrderByVersionUpdateSQL & ControlChars.NewLine & "   From date: " & rzLastDateTime.ToString & ControlChars.NewLine & "     To date: " & New CimeraDateTime(Now.Subtract(New TimeSpan(0, 0, 30))).ToString
+			Dim strActualCIQuerySQL As String = strOrderByVersionUpdateSQL & ControlChars.NewLine & "   From date: " & rzLastDateTime.ToString & ControlChars.NewLine & "     To date: " & If(rintDelaySecs = 0, "(none)", New CimeraDateTime(Now.Subtract(New TimeSpan(0, 0, rintDelaySecs))).ToString)
 
 			rzUpdatedCIVsReader = New CIReader(rzCIQuery, rzDataReader, strActualCIQuerySQL)
 			' Hands the open reader to rzUpdatedCIVsReader so Finally leaves it open.
