@@ -226,7 +226,7 @@ Partial Public Class CIControl
             ' get list of all group & user fields that are on this CI or CI's CIStem 
             '   (Used by the RAM.CheckAccess to verify that the user is in a group
             '    to which they've been granted access to an Item listed in a GroupField)
-            GetAllGroupAndUserFieldsForItem(rzCI, lzCIStem, rzDBAccessor, rzCache, lzCIGroupUserFields, rzErr)
+            lintReturn = GetAllGroupAndUserFieldsForItem(rzCI, lzCIStem, rzDBAccessor, rzCache, lzCIGroupUserFields, rzErr)
             If lintReturn > 4 Then
                 Return lintReturn
             End If
