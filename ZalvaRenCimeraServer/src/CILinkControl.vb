@@ -68,7 +68,7 @@ Public Class CILinkControl
                         " FROM ((((" & rzDBAccessor.GetTableRef("OLK") & " OLK LEFT JOIN " & rzDBAccessor.GetTableRef("OBJVIEW") & " OBJCI1 ON OLK.OLKOBj1ID = OBJCI1.OBJID) LEFT JOIN " & rzDBAccessor.GetTableRef("OBJVIEW") & " OBJCI2 ON OLK.OLKObj2ID = OBJCI2.OBJID)" & _
                         " LEFT JOIN " & rzDBAccessor.GetTableRef("OLD") & " OLD ON OLK.OLKID = OLD.OLDOLKID) LEFT JOIN " & rzDBAccessor.GetTableRef("VLP") & " VLP ON (OLK.OLKVLKID = VLP.VLPVLKID AND OLK.OLKDir = VLP.VLPDir))" & _
                         " LEFT JOIN " & rzDBAccessor.GetTableRef("STA") & " STA ON OBJCI2.OBJStatus = STA.STAID" & _
-                        " WHERE "
+                        " WHERE ("
 
 
             Dim j As Integer
@@ -97,6 +97,8 @@ Public Class CILinkControl
                 Next
                 lstrSQL &= ") AND VLPListLink<>0)"
             End If
+
+            lstrSQL &= ")"
 
             If rblnIgnoreLinkedItemsInFinalState AndAlso Not rzVlksToIgnoreLinkedItemsInFinalState Is Nothing AndAlso rzVlksToIgnoreLinkedItemsInFinalState.Count <> 0 Then
                 '-- Comparison of ValidLinks with the CIType supplied in the format "CIType:Direction" -> "FL-CI|VLP:1" or "VLP:2"
@@ -231,7 +233,7 @@ Public Class CILinkControl
             End If
 
             '-- Check whether the user is allowed to access the Source CIObject in a required way
-            If lzVLP.AccessRequired > ge_AccessLevel.FullControl Then
+            If lzVLP.AccessRequired >= ge_AccessLevel.AllowEdit Then
                 Dim lstrMessage As String = ""
                 Dim lzRAP As ResourceAccessProfile = Nothing
                 lintRV = CIControl.CheckCIAccess(rzUserCreds, rzCache, rzRAM, rzDBAccessor, rzSourceCI.ObjectID, lzVLP.AccessRequired, lzRAP, lstrMessage, rzErr)
@@ -1355,6 +1357,9 @@ Public Class CILinkControl
         Dim lstrSQLFieldsQueryResult As String
         If rzQuery.CILinkDetail = ge_CILinkDetail.NumbersOnly Then
             lstrSQLFieldsQueryResult = "OBJCI2.OBJID CI2Id,OBJCI2.OBJCIType CI2CIType,OBJCI2.OBJStatus CI2Status,OBJCI2.OBJBucket CI2Bucket,OBJCI2.OBJCIObjSpec CI2CIObjSpec,OBJCI2.OBJCIVObjSpec CI2CIVObjSpec"
+            If rzQuery.HideFinalStateObject1 Then
+                lstrSQLTables = "(" & lstrSQLTables & " LEFT JOIN " & lstrWhereObj1 & ")"
+            End If
         Else
             ' The source item and OLD are joined only when more than numbers is asked for.
             lstrSQLTables = "(" & lstrSQLTables & " LEFT JOIN " & lstrWhereObj1 & ")"
@@ -1543,15 +1548,15 @@ Public Class CILinkControl
                                     End If
                                 Next
                             End If
-
-                            If lkeyItemTypesToCheck.Count Then       'I.e. if at least one valid itemtypeNo has been selected
-                                Dim lintRV As Integer = IntegrityCheck(rzDBAccessor, lzVLK, lkeyItemTypesToCheck, rzItemIds, rzErrors, rzCache, rzErr)
-
-                                If lintRV > ErrorCodes.NotFound Then
-                                    Return lintRV
-                                End If
-                            End If
                         Next
+
+                        If lkeyItemTypesToCheck.Count Then       'I.e. if at least one valid itemtypeNo has been selected
+                            Dim lintRV As Integer = IntegrityCheck(rzDBAccessor, lzVLK, lkeyItemTypesToCheck, rzItemIds, rzErrors, rzCache, rzErr)
+
+                            If lintRV > ErrorCodes.NotFound Then
+                                Return lintRV
+                            End If
+                        End If
                     End If
                 Next
 
