@@ -33,6 +33,12 @@ Public Class Cache
         ' Types are built once, after every object has been added.
         Me.mzCachedTypes.BuildAll()
         Me.mintCurrentCacheLevel = lintCacheLevel
+        If rCache.CacheUpdates IsNot Nothing Then
+            mzCacheUpdates = New CacheUpdateList
+            For Each lzCacheUpdate As CacheUpdate In rCache.CacheUpdates
+                mzCacheUpdates.Add(lzCacheUpdate)
+            Next
+        End If
     End Sub
 
 #Region " Exported Methods "
