@@ -52,7 +52,7 @@ Public Class CacheLevelControl
             Select Case reAction
                 Case CacheObjectAction.eCreate
                     ' need to delete - in case was added but the server terminated before added to system status
-                    rzDBAccessor.ExecuteDELETE("CAU", "CAUObjID='-" + QuoteSqlValue(rzCacheObject.ObjectID) + "'", False, "CacheLevelControl::RecordCacheUpdate", rzErr)
+                    lintRetVal = rzDBAccessor.ExecuteDELETE("CAU", "CAUObjID='-" + QuoteSqlValue(rzCacheObject.ObjectID) + "'", False, "CacheLevelControl::RecordCacheUpdate", rzErr)
                     If lintRetVal > 4 Then Return lintRetVal
                     Dim lzDBRequestParms As New Common.DBRequestParmList
                     lzDBRequestParms.Add("CAUCacheLevel", Data.DbType.Int32, rzCacheObject.CacheUpdateLevel)
