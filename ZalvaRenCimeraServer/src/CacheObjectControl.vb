@@ -371,6 +371,7 @@ Public Class CacheObjectControl
                 zRequestParms.Add("VLPListLink", DbType.Byte, CBoolToInt(rzValidLink.Part1.ListLink))
 
                 intRetVal = rzDBAccessor.ExecuteINSERT("VLP", zRequestParms, False, "CacheObjectControl::MaintainVLPTable-3", rzErr)
+                If intRetVal > 4 Then Return intRetVal
 
                 'Reverse
                 zRequestParms = New DBRequestParmList
@@ -379,6 +380,7 @@ Public Class CacheObjectControl
                 zRequestParms.Add("VLPListLink", DbType.Byte, CBoolToInt(rzValidLink.Part2.ListLink))
 
                 intRetVal = rzDBAccessor.ExecuteINSERT("VLP", zRequestParms, False, "CacheObjectControl::MaintainVLPTable-4", rzErr)
+                If intRetVal > 4 Then Return intRetVal
 
         End Select
 
