@@ -1069,7 +1069,7 @@ Public Class CimeraServerError
   ''' job already running or queued.
   ''' </summary>
   Public Shared Function CIS194(ByVal rJob As ScheduledJob) As CimeraError
-    Return New CimeraError("CIS181I", _
+    Return New CimeraError("CIS194I", _
       String.Format("Job {0} ({1}) queued", rJob.Name, rJob.ObjectID), _
       "", 1, 0)
   End Function
@@ -1635,7 +1635,7 @@ Public Class CimeraServerError
   ''' Refusal for a read-only user; both the Userid and the DisplayName of rzUser are shown.
   ''' </summary>
   Public Shared Function CIS297(ByVal rzUser As User) As CimeraError
-    Return New CimeraError("CIS296E", "User '" & rzUser.Userid & "' (" & rzUser.DisplayName & ") is defined as a 'Read Only' user. Action not permitted", "", 8, 0)
+    Return New CimeraError("CIS297E", "User '" & rzUser.Userid & "' (" & rzUser.DisplayName & ") is defined as a 'Read Only' user. Action not permitted", "", 8, 0)
   End Function
 
   ''' <summary>
