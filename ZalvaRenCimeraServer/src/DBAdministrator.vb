@@ -271,15 +271,15 @@ Public Class DBAdministrator
             ' the same process: add a temp column, copy the data, delete the old column, create a new
             ' column, copy the data from the temp column to the new column, and delete the temp column
             If (DBAccessor.DbInfo.DBType = DbInfo.DBSystemType.Access) AndAlso (rblnChangeNull) Then
-                ' On Access with a null change, a target column marked nullable is rebuilt
+                ' On Access with a null change, a target column marked non-nullable is rebuilt
                 ' through a TEMP_ column. Every other case falls through to ALTER COLUMN
                 ' below.
-                If rzColumn.IsNullable Then
+                If Not rzColumn.IsNullable Then
                     ' Nullable to Non-nullable
 
                     ' Add the temp column
-                    Dim zTempColumn = New DBColumn("TEMP_" & rzColumn.Name.ToValidSqlObjectName, rzColumn.DataType, rzColumn.IsNullable, rzColumn.TextLength)
-                    ' The temporary column copies type, nullability and length from rzColumn,
+                    Dim zTempColumn = New DBColumn("TEMP_" & rzColumn.Name.ToValidSqlObjectName, rzColumn.DataType, True, rzColumn.TextLength)
+                    ' The temporary column copies type and length from rzColumn and is nullable,
                     ' so it accepts every value of the original, nulls included.
                     Dim nRC As Integer = CreateColumn(rstrTableName, zTempColumn, rzErr)
                     If nRC > 4 Then Return nRC
