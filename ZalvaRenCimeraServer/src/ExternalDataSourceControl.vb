@@ -305,7 +305,7 @@ Public Class ExternalDataSourceControl
       rzUpdatedDataSource.UpdateLevel += 1
 
       Dim sqlParms As New DBRequestParmList
-      sqlParms.Add("EXTName", DbType.AnsiString, rzUpdatedDataSource.Name)
+      sqlParms.Add("EXTName", DbType.String, rzUpdatedDataSource.Name)
       sqlParms.Add("EXTDesc", DbType.String, rzUpdatedDataSource.Description)
       sqlParms.Add("EXTType", DbType.Int32, CType(rzUpdatedDataSource.Type, Integer))
       sqlParms.Add("EXTConnString", DbType.String, rzUpdatedDataSource.ConnectionString)
