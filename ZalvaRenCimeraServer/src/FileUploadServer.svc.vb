@@ -8,6 +8,7 @@ Public Class FileUploadServer
 
 
   Public Sub UploadFile(ByVal rzRemoteFile As NewRemoteFile) Implements IUploadFiles.UploadFile
+    Dim blnCreated As Boolean = False
     Try
       Dim strDirectory As String = Path.GetDirectoryName(rzRemoteFile.Filepath)
       If Directory.Exists(strDirectory) Then
@@ -23,6 +24,7 @@ Public Class FileUploadServer
       Dim abyteBlock(0 To intBufferSize - 1) As Byte
 
       Using fileStream As FileStream = New FileStream(rzRemoteFile.Filepath, FileMode.CreateNew, FileAccess.Write)
+        blnCreated = True
         While (True)
           Dim intBytesRead As Integer = rzRemoteFile.FileByteStream.Read(abyteBlock, 0, intBufferSize)
 
@@ -36,7 +38,7 @@ Public Class FileUploadServer
       File.SetLastWriteTimeUtc(rzRemoteFile.Filepath, rzRemoteFile.LastUpdatedTimeUTC)
 
     Catch ex As Exception When Not TypeOf ex Is FileAlreadyExistsException
-      If File.Exists(rzRemoteFile.Filepath) Then File.Delete(rzRemoteFile.Filepath)
+      If blnCreated AndAlso File.Exists(rzRemoteFile.Filepath) Then File.Delete(rzRemoteFile.Filepath)
 
       Throw
     End Try
