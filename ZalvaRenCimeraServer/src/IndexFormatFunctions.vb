@@ -10,7 +10,7 @@ Public MustInherit Class IndexFormatFunctions
             blnValue = CBool(rstrValue)
         Catch ex As Exception
             'not a boolean value
-            Throw New FloatFieldParseException("'" & rstrValue & "' is not a boolean value")
+            Throw New BooleanFieldParseException("'" & rstrValue & "' is not a boolean value")
         End Try
 
         ' Every accepted spelling, such as "true" or "1", becomes the single term "True".
