@@ -123,14 +123,15 @@ Public Class IndexQueryResults
                             If File.Exists(lstrILMTextFileName) Then
                                 Dim lstrFileContents As String = ""
                                 Try
-                                    Dim lstreamReader As StreamReader = File.OpenText(lstrILMTextFileName)
-                                    lstrFileContents = lstreamReader.ReadToEnd().Replace("<", "&lt;").Replace(">", "&gt;")
-                                    lstreamReader.Close()
+                                    Using lstreamReader As StreamReader = File.OpenText(lstrILMTextFileName)
+                                        lstrFileContents = lstreamReader.ReadToEnd().Replace("<", "&lt;").Replace(">", "&gt;")
+                                        lstreamReader.Close()
+                                    End Using
                                 Catch excIO As IOException
                                     Return rzErr.AddError(CimeraError.CIM221(excIO))
                                 End Try
 
-                                Dim lstrContents As String = lstrValue
+                                Dim lstrContents As String = lstrValue.Replace("<", "&lt;").Replace(">", "&gt;")
                                 Dim lzFieldTokenStream As TokenStream = mzAnalyzer.TokenStream("CONTENTS", New StringReader(lstrContents))
                                 Dim lstrHighlitContentsAll As String = mzAllTextHighlighter.GetBestFragments(lzFieldTokenStream, lstrContents, 1, "...")
 
@@ -262,9 +263,10 @@ Public Class IndexQueryResults
         If File.Exists(lstrPath) Then
             Dim lstrFileContents As String
             Try
-                Dim lstreamReader As StreamReader = File.OpenText(lstrPath)
-                lstrFileContents = lstreamReader.ReadToEnd().Replace("<", "&lt;").Replace(">", "&gt;")
-                lstreamReader.Close()
+                Using lstreamReader As StreamReader = File.OpenText(lstrPath)
+                    lstrFileContents = lstreamReader.ReadToEnd().Replace("<", "&lt;").Replace(">", "&gt;")
+                    lstreamReader.Close()
+                End Using
             Catch excIO As IOException
                 Return rzErr.AddError(CimeraError.CIM221(excIO))
             End Try
