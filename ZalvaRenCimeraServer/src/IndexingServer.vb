@@ -94,6 +94,10 @@ Public Class IndexingServer
     ''' </summary>
     Private Function GetSystemInfo(ByVal rstrDBID As String, ByRef rzSystemInfo As CimeraSystemInfo, ByRef rzErr As ErrorInfo) As Integer Implements IIndexingServer.GetSystemInfo
         '   Start by assigning the common data
+        ' The collection's Item throws for an unknown key, so the key is checked first.
+        If Not mzIndexingManagers.Exists(rstrDBID) Then
+            Return rzErr.AddError(CimeraServerError.CIS001(New System.ArgumentException("There is no Indexing Manager for database id " & rstrDBID)))
+        End If
         Dim lzIndexingManager As CimeraIndexingManager = mzIndexingManagers.Item(rstrDBID)
         rzSystemInfo.IndexingManagerConfig = lzIndexingManager.IndexingManagerConfig
         rzSystemInfo.IndexingManagerStatus = lzIndexingManager.Status
