@@ -21,9 +21,14 @@ Public Class NAKControl
 
             Try
                 ' The step reached is kept so that the error report shows where an attempt failed.
-                strProgress = "Select " & rstrKeyName
+                strProgress = "Lock " & rstrKeyName
                 ' The key is placed inside a SQL string literal, so single quotes are doubled.
                 Dim strSafeKeyName As String = Replace(rstrKeyName, "'", "''")
+                ' Writing the row before reading it locks the row until the transaction ends, so
+                ' a second caller waits here and then reads the number this one stored.
+                If rzDBAccessor.ExecuteRequest(New DBRequest_LOCK_NAK(rzDBAccessor.DbInfo, rstrKeyName), False, "NAKControl::GetNextAvailableNumber", rzInnerErr) > 4 Then Exit Try
+
+                strProgress = "Select " & rstrKeyName
                 Dim strSQL As String = "SELECT NAKKeyName,NAKNextNumber FROM " & rzDBAccessor.GetTableRef("NAK") &
                                        " WHERE NAKKeyName='" & strSafeKeyName & "'"
 
