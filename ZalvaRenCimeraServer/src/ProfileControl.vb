@@ -433,7 +433,7 @@ Public Class ProfileControl
                     lstrGroupObjSpec,
                     lstrUserObjectID,
                     lstrUserObjSpec,
-                    lzEntry.GetAuditDetailsForPermit(rzCache))
+                    lzEntry.GetAuditDetailsForRemove(rzCache))
                 rzActivity.Actions.Add(lzAction)
             Next
 
