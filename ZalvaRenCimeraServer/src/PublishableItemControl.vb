@@ -312,6 +312,21 @@ Public Class PublishableItemControl
 			'-------------------------------------------------------------------------
 			If Not rzUpdatedItem.IsChanged(rzOriginalItem) Then Return 0
 
+			' Administrators skip the ownership checks. Private items may be updated only by their
+			' owner, and group items only by a publisher of that group.
+			Dim zUser = rzCache.Users(rzUserCreds.UserObjectID)
+			If Not zUser.IsAdministrator Then
+				If rzOriginalItem.PublishingOptions.IsPrivate Then
+					If rzOriginalItem.PublishingOptions.Owner <> zUser.ObjectID Then
+						Return rzErr.AddError(CimeraServerError.CIS281("Owner", "Only an administrator can manage private items owned by other users"))
+					End If
+				ElseIf Not CanPublishToGroup(zUser, rzRAM, rzOriginalItem.PublishingOptions.Owner) Then
+					Dim strGroupName = rzOriginalItem.PublishingOptions.Owner
+					If rzCache.Groups.Exists(strGroupName) Then strGroupName = rzCache.Groups(strGroupName).Name
+					Return rzErr.AddError(CimeraServerError.CIS281("Owner", "User not authorised to publish to group '" & strGroupName & "'"))
+				End If
+			End If
+
 			' The original is passed so that only newly added permitted groups are checked. Groups
 			' kept from before pass even if they are no longer workflow groups.
 			intRC = Validate(rzUpdatedItem, rzOriginalItem, rzUserCreds, rzRAM, rzCache, rzErr)
