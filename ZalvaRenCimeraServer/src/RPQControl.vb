@@ -32,8 +32,8 @@ Public Class RPQControl
         Dim lrdrReader As System.Data.IDataReader = Nothing
 
         Try
-            Dim lstrSQL As String = "SELECT TOP 1 RPQID,RPQAction,RPQObject FROM " & rzDBAccessor.GetTableRef("RPQ")
-            If rzDBAccessor.DbInfo.DBType = DbInfo.DBSystemType.SQLITE Then lstrSQL = "SELECT RPQID,RPQAction,RPQObject FROM " & rzDBAccessor.GetTableRef("RPQ") & " LIMIT 1"
+            Dim lstrSQL As String = "SELECT TOP 1 RPQID,RPQAction,RPQObject FROM " & rzDBAccessor.GetTableRef("RPQ") & " ORDER BY RPQID"
+            If rzDBAccessor.DbInfo.DBType = DbInfo.DBSystemType.SQLITE Then lstrSQL = "SELECT RPQID,RPQAction,RPQObject FROM " & rzDBAccessor.GetTableRef("RPQ") & " ORDER BY RPQID LIMIT 1"
             Dim lintReturnCode As Integer = rzDBAccessor.ExecuteQuery(lstrSQL, lrdrReader, True, "RPQControl::GetNextQueueEntry", rzErr)
             ' Codes up to 4 are let through; only higher ones abort.
             If lintReturnCode > 4 Then Return lintReturnCode
