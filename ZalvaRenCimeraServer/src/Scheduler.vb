@@ -83,6 +83,7 @@ Public Class Scheduler
             If Status = Cimera.Common.CimeraServiceStatus.Stopped Then
                 Dim lzThread = New System.Threading.Thread(AddressOf Run)
                 lzThread.SetApartmentState(Threading.ApartmentState.MTA)
+                mzThread = lzThread
                 lzThread.Start()
                 System.Threading.Thread.Sleep(100)
                 ' Waits 100 ms, then up to 20 further 100 ms checks, about 2.1 seconds in total,
@@ -127,6 +128,7 @@ Public Class Scheduler
                 If rblnKill Then
                     mzLog.Write("Killing Scheduler")
                     mzThread.Abort()
+                    mzThread.Join()
                     meStatus = Cimera.Common.CimeraServiceStatus.Stopped
                 Else
                     Return rzErr.AddError(CimeraServerError.CIS309(meStatus))
@@ -250,6 +252,15 @@ Public Class Scheduler
                                 mzLog.Write(lzJob.Name & " (" & lzJob.ObjectID & ") starting")
                                 AddTask(New SchedulerTask_ReconcileEds(lzJob, mzCimeraDBManager, lzCreds))
                             End If
+                        ElseIf Not lblnJobAlreadyInProgress AndAlso
+                           Not (lzJob.Status = Common.ScheduledJob.JobStatus.Active AndAlso lzJob.NextRunDue.ToDateAndTime(Common.CimeraDateTime.TimeZoneMode.Local) <= Now) Then
+                            ' An ad hoc job held back by MaxConcurrentJobs goes back on the queue
+                            ' for the next cycle.
+                            SyncLock mSchedulerLock
+                                If Not mAdhocJobsRequired.Contains(lzJob.ObjectID) Then
+                                    mAdhocJobsRequired.Add(lzJob.ObjectID)
+                                End If
+                            End SyncLock
                         End If
                     Next
                 End If
