@@ -105,6 +105,7 @@ Public Class SchedulerNEW
 
 			'set the apartment state of the scheduler thread
 			lthread.SetApartmentState(Threading.ApartmentState.MTA)
+			mzThread = lthread
 			lthread.Start()
 
 			'wait for the thread to start
@@ -155,7 +156,7 @@ Public Class SchedulerNEW
 
 			'Interrupt the scheduler thread so that it exits sleep
 			mzLog.Write("Stopping Scheduler")
-			' mzThread is assigned in Run only after logon. The interrupt ends the Sleep
+			' mzThread is assigned in Start before the thread starts. The interrupt ends the Sleep
 			' between polls so the loop re-checks meStatus straight away.
 			mzThread.Interrupt()
 
@@ -313,7 +314,10 @@ Public Class SchedulerNEW
 			' 100 checks at 500 ms each gives 50 s at most before the remaining tasks are
 			' killed.
 			For lintCount = 0 To 99       'wait max 50 seconds for them to finish
-				System.Threading.Thread.Sleep(500)
+				Try
+					System.Threading.Thread.Sleep(500)
+				Catch ex As Threading.ThreadInterruptedException
+				End Try
 
 				Dim lblnAnyTaskRunning As Boolean = False
 				For Each lzTask As SchedulerTask In mzTasks
@@ -529,8 +533,11 @@ Public Class SchedulerNEW
 			OrElse Not IO.File.Exists(lstrJobLogFile) Then Return rzErr.AddError(CimeraServerError.CIS165(lstrJobLogFile, rstrLogFileName))
 
 		lstrJobLogStream = IO.File.OpenText(lstrJobLogFile)
-		rstrLogFileData = lstrJobLogStream.ReadToEnd()
-		lstrJobLogStream.Close()
+		Try
+			rstrLogFileData = lstrJobLogStream.ReadToEnd()
+		Finally
+			lstrJobLogStream.Close()
+		End Try
 
 		Return 0
 	End Function
