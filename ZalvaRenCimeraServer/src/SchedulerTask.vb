@@ -54,8 +54,8 @@ Public MustInherit Class SchedulerTask
     Public Overloads Sub [Stop](rKill As Boolean)
 
         If rKill Then
-            mThread.Abort()
             Status = SchedulerTaskStatus.Complete
+            mThread.Abort()
         Else
             ' we will leave it to the task to complete in a timely manner
             mThread.Interrupt()
@@ -95,11 +95,15 @@ Public MustInherit Class SchedulerTask
     ''' Text is kept in memory for GetLogText as well as in the log file.
     ''' </summary>
     Protected Sub WriteToLog(rText As String)
-        mTextLog.AppendLine(rText)
+        SyncLock mTextLog
+            mTextLog.AppendLine(rText)
+        End SyncLock
         mLog.Write(rText)
     End Sub
     Public Function GetLogText() As String
-        Return mTextLog.ToString
+        SyncLock mTextLog
+            Return mTextLog.ToString
+        End SyncLock
     End Function
 
     ''' <summary>
