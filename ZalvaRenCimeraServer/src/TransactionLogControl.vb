@@ -332,7 +332,7 @@ Public Class TransactionLogControl
             ' Strictly greater, so an action at exactly the passed tick is not returned again.
             zstrActionTypes += $" AND ACTDateTime > {rzLastActionDateTime.ToTicksSince2000}"
 
-            Dim zstrSQL As String = $"SELECT ACTPrimaryObjID,ACTDateTime FROM {rzDBAccessor.GetTableRef("ACT")}{zstrActionTypes}"
+            Dim zstrSQL As String = $"SELECT ACTPrimaryObjID,ACTDateTime FROM {rzDBAccessor.GetTableRef("ACT")}{zstrActionTypes} ORDER BY ACTDateTime"
 
             ' The readable date is added only to rstrSQL, not to the SQL that is run.
             rstrSQL = $"{zstrSQL}{vbCrLf}     ACTDateTime: {rzLastActionDateTime.ToString}"
