@@ -105,7 +105,7 @@ Public Class CalendarEntry_Daily
 		' A window that crosses midnight is not supported. Equal start and end times are
 		' allowed.
 		If lngEndTicks < lngStartTicks Then
-			Return Date.MinValue
+			Return Date.MaxValue
 		End If
 
 		zNext = AddPeriod(rdteLastRun, lngStartTicks, lngEndTicks)
