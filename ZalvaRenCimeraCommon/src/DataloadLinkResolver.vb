@@ -97,7 +97,7 @@ Public MustInherit Class DataloadLinkResolver
     ''' DataloadInvalidDataException.
     ''' </summary>
     Private Function FindLinkedItem(rValidLinkAndDir As ValidLinkAndDirection, rName As String) As String
-        Dim zstrVLKey = rValidLinkAndDir.ToString
+        Dim zstrVLKey = New ValidLinkKey(rValidLinkAndDir.ValidLink.ObjectID, rValidLinkAndDir.Direction).ToString
 
         '      check link item table to see if item already found
         If mLinkedItemsLookup.Exists(zstrVLKey, rName) Then
