@@ -152,7 +152,10 @@
 
         'Statuses can only appear once in a Lifecycle (name-wise)
         Dim uniqueStatusList As New KeyList
-        For Each rzStatus As Status In GetAllStatuses(rzCache)
+        For Each strStatusID As String In GetAllStatusIDs()
+            ' Undefined statuses are reported by the initial status and transition checks.
+            If Not rzCache.Statuses.Exists(strStatusID) Then Continue For
+            Dim rzStatus As Status = rzCache.Statuses.Item(strStatusID)
             If uniqueStatusList.Contains(rzStatus.Name.ToUpper) Then
                 rzCacheMsgs.AddError("Multiple statuses in this lifecycle found with name '" & rzStatus.Name & "'. Each status used in a lifecycle must have a unique name")
             End If
