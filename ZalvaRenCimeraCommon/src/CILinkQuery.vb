@@ -60,7 +60,7 @@ Public Class CILinkQuery
     End Sub
 
     Public Overrides Function XMLSerializeObject(ByVal rzXMLSerializer As CimeraXMLSerializer) As System.Xml.XmlNode
-        Return rzXMLSerializer.CreateObjectNode("QueryCondition", MyBase.XMLSerializeObject(rzXMLSerializer), _
+        Return rzXMLSerializer.CreateObjectNode("CILinkQuery", MyBase.XMLSerializeObject(rzXMLSerializer), _
                                                            rzXMLSerializer.CreateNode("CILinkDetail", CStr(meCILinkDetail)), _
                                                            rzXMLSerializer.CreateNode("HideFinalStateObj1", CStr(mblnHideFinalStateObj1)), _
                                                            rzXMLSerializer.CreateNode("HideFinalStateObj2", CStr(mblnHideFinalStateObj2)))
