@@ -29,10 +29,9 @@ Imports System.IO
 			Dim lzFI As New System.IO.FileInfo(lstrFile)
 			' The last write time is kept as local time.
 			Dim lzLocalLastModifiedDate As New CimeraDateTime(lzFI.LastWriteTime, CimeraDateTime.TimeZoneMode.eLocal)
-			' Cuts off the master path and one separator, e.g. "C:\PlugIns" and
-			' "C:\PlugIns\Sub\a.dll" give "Sub\a.dll". Relies on the master path having no
-			' trailing separator.
-			Me.Add(New PlugInFileInfo(lstrFile.Substring(rstrPlugInMasterPath.Length + 1), lzLocalLastModifiedDate))
+			' Cuts off the master path and one separator, e.g. "C:\PlugIns" or "C:\PlugIns\" and
+			' "C:\PlugIns\Sub\a.dll" give "Sub\a.dll".
+			Me.Add(New PlugInFileInfo(lstrFile.Substring(rstrPlugInMasterPath.TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar).Length + 1), lzLocalLastModifiedDate))
 		Next
 	End Sub
 
