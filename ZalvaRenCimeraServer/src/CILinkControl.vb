@@ -1250,7 +1250,7 @@ Public Class CILinkControl
             Dim lintRV As Integer = rzDBAccessor.ExecuteQuery(lstrSQL, lrdr, False, "CILinkControl::GetUpdatedCILinksReader", rzErr)
             Dim lstrSQLCommented As String = lstrSQL & vbCrLf _
                                             & "     From date: " & rzLastDateTime.ToString & vbCrLf _
-                                            & "       To date: " & New CimeraDateTime(Now.Subtract(New TimeSpan(0, 0, 30)), CimeraDateTime.TimeZoneMode.Local).ToString     '30 used in cserv::getupdatedcistate!!
+                                            & "       To date: " & If(rintDelaySecs = 0, "(none)", New CimeraDateTime(Now.Subtract(New TimeSpan(0, 0, rintDelaySecs)), CimeraDateTime.TimeZoneMode.Local).ToString)
             If lintRV > ErrorCodes.NotFound Then
                 Return lintRV
             End If
