@@ -1507,7 +1507,7 @@ Public Class CimeraServerError
   End Function
 
   Public Shared Function CIS279() As CimeraError
-    Return New CimeraError("CM279E", "Schema load failed", "", 8, 0)
+    Return New CimeraError("CIS279E", "Schema load failed", "", 8, 0)
   End Function
 
   ''' <summary>
