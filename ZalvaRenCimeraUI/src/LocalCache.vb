@@ -465,7 +465,7 @@ Public Class LocalCache
 
             End If
 
-            mzCacheDBAccessor.StartTransaction(rzErr)
+            lintRC = mzCacheDBAccessor.StartTransaction(rzErr)
             If lintRC > 4 Then
                 Return lintRC
 
