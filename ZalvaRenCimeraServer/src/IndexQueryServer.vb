@@ -294,18 +294,19 @@ Public Class IndexQueryServer
                                         '   Read the start of the extracted file (and escape html)
                                         Dim strExtractText As String = ""
                                         Try
-                                            Dim SR As System.IO.StreamReader = System.IO.File.OpenText(strIndxTxtFILE)
-                                            strExtractText = SR.ReadToEnd
+                                            Using SR As System.IO.StreamReader = System.IO.File.OpenText(strIndxTxtFILE)
+                                                strExtractText = SR.ReadToEnd
+                                            End Using
                                             strExtractText = strExtractText.Replace("<", "&lt;").Replace(">", "&gt;")
-                                            SR.Close()
                                         Catch ex As System.IO.IOException
                                             Return rzErr.AddError _
                                               (CimeraServerError.CIS221(ex))
                                         End Try
 
                                         '   Get highlightted matching fragment, if one exists, for the extracted document start and for the index text
-                                        Dim toks As TokenStream = analyzer.TokenStream("CONTENTS", New System.IO.StringReader(strExtractedText))
-                                        Dim strMatchStart = highlighter.GetBestFragments(toks, strExtractedText, 1, "...")
+                                        Dim strExtractedTextHtml As String = strExtractedText.Replace("<", "&lt;").Replace(">", "&gt;")
+                                        Dim toks As TokenStream = analyzer.TokenStream("CONTENTS", New System.IO.StringReader(strExtractedTextHtml))
+                                        Dim strMatchStart = highlighter.GetBestFragments(toks, strExtractedTextHtml, 1, "...")
 
                                         '   Now the extracted index text
                                         Dim strMatchText As String = ""
@@ -481,10 +482,10 @@ Public Class IndexQueryServer
             '   Read the file (and escape html)
             Dim strText As String
             Try
-                Dim SR As System.IO.StreamReader = System.IO.File.OpenText(strIndxTxtFILE)
-                strText = SR.ReadToEnd
+                Using SR As System.IO.StreamReader = System.IO.File.OpenText(strIndxTxtFILE)
+                    strText = SR.ReadToEnd
+                End Using
                 strText = strText.Replace("<", "&lt;").Replace(">", "&gt;")
-                SR.Close()
             Catch ex As System.IO.IOException
                 Return rzErr.AddError _
                     (CimeraServerError.CIS221(ex))
