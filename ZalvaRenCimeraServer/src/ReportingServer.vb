@@ -119,6 +119,9 @@ Public Class ReportingServer
     Private Function GetSystemInfo(ByVal rstrDBID As String, ByRef rzSystemInfo As CimeraSystemInfo, ByRef rzErr As ZalvaRen.Cimera.Common.ErrorInfo) As Integer Implements IReportingServer.GetSystemInfo
         Dim rzMgr As CimeraReportingManager
 
+        If Not mzReportingManagers.Exists(rstrDBID) Then
+            Return rzErr.AddError(CimeraServerError.CIS001(New System.ArgumentException("There is no Reporting Manager for database id " & rstrDBID)))
+        End If
         rzMgr = mzReportingManagers.Item(rstrDBID)
 
         rzSystemInfo.ReportingManagerConfig = rzMgr.ReportingManagerConfig
