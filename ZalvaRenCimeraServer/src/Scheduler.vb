@@ -285,7 +285,11 @@ Public Class Scheduler
             ' Waits up to 100 × 500 ms = 50 seconds for tasks to leave Running before forcing
             ' them. The Return still runs the Finally block.
             For lintSafety As Integer = 0 To 99
-                System.Threading.Thread.Sleep(500)
+                ' An interrupt from Stop that arrived after the last Sleep lands here.
+                Try
+                    System.Threading.Thread.Sleep(500)
+                Catch ex As System.Threading.ThreadInterruptedException
+                End Try
                 Dim lblnStillRunning = False
                 For Each lzTask In mzTasks
                     If lzTask.Status = SchedulerTaskStatus.Running Then
@@ -498,7 +502,6 @@ Public Class Scheduler
     Public Function GetJobLogData(ByVal rstrJobID As String, ByVal rstrLogFileName As String, ByRef rstrLogFileData As String, ByRef rzErr As Common.ErrorInfo) As Integer
         Dim lstrJobLogDir As String = GetJobLogDir(rstrJobID)
         Dim lstrLogFilePath As String = lstrJobLogDir & IO.Path.DirectorySeparatorChar & rstrLogFileName
-        Dim lzReader As IO.StreamReader
 
         ' Both checks are needed. The job ID can leave the scheduler folder, and the file name,
         ' such as "..\other.log", can leave the job folder.
@@ -508,11 +511,9 @@ Public Class Scheduler
             Return rzErr.AddError(CimeraServerError.CIS165(lstrLogFilePath, rstrLogFileName))
         End If
 
-        lzReader = IO.File.OpenText(lstrLogFilePath)
-
-        rstrLogFileData = lzReader.ReadToEnd
-
-        lzReader.Close()
+        Using lzReader As IO.StreamReader = IO.File.OpenText(lstrLogFilePath)
+            rstrLogFileData = lzReader.ReadToEnd
+        End Using
         Return 0
     End Function
 
