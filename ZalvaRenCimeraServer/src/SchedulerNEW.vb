@@ -169,6 +169,7 @@ Public Class SchedulerNEW
 				If rblnKill Then
 					mzLog.Write("Killing Scheduler")
 					mzThread.Abort()
+					mzThread.Join()
 					meStatus = CimeraServiceStatus.Stopped
 				Else
 
