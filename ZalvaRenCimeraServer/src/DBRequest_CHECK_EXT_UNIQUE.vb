@@ -11,7 +11,7 @@ Public Class DBRequest_CHECK_EXT_UNIQUE
 
 		Me.Sql = "SELECT EXTID FROM " & rzDbInfo.GetTableRef("EXT") & " WHERE EXTName=" & rzDbInfo.GetParmRef("EXTName")
 
-		Me.AddParm("EXTName", DbType.AnsiString, rstrEXTName)
+		Me.AddParm("EXTName", DbType.String, rstrEXTName)
 	End Sub
 
 End Class
