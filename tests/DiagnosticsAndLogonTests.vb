@@ -66,6 +66,11 @@ Public Class DiagnosticsAndLogonTests
         Assert.True(mzUpdateServer.GetSystemInfo("NODB", New CimeraSystemInfo, zErr) > 4)
         Assert.True(mzUpdateServer.GetSystemStatus("NODB", Nothing, zErr) > 4)
         Assert.Contains("CIS092", zErr.ToString())
+
+        ' The indexing server answers for a database it has no indexing manager of with an error, not a fault.
+        zErr = New ErrorInfo
+        Assert.True(mzServer.Channel(Of IIndexingServer)("IndexingServer").GetSystemInfo("NODB", New CimeraSystemInfo, zErr) > 4)
+        Assert.Contains("There is no Indexing Manager for database id NODB", zErr.ToString())
     End Sub
 
     <Fact>

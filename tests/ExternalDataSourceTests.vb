@@ -30,6 +30,11 @@ Public Class ExternalDataSourceTests
         Dim zTest = Update(mzServer, zSession, New ServerRequest_TestExternalDataSource(ExternalDataSource.DataSourceType.ODBC, strConn, "SELECT UID, NAME FROM SRC", New CimeraDateTime(""), UTC), zErr)
         Assert.Equal(0, zErr.RC)
         Assert.Equal("Beta", zTest.Results.Tables(0).Rows(1)("NAME"))
+        ' A line comment ends at a bare line feed too, so the line after it is still run.
+        zTest = Update(mzServer, zSession, New ServerRequest_TestExternalDataSource(ExternalDataSource.DataSourceType.ODBC, strConn, "SELECT UID, NAME FROM SRC -- only B2" & vbLf & "WHERE UID = 'B2'", New CimeraDateTime(""), UTC), zErr)
+        Assert.Equal(0, zErr.RC)
+        Assert.Equal(1, zTest.Results.Tables(0).Rows.Count)
+        Assert.Equal("Beta", zTest.Results.Tables(0).Rows(0)("NAME"))
 
         Dim strID = Update(mzServer, zSession, New ServerRequest_CreateExternalDataSource(NewSource("Lifecycle", strConn, "SELECT UID FROM SRC")), zErr).ExternalDataSource.ObjectID
         Assert.True(zErr.RC = 0, zErr.ToString())

@@ -261,6 +261,38 @@ Public Class ItemJobsTests
     End Sub
 
     <Fact>
+    Public Sub HistoryEntryIsAddedAndThenEdited()
+        Dim zCache As CacheObjectCollection = Nothing
+        mzItems.Channel(Of IUpdateServer)("UpdateServer").GetEntireCache(mzItems.DBID, zCache, 0, New ErrorInfo)
+        Dim zLogbook As New ItemType("", "TYP:$NONVER", New KeyList, "Logbook", "", zCache.GetCIType(mzItems.CableType).LifeCycleObjectId, ItemType.CategoryType.Creatable, False, False, False, True,
+                                     "", "", "", New ItemThresholds, "", "", ItemType.UniquenessLevel.NonUnique, 0)
+        zLogbook.CIFields.Add(New FieldDef("FLD:HLOG", FieldDef.FieldType.History, "Log", "", True, False, True, "", "", 0, "", True))
+        Dim strType As String = mzItems.Create(zLogbook)
+        Dim strBucket As String = mzItems.Create(New Bucket("", "Logbooks", "", New KeyList(strType), 0))
+
+        Dim zNew As CIObject = mzItems.Update(New ServerRequest_GetNewCI(strType, strBucket)).NewCI
+        zNew.Fields("FLD:A$CINAME").Value = "logged"
+        Dim zAdded As New HistoryEntryListChanges
+        zAdded.Add(New HistoryEntry("UTC") With {.Text = "first"})
+        zNew.Fields("FLD:HLOG").Value = zAdded.SerializeData.ToString
+        Dim strID As String = mzItems.Update(New ServerRequest_CreateCI(zNew)).CICreated.ObjectID
+
+        ' The entry is edited: it goes back with its id and a new text.
+        Dim zItem As CIObject = mzItems.ForUpdate(strID)
+        Dim zEntry As HistoryEntry = New HistoryEntryList(zItem.Fields("FLD:HLOG").Value).Item(0)
+        zEntry.Text = "second"
+        Dim zEdited As New HistoryEntryListChanges
+        zEdited.Add(zEntry)
+        zItem.Fields("FLD:HLOG").Value = zEdited.SerializeData.ToString
+        mzItems.Update(New ServerRequest_UpdateCI(zItem))
+
+        Dim zHistory As New HistoryEntryList(mzItems.ForUpdate(strID).Fields("FLD:HLOG").Value)
+        Assert.Equal(1, zHistory.Count)
+        Assert.Equal("second", zHistory(0).Text)
+        Assert.True(zHistory(0).EditedTimestamp.IsNotNull)
+    End Sub
+
+    <Fact>
     Public Sub NextAvailableNumbersAreConsecutive()
         Dim intFirst As Integer = mzItems.Update(New ServerRequest_GetNextAvailableNumber("NEXTNUMBERTEST")).NextAvailableNumber
         Assert.Equal(intFirst + 1, mzItems.Update(New ServerRequest_GetNextAvailableNumber("NEXTNUMBERTEST")).NextAvailableNumber)
@@ -281,6 +313,22 @@ Public Class ItemJobsTests
         ' Activities of the same second come in the order of their ids.
         zTypes.Sort()
         Assert.Equal({Activity.ActivityType.CICreate, Activity.ActivityType.CIUpdate}, zTypes.ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub LinkQueryOfTargetNumbersCanLeaveOutSourcesInAFinalState()
+        Dim strTarget As String = mzItems.NewItem(mzItems.ServerType, "numbers target").ObjectID
+        Dim zSource As CIObject = mzItems.ForUpdate(mzItems.NewItem(mzItems.ServerType, "numbers source").ObjectID)
+        zSource.LinkSets.CreateLink(Forward(mzItems.Uses), strTarget)
+        mzItems.Update(New ServerRequest_UpdateCI(zSource))
+
+        ' The source is Open, which is not a final state, so its target is found.
+        Dim zErr As ErrorInfo = Nothing
+        Dim zQuery As New CILinkQuery(ge_CILinkDetail.NumbersOnly, New QueryCondition("FLD:A$OLKOBJ1ID", QueryCondition.QueryOperator.EQ, zSource.ObjectID), True, False)
+        Dim zResults As LiveObjects = mzItems.Read(New ServerRequest_Query(zQuery, Nothing), zErr).Results
+        Assert.True(zErr.RC <= 4, zErr.ToString())
+        Assert.Equal(1, zResults.Count)
+        Assert.True(zResults.Exists(strTarget))
     End Sub
 
     <Fact>
@@ -373,6 +421,28 @@ Public Class ItemJobsTests
         Dim zItem As CIObject = mzItems.ForUpdate(mzItems.NewItem(mzItems.ServerType, "guarded").ObjectID)
         Assert.Contains("CIS014", mzItems.Refused(New ServerRequest_UpdateCI(zItem), mzItems.Logon("viewer", "pw")))
         mzItems.Update(New ServerRequest_UpdateCI(zItem))
+    End Sub
+
+    <Fact>
+    Public Sub LinkChangeNeedsTheAccessTheValidLinkAsksOfItsSource()
+        ' Source items of "Cable tied to Cable" need full control; the user "linker" may only update cables.
+        Dim zFrom As New ValidLinkPart(ge_AccessLevel.FullControl, 0, 0, False, False, True)
+        zFrom.ValidLinkTypes.Add(New ValidTypeCriteria(CIObject.CIObjectType.NonVersionableCI, mzItems.CableType, New KeyList))
+        Dim zTo As New ValidLinkPart(ge_AccessLevel.Update, 0, 0, False, False, True)
+        zTo.ValidLinkTypes.Add(New ValidTypeCriteria(CIObject.CIObjectType.NonVersionableCI, mzItems.CableType, New KeyList))
+        Dim strTied As String = mzItems.Create(New ValidLink("", "Cable tied to Cable", "", mzItems.Create(New Link("", "Cable tied to Cable", "", "tied to", "tied from", Link.LinkType.Peer, 0)),
+                                                             ValidLink.LinkType.Standard, False, CIObject.CIObjectType.Undefined, "", zFrom, zTo, 0))
+        Dim strLinker As String = mzItems.Update(New ServerRequest_CreateSecurityCacheObject(New User("", "linker", "First", "Last", "", "", "", "", "", "", "", "", "", False, True, User.eAccessLevel.Standard, 0),
+                                                                                             Nothing, "pw", ServerFixture.SessionKey(mzItems.Admin))).NewCacheObject.ObjectID
+        Dim zACL As New ResourceACL
+        zACL.Add(New ResourceACLEntry("", strLinker, ge_AccessLevel.Update))
+        mzItems.Update(New ServerRequest_CreateSecProfile(New ResourceAccessProfile("", ResourceAccessProfile.ITEMS, mzItems.CableType & ".CI.*", ge_AccessLevel.Administrator, zACL, 0)))
+
+        Dim strTarget As String = mzItems.NewItem(mzItems.CableType, "tie target").ObjectID
+        Dim zSource As CIObject = mzItems.ForUpdate(mzItems.NewItem(mzItems.CableType, "tie source").ObjectID)
+        zSource.LinkSets.CreateLink(Forward(strTied), strTarget)
+        Assert.Contains("CIS291", mzItems.Refused(New ServerRequest_UpdateCI(zSource), mzItems.Logon("linker", "pw")))
+        mzItems.Update(New ServerRequest_UpdateCI(zSource))
     End Sub
 
 #End Region

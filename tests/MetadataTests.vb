@@ -194,9 +194,42 @@ Public Class MetadataTests
         Assert.Contains("Lifecycle must be specified for a Creatable Item Type", Texts(zErr))
         Assert.True(zErr.RC > 4)
 
+        ' A field id's part after FLD: may hold only letters, digits and $@_#-.
+        Dim zBadField = NewItemType("Patch panel", "")
+        zBadField.CIFields.Add(New FieldDef("FLD:APORT NAME", FieldDef.FieldType.Alphanumeric, "Port", "", True, False, True, "", "", 0, "", True))
+        zErr = Send(New ServerRequest_CreateCacheObject(zBadField))
+        Assert.Contains("Field Id 'FLD:APORT NAME' is invalid format", Texts(zErr))
+        Assert.True(zErr.RC > 4)
+
         ' A given object id is checked: its prefix, and that it is not taken.
         Assert.Equal("CIS236E CIS142E", Failed(Send(New ServerRequest_CreateCacheObject(New Bucket("STA:X", "Racks", "", Nothing, 0)))))
         Assert.Equal("CIS212E CIS142E", Failed(Send(New ServerRequest_CreateCacheObject(New Link("LNK:$ROOT", "Root", "", "a", "b", Link.LinkType.Peer, 0)))))
+    End Sub
+
+    <Fact>
+    Public Sub ChildFieldRuleMarkedToOverrideReplacesTheParentRule()
+        Dim zRacked = Create(New Status("", "Racked", "", False, True, False, False, 0))
+        Dim zCycle = Create(New LifeCycle("", "Only racked", zRacked.ObjectID, "", 0))
+        Dim zChassis As New ItemType(False, ItemType.CategoryType.Container, "TYP:$NONVER")
+        zChassis.Name = "Chassis"
+        zChassis.LifeCycleObjectId = zCycle.ObjectID
+        zChassis.CIFields.Add(New FieldDef("FLD:ASLOT", FieldDef.FieldType.Alphanumeric, "Slot", "", True, False, True, "", "", 0, "", True))
+        zChassis.CIFieldRules.Add(New FieldRule("FLD:ASLOT", "", "", "'TRUE'", "", "", "", "", "", ""))
+        Dim zBlade As ItemType = NewItemType("Blade", zCycle.ObjectID)
+        zBlade.ContainerTypeObjId = Create(zChassis).ObjectID
+        ' The marker is written in lower case; the child's expression then stands alone.
+        zBlade.CIFieldRules.Add(New FieldRule("FLD:ASLOT", "", "", "[overrides_parentfieldrule] 'FALSE'", "", "", "", "", "", ""))
+        Create(zBlade)
+    End Sub
+
+    <Fact>
+    Public Sub ReasonRulesNeedNoToStatus()
+        Dim zLogged = Create(New Status("", "Logged", "", False, True, False, False, 0))
+        Dim zType = NewItemType("Router", Create(New LifeCycle("", "Only logged", zLogged.ObjectID, "", 0)).ObjectID)
+        ' A rule for every update of an item, whatever status it goes to: the form the server looks up.
+        zType.ReasonRules.Add(New ReasonRule("Say why", CIObject.CIObjectType.NonVersionableCI, Activity.ActivityType.eActivity_UpdateCI, "", True, False))
+        Dim strType As String = Create(zType).ObjectID
+        Assert.NotNull(EntireCache().GetCIType(strType).ReasonRules.FindRule(CIObject.CIObjectType.NonVersionableCI, Activity.ActivityType.eActivity_UpdateCI))
     End Sub
 
     <Fact>

@@ -131,6 +131,17 @@ Public Class PublishableItemTests
         Assert.Contains("CIS224E", zErr.ToString())
         Update(mzServer, mzServer.Other, New ServerRequest_DeletePublishableItem(strShared), zErr)
         Assert.Contains("CIS225E", zErr.ToString())
+
+        ' Updating needs the same: another user cannot make either item his own.
+        Dim zTaken = NewQuery("Taken", mzServer.OtherId, Nothing)
+        zTaken.SetObjectID(strPrivate)
+        Update(mzServer, mzServer.Other, New ServerRequest_UpdatePublishableItem(zTaken), zErr)
+        Assert.Contains("Only an administrator can manage private items owned by other users", zErr.ToString())
+        zTaken.SetObjectID(strShared)
+        Update(mzServer, mzServer.Other, New ServerRequest_UpdatePublishableItem(zTaken), zErr)
+        Assert.Contains("User not authorised to publish to group 'Team'", zErr.ToString())
+        Assert.Equal(strPrivate, Owned(mzServer.MemberId))
+        Assert.Equal("", Owned(mzServer.OtherId))
         Delete(mzServer.Member, strPrivate, strShared)
     End Sub
 
