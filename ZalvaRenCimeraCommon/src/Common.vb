@@ -780,7 +780,6 @@ Public Class SecurityServices
 		If rstrKeyAndIV = "SSPI" Then Return rstrDataToDecrypt
 
 		Dim rbyDataToDecrypt() As Byte
-		Dim rstrDecryptedData As String
 
 		rbyDataToDecrypt = System.Convert.FromBase64String(rstrDataToDecrypt)
 
@@ -796,11 +795,7 @@ Public Class SecurityServices
 				rbyIV = System.Convert.FromBase64String(rstrKeyParts(1))
 
 				Using rzDecryptor As ICryptoTransform = rzEncryption.CreateDecryptor(rbyKey, rbyIV), rzCryptoStream As New CryptoStream(rzInput, rzDecryptor, CryptoStreamMode.Read), rstrReader As New StreamReader(rzCryptoStream, True)
-					rstrDecryptedData = rstrReader.ReadToEnd
-					rstrReader.Close()
-					rzCryptoStream.Close()
-					rzInput.Close()
-					Return rstrDecryptedData
+					Return rstrReader.ReadToEnd
 				End Using
 			End Using
 		End Using

@@ -261,11 +261,11 @@ Public Class QueryCondition
     Next
 
     Dim intrLoop As Integer
-    Dim intNumFields As Integer = FieldName.Split(","c).Length
-    For intrLoop = 0 To intNumFields - 1
+    Dim astrFieldNames As String() = FieldName.Split(","c)
+    For intrLoop = 0 To astrFieldNames.Length - 1
 
       Dim bolResult As Boolean = False
-      Dim strFieldName As String = FieldName.Split(","c)(intrLoop)
+      Dim strFieldName As String = astrFieldNames(intrLoop)
 
       Select Case Me.Operator
         Case QueryOperator.eISNULL

@@ -125,7 +125,6 @@ Public Class IndexQueryResults
                                 Try
                                     Using lstreamReader As StreamReader = File.OpenText(lstrILMTextFileName)
                                         lstrFileContents = lstreamReader.ReadToEnd().Replace("<", "&lt;").Replace(">", "&gt;")
-                                        lstreamReader.Close()
                                     End Using
                                 Catch excIO As IOException
                                     Return rzErr.AddError(CimeraError.CIM221(excIO))
@@ -265,7 +264,6 @@ Public Class IndexQueryResults
             Try
                 Using lstreamReader As StreamReader = File.OpenText(lstrPath)
                     lstrFileContents = lstreamReader.ReadToEnd().Replace("<", "&lt;").Replace(">", "&gt;")
-                    lstreamReader.Close()
                 End Using
             Catch excIO As IOException
                 Return rzErr.AddError(CimeraError.CIM221(excIO))

@@ -181,7 +181,7 @@ Public Class LocalFile
     End Sub
 
     Public Sub New(ByVal rstrFilePath As String, ByVal rlngFileSize As Long, ByVal rdteLastUpdated As Date, ByVal rstrItemLibraryFileName As String)
-        Me.New(rstrFilePath, CInt(Math.Min(rlngFileSize, CLng(Integer.MaxValue))), rdteLastUpdated, rstrItemLibraryFileName)
+        Me.New(rstrFilePath, CInt(Math.Min(rlngFileSize, Integer.MaxValue)), rdteLastUpdated, rstrItemLibraryFileName)
         mlngFileSize = rlngFileSize
     End Sub
 
