@@ -7,7 +7,7 @@ Imports System.Xml
 
 ''' <summary>
 ''' Daily schedule. RunOnDay is indexed like Date.DayOfWeek (0 is Sunday, 6 is Saturday).
-''' Minutes 0 means one run per day. Otherwise a run repeats every Minutes inside the
+''' Minutes 0 means one run per enabled day. Otherwise a run repeats every Minutes inside the
 ''' StartTime–EndTime window.
 ''' </summary>
 <Serializable()>

@@ -314,8 +314,8 @@ Public Class HistoryEntry
 
             lzResult.Append(lstrLineDelim)
 
-            ' For Export and Html the user's time zone found above is reused for the edit
-            ' time.
+            ' For Export and Html, and for History without an edit time zone, the time zone
+            ' found above is reused for the edit time.
             If EditedTimestamp.IsNotNull Then
                 If rStyle = FormatStyle.History AndAlso EditedTimezoneName <> "" Then
                     lzTimeZoneInfo = TimeZoneInfo.FindSystemTimeZoneById(EditedTimezoneName)

@@ -437,7 +437,7 @@ Public Class ItemTypes
 
     ''' <summary>
     ''' Returns the first nearest common ancestor that itself descends from TYP:$ROOT. Returns
-    ''' an empty string when the types share no ancestor.
+    ''' an empty string when there is none.
     ''' </summary>
     Public Function GetAncestorID_Common_RootInheritor(ByVal rstrTypeObjIDs As KeyList) As String
         Dim lzTemp As KeyList

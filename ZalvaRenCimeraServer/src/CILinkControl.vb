@@ -1361,7 +1361,7 @@ Public Class CILinkControl
                 lstrSQLTables = "(" & lstrSQLTables & " LEFT JOIN " & lstrWhereObj1 & ")"
             End If
         Else
-            ' The source item and OLD are joined only when more than numbers is asked for.
+            ' OLD is joined only when more than numbers is asked for; the source item also then, or for HideFinalStateObject1 above.
             lstrSQLTables = "(" & lstrSQLTables & " LEFT JOIN " & lstrWhereObj1 & ")"
             lstrSQLTables = "(" & lstrSQLTables & " LEFT JOIN " & rzDBAccessor.GetTableRef("OLD") & " OLD ON OLK.OLKID=OLD.OLDOLKID)"
             ' BuildCILinkFromRecord reads these columns by index, so adding or moving a column

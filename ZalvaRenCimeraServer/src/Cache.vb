@@ -12,7 +12,7 @@ Public Class Cache
     End Sub
     ''' <summary>
     ''' Builds empty collections, fills them from the source's entire cache and takes the source's
-    ''' level.
+    ''' level and a copy of its update list.
     ''' </summary>
     Private Sub New(ByVal rCache As Cache)
         MyBase.New(rCache.CimeraDb)

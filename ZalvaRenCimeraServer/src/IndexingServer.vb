@@ -90,7 +90,7 @@ Public Class IndexingServer
 #Region " IIndexingServer Implementations "
     ''' <summary>
     ''' rzSystemInfo must already exist because only its members are set. The function returns 0
-    ''' whenever it completes.
+    ''' unless there is no Indexing Manager for rstrDBID.
     ''' </summary>
     Private Function GetSystemInfo(ByVal rstrDBID As String, ByRef rzSystemInfo As CimeraSystemInfo, ByRef rzErr As ErrorInfo) As Integer Implements IIndexingServer.GetSystemInfo
         '   Start by assigning the common data
