@@ -521,8 +521,8 @@ Public Class CQLParser
 							' Anything else goes through CDate, which follows the current
 							' culture.
 							If DateTimeReferenceResolver.IsADateOrDateTimeSymbolicReference(strUValue) Then
-								Dim rz As New DateTimeReferenceResolver(rzCache.CimeraDb.WorkingCalendar)
-								Return New CimeraDate(rz.ResolveSpecialDateTimeField(strUValue)).ToString
+								Dim rzResolver As New DateTimeReferenceResolver(rzCache.CimeraDb.WorkingCalendar)
+								Return New CimeraDate(rzResolver.ResolveSpecialDateTimeField(strUValue)).ToString
 							Else
 								Return New CimeraDate(CDate(rstrValue)).ToString
 							End If
@@ -538,8 +538,8 @@ Public Class CQLParser
 					Case FieldDef.FieldType.DateTime
 						Try
 							If DateTimeReferenceResolver.IsADateOrDateTimeSymbolicReference(strUValue) Then
-								Dim rz As New DateTimeReferenceResolver(rzCache.CimeraDb.WorkingCalendar)
-								Return New CimeraDateTime(rz.ResolveSpecialDateTimeField(strUValue), CimeraDateTime.TimeZoneMode.eLocal).ToString
+								Dim rzResolver As New DateTimeReferenceResolver(rzCache.CimeraDb.WorkingCalendar)
+								Return New CimeraDateTime(rzResolver.ResolveSpecialDateTimeField(strUValue), CimeraDateTime.TimeZoneMode.eLocal).ToString
 							Else
 								Return New CimeraDateTime(CDate(rstrValue), CimeraDateTime.TimeZoneMode.eLocal).ToString
 							End If

@@ -78,19 +78,19 @@ Public Class CalendarEntry_Daily
 		Dim lngEndTicks As Long
 		Dim rdteStartTime As Date
 		Dim rdteEndTime As Date
-		Dim zDone As Boolean
+		Dim zAnyDayEnabled As Boolean
 		Dim zNext As Date
 
-		zDone = False
+		zAnyDayEnabled = False
 		For zIterator As Integer = 0 To 6 'have to loop through instead of check each one individually in case we start with sunday at 0
 			If Me.RunOnDay(zIterator) = True Then
-				zDone = True
+				zAnyDayEnabled = True
 				Exit For
 			End If
 		Next
 		' With no day enabled, the Do Until RunOnDay loops in AddPeriod would never end, so no
 		' run is scheduled.
-		If zDone = False Then
+		If zAnyDayEnabled = False Then
 			Return Date.MaxValue
 		End If
 

@@ -66,15 +66,15 @@ Public Class DBTable
 	End Function
 
 	Public Function GetUniqueIndexList(ByVal rblnIncludePrimary As Boolean) As DBIndexList
-		Dim zDbil As New DBIndexList
+		Dim zUniqueIndexes As New DBIndexList
 		For Each zIndex As DBindex In Indexes
 			If (zIndex.IsUnique) Then
 				If (rblnIncludePrimary OrElse Not zIndex.IsPrimary) Then
-					zDbil.Add(zIndex)
+					zUniqueIndexes.Add(zIndex)
 				End If
 			End If
 		Next zIndex
-		Return zDbil
+		Return zUniqueIndexes
 	End Function
 
 	''' <summary>

@@ -490,8 +490,8 @@ Public Class FieldDef : Implements ICimeraSerializable, ICimeraSerializableXML
 					Case FieldType.SelectionListRestricted, FieldType.SelectionListUnrestricted
 						' For selection lists, RangeLow holds the list itself, and repeated
 						' entries are rejected.
-						Dim x = GetRangeSelectionList(rstrRangeLow).GetDuplicates()
-						If x.Count > 0 Then Return "Duplicate value(s) in list: " & String.Join(",", x)
+						Dim lzDuplicates = GetRangeSelectionList(rstrRangeLow).GetDuplicates()
+						If lzDuplicates.Count > 0 Then Return "Duplicate value(s) in list: " & String.Join(",", lzDuplicates)
 				End Select
 			End If
 		Catch ex As Exception

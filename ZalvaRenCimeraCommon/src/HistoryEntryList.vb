@@ -186,9 +186,9 @@ Public Class HistoryEntryList
         If IsEmpty() Then
             Return ""
         Else
-            Dim lzits As New Strings
+            Dim lzEntryTexts As New Strings
             For Each lzHistoryEntry As HistoryEntry In Me
-                lzits.Add(lzHistoryEntry.ToFormattedString(rStyle))
+                lzEntryTexts.Add(lzHistoryEntry.ToFormattedString(rStyle))
             Next
 
             Dim lstrLineDelim = vbCrLf
@@ -196,7 +196,7 @@ Public Class HistoryEntryList
                 lstrLineDelim = "<br>"
             End If
 
-            Return lzits.ToString(lstrLineDelim)
+            Return lzEntryTexts.ToString(lstrLineDelim)
         End If
     End Function
 

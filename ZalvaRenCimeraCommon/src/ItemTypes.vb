@@ -440,26 +440,26 @@ Public Class ItemTypes
     ''' an empty string when there is none.
     ''' </summary>
     Public Function GetAncestorID_Common_RootInheritor(ByVal rstrTypeObjIDs As KeyList) As String
-        Dim lzTemp As KeyList
+        Dim lzCommonAncestors As KeyList
         Dim X As Integer
 
-        lzTemp = GetAncestors_Common(rstrTypeObjIDs)
+        lzCommonAncestors = GetAncestors_Common(rstrTypeObjIDs)
 
-        If lzTemp.Count = 0 Then
+        If lzCommonAncestors.Count = 0 Then
             Return ""
         End If
 
-        For X = lzTemp.Count - 1 To 0 Step -1
-            If Not GetAncestors(lzTemp.Item(X)).Contains("TYP:$ROOT") Then
-                lzTemp.RemoveAt(X)
+        For X = lzCommonAncestors.Count - 1 To 0 Step -1
+            If Not GetAncestors(lzCommonAncestors.Item(X)).Contains("TYP:$ROOT") Then
+                lzCommonAncestors.RemoveAt(X)
             End If
         Next
 
-        If lzTemp.Count = 0 Then
+        If lzCommonAncestors.Count = 0 Then
             Return ""
         End If
 
-        Return lzTemp.Item(0)
+        Return lzCommonAncestors.Item(0)
 
     End Function
 

@@ -215,10 +215,10 @@
     Public Function IsTransitionValid(rstrFromStateObjID As String, rstrToStateObjID As String) As Boolean
         rstrFromStateObjID = rstrFromStateObjID.ToUpper
         rstrToStateObjID = rstrToStateObjID.ToUpper
-        Dim rzTransition As LifeCycleTransitionCollection = Me.TransitionSets.Item(rstrFromStateObjID)
+        Dim rzTransitions As LifeCycleTransitionCollection = Me.TransitionSets.Item(rstrFromStateObjID)
         Dim blnReturn As Boolean = False
-        For i As Integer = 1 To rzTransition.Count
-            If rzTransition.Item(i).ToStatusObjectID = rstrToStateObjID Then
+        For i As Integer = 1 To rzTransitions.Count
+            If rzTransitions.Item(i).ToStatusObjectID = rstrToStateObjID Then
                 blnReturn = True
                 Exit For
             End If

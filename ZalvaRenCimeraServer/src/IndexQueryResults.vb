@@ -130,9 +130,9 @@ Public Class IndexQueryResults
                                     Return rzErr.AddError(CimeraError.CIM221(excIO))
                                 End Try
 
-                                Dim lstrContents As String = lstrValue.Replace("<", "&lt;").Replace(">", "&gt;")
-                                Dim lzFieldTokenStream As TokenStream = mzAnalyzer.TokenStream("CONTENTS", New StringReader(lstrContents))
-                                Dim lstrHighlitContentsAll As String = mzAllTextHighlighter.GetBestFragments(lzFieldTokenStream, lstrContents, 1, "...")
+                                Dim lstrValueHtml As String = lstrValue.Replace("<", "&lt;").Replace(">", "&gt;")
+                                Dim lzFieldTokenStream As TokenStream = mzAnalyzer.TokenStream("CONTENTS", New StringReader(lstrValueHtml))
+                                Dim lstrHighlitContentsAll As String = mzAllTextHighlighter.GetBestFragments(lzFieldTokenStream, lstrValueHtml, 1, "...")
 
                                 Dim lstrHighlitContentsPartial As String = ""
                                 ' This throws an error if the value is blank, so... just leave it as blank in that case.

@@ -277,9 +277,9 @@ Public Class IndexQueryServer
                                 For Each StrEXTRACT In strEXTRACTs
 
                                     '   Get the contents Modver and the ILMID
-                                    Dim modvermid() As String = StrEXTRACT.Split("/"c)
-                                    Dim strExtractedText = modvermid(0)
-                                    Dim strExtractILMID = modvermid(1)
+                                    Dim strNameAndILMID() As String = StrEXTRACT.Split("/"c)
+                                    Dim strAttachmentName = strNameAndILMID(0)
+                                    Dim strExtractILMID = strNameAndILMID(1)
 
                                     '   Get the path to the index text directory
                                     Dim strIndexTextDir As String = rzDataManager.DBAccessor.DbInfo.CimeraDb.GetIndexTextDir()
@@ -304,9 +304,9 @@ Public Class IndexQueryServer
                                         End Try
 
                                         '   Get highlightted matching fragment, if one exists, for the extracted document start and for the index text
-                                        Dim strExtractedTextHtml As String = strExtractedText.Replace("<", "&lt;").Replace(">", "&gt;")
-                                        Dim toks As TokenStream = analyzer.TokenStream("CONTENTS", New System.IO.StringReader(strExtractedTextHtml))
-                                        Dim strMatchStart = highlighter.GetBestFragments(toks, strExtractedTextHtml, 1, "...")
+                                        Dim strAttachmentNameHtml As String = strAttachmentName.Replace("<", "&lt;").Replace(">", "&gt;")
+                                        Dim toks As TokenStream = analyzer.TokenStream("CONTENTS", New System.IO.StringReader(strAttachmentNameHtml))
+                                        Dim strMatchStart = highlighter.GetBestFragments(toks, strAttachmentNameHtml, 1, "...")
 
                                         '   Now the extracted index text
                                         Dim strMatchText As String = ""
@@ -318,7 +318,7 @@ Public Class IndexQueryServer
                                         '	Add to fields as attachment match if possible
                                         If strMatchStart <> "" OrElse strMatchText <> "" Then
                                             rzAttachMatch.Matches.Add _
-                                                (New IndexQueryAttachmentMatch(strExtractedText, strMatchStart, strExtractILMID, strMatchText))
+                                                (New IndexQueryAttachmentMatch(strAttachmentName, strMatchStart, strExtractILMID, strMatchText))
                                         End If
 
                                     End If

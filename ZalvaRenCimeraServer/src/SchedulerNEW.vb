@@ -521,7 +521,7 @@ Public Class SchedulerNEW
 	End Function
 
 	Public Function GetJobLogData(rstrJobID As String, rstrLogFileName As String, ByRef rstrLogFileData As String, ByRef rzErr As ErrorInfo) As Int32
-		Dim lstrJobLogStream As IO.StreamReader
+		Dim lzJobLogReader As IO.StreamReader
 		Dim lstrJobLogFile As String
 
 		lstrJobLogFile = GetJobLogDir(rstrJobID) & "\" & rstrLogFileName
@@ -533,11 +533,11 @@ Public Class SchedulerNEW
 			OrElse Not IsPathWithin(GetJobLogDir(rstrJobID), lstrJobLogFile) _
 			OrElse Not IO.File.Exists(lstrJobLogFile) Then Return rzErr.AddError(CimeraServerError.CIS165(lstrJobLogFile, rstrLogFileName))
 
-		lstrJobLogStream = IO.File.OpenText(lstrJobLogFile)
+		lzJobLogReader = IO.File.OpenText(lstrJobLogFile)
 		Try
-			rstrLogFileData = lstrJobLogStream.ReadToEnd()
+			rstrLogFileData = lzJobLogReader.ReadToEnd()
 		Finally
-			lstrJobLogStream.Close()
+			lzJobLogReader.Close()
 		End Try
 
 		Return 0
