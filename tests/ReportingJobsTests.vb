@@ -79,8 +79,6 @@ Public Class ReportingJobsTests
     <Fact>
     Public Sub ReportingManagerReplicatesMetadataItemsVersionsAndLinks()
         Dim zAdmin As Session = mzServer.Logon()
-        Dim strType As String = Nothing
-        Dim strIDs() As String = NewVersions(zAdmin, "Reported", "app01", strType)
 
         Dim zReportingServer As IReportingServer = mzServer.Channel(Of IReportingServer)("ReportingServer")
         Dim zErr As New ErrorInfo
@@ -90,6 +88,9 @@ Public Class ReportingJobsTests
         Dim zInfo As New CimeraSystemInfo
         Assert.Equal(0, zReportingServer.GetSystemInfo(mzServer.DBID, zInfo, zErr))
         Assert.Contains("Reporting Manager started", zInfo.ReportingManagerLogRecentHistory)
+        ' The items are made after the log is read: its recent history keeps only the last 20 lines.
+        Dim strType As String = Nothing
+        Dim strIDs() As String = NewVersions(zAdmin, "Reported", "app01", strType)
 
         ' The queue is read and emptied; the type got its tables and views, the stem and the versions
         ' a row at each level of their type, the history link between the versions a row.
