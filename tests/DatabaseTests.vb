@@ -17,9 +17,7 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub RequestsWriteAndReadWithParametersAndRollBack()
-        Dim zDbInfo As New DbInfo("TEST", DbInfo.DBSystemType.SQLITE, DbInfo.DBConnectionType.ODBC, False,
-                                  "Driver=SQLite3;Database=" & Path.Combine(mzServer.Folder, "Cimera.db") & ";Timeout=10000",
-                                  "", "cimera", "", "", "cimera", "", "")
+        Dim zDbInfo As DbInfo = MainDbInfo()
         Dim zErr As New ErrorInfo
         Dim zDB As New DBAccessor(zDbInfo, DBAccessor.ConnectionMode.Update)
         Dim strKey As String = "TEST" & Guid.NewGuid.ToString("N").Substring(0, 8)
@@ -52,6 +50,39 @@ Public Class DatabaseTests
             zDB.Disconnect(New ErrorInfo)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub TransactionThatHasReadWritesAfterAnotherConnectionCommits()
+        ' As on SQL Server, a transaction that has read still writes after another connection has
+        ' committed, as when the reporting manager deletes queue rows while an item is made.
+        Dim zDbInfo As DbInfo = MainDbInfo()
+        Dim zErr As New ErrorInfo
+        Dim zDB As New DBAccessor(zDbInfo, DBAccessor.ConnectionMode.Update)
+        Dim zOther As New DBAccessor(zDbInfo, DBAccessor.ConnectionMode.Update)
+        Dim strKey As String = "TEST" & Guid.NewGuid.ToString("N").Substring(0, 8)
+        Dim strWhere As String = "NAKKeyName=" & zDbInfo.GetParmRef("KEY")
+        Try
+            Assert.Equal(0, zDB.StartTransaction(zErr))
+            Dim zReader As IDataReader = Nothing
+            Assert.Equal(0, zDB.ExecuteQuery("SELECT COUNT(*) FROM NAK", zReader, False, "", zErr))
+            zReader.Close()
+            Assert.Equal(0, zOther.ExecuteINSERT("NAK", New DBRequestParmList(New DBRequestParm("NAKKeyName", DbType.String, strKey & "B"),
+                                                                             New DBRequestParm("NAKNextNumber", DbType.Int32, 1)), True, "", zErr))
+            Assert.True(zDB.ExecuteINSERT("NAK", New DBRequestParmList(New DBRequestParm("NAKKeyName", DbType.String, strKey),
+                                                                      New DBRequestParm("NAKNextNumber", DbType.Int32, 1)), False, "", zErr) = 0, zErr.ToString())
+            Assert.Equal(0, zDB.CommitTransaction(zErr))
+            Assert.Equal(1, ReadNextNumber(zOther, zDbInfo, strWhere, strKey))
+        Finally
+            zDB.Disconnect(New ErrorInfo)
+            zOther.Disconnect(New ErrorInfo)
+        End Try
+    End Sub
+
+    Private Function MainDbInfo() As DbInfo
+        Return New DbInfo("TEST", DbInfo.DBSystemType.SQLITE, DbInfo.DBConnectionType.ODBC, False,
+                          "Driver=SQLite3;Database=" & Path.Combine(mzServer.Folder, "Cimera.db") & ";Timeout=10000;JournalMode=WAL",
+                          "", "cimera", "", "", "cimera", "", "")
+    End Function
 
     Private Shared Function ReadNextNumber(ByVal rzDB As DBAccessor, ByVal rzDbInfo As DbInfo, ByVal rstrWhere As String, ByVal rstrKey As String) As Integer
         Dim zSelect As New DBRequest_SELECT(rzDbInfo, "NAK", "NAKNextNumber", rstrWhere, "")

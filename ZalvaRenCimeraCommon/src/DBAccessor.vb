@@ -23,6 +23,10 @@ Public Class DBAccessor 'DO NOT MAKE INHERITABLE
     ''' Nesting depth of StartTransaction calls; it is 0 when no transaction is open.
     ''' </summary>
     Private mintTransactionsInProgress As Integer
+    ''' <summary>
+    ''' On SQLite, True from StartTransaction until the first write begins the database transaction.
+    ''' </summary>
+    Private mblnTransactionDeferred As Boolean
 
 
     Private meMode As ConnectionMode
@@ -246,9 +250,10 @@ Public Class DBAccessor 'DO NOT MAKE INHERITABLE
             Dim lintRC As Integer
             ' A transaction still open at disconnect is rolled back whatever the nesting
             ' level, and the call returns 4 as a warning together with CIM032.
-            If miDBTransaction IsNot Nothing Then
-                miDBTransaction.Rollback()
+            If miDBTransaction IsNot Nothing OrElse mblnTransactionDeferred Then
+                If miDBTransaction IsNot Nothing Then miDBTransaction.Rollback()
                 miDBTransaction = Nothing
+                mblnTransactionDeferred = False
                 rzErr.AddError(CimeraError.CIM032())
                 lintRC = ErrorHandling.RC_Warning
             End If
@@ -277,7 +282,7 @@ Public Class DBAccessor 'DO NOT MAKE INHERITABLE
         Try
             ' Only the outermost call begins a real transaction; later calls just raise the
             ' nesting count.
-            If miDBTransaction IsNot Nothing Then
+            If InTransaction Then
                 mintTransactionsInProgress += 1
                 Return 0
             End If
@@ -291,8 +296,16 @@ Public Class DBAccessor 'DO NOT MAKE INHERITABLE
                 End If
             End If
 
-            miDBTransaction = miDBConnection.BeginTransaction
             mintTransactionsInProgress = 1
+            ' SQLite fails a transaction's first write as "database is locked" when another
+            ' connection has written since the transaction first read, where SQL Server waits for
+            ' the lock. So on SQLite the transaction begins at its first write, and reads before
+            ' it see what others have committed, as on SQL Server.
+            If mzDBInfo.DBType = DbInfo.DBSystemType.SQLITE Then
+                mblnTransactionDeferred = True
+                Return 0
+            End If
+            miDBTransaction = miDBConnection.BeginTransaction
 
             Return 0
         Catch ex As OdbcException
@@ -310,7 +323,7 @@ Public Class DBAccessor 'DO NOT MAKE INHERITABLE
 
     Public Function RollbackTransaction(rzErr As ErrorInfo) As Integer
         Try
-            If miDBTransaction Is Nothing Then
+            If Not InTransaction Then
                 Return rzErr.AddError(CimeraError.CIM037())
             End If
             ' Nested transactions share one database transaction. An inner rollback only
@@ -322,6 +335,8 @@ Public Class DBAccessor 'DO NOT MAKE INHERITABLE
             End If
 
             mintTransactionsInProgress = 0
+            mblnTransactionDeferred = False
+            If miDBTransaction Is Nothing Then Return 0
             miDBTransaction.Rollback()
             miDBTransaction = Nothing
 
@@ -341,7 +356,7 @@ Public Class DBAccessor 'DO NOT MAKE INHERITABLE
 
     Public Function CommitTransaction(rzErr As ErrorInfo) As Integer
         Try
-            If miDBTransaction Is Nothing Then
+            If Not InTransaction Then
                 Return rzErr.AddError(CimeraError.CIM038())
             End If
             ' Example: Start, Start (level 2), Commit leaves level 1 with nothing committed;
@@ -352,6 +367,8 @@ Public Class DBAccessor 'DO NOT MAKE INHERITABLE
             End If
 
             mintTransactionsInProgress = 0
+            mblnTransactionDeferred = False
+            If miDBTransaction Is Nothing Then Return 0
             miDBTransaction.Commit()
             miDBTransaction = Nothing
 
@@ -372,7 +389,7 @@ Public Class DBAccessor 'DO NOT MAKE INHERITABLE
     'EXECUTES AN SQL COMMAND
     Public Function ExecuteCommand(rstrSql As String, rblnOutsideTransaction As Boolean, rstrDiagnosticsInfo As String, rzErr As ErrorInfo) As Integer
         Dim licmd As IDbCommand = Nothing
-        Dim lintRC As Integer = GetDBCommand(licmd, rblnOutsideTransaction, rzErr)
+        Dim lintRC As Integer = GetDBCommand(licmd, rblnOutsideTransaction, rzErr, True)
         If lintRC > 4 Then Return lintRC
 
         licmd.CommandText = rstrSql
@@ -387,7 +404,7 @@ Public Class DBAccessor 'DO NOT MAKE INHERITABLE
 
     Public Function ExecuteRequest(rzRequest As DBRequest, rblnOutsideTransaction As Boolean, rstrDiagnosticsInfo As String, rzErr As ErrorInfo) As Integer
         Dim licmd As IDbCommand = Nothing
-        Dim lintRC As Integer = GetDBCommand(licmd, rblnOutsideTransaction, rzErr)
+        Dim lintRC As Integer = GetDBCommand(licmd, rblnOutsideTransaction, rzErr, True)
         If lintRC > 4 Then Return lintRC
 
         rzRequest.PrepareCommand(licmd)
@@ -481,7 +498,7 @@ Public Class DBAccessor 'DO NOT MAKE INHERITABLE
 
     Public ReadOnly Property InTransaction As Boolean
         Get
-            If miDBTransaction Is Nothing Then Return False
+            If miDBTransaction Is Nothing AndAlso Not mblnTransactionDeferred Then Return False
             Return True
         End Get
     End Property
@@ -492,7 +509,7 @@ Public Class DBAccessor 'DO NOT MAKE INHERITABLE
         End Get
     End Property
 
-    Private Function GetDBCommand(ByRef riCmd As System.Data.IDbCommand, rblnOutsideTransaction As Boolean, rzErr As ErrorInfo) As Integer
+    Private Function GetDBCommand(ByRef riCmd As System.Data.IDbCommand, rblnOutsideTransaction As Boolean, rzErr As ErrorInfo, Optional rblnWrite As Boolean = False) As Integer
         Try
             ' Every command path connects lazily here, using the credentials for the mode.
             If miDBConnection Is Nothing Then
@@ -516,6 +533,12 @@ Public Class DBAccessor 'DO NOT MAKE INHERITABLE
             riCmd.Connection = miDBConnection
             ' Each new command takes the current timeout; 0 means no timeout.
             riCmd.CommandTimeout = mintCommandTimeout
+
+            ' A write in the transaction begins the one that StartTransaction deferred on SQLite.
+            If rblnWrite AndAlso mblnTransactionDeferred AndAlso Not rblnOutsideTransaction Then
+                miDBTransaction = miDBConnection.BeginTransaction
+                mblnTransactionDeferred = False
+            End If
 
             ' When the caller asks to run outside the transaction, the command is left
             ' unenlisted even while one is pending on this connection.
