@@ -250,7 +250,7 @@ Public Class DBAccessor 'DO NOT MAKE INHERITABLE
             Dim lintRC As Integer
             ' A transaction still open at disconnect is rolled back whatever the nesting
             ' level, and the call returns 4 as a warning together with CIM032.
-            If miDBTransaction IsNot Nothing OrElse mblnTransactionDeferred Then
+            If InTransaction Then
                 If miDBTransaction IsNot Nothing Then miDBTransaction.Rollback()
                 miDBTransaction = Nothing
                 mblnTransactionDeferred = False
@@ -296,16 +296,16 @@ Public Class DBAccessor 'DO NOT MAKE INHERITABLE
                 End If
             End If
 
-            mintTransactionsInProgress = 1
             ' SQLite fails a transaction's first write as "database is locked" when another
             ' connection has written since the transaction first read, where SQL Server waits for
             ' the lock. So on SQLite the transaction begins at its first write, and reads before
             ' it see what others have committed, as on SQL Server.
             If mzDBInfo.DBType = DbInfo.DBSystemType.SQLITE Then
                 mblnTransactionDeferred = True
-                Return 0
+            Else
+                miDBTransaction = miDBConnection.BeginTransaction
             End If
-            miDBTransaction = miDBConnection.BeginTransaction
+            mintTransactionsInProgress = 1
 
             Return 0
         Catch ex As OdbcException
