@@ -144,6 +144,13 @@ Public Class ReportingJobsTests
 
         Extract(zAdmin, ServerRequest_ExtractDatabaseMaintenance.eExtractDataBaseAction.DropAllTables)
         Assert.Equal("", mzServer.Query("Cimera.db", "SELECT name FROM sqlite_master WHERE name GLOB 'XTR_T1*'"))
+
+        ' The create and the drop of prefix T1 leave the tables of prefix T10.
+        Send(zAdmin, New ServerRequest_ExtractDatabaseMaintenance(ServerRequest_ExtractDatabaseMaintenance.eExtractDataBaseAction.CreateExtractDataBase, "T10", "Create"))
+        Extract(zAdmin, ServerRequest_ExtractDatabaseMaintenance.eExtractDataBaseAction.CreateExtractDataBase)
+        Extract(zAdmin, ServerRequest_ExtractDatabaseMaintenance.eExtractDataBaseAction.DropAllTables)
+        Assert.Equal("Create Complete", mzServer.Query("Cimera.db", "SELECT Status FROM XTR_T10Status"))
+        Assert.Equal(strItem2 & "|db02", mzServer.Query("Cimera.db", "SELECT CIOBJID, CINAME FROM " & ExtractTable(strType2).Replace("XTR_T1", "XTR_T10")))
     End Sub
 
 #End Region

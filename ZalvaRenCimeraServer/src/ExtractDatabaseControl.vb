@@ -846,9 +846,9 @@ Public Class ExtractDatabaseControl
 
 
     ''' <summary>
-    ''' Drops every table whose name begins with "XTR_" and the prefix. A prefix that begins another
-    ''' prefix also matches that prefix's tables; for example, "XTR_A" matches tables of prefix
-    ''' "AB".
+    ''' Drops every table whose name is "XTR_" and the prefix followed by "Links", "Status" or an
+    ''' item type's "TYP_" name, so tables of another prefix that the prefix begins (for example
+    ''' "XTR_ABLinks" of prefix "AB" for prefix "A") are left.
     ''' </summary>
     Private Shared Function DropAllExtractTables(ByVal rzDBAccessor_Target As DBAccessor, _
                                                  ByVal rstrTablePrefix As String, _
@@ -860,7 +860,12 @@ Public Class ExtractDatabaseControl
         lngRC = lpDBA_Target.GetAllTableNamesInDatabase(lpTableNames, rzErr)
         If rzErr.RC > 0 Then Return rzErr.RC
 
-        lpTableNames = lpTableNames.GetSubset_StartsWith("XTR_" & rstrTablePrefix)
+        Dim lpPrefixTableNames As Strings = lpTableNames.GetSubset_StartsWith("XTR_" & rstrTablePrefix)
+        lpTableNames = New Strings
+        For Each lstrTableName As String In lpPrefixTableNames
+            Dim lstrRest As String = lstrTableName.Substring(("XTR_" & rstrTablePrefix).Length)
+            If lstrRest = "Links" OrElse lstrRest = "Status" OrElse lstrRest.StartsWith("TYP_") Then lpTableNames.Add(lstrTableName)
+        Next
         rzLog.Write("Dropping " & lpTableNames.Count & " tables : " & vbCrLf & lpTableNames.ToStringDelim(vbTab))
         If lpTableNames.Count > 0 Then
             lpDBA_Target.DropAllTablesInList(lpTableNames, rzErr)
