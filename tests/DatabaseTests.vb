@@ -78,6 +78,21 @@ Public Class DatabaseTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub CommandAfterAFailedConnectConnectsAgain()
+        ' The database's folder is missing at the first connect, as when the database is briefly unreachable.
+        Dim strFolder As String = Path.Combine(mzServer.Folder, "later-" & Guid.NewGuid.ToString("N"))
+        Dim zDB As New DBAccessor(New DbInfo("TEST", DbInfo.DBSystemType.SQLITE, DbInfo.DBConnectionType.ODBC, False,
+                                             "Driver=SQLite3;Database=" & Path.Combine(strFolder, "Later.db"), "", "cimera", "", "", "cimera", "", ""),
+                                  DBAccessor.ConnectionMode.Update)
+        Assert.True(zDB.Connect(New ErrorInfo) > 4)
+        Assert.False(zDB.IsConnected)
+        Directory.CreateDirectory(strFolder)
+        Dim zErr As New ErrorInfo
+        Assert.True(zDB.ExecuteCommand("CREATE TABLE T (A INTEGER)", False, "", zErr) = 0, zErr.ToString())
+        zDB.Disconnect(zErr)
+    End Sub
+
     Private Function MainDbInfo() As DbInfo
         Return New DbInfo("TEST", DbInfo.DBSystemType.SQLITE, DbInfo.DBConnectionType.ODBC, False,
                           "Driver=SQLite3;Database=" & Path.Combine(mzServer.Folder, "Cimera.db") & ";Timeout=10000;JournalMode=WAL",

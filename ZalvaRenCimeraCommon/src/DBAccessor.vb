@@ -225,6 +225,12 @@ Public Class DBAccessor 'DO NOT MAKE INHERITABLE
             Return rzErr.AddError(CimeraError.CIM031(mzDBInfo, rstrUserId, rstrConfigSetting, ex))
         Catch ex As Exception
             Return rzErr.AddError(CimeraError.CIM031(mzDBInfo, rstrUserId, rstrConfigSetting, ex))
+        Finally
+            ' A connection that did not open is dropped, so that the next command connects again.
+            If miDBConnection IsNot Nothing AndAlso miDBConnection.State <> ConnectionState.Open Then
+                miDBConnection.Dispose()
+                miDBConnection = Nothing
+            End If
         End Try
     End Function
 
