@@ -42,6 +42,8 @@ Public Class ReportingServerFixture
         Dim zConfig As New XmlDocument
         zConfig.LoadXml(File.ReadAllText(Path.Combine(rzFixture.Folder, "CimeraDB.Config")).Replace("Database=Reporting.db", "Database=" & rstrFile).Replace("Database=", "Database=" & rzFixture.Folder & "/"))
         Dim zBuilder As New ReportingDbControl.ReportingDbBuilder(New CimeraDb(zConfig.SelectSingleNode("/Databases/Database")), Path.Combine(rzFixture.Folder, rstrSchemaFolder))
+        ' Each phase is shown with its time, as an administrator's program shows it.
+        AddHandler zBuilder.RebuildProgress, Sub(rstrPhase, rstrActivity, rzStopwatch, rintCopied, rintTotal) Console.WriteLine(rzStopwatch.Elapsed.ToString() & " " & rstrPhase)
         Return zBuilder.BuildReportingDb(rzErr)
     End Function
 

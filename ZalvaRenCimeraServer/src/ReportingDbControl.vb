@@ -353,7 +353,7 @@ Public Class ReportingDbControl
         lzCIReader.Close()
 
         'Get a reader to read all the ItemLinks
-        RaiseEvent RebuildProgress("Getting Item Link reader...", "", Nothing, lintTotalCopied, lintFullTotal)
+        RaiseEvent RebuildProgress("Getting Item Link reader...", "", lzReportingDbStopwatch, lintTotalCopied, lintFullTotal)
         Dim lzCILinkReader As CILinkReader = Nothing
         lintResult = CILinkControl.GetUpdatedCILinksReader(lzMainDbAccessor, New CimeraDateTime(0), 0, lzCILinkReader, rzErr)
         If lintResult > 4 Then Return lintResult
