@@ -109,6 +109,10 @@ Public Class FileTransferTests
         Assert.NotEqual(strName, strAgain)
         Assert.True(zSession.UploadFile("Notes.txt", Path.Combine("Item Library", strAgain), LocalFile("Other.txt", "other"), zErr) > 4)
         Assert.Equal("second, longer", File.ReadAllText(ServerFile(strAgain)))
+
+        ' Paths outside the item library are refused: nothing is written there.
+        Assert.True(zSession.UploadFile("Notes.txt", Path.Combine("Item Library", "..", "Notes.txt"), strLocal, zErr) > 4)
+        Assert.False(File.Exists(Path.Combine(mzServer.Folder, "Notes.txt")))
     End Sub
 
 End Class

@@ -7,9 +7,28 @@ Public Class FileUploadServer
   Implements IUploadFiles
 
 
+  ''' <summary>
+  ''' True when rstrFilePath lies inside the item library of a database in CimeraDB.Config, read
+  ''' from where UpdateServer.Start reads it. The file services move no other file.
+  ''' </summary>
+  Friend Shared Function IsInItemLibrary(ByVal rstrFilePath As String) As Boolean
+    Dim strConfigFilePath As String = "CimeraDB.Config"
+    If Not File.Exists(strConfigFilePath) Then strConfigFilePath = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\ZalvaRen\Cimera\Server\" & strConfigFilePath
+    Dim zCimeraDbConfigMgr As New CimeraDbConfigManager(strConfigFilePath)
+    If zCimeraDbConfigMgr.LoadDBConfig(New ErrorInfo) > 4 Then Return False
+
+    Dim strFullPath As String = Path.GetFullPath(rstrFilePath)
+    For Each zCimeraDb As CimeraDb In zCimeraDbConfigMgr.CimeraDbs()
+      ' The separator after the folder keeps "Item Library2" out of "Item Library".
+      If strFullPath.StartsWith(Path.GetFullPath(zCimeraDb.GetItemLibrary()).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar, StringComparison.Ordinal) Then Return True
+    Next
+    Return False
+  End Function
+
   Public Sub UploadFile(ByVal rzRemoteFile As NewRemoteFile) Implements IUploadFiles.UploadFile
     Dim blnCreated As Boolean = False
     Try
+      If Not IsInItemLibrary(rzRemoteFile.Filepath) Then Throw New UnauthorizedAccessException("Not in an item library: " & rzRemoteFile.Filepath)
       Dim strDirectory As String = Path.GetDirectoryName(rzRemoteFile.Filepath)
       If Directory.Exists(strDirectory) Then
         If File.Exists(rzRemoteFile.Filepath) Then
