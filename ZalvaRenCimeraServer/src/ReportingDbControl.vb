@@ -78,7 +78,7 @@ Public Class ReportingDbControl
         RaiseEvent RebuildProgress("Connecting to databases...", "", lzReportingDbStopwatch, 0, 0)
 
         'Create the Main Db accessor and a cache object
-        lzMainDbAccessor = New DBAccessor(mzCimeraDb.MainDb, DBAccessor.ConnectionMode.ReadOnly)
+        lzMainDbAccessor = New DBAccessor(mzCimeraDb.MainDb, DBAccessor.ConnectionMode.Update)
         Dim lzMainDbCache = New Cache(mzCimeraDb)
         Dim lintResult As Integer = lzMainDbCache.Start(lzMainDbAccessor, rzErr)
         If lintResult > 4 Then Return lintResult
@@ -89,7 +89,7 @@ Public Class ReportingDbControl
         If lintResult > 4 Then Return lintResult
 
         'Create the required reporting db schema and apply it to the reporting db
-        lzReportingDbAccessor = New DBAccessor(mzCimeraDb.ReportingDb, DBAccessor.ConnectionMode.ReadOnly)
+        lzReportingDbAccessor = New DBAccessor(mzCimeraDb.ReportingDb, DBAccessor.ConnectionMode.Update)
         lintResult = lzReportingDbAccessor.Connect(rzErr)
         If lintResult > 4 Then Return lintResult
 
