@@ -692,8 +692,9 @@ Public Class CimeraReportingManager
 
           If zCILinkData.ChangeType <> CILinkData.LinkChange.Deleted Then
             Dim intRC As Integer = ReportingDbControl.StoreLink(mzCache, rzReportingDbAccessor, zCILinkData.CILink, False, rzErr)
-            ' OneToOne valid links get a second StoreLink call with the flag set to True.
-            If zValidLink.Type = ValidLink.LinkType.OneToOne Then
+            ' OneToOne valid links get a second StoreLink call with the flag set to True, once the
+            ' first has succeeded.
+            If zValidLink.Type = ValidLink.LinkType.OneToOne AndAlso intRC <= CimeraError.RC_HMSG Then
               intRC = ReportingDbControl.StoreLink(mzCache, rzReportingDbAccessor, zCILinkData.CILink, True, rzErr)
             End If
             If intRC > CimeraError.RC_HMSG Then Return intRC
