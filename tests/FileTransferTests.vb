@@ -110,9 +110,11 @@ Public Class FileTransferTests
         Assert.True(zSession.UploadFile("Notes.txt", Path.Combine("Item Library", strAgain), LocalFile("Other.txt", "other"), zErr) > 4)
         Assert.Equal("second, longer", File.ReadAllText(ServerFile(strAgain)))
 
-        ' Paths outside the item library are refused: nothing is written there.
+        ' Paths outside the item library are refused: nothing is written there, and no file there is sent.
         Assert.True(zSession.UploadFile("Notes.txt", Path.Combine("Item Library", "..", "Notes.txt"), strLocal, zErr) > 4)
         Assert.False(File.Exists(Path.Combine(mzServer.Folder, "Notes.txt")))
+        Assert.True(zSession.DownloadFile("CimeraDB.Config", "CimeraDB.Config", Path.Combine(mstrLocalDir, "Config.txt"), zErr) > 4)
+        Assert.False(File.Exists(Path.Combine(mstrLocalDir, "Config.txt")))
     End Sub
 
 End Class

@@ -7,6 +7,7 @@ Public Class FileDownloadServer
 
 
   Public Function DownloadFile(ByVal rzRequest As DownloadRequest) As RemoteFile Implements IDownloadFiles.DownloadFile
+    If Not FileUploadServer.IsInItemLibrary(rzRequest.FilePath) Then Throw New UnauthorizedAccessException("Not in an item library: " & rzRequest.FilePath)
     Dim xFile As FileInfo = New FileInfo(rzRequest.FilePath)
 
     If Not xFile.Exists Then Throw New FaultException(Of FileNotFoundException)(New FileNotFoundException("File not found on server: " & rzRequest.FilePath))
