@@ -40,6 +40,10 @@ Public Class CommonTests
       Assert.Equal("Server A", zEvaluator.EvaluateToString("'Server ' + 'A'"))
       Assert.Equal(New DateTime(2026, 12, 15), zEvaluator.EvaluateToDateTime("'2026-12-15'").Date)
       Assert.Throws(Of ExpressionEvaluatorException)(Function() zEvaluator.EvaluateToBoolean("1 < < 2"))
+      ' A field with no value yet counts as empty.
+      Dim zValues As New FieldDataCollection
+      zValues.Add(New FieldData("FLD:ANOTE", Nothing))
+      Assert.True(zEvaluator.EvaluateToBoolean(ReferenceResolver.ResolveForEvaluation("[THIS] = ''", Nothing, "FLD:ANOTE", False, Nothing, Nothing, zValues)))
     End Using
   End Sub
 

@@ -173,7 +173,7 @@ Public Class FieldData
     ''' <param name="rstrFieldObjectID">The ID of the fld we are formatting</param>
     Public Shared Function ValueFormattedforExpressions(rstrValue As String, rstrFieldObjectID As String) As String
         Dim lstrEscapedValue As String
-        lstrEscapedValue = rstrValue
+        lstrEscapedValue = If(rstrValue, "")
         lstrEscapedValue = lstrEscapedValue.Replace("'", "\'")
         Select Case FieldDef.GetFieldFormat(rstrFieldObjectID)
             Case FieldDef.FieldFormat.Alphanumeric
