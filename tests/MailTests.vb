@@ -96,6 +96,19 @@ Public Class MailTests
             Assert.Contains("TO: plain@example.com" & vbLf & "SUBJECT: Plain mail" & vbLf, zReceiver.Output)
             Assert.Contains("TO: someone@example.com, copy@example.com, blind@example.com" & vbLf & "SUBJECT: Custom mail" & vbLf & "Body of Custom mail" & vbLf, zReceiver.Output)
         End Using
+
+        ' A server that never answers holds a mail past Stop's 10 s wait: the worker is killed and
+        ' writes its last line before the log is closed, and the program ends without a fault.
+        Dim zSilent As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, mzServer.SmtpPort)
+        zSilent.Start()
+        Update(mzServer, mzServer.Logon(), New ServerRequest_EmailCustomRequest(NewMail("held@example.com", "Held mail")))
+        Assert.True(WaitFor(Function() mzServer.MessagingLog().Contains("Sending mail to: held@example.com"), 60), mzServer.MessagingLog())
+        Dim intExitCode As Integer = mzServer.StopServer()
+        zSilent.Stop()
+        Dim strLog As String = mzServer.MessagingLog()
+        mzServer.Start()
+        Assert.Equal(0, intExitCode)
+        Assert.Contains("Messaging Manager stopped", strLog.Substring(strLog.LastIndexOf("Killing Messaging Manager")))
     End Sub
 
     ''' <summary>A scheduled job's success mail goes to its notifyee, with the body made from Templates/EmailNotificationScheduledJob.txt.</summary>

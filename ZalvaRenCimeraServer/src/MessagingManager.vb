@@ -136,6 +136,8 @@ Public Class MessagingManager
                 ' Reached when a send or a sleep outlasts the 10 s wait.
                 mzThread.Abort()
             End If
+            ' Run's Catch and Finally write to the log, so it is closed only once the worker has ended.
+            mzThread.Join()
 
             ' The log is closed here, and Start creates a new one, so the Log property returns
             ' Nothing between a Stop and the next Start.
