@@ -191,6 +191,12 @@ Public Class ItemJobsTests
         Assert.Equal("1", zFirst.CIVersionName)
         Dim strFirst As String = mzItems.Update(New ServerRequest_CreateCI(zFirst)).CICreated.ObjectID
         Assert.StartsWith("CIV:", strFirst)
+        ' A version query brings its stem at the stem detail asked for, whatever the item detail.
+        Dim zVersions As LiveObjects = Nothing
+        Dim zStems As LiveObjects = Nothing
+        Assert.Equal(0, mzItems.Admin.Query(New CIQuery(CIObject.CIObjectType.CIVersion, ge_CIDetail.None, ge_CIDetail.Summary, ge_CIDetail.Fields,
+                                                        New QueryCondition("FLD:A$CIOBJID", QueryCondition.QueryOperator.EQ, strFirst)), zVersions, zStems, New ErrorInfo))
+        Assert.Equal(ge_CIDetail.Fields, zStems.GetCIStem(strStem).Detail)
 
         Dim zSecond As CIVersion = mzItems.Update(New ServerRequest_GetNewCIVersion(strFirst, True)).NewCIVersion
         Assert.Equal("2", zSecond.CIVersionName)

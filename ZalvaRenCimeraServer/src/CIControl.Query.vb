@@ -421,7 +421,7 @@ Partial Public Class CIControl
 
           Case Else
             'Max CI data
-            Dim lNewCISv As New CIStem(lstrCIVID, rzQuery.CIDetail, lstrCIUID, lstrCIBucket, lstrCIName, lstrCIDescription,
+            Dim lNewCISv As New CIStem(lstrCIVID, rzQuery.CIVersionStemDetail, lstrCIUID, lstrCIBucket, lstrCIName, lstrCIDescription,
                                       lstrCISerial, lstrCIVariant, lstrCICreateDate, lstrCIUpdateDate,
                                       lstrCIType, lstrOwner, lstrParent, lstrObjSpec)
             rzCIStem = lNewCISv
