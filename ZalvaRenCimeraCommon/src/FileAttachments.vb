@@ -87,8 +87,8 @@ Public Class FileAttachmentCollection
         MyBase.AddItem(rzFileAttachmentsEntry, rzFileAttachmentsEntry.ItemLibraryID)
     End Sub
 
-    Public Sub AddReplace(ByVal rzCimeraDb As CimeraDb)
-        MyBase.AddReplaceItem(rzCimeraDb, rzCimeraDb.DBID)
+    Public Sub AddReplace(ByVal rzFileAttachmentsEntry As FileAttachmentsEntry)
+        MyBase.AddReplaceItem(rzFileAttachmentsEntry, rzFileAttachmentsEntry.ItemLibraryID)
     End Sub
 
 
