@@ -35,6 +35,14 @@ Public Class ExternalDataSourceTests
         Assert.Equal(0, zErr.RC)
         Assert.Equal(1, zTest.Results.Tables(0).Rows.Count)
         Assert.Equal("Beta", zTest.Results.Tables(0).Rows(0)("NAME"))
+        ' A user who is not an administrator may not test a source.
+        Dim zUser As New User("", "EDSTESTER", "Eds", "Tester", "", "", "", "", "", "", "", "", "", False, True, User.eAccessLevel.Standard, 0)
+        Update(mzServer, zSession, New ServerRequest_CreateSecurityCacheObject(zUser, Nothing, "secret1", ServerFixture.SessionKey(zSession)))
+        Dim zTester = mzServer.Logon("EDSTESTER", "secret1")
+        Update(mzServer, zTester, New ServerRequest_TestExternalDataSourceConnection(ExternalDataSource.DataSourceType.ODBC, strConn), zErr)
+        Assert.Contains("CIS091E", zErr.ToString())
+        Update(mzServer, zTester, New ServerRequest_TestExternalDataSource(ExternalDataSource.DataSourceType.ODBC, strConn, "SELECT UID, NAME FROM SRC", New CimeraDateTime(""), UTC), zErr)
+        Assert.Contains("CIS091E", zErr.ToString())
 
         Dim strID = Update(mzServer, zSession, New ServerRequest_CreateExternalDataSource(NewSource("Lifecycle", strConn, "SELECT UID FROM SRC")), zErr).ExternalDataSource.ObjectID
         Assert.True(zErr.RC = 0, zErr.ToString())

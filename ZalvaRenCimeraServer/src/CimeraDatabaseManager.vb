@@ -734,11 +734,11 @@ Public Class CimeraDatabaseManager
 
                 Case TypeOf zRequest Is ServerRequest_TestExternalDataSourceConnection
                     Dim zTestRequest As ServerRequest_TestExternalDataSourceConnection = DirectCast(zRequest, ServerRequest_TestExternalDataSourceConnection)
-                    nRC = TestExternalDataSourceConnection(zTestRequest, rzErr)
+                    nRC = TestExternalDataSourceConnection(zUserCreds, zTestRequest, rzErr)
 
                 Case TypeOf zRequest Is ServerRequest_TestExternalDataSource
                     Dim zTestRequest As ServerRequest_TestExternalDataSource = DirectCast(zRequest, ServerRequest_TestExternalDataSource)
-                    nRC = TestExternalDataSource(zTestRequest, rzErr)
+                    nRC = TestExternalDataSource(zUserCreds, zTestRequest, rzErr)
 
                 Case TypeOf zRequest Is ServerRequest_GetScheduledJobs
                     nRC = GetScheduledJobs(zCimeraDataManager, DirectCast(zRequest, ServerRequest_GetScheduledJobs), rzErr)
@@ -1371,9 +1371,12 @@ Public Class CimeraDatabaseManager
     End Function
 
 
-    Private Function TestExternalDataSource(ByRef zServerRequest As ServerRequest_TestExternalDataSource,
+    Private Function TestExternalDataSource(ByRef rzUserCreds As UserCredentials, ByRef zServerRequest As ServerRequest_TestExternalDataSource,
                                              ByRef rzErr As ErrorInfo) As Integer
         Try
+            If Not mzRAM.GetUser(rzUserCreds.UserObjectID).IsAdministrator Then
+                Return rzErr.AddError(CimeraServerError.CIS091(rzUserCreds.Userid))
+            End If
             Return ExternalDataSourceControl.TestExternalDataSource(zServerRequest.DataSourceType, zServerRequest.ConnectionString,
                                                                      zServerRequest.SQL, zServerRequest.LastSuccessfulRunUTC,
                                                                      zServerRequest.TimeZoneIndex,
@@ -1382,9 +1385,12 @@ Public Class CimeraDatabaseManager
             Return rzErr.AddError(CimeraServerError.CIS001(ex))
         End Try
     End Function
-    Private Function TestExternalDataSourceConnection(ByRef zServerRequest As ServerRequest_TestExternalDataSourceConnection,
+    Private Function TestExternalDataSourceConnection(ByRef rzUserCreds As UserCredentials, ByRef zServerRequest As ServerRequest_TestExternalDataSourceConnection,
                                              ByRef rzErr As ErrorInfo) As Integer
         Try
+            If Not mzRAM.GetUser(rzUserCreds.UserObjectID).IsAdministrator Then
+                Return rzErr.AddError(CimeraServerError.CIS091(rzUserCreds.Userid))
+            End If
             Return ExternalDataSourceControl.TestExternalDataSourceConnection(zServerRequest.DataSourceType, zServerRequest.ConnectionString,
                                                                      rzErr)
         Catch ex As Exception
