@@ -201,6 +201,11 @@ Public Class MetadataTests
         Assert.Contains("Field Id 'FLD:APORT NAME' is invalid format", Texts(zErr))
         Assert.True(zErr.RC > 4)
 
+        Dim zBadColouring = NewItemType("Patch lead", "")
+        zBadColouring.CISections.Add(New FormSection("TAB:LEAD", "Lead"))
+        zBadColouring.CISections("TAB:LEAD").Thresholds.Add("1 < < 2|Red|White")
+        Assert.Contains("Error evaluating colouring condition '1 < < 2'", Texts(Send(New ServerRequest_CreateCacheObject(zBadColouring))))
+
         ' A given object id is checked: its prefix, and that it is not taken.
         Assert.Equal("CIS236E CIS142E", Failed(Send(New ServerRequest_CreateCacheObject(New Bucket("STA:X", "Racks", "", Nothing, 0)))))
         Assert.Equal("CIS212E CIS142E", Failed(Send(New ServerRequest_CreateCacheObject(New Link("LNK:$ROOT", "Root", "", "a", "b", Link.LinkType.Peer, 0)))))

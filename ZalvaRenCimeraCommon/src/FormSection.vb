@@ -310,6 +310,7 @@ Public Class FormSection : Implements ICimeraSerializable, ICimeraSerializableXM
       If s <> "" Then rzCacheMsgs.AddError("Section '" & Name & "' (" & ID & "): " & s)
 
       s =Thresholds.ValidateThresholds(Nothing, lzEvaluator, rzFieldDefs)
+      If s <> "" Then rzCacheMsgs.AddError("Section '" & Name & "' (" & ID & "): " & s)
     End Using
   End Sub
 
