@@ -168,6 +168,11 @@ Public Class MetadataTests
         Assert.Equal("CIS214E CIS144E", Failed(Send(New ServerRequest_DeleteCacheObject("TYP:$ROOT"))))
         Assert.Equal("CIS003E CIS144E", Failed(Send(New ServerRequest_DeleteCacheObject("BKT:NONE"))))
         Assert.True(EntireCache().Exists(strType))
+        ' Users are deleted by the security request alone.
+        Send(New ServerRequest_CreateSecurityCacheObject(New User("", "KEPT", "Kept", "User", "", "", "", "", "", "", "", "", "", False, True, User.eAccessLevel.Standard, 0), Nothing, "secret1", ServerFixture.SessionKey(mzSession)))
+        Dim strUser As String = DirectCast(mzReturned, ServerRequest_CreateSecurityCacheObject).NewCacheObject.ObjectID
+        Assert.Equal("CIS001C CIS144E", Failed(Send(New ServerRequest_DeleteCacheObject(strUser))))
+        Assert.True(EntireCache().Exists(strUser))
     End Sub
 #End Region
 

@@ -1854,15 +1854,15 @@ Public Class CimeraDatabaseManager
         Select Case rzCacheObjectToDelete.CimeraObjectType
             Case CimeraObjectType.User
                 Dim zException As New Exception("Trying to validate for delete a User Cache Object in the Cimera Database Manager. Groups are processed in the Resource Access Manager")
-                rzErr.AddError(CimeraServerError.CIS001(zException))
+                Return rzErr.AddError(CimeraServerError.CIS001(zException))
 
             Case CimeraObjectType.Group
                 Dim zException As New Exception("Trying to validate for delete a Group Cache Object in the Cimera Database Manager. Groups are processed in the Resource Access Manager")
-                rzErr.AddError(CimeraServerError.CIS001(zException))
+                Return rzErr.AddError(CimeraServerError.CIS001(zException))
 
             Case CimeraObjectType.Role
                 Dim zException As New Exception("Trying to validate for delete a Role Cache Object in the Cimera Database Manager. Roles are processed in the Resource Access Manager")
-                rzErr.AddError(CimeraServerError.CIS001(zException))
+                Return rzErr.AddError(CimeraServerError.CIS001(zException))
 
             Case CimeraObjectType.Bucket
                 nRC = ValidateBucketDelete(rzCacheObjectToDelete, rzDataManager, zCacheMgs, rzErr)
