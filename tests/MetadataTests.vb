@@ -314,6 +314,18 @@ Public Class MetadataTests
         Assert.True(zFromServer.Buckets.Exists(zCables.ObjectID))
         Assert.Equal(mzStatus.CacheLevel, zFromServer.CacheLevel)
         Assert.True(zErr.RC <= 4, Texts(zErr))
+
+        ' A reload that fails inside its transaction rolls it back, and leaves the file free for others.
+        Dim zFile As New DBAccessor(New DbInfo("Cache", DbInfo.DBSystemType.SQLITE, DbInfo.DBConnectionType.ODBC, False,
+                                               "Driver=SQLite3;Database=" & IO.Path.Combine(strDir, "LocalCache.mdb") & ";Timeout=1000", "", "Cache", "", "", "Cache", "", ""),
+                                    DBAccessor.ConnectionMode.Full)
+        Assert.Equal(0, zFile.ExecuteCommand("DROP TABLE LCC", True, "", zErr))
+        Assert.True(zFromServer.CheckForCacheUpdates(0, New ErrorInfo) > 4)
+        Create(New Bucket("", "Trays", "", Nothing, 0))
+        Assert.True(zFromServer.CheckForCacheUpdates(mzStatus.CacheLevel, New ErrorInfo) > 4)
+        Assert.True(zFile.ExecuteCommand("CREATE TABLE LCC (LCCDBID VARCHAR(50) NOT NULL PRIMARY KEY, LCCCacheLevel INTEGER NOT NULL)", True, "", zErr) = 0, Texts(zErr))
+        zFile.Disconnect(zErr)
+        Assert.Equal(0, zFromServer.CheckForCacheUpdates(0, zErr))
     End Sub
 #End Region
 

@@ -410,11 +410,14 @@ Public Class LocalCache
                 End If
 
             Finally
-                ' Any failing step inside the transaction adds CIU127 on top of its own error.
+                ' Any failing step inside the transaction adds CIU127 on top of its own error,
+                ' and a step that failed or threw leaves the transaction open until it is rolled
+                ' back here.
                 If lintRC > 4 Then
                     rzErr.AddError(CimeraUiError.CIU127(mstrLocalCacheDir & "\" & mcstrLocalCache))
 
                 End If
+                If mzCacheDBAccessor.InTransaction Then mzCacheDBAccessor.RollbackTransaction(rzErr)
 
             End Try
 
@@ -571,6 +574,7 @@ Public Class LocalCache
                     rzErr.AddError(CimeraUiError.CIU255(mstrLocalCacheDir & "\" & mcstrLocalCache))
 
                 End If
+                If mzCacheDBAccessor.InTransaction Then mzCacheDBAccessor.RollbackTransaction(rzErr)
 
             End Try
 
