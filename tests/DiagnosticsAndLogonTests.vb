@@ -112,7 +112,24 @@ Public Class DiagnosticsAndLogonTests
         Dim strSessionID As String = ServerFixture.Token(zSession).SessionID
         Assert.True(BandWidthTestOnUpdateServer(New SecurityToken(strSessionID, SecurityServices.GetKeyFromPassword("x")), New ErrorInfo) > 4)
         Assert.True(BandWidthTestOnUpdateServer(New SecurityToken(strSessionID, "SSPI"), New ErrorInfo) > 4)
+
+        ' A logon leaves no database connection of its own open in the server.
+        Dim intOpen As Integer = OpenDatabaseHandles()
+        For intLogon As Integer = 1 To 3
+            mzServer.Logon()
+        Next
+        Assert.True(WaitFor(Function() OpenDatabaseHandles() <= intOpen, 10), "Handles on the database: " & intOpen & " before the logons, " & OpenDatabaseHandles() & " after")
     End Sub
+
+    ''' <summary>How many open files of running programs are the server's database file (their links under /proc).</summary>
+    Private Function OpenDatabaseHandles() As Integer
+        Dim zFind As New ProcessStartInfo("sh", "-c ""find /proc/[0-9]*/fd -lname '" & IO.Path.Combine(mzServer.Folder, "Cimera.db") & "' 2>/dev/null | wc -l""") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Using zProcess As Process = Process.Start(zFind)
+            Dim strCount As String = zProcess.StandardOutput.ReadToEnd()
+            zProcess.WaitForExit()
+            Return CInt(strCount.Trim())
+        End Using
+    End Function
 
     Private Function BandWidthTestOnUpdateServer(ByVal rzToken As SecurityToken, ByRef rzErr As ErrorInfo) As Integer
         Dim zRequests As New ServerRequests
