@@ -390,6 +390,7 @@ Public Class CimeraDatabaseManager
             Dim zActivity As New Activity(rstrSessionID, rzUser.ObjectID, Activity.ActivityType.eActivity_Connect)
             zActivity.SetPrimaryObject(rzUser.ObjectID, rzUser.ToString)
             nRC = TransactionLogControl.WriteActivity(zDBAccessor, zActivity, rzErr)
+            zDBAccessor.Disconnect(rzErr)
 
             ' We must not pass back any database access credentials
             rzCimeraDb = New CimeraDb(mzCimeraDb.SerializeObject)
