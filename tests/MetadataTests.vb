@@ -315,11 +315,13 @@ Public Class MetadataTests
         Assert.Equal(mzStatus.CacheLevel, zFromServer.CacheLevel)
         Assert.True(zErr.RC <= 4, Texts(zErr))
 
-        ' A reload that fails inside its transaction rolls it back, and leaves the file free for others.
+        ' Emptying, reloading or updating that fails inside its transaction rolls it back, leaving the file free for others.
         Dim zFile As New DBAccessor(New DbInfo("Cache", DbInfo.DBSystemType.SQLITE, DbInfo.DBConnectionType.ODBC, False,
                                                "Driver=SQLite3;Database=" & IO.Path.Combine(strDir, "LocalCache.mdb") & ";Timeout=1000", "", "Cache", "", "", "Cache", "", ""),
                                     DBAccessor.ConnectionMode.Full)
         Assert.Equal(0, zFile.ExecuteCommand("DROP TABLE LCC", True, "", zErr))
+        Assert.True(LocalCache.Empty(mzServer.DBID, strDir, New ErrorInfo) > 4)
+        Assert.True(zFile.ExecuteCommand("DELETE FROM LCA WHERE 1 = 0", True, "", zErr) = 0, Texts(zErr))
         Assert.True(zFromServer.CheckForCacheUpdates(0, New ErrorInfo) > 4)
         Create(New Bucket("", "Trays", "", Nothing, 0))
         Assert.True(zFromServer.CheckForCacheUpdates(mzStatus.CacheLevel, New ErrorInfo) > 4)

@@ -305,6 +305,9 @@ Public Class LocalCache
             Else
                 rzErr.AddError(CimeraUiError.CIU249(rstrLocalCacheDir & "\" & mcstrLocalCache, rstrDBID))
             End If
+            ' A failed step returns with the connection still open, and with it the transaction;
+            ' the disconnect rolls that back.
+            If lzDBAccessor IsNot Nothing Then lzDBAccessor.Disconnect(New ErrorInfo)
 
         End Try
 
