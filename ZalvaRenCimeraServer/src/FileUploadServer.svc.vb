@@ -12,8 +12,8 @@ Public Class FileUploadServer
   ''' from where UpdateServer.Start reads it. The file services move no other file.
   ''' </summary>
   Friend Shared Function IsInItemLibrary(ByVal rstrFilePath As String) As Boolean
-    Dim strConfigFilePath As String = "CimeraDB.Config"
-    If Not File.Exists(strConfigFilePath) Then strConfigFilePath = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\ZalvaRen\Cimera\Server\" & strConfigFilePath
+    Dim strConfigFilePath As String = CimeraDbConfigManager.DBCONFIG_FILE_NAME
+    If Not File.Exists(strConfigFilePath) Then strConfigFilePath = CimeraDbConfigManager.GetDefaultConfigFilePath()
     Dim zCimeraDbConfigMgr As New CimeraDbConfigManager(strConfigFilePath)
     If zCimeraDbConfigMgr.LoadDBConfig(New ErrorInfo) > 4 Then Return False
 
